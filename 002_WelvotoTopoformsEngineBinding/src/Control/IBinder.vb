@@ -1,0 +1,12 @@
+Namespace Control
+    ''' <summary>
+    ''' Extends the data receiver contract with a check made per row.
+    ''' </summary>
+    Public Interface IBinder
+        Inherits Binding.IDataReceiver
+
+        Function IsClassName(ByVal pRow As Data.IRow) As Boolean
+
+    End Interface
+
+End Namespace

@@ -1,0 +1,12 @@
+Namespace Hierarchic
+    Public Interface IObjectCustomRow
+        Inherits IRow
+
+        ''' <summary>
+        ''' Takes the object row, so the custom relation can set link values before the row is
+        ''' written.
+        ''' </summary>
+        Overloads Function Update(ByVal objectRow As IObjectRow) As Integer
+        Function GetObjectRow() As IObjectRow
+    End Interface
+End Namespace

@@ -1,0 +1,11 @@
+Imports Welvoto.Topoforms.Engine.Data
+Namespace Global.Welvoto.Topoforms.Engine.Tool
+   Public Interface ILookupTable
+      Inherits IDataObject
+
+      ''' <summary>
+      ''' Maps a replacement value back to the source value it stands for.
+      ''' </summary>
+      ReadOnly Property SourceValue(ByVal replaceValue As Object) As Object
+   End Interface
+End Namespace

@@ -1,0 +1,4 @@
+Imports Welvoto.Topoforms.Engine.Data
+Namespace Global.Welvoto.Topoforms.Engine.Tool
+
+End Namespace

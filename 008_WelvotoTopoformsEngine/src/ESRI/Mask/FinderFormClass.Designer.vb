@@ -1,0 +1,44 @@
+Namespace ESRI.Mask
+Partial Class FinderFormClass
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+    Friend WithEvents tltFinder As System.Windows.Forms.ToolTip
+
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(FinderFormClass))
+        Me.tltFinder = New System.Windows.Forms.ToolTip(components)
+        Me.SuspendLayout()
+        '
+        'tltFinder
+        '
+        Me.tltFinder.AutomaticDelay = 100
+        Me.tltFinder.AutoPopDelay = 1000
+        Me.tltFinder.InitialDelay = 100
+        Me.tltFinder.ReshowDelay = 20
+        '
+        'FinderFormClass
+        '
+        Me.AutoScaleBaseSize = New System.Drawing.Size(5, 14)
+        Me.ClientSize = New System.Drawing.Size(216, 263)
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.MaximizeBox = False
+        Me.MinimumSize = New System.Drawing.Size(176, 288)
+        Me.Name = "FinderFormClass"
+        Me.Text = "Finder"
+        Me.ResumeLayout(False)
+
+    End Sub
+
+End Class
+End Namespace
