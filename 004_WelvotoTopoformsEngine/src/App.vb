@@ -220,7 +220,7 @@ Public Class App
 
     End Sub
 
-    Public Shared Sub Trace(ByVal Message As String, ByVal severity As logSeverity, ByVal exc As Exception)
+    Public Shared Sub Trace(ByVal Message As String, ByVal severity As logSeverity, Optional ByVal exc As Exception = Nothing, Optional ByVal pXMLElement As XmlElement = Nothing)
 
         '
         ' Devo registrare solo i messaggi Debug se è attiva l'opzione
@@ -229,7 +229,7 @@ Public Class App
             Exit Sub
         End If
 
-        Trace(Message, severity, exc, Nothing, Nothing)
+        Trace(Message, severity, exc, pXMLElement, Nothing)
 
     End Sub
 
@@ -557,7 +557,7 @@ Public Class App
             End If
         End Try
 
-        Return System.Text.Encoding.UTF8.GetString(baDecrypted, 0, iSize - 1)
+        Return System.Text.Encoding.UTF8.GetString(baDecrypted, 0, iSize)
 
     End Function
 #End Region

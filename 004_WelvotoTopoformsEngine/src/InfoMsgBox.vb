@@ -28,6 +28,7 @@ Public Class InfoMsgBox
         End Get
         Set(ByVal Value As String)
             m_caption = Value
+            Me.Text = Value
         End Set
     End Property
 

@@ -67,6 +67,13 @@ Public Class AppException
         m_pXmlElement = pXmlElement
     End Sub
 
+    Public Sub New(ByVal sMsg As String, ByVal sSource As String, ByVal pXmlElement As System.Xml.XmlElement, ByVal nErrNumber As Integer, ByVal sErrDescription As String, ByVal eLevel As ErrorLevel)
+        ' The Err number and description of an On Error handler become the inner exception.
+        Me.New(New Exception(sErrDescription), sMsg, pXmlElement, CType(IIf(eLevel = ErrorLevel.ECRITICAL, MessageBoxIcon.Error, MessageBoxIcon.Exclamation), MessageBoxIcon))
+        Me.Source = sSource
+        Me.HResult = nErrNumber
+    End Sub
+
     Public Property MsIcon() As MessageBoxIcon
         Get
             Return m_msIcon
@@ -210,7 +217,7 @@ Public Class AppException
                 Else
                     sFileName = m_pXmlElement.BaseURI
                 End If
-                Dim xline As Xml.IXmlLineInfo = m_pXmlElement
+                Dim xline As System.Xml.IXmlLineInfo = m_pXmlElement
                 If Not xline Is Nothing AndAlso xline.HasLineInfo Then
                     sMsg = "   XML File : " & sFileName & " ( line : " & xline.LineNumber.ToString & " / pos : " & xline.LinePosition.ToString & " )" + vbCrLf
                 End If

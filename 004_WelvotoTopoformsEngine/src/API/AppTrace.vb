@@ -99,7 +99,7 @@ Public Class AppTrace
                 Else
                     sFileName = pXMLElement.BaseURI
                 End If
-                Dim xline As Xml.IXmlLineInfo = pXMLElement
+                Dim xline As System.Xml.IXmlLineInfo = pXMLElement
                 If Not xline Is Nothing AndAlso xline.HasLineInfo Then
                     m_pStreamWriter.WriteLine("   XML File : " & sFileName & " ( line : " & xline.LineNumber.ToString & " / pos : " & xline.LinePosition.ToString & " )")
                 End If

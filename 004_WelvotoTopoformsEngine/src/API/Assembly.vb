@@ -193,6 +193,7 @@ Public Class Assembly
             sPath = sPath.Replace("%20", " ")
 
             ' we add the beginning of the path to the beginning of the link
+            If rootURI.IsFile Then Return New Uri(sPath + RelativeFileName).LocalPath
             Return sPath + RelativeFileName
         Catch
             Return RelativeFileName

@@ -34,7 +34,7 @@ Namespace API
 					If App.ShowErrorMessage Then
 						Throw New AppException(ResMan.GetString("ERR_LOAD_REFTAG").Replace("%0", sTagName), Me.XMLElement)
 					Else
-						App.Trace(ResMan.GetString("ERR_LOAD_REFTAG"), App.logSeverity.Critical, Nothing, Me.XMLElement, sTagName)
+						App.Trace(ResMan.GetString("ERR_LOAD_REFTAG"), App.logSeverity.Error, Nothing, Me.XMLElement, sTagName)
 					End If
 				End If
 				Return pNode
@@ -54,7 +54,7 @@ Namespace API
 					If App.ShowErrorMessage Then
 						Throw New AppException(ex, ResMan.GetString("ERR_LOAD_REFTAG").Replace("%0", sTagName), Me.XMLElement)
 					Else
-						App.Trace(ResMan.GetString("ERR_LOAD_REFTAG"), App.logSeverity.Critical, ex, Me.XMLElement, sTagName)
+						App.Trace(ResMan.GetString("ERR_LOAD_REFTAG"), App.logSeverity.Error, ex, Me.XMLElement, sTagName)
 						Return Nothing
 					End If
 				End If
@@ -75,7 +75,7 @@ Namespace API
 					If App.ShowErrorMessage Then
 						Throw New AppException(ResMan.GetString("ERR_LOAD_TAG").Replace("%0", tagName), Me.XMLElement)
 					Else
-						App.Trace(ResMan.GetString("ERR_LOAD_TAG"), App.logSeverity.Critical, Nothing, Me.XMLElement, tagName)
+						App.Trace(ResMan.GetString("ERR_LOAD_TAG"), App.logSeverity.Error, Nothing, Me.XMLElement, tagName)
 					End If
 				End If
 				Return Tag
@@ -93,7 +93,7 @@ Namespace API
 					If App.ShowErrorMessage Then
 						Throw New AppException(ex, ResMan.GetString("ERR_LOAD_TAG").Replace("%0", tagName), Me.XMLElement)
 					Else
-						App.Trace(ResMan.GetString("ERR_LOAD_TAG"), App.logSeverity.Critical, ex, Me.XMLElement, tagName)
+						App.Trace(ResMan.GetString("ERR_LOAD_TAG"), App.logSeverity.Error, ex, Me.XMLElement, tagName)
 						Return Nothing
 					End If
 				End If
