@@ -96,7 +96,10 @@ namespace Welvoto.Excel
                 // switching, or Release would restore a null culture.
                 Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
 
-                Type oType = Type.GetTypeFromProgID("Excel.Application");
+                Type oType;
+                try { oType = Type.GetTypeFromProgID("Excel.Application"); }
+                // Mono has no COM activation: CreateObject finds the class registered under the ProgId.
+                catch (NotImplementedException) { oType = Microsoft.VisualBasic.Interaction.CreateObject("Excel.Application").GetType(); }
                 if (oType == null) throw new Exception(Welvoto.Excel.Properties.Resources.ERROR_CREATE_EXCEL);
 
                 _oAppliExcel = Activator.CreateInstance(oType);
@@ -129,7 +132,10 @@ namespace Welvoto.Excel
                 ciCurrent = Thread.CurrentThread.CurrentCulture;
                 Thread.CurrentThread.CurrentCulture = new CultureInfo("en-US");
 
-                Type oType = Type.GetTypeFromProgID("Excel.Application");
+                Type oType;
+                try { oType = Type.GetTypeFromProgID("Excel.Application"); }
+                // Mono has no COM activation: CreateObject finds the class registered under the ProgId.
+                catch (NotImplementedException) { oType = Microsoft.VisualBasic.Interaction.CreateObject("Excel.Application").GetType(); }
                 if (oType == null) throw new Exception(Welvoto.Excel.Properties.Resources.ERROR_GET_EXCEL + " : " + sPathDoc);
               
                 _oAppliExcel = Activator.CreateInstance(oType);
@@ -780,27 +786,27 @@ namespace Welvoto.Excel
             {                
                 if (_currentSheet != null)
                 {
-                    Marshal.ReleaseComObject(_currentSheet);
+                    if (Marshal.IsComObject(_currentSheet)) Marshal.ReleaseComObject(_currentSheet);
                     _currentSheet = null;
                 }
                 if (_worksheets != null)
                 {
-                    Marshal.ReleaseComObject(_worksheets);
+                    if (Marshal.IsComObject(_worksheets)) Marshal.ReleaseComObject(_worksheets);
                     _worksheets = null;
                 }
                 if (_workbooks != null)
                 {
-                    Marshal.ReleaseComObject(_workbooks);
+                    if (Marshal.IsComObject(_workbooks)) Marshal.ReleaseComObject(_workbooks);
                     _workbooks = null;
                 }
                 if (_books != null)
                 {
-                    Marshal.ReleaseComObject(_books);
+                    if (Marshal.IsComObject(_books)) Marshal.ReleaseComObject(_books);
                     _books = null;
                 }
                 if (_oAppliExcel != null)
                 {
-                    Marshal.ReleaseComObject(_oAppliExcel);
+                    if (Marshal.IsComObject(_oAppliExcel)) Marshal.ReleaseComObject(_oAppliExcel);
                     _oAppliExcel = null;
                 }
             }
