@@ -1,8 +1,6 @@
 ' Stand-in for the Excel host program: the "Excel.Application" automation object with only the
 ' members Welvoto.Excel.clsExcel calls by name. ClosedXML does the workbook work, so SaveAs writes
 ' a real .xlsx file. There is no window: Visible and UserControl are only kept.
-Imports System.Collections.Generic
-Imports System.Runtime.InteropServices
 
 <ComVisible(True), ProgId("Excel.Application")>
 Public Class Application

@@ -1,8 +1,6 @@
 ' Stand-in for the Excel host program: the sheet, range and format objects reached from
 ' "Excel.Application", with only the members Welvoto.Excel.clsExcel calls by name. Excel's own
 ' constants (XlLineStyle, XlBorderWeight, alignments, orientation) are turned into ClosedXML styles.
-Imports System.Globalization
-Imports System.Runtime.InteropServices
 
 <ComVisible(True)>
 Public Class Worksheet
