@@ -28,7 +28,7 @@ Public Class AddToDate
            xmlHelper.SetAttribute(m_pAttributes, "update_on_load", False, "boolean")
            xmlHelper.SetAttribute(m_pAttributes, "date_column_name", String.empty, "empty")
            If m_pAttributes("date_column_name") = String.empty Then
-               App.Trace(ResMan.GetString("ERR_DATE_COLUMNNAME"), App.logSeverity.Error_Renamed, , XMLElement)
+               App.Trace(ResMan.GetString("ERR_DATE_COLUMNNAME"), App.logSeverity.Error, , XMLElement)
            End If
            xmlHelper.SetAttribute(m_pAttributes, "number_of_years", String.empty, "empty")
            xmlHelper.SetAttribute(m_pAttributes, "number_of_months", String.empty, "empty")
@@ -37,7 +37,7 @@ Public Class AddToDate
            ' At least one of the three offsets must be given. All three empty is traced here and
            ' thrown in SetValue.
            If m_pAttributes("number_of_years") = String.empty And m_pAttributes("number_of_months") = String.empty And m_pAttributes("number_of_days") = String.empty Then
-               App.Trace(ResMan.GetString("ERR_NUMBER_ADDDATE"), App.logSeverity.Error_Renamed, , XMLElement)
+               App.Trace(ResMan.GetString("ERR_NUMBER_ADDDATE"), App.logSeverity.Error, , XMLElement)
            End If
        End Sub
 	
@@ -98,7 +98,7 @@ Public Class AddToDate
            If row Is Nothing Then Exit Sub
 
            ' While the form is inserting, nothing is generated unless update_on_load is true.
-           If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.stInsert Then
+           If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading Then
                Exit Sub
            End If
 

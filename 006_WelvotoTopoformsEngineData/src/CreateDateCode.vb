@@ -28,12 +28,12 @@ Public Class CreateDateCode
            ' Missing column names are only traced at load. SetValue throws the same errors when a
            ' value is generated.
            If m_pAttributes("date_column_name") = String.empty Then
-               App.Trace(ResMan.GetString("ERR_DATE_COLUMNNAME"), App.logSeverity.Error_Renamed, , XMLElement)
+               App.Trace(ResMan.GetString("ERR_DATE_COLUMNNAME"), App.logSeverity.Error, , XMLElement)
            End If
 
            xmlHelper.SetAttribute(m_pAttributes, "code_column_name", String.empty, "empty")
 		If m_pAttributes("code_column_name") = String.empty Then
-               App.Trace(ResMan.GetString("ERR_CODE_COLUMNNAME"), App.logSeverity.Error_Renamed, , XMLElement)
+               App.Trace(ResMan.GetString("ERR_CODE_COLUMNNAME"), App.logSeverity.Error, , XMLElement)
 		End If
 	End Sub
 	
@@ -85,7 +85,7 @@ Public Class CreateDateCode
 		If row Is Nothing Then Exit Sub
 		
 		' While the form is inserting, nothing is generated unless update_on_load is true.
-		If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.stInsert Then
+		If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading Then
 			'If these conditions are satisfied
 			Exit Sub
 		End If

@@ -195,7 +195,7 @@ Public Class Dataset
   End Property
 
   Public Sub AddTable(ByVal pTable As ITable) Implements IDataset.AddTable
-    Tables.Add(pTable)
+    Tables.Add(CType(pTable, DataTable))
   End Sub
 
   Public ReadOnly Property Tables() As DataTableCollection Implements IDataset.Tables
@@ -237,7 +237,7 @@ Public Class Dataset
 
   End Sub
 
-  Public Property FillState() As Boolean Implements API.Common.IDataset.FillState
+  Public Property FillState() As Boolean Implements IDataset.FillState
     Get
       Return m_bFilling
     End Get
@@ -256,7 +256,7 @@ Public Class Dataset
       Dim pRow As Row
       Dim i As Integer
 
-      App.Trace("FORCED TO ENABLE CONSTRAINT : See the following line to detect row error", App.logSeverity.high)
+      App.Trace("FORCED TO ENABLE CONSTRAINT : See the following line to detect row error", App.logSeverity.Error)
       For Each pTable In Me.Tables
         If pTable.HasErrors Then
           i = 0
@@ -266,7 +266,7 @@ Public Class Dataset
             pRow = CType(pTable.Rows(i), Row)
 
             If pRow.HasErrors Then
-              App.Trace("--ForceEnableConstraint on table -> " & pTable.TableName & " : " & pRow.RowError, App.logSeverity.critical)
+              App.Trace("--ForceEnableConstraint on table -> " & pTable.TableName & " : " & pRow.RowError, App.logSeverity.Error)
               pRow.Remove()
               pRow.AcceptChanges()
             Else
@@ -496,7 +496,7 @@ Public Class Dataset
       ' IF the table is defined in a managed class (managed in TOPO_CLASSE or defined in a specific de-synchronized case) and the taille option is defined in the application
       ' table is not created
       If Not tailleOk Then
-        App.Trace(ResMan.GetString("ERR_DATASET_TABLE_NOT_ALLOWED_"), App.logSeverity.high, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+        App.Trace(ResMan.GetString("ERR_DATASET_TABLE_NOT_ALLOWED_"), App.logSeverity.Error, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
         Exit Sub
       End If
 
@@ -509,12 +509,12 @@ Public Class Dataset
         AddTable(CType(newTable, ITable))
         newTable.Create(Me, pXmlElement)
       Else
-        App.Trace(ResMan.GetString("ERR_DATASET_CAN_NOT_CREATE_TABLE_"), App.logSeverity.high, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+        App.Trace(ResMan.GetString("ERR_DATASET_CAN_NOT_CREATE_TABLE_"), App.logSeverity.Error, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
       End If
 
     Catch ex As System.Exception
 
-      App.Trace(ResMan.GetString("ERR_DATASET_CAN_NOT_CREATE_TABLE_"), App.logSeverity.high, ex, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+      App.Trace(ResMan.GetString("ERR_DATASET_CAN_NOT_CREATE_TABLE_"), App.logSeverity.Error, ex, pXML.XMLElement, pXmlElement.Attributes("name").Value)
 
     End Try
 
@@ -573,7 +573,7 @@ Public Class Dataset
       Dim parentTable As DataTable = Me.Tables(parentTableName)
 
       If parentTable Is Nothing Then
-        App.Trace(ResMan.GetString("ERR_REL_PARENT_TABLE_NOT_FOUND_"), App.logSeverity.high, Nothing, pXML.XMLElement, relationName, parentTableName)
+        App.Trace(ResMan.GetString("ERR_REL_PARENT_TABLE_NOT_FOUND_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName, parentTableName)
         Exit Sub
       End If
 
@@ -587,7 +587,7 @@ Public Class Dataset
         Dim pDataColumn As DataColumn
         pDataColumn = parentTable.Columns(sColumnNames(i))
         If pDataColumn Is Nothing Then
-          App.Trace(ResMan.GetString("ERR_REL_COLUMN_NOT_FOUND_"), App.logSeverity.high, Nothing, pXML.XMLElement, relationName, sColumnNames(i), parentTableName)
+          App.Trace(ResMan.GetString("ERR_REL_COLUMN_NOT_FOUND_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName, sColumnNames(i), parentTableName)
           Exit Sub
         Else
           parentColumns(i) = pDataColumn
@@ -597,7 +597,7 @@ Public Class Dataset
       Dim childTable As DataTable = Me.Tables(childTableName)
 
       If childTable Is Nothing Then
-        App.Trace(ResMan.GetString("ERR_REL_CHILD_TABLE_NOT_FOUND_"), App.logSeverity.high, Nothing, pXML.XMLElement, relationName, childTableName)
+        App.Trace(ResMan.GetString("ERR_REL_CHILD_TABLE_NOT_FOUND_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName, childTableName)
         Exit Sub
       End If
 
@@ -608,7 +608,7 @@ Public Class Dataset
         Dim pDataColumn As DataColumn
         pDataColumn = childTable.Columns(sColumnNames(i))
         If pDataColumn Is Nothing Then
-          App.Trace(ResMan.GetString("ERR_REL_COLUMN_NOT_FOUND_"), App.logSeverity.high, Nothing, pXML.XMLElement, relationName, sColumnNames(i), childTableName)
+          App.Trace(ResMan.GetString("ERR_REL_COLUMN_NOT_FOUND_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName, sColumnNames(i), childTableName)
           Exit Sub
         Else
           childColumns(i) = pDataColumn
@@ -617,7 +617,7 @@ Public Class Dataset
 
       ' For example, two parent columns against one child column creates no relation.
       If childColumns.Length <> parentColumns.Length Then
-        App.Trace(ResMan.GetString("ERR_REL_COLUMN_NUMBER_"), App.logSeverity.high, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+        App.Trace(ResMan.GetString("ERR_REL_COLUMN_NUMBER_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName)
         Exit Sub
       End If
 
@@ -628,19 +628,19 @@ Public Class Dataset
       ' A single column pair is passed as single columns and several pairs as arrays, so
       ' class_name must accept both forms.
       If (childColumns.Length = 1) Then
-        pRelation = CType(pXML.CreateInstance("assembly_name", "class_name", _
+        pRelation = CType(pXML.CreateInstance("assembly_name", "class_name", New Object() { _
           relationName, _
           parentColumns(0), _
           childColumns(0), _
           bCreateConstraint _
-        ), IObject)
+        }), IObject)
       Else
-        pRelation = CType(pXML.CreateInstance("assembly_name", "class_name", _
+        pRelation = CType(pXML.CreateInstance("assembly_name", "class_name", New Object() { _
           relationName, _
           parentColumns, _
           childColumns, _
           bCreateConstraint _
-        ), IObject)
+        }), IObject)
       End If
 
 
@@ -649,13 +649,13 @@ Public Class Dataset
         Relations.Add(CType(pRelation, DataRelation))
         pRelation.Create(Me, pXmlElement)
       Else
-        App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.high, Nothing, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+        App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.Error, Nothing, pXML.XMLElement, relationName)
       End If
 
     Catch ae As AppException
-      App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.high, ae, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+      App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.Error, ae, pXML.XMLElement, pXmlElement.GetAttribute("name"))
     Catch ex As System.Exception
-      App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.high, ex, pXML.XMLElement, pXmlElement.Attributes("name").Value)
+      App.Trace(ResMan.GetString("ERR_REL_CAN_NOT_CREATE_REL_"), App.logSeverity.Error, ex, pXML.XMLElement, pXmlElement.GetAttribute("name"))
     End Try
 
   End Sub
@@ -693,7 +693,7 @@ Public Class Dataset
     Dim pTable As ITable = CType(Tables(aggregateName), ITable)
 
     If pTable Is Nothing Then
-      App.Trace(ResMan.GetString("ERR_TABLE_NOT_FOUND_"), App.logSeverity.high, Nothing, pXml.XMLElement, aggregateName)
+      App.Trace(ResMan.GetString("ERR_TABLE_NOT_FOUND_"), App.logSeverity.Error, Nothing, pXml.XMLElement, aggregateName)
       Exit Sub
     End If
 

@@ -181,7 +181,7 @@ Public Class Column
         End Set
     End Property
 
-    Public ReadOnly Property Description() As String
+    Public ReadOnly Property Description() As String Implements IColumn.Description
         Get
             Return CType(Attribute("description", Nothing), String)
         End Get
@@ -211,7 +211,7 @@ Public Class Column
         End Set
     End Property
 
-    Public Property OnChangeDefaultValue() As Object
+    Public Property OnChangeDefaultValue() As Object Implements IColumn.OnChangeDefaultValue
         Get
             Return m_OnChangeDefaultValue
         End Get
@@ -242,7 +242,7 @@ Public Class Column
         End Set
     End Property
 
-    Public Property ExpressionColumn() As String
+    Public Property ExpressionColumn() As String Implements IColumn.ExpressionColumn
         Get
             Return m_ExpressionColumn
         End Get
@@ -264,7 +264,7 @@ Public Class Column
     ''' ColumnExpression sets this while it writes the column, so a change raised by that write does
     ''' not run the generator again.
     ''' </summary>
-    Public Property IsChanging() As Boolean
+    Public Property IsChanging() As Boolean Implements IColumn.IsChanging
         Get
             Return m_bIsChanging
         End Get
@@ -273,30 +273,30 @@ Public Class Column
         End Set
     End Property
 
-    Public ReadOnly Property IsMandatory() As Boolean
+    Public ReadOnly Property IsMandatory() As Boolean Implements IColumn.IsMandatory
         Get
             Return m_bMandatory
         End Get
     End Property
 
-    Public ReadOnly Property IsPartOfKey() As Boolean
+    Public ReadOnly Property IsPartOfKey() As Boolean Implements IColumn.IsPartOfKey
         Get
             Return m_bIsPartOfKey
         End Get
     End Property
-    Public ReadOnly Property IsUnique() As Boolean
+    Public ReadOnly Property IsUnique() As Boolean Implements IColumn.IsUnique
         Get
             Return m_bUnique
         End Get
     End Property
 
-    Public ReadOnly Property IsUniqueInRelation() As String
+    Public ReadOnly Property IsUniqueInRelation() As String Implements IColumn.IsUniqueInRelation
         Get
             Return m_sUniqueInRelation
         End Get
     End Property
 
-    Public ReadOnly Property IgnoreWhenCopy() As Boolean
+    Public ReadOnly Property IgnoreWhenCopy() As Boolean Implements IColumn.IgnoreWhenCopy
         Get
             IgnoreWhenCopy = CType(Attribute("ignore_when_copy", False), Boolean)
             Exit Property
@@ -306,13 +306,13 @@ Public Class Column
     ''' <summary>
     ''' Every column reports itself editable.
     ''' </summary>
-    Public ReadOnly Property IsEditable() As Boolean
+    Public ReadOnly Property IsEditable() As Boolean Implements IColumn.IsEditable
         Get
             Return True
         End Get
     End Property
 
-    Public Property IsAggregate() As Boolean
+    Public Property IsAggregate() As Boolean Implements IColumn.IsAggregate
         Get
             Return m_bIsAggregate
         End Get
@@ -321,7 +321,7 @@ Public Class Column
         End Set
     End Property
 
-    Public Property SourceColumnName() As String
+    Public Property SourceColumnName() As String Implements IColumn.SourceColumnName
         Get
             Return m_sSourceColumnName
         End Get
@@ -342,13 +342,13 @@ Public Class Column
         End Get
     End Property
 
-    Public ReadOnly Property ParentMustExist() As Boolean
+    Public ReadOnly Property ParentMustExist() As Boolean Implements IColumn.ParentMustExist
         Get
             Return m_bParentMustExist
         End Get
     End Property
 
-    Public ReadOnly Property SetParentDirty() As Boolean
+    Public ReadOnly Property SetParentDirty() As Boolean Implements IColumn.SetParentDirty
         Get
             Return m_bSetParentDirty
         End Get
@@ -375,7 +375,7 @@ Public Class Column
         End Get
     End Property
 
-    Public Property LastNumberGenerated() As Object
+    Public Property LastNumberGenerated() As Object Implements IColumn.LastNumberGenerated
         Get
             Return m_pLastNumberGenerated
         End Get
@@ -416,7 +416,7 @@ Public Class Column
         m_valueGenerator.SetValue(Me, row)
     End Sub
 
-    Public Property SaveExcel() As Boolean
+    Public Property SaveExcel() As Boolean Implements IColumn.SaveExcel
         Get
             Return m_bSaveExcel
         End Get

@@ -85,8 +85,8 @@ Public Class ColumnExpression
         If column.IsChanging Then Exit Sub
 
         ' Skipped during loading or saving when the matching update flag is off.
-        If Me.Attribute("update_on_load", Nothing) = False And App.CurrentFormStatus = App.enumFormStatus.Loading Then Exit Sub
-        If Me.Attribute("update_on_save", Nothing) = False And App.CurrentFormStatus = App.enumFormStatus.Saving Then Exit Sub
+        If Me.Attribute("update_on_load", Nothing) = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading Then Exit Sub
+        If Me.Attribute("update_on_save", Nothing) = False And App.CurrentFormStatus = App.enumFormStatus.IsSaving Then Exit Sub
 
         Dim oValue As Object = row.Item(column.ColumnName)
         Dim lV As Integer

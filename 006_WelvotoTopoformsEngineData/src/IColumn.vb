@@ -8,6 +8,22 @@ Imports Welvoto.Topoforms.Engine
 ' Decription: Data.Table column.
 '---------------------------------------------------------------------------------------
 Public Interface IColumn : Inherits IDataObject
+    Property IsChanging() As Boolean
+    Property OnChangeDefaultValue() As Object
+    Property SourceColumnName() As String
+    ReadOnly Property IsMandatory() As Boolean
+    ReadOnly Property IsUnique() As Boolean
+    ReadOnly Property IsUniqueInRelation() As String
+    ReadOnly Property ParentMustExist() As Boolean
+    ReadOnly Property SetParentDirty() As Boolean
+    Property ExpressionColumn() As String
+    ReadOnly Property IsPartOfKey() As Boolean
+    ReadOnly Property IgnoreWhenCopy() As Boolean
+    ReadOnly Property IsEditable() As Boolean
+    Property IsAggregate() As Boolean
+    ReadOnly Property Description() As String
+    Property SaveExcel() As Boolean
+    Property LastNumberGenerated() As Object
     '
     'Table:
     'Returns the associated Table to which this Column belongs. (Read only)

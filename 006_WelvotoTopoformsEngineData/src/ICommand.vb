@@ -15,6 +15,7 @@
 ''' </remarks>
 Public Interface ICommand
     Inherits IDataObject
+    Property NestedCommand() As IDbCommand
 #Region "Implementation du pattern command"
     ''' <summary>
     ''' The overloads differ only in where the statement's values come from: nothing, a row, or

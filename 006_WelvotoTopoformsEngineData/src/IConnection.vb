@@ -12,6 +12,11 @@
 Public Interface IConnection
    Inherits IDataObject
 
+   ReadOnly Property Name() As String
+   ReadOnly Property IsEditing() As Boolean
+   ReadOnly Property IsOpen() As Boolean
+   Property ConnectionString() As String
+
    Sub Open()
    Function IsEqual(ByVal connection As IConnection) As Boolean
    ''' <summary>

@@ -7,6 +7,12 @@ Imports Welvoto.Topoforms.Engine.Reflection
 Public Interface IDataset
    Inherits IDataObject
 
+   Default ReadOnly Property Table(ByVal TableName As String) As ITable
+   ReadOnly Property Privilege() As IPrivilegeTable
+   Property EnableConstraint() As Boolean
+   ReadOnly Property InMasterTransaction() As Boolean
+   Property FillState() As Boolean
+
  ReadOnly Property SourceTable(ByVal SourceTableName As String) As ITable
  ReadOnly Property Relation(ByVal RelationName As String) As IRelation
  ReadOnly Property Tables() As DataTableCollection

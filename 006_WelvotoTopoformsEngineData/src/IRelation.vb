@@ -1,6 +1,9 @@
 Public Interface IRelation
    Inherits IDataObject
 
+   ReadOnly Property Dataset() As IDataset
+   ReadOnly Property Name() As String
+
    Function IsChildMustExist() As Boolean
    ''' <summary>
    ''' direction tells which side of the relation to follow, for CreateRow as for UpdateRelation.

@@ -1,6 +1,15 @@
 Public Interface IRow
    Inherits IDataObject
 
+   Default Property Item(ByVal ColumnName As String) As Object
+   ReadOnly Property Table() As ITable
+   Property Dirty() As Boolean
+   ReadOnly Property TableID() As String
+   ReadOnly Property PrimaryQuery(Optional ByVal Separator As String = ", ") As String
+   Sub Remove()
+   Property AddedInTransaction() As Boolean
+   Property DeletedInTransaction() As Boolean
+
    ''' <summary>
    ''' [default] is the value to use when the named flag cannot be read.
    ''' </summary>

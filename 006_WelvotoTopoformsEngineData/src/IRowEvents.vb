@@ -1,4 +1,9 @@
 Public Interface IRowEvents
+   Event OnRowUpdating As OnRowUpdatingEventHandler
+   Event OnRowUpdate As OnRowUpdateEventHandler
+   Event OnRowDeleting As OnRowDeletingEventHandler
+   Event OnRowDelete As OnRowDeleteEventHandler
+   Event OnRowUndo As OnRowUndoEventHandler
    Delegate Sub OnRowDeleteEventHandler(ByVal sender As Object, ByVal e As EventArgs)
    ''' <summary>
    ''' The Deleting and Updating handlers take CancelEventArgs, so a handler can set Cancel. The

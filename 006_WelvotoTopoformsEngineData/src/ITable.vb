@@ -3,6 +3,19 @@ Imports System.Xml
 Public Interface ITable
    Inherits IDataObject
 
+   Default ReadOnly Property Item(ByVal Name As String) As IColumn
+   ReadOnly Property DataAdapter() As System.Data.IDbDataAdapter
+   Property Name() As String
+   Property TableName() As String
+   Property SourceName() As String
+   ReadOnly Property TransactionConnection() As IConnection
+   ReadOnly Property Column(ByVal Name As String) As IColumn
+   ReadOnly Property ChildRelations() As DataRelationCollection
+   ReadOnly Property ParentRelations() As DataRelationCollection
+   ReadOnly Property DeletedRows() As System.Collections.ArrayList
+   Property RelationToSetModified() As String
+   ReadOnly Property IsEditable() As Boolean
+
    ReadOnly Property Command(ByVal Name As String) As IDbCommand
    ReadOnly Property Dataset() As IDataset
    ReadOnly Property Status(ByVal statusName As String, Optional ByVal [default] As Boolean = False) As Boolean

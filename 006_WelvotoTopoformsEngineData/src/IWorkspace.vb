@@ -6,6 +6,9 @@
 Public Interface IWorkspace
     Inherits IObject
 
+    Property Connection(Optional ByVal ConnectionName As String = "") As IConnection
+    ReadOnly Property Connections() As System.Collections.Hashtable
+
     ReadOnly Property Dataset(Optional ByVal DatasetName As String = "") As IDataset
     ''' <summary>
     ''' Returns a connection already held that matches the one given, so equal connections can

@@ -10,14 +10,14 @@ Public Class LocalXml
     ''' read from Autogenerate.xml. The file sits in the thematic folder under the local path,
     ''' and the new counter is saved back to it before the row gets its value.
     ''' </summary>
-    Protected m_pParent As Engine.API.IObject
+    Protected m_pParent As IObject
     Protected m_pxmlElement As System.Xml.XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
     ''' <summary>
     ''' Init value genrator with parent data object and an xml element
     ''' </summary>
-    Public Sub Create(ByVal Parent As Engine.API.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements API.IObject.Create
+    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IObject.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
         With New XML(XMLElement)
@@ -34,7 +34,7 @@ Public Class LocalXml
     ''' <summary>
     ''' Free value generator resources
     ''' </summary>
-    Public Sub Destroy() Implements API.IObject.Destroy
+    Public Sub Destroy() Implements IObject.Destroy
     End Sub
 
     ''' <summary>
@@ -58,7 +58,7 @@ Public Class LocalXml
     ''' <summary>
     ''' Returns enumerator attribute value
     ''' </summary>
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IValueGenerator.Attribute
         Get
             ' Returns the default when the attribute is absent or the lookup fails.
             Try
@@ -78,7 +78,7 @@ Public Class LocalXml
     ''' Returns current value generator object workspace
     ''' </summary>
     ''' -----------------------------------------------------------------------------
-    Public Overridable ReadOnly Property Workspace() As API.IWorkspace Implements IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IValueGenerator.Workspace
         Get
             ' Nothing unless the parent implements IDataObject.
             If m_pParent Is Nothing Then Return Nothing
@@ -90,7 +90,7 @@ Public Class LocalXml
     ''' <summary>
     ''' Compute and affect value of the specified column
     ''' </summary>
-    Public Sub SetValue(ByVal column As API.IColumn, ByVal row As API.IRow) Implements IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As IColumn, ByVal row As IRow) Implements IValueGenerator.SetValue
         Try
             If column Is Nothing OrElse row Is Nothing Then Exit Sub
             ' Only DBNull, "0" or a blank string triggers generation, so an existing

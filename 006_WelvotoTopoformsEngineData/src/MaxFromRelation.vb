@@ -15,14 +15,14 @@ Imports Welvoto.Topoforms.Engine.API
 Public Class MaxFromRelation
     Implements IValueGenerator
 
-    Protected m_pParent As Engine.API.IObject
+    Protected m_pParent As IObject
     Protected m_pxmlElement As System.Xml.XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
     ''' <summary>
     ''' Defaults: on_update_only is True and update_on_load is False.
     ''' </summary>
-    Public Sub Create(ByVal Parent As Engine.API.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements API.IObject.Create
+    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IObject.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
         With New XML(XMLElement)
@@ -32,14 +32,14 @@ Public Class MaxFromRelation
             .SetAttribute(m_pAttributes, "relation_name", String.Empty, "empty")
             ' A missing name is only logged here and Create still succeeds; SetValue checks
             ' again and throws.
-            If m_pAttributes("relation_name") = String.Empty Then App.Trace("Le nom de la relation n'est pas défini.", App.logSeverity.logErr, , XMLElement)
+            If m_pAttributes("relation_name") = String.Empty Then App.Trace("Le nom de la relation n'est pas défini.", App.logSeverity.Error, , XMLElement)
             .SetAttribute(m_pAttributes, "column_name", String.Empty, "empty")
-            If m_pAttributes("column_name") = String.Empty Then App.Trace("Le nom de la colonne à retrouver n'est pas défini.", App.logSeverity.logErr, , XMLElement)
+            If m_pAttributes("column_name") = String.Empty Then App.Trace("Le nom de la colonne à retrouver n'est pas défini.", App.logSeverity.Error, , XMLElement)
             .SetAttribute(m_pAttributes, "max_column_name", String.Empty, "empty")
-            If m_pAttributes("max_column_name") = String.Empty Then App.Trace("Le nom de la colonne à trier n'est pas défini.", App.logSeverity.logErr, , XMLElement)
+            If m_pAttributes("max_column_name") = String.Empty Then App.Trace("Le nom de la colonne à trier n'est pas défini.", App.logSeverity.Error, , XMLElement)
         End With
     End Sub
-    Public Sub Destroy() Implements API.IObject.Destroy
+    Public Sub Destroy() Implements IObject.Destroy
     End Sub
 
     ''' <summary>
@@ -62,7 +62,7 @@ Public Class MaxFromRelation
     ''' <summary>
     ''' Returns enumerator attribute value
     ''' </summary>
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IValueGenerator.Attribute
         Get
             Try
                 If Not m_pAttributes.Contains(Name) Then
@@ -81,7 +81,7 @@ Public Class MaxFromRelation
     ''' Returns current value generator object workspace
     ''' </summary>
     ''' -----------------------------------------------------------------------------
-    Public Overridable ReadOnly Property Workspace() As API.IWorkspace Implements IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IValueGenerator.Workspace
         Get
             If m_pParent Is Nothing Then Return Nothing
             If Not TypeOf m_pParent Is IDataObject Then Return Nothing
@@ -92,12 +92,12 @@ Public Class MaxFromRelation
     ''' <summary>
     ''' Compute and affect value of the specified column
     ''' </summary>
-    Public Sub SetValue(ByVal column As API.IColumn, ByVal row As API.IRow) Implements IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As IColumn, ByVal row As IRow) Implements IValueGenerator.SetValue
         ' Null input, or the first form load without update_on_load, leaves the row unchanged.
         If column Is Nothing Then Exit Sub
         If row Is Nothing Then Exit Sub
         ' Si on n'a pas demandé de recalculer à l'ouverture du formulaire, ne pas modifier.
-        If (Me.Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.fsFirstLoad) Then Exit Sub
+        If (Me.Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading) Then Exit Sub
         Try
             Try
                 ' Check default attributes

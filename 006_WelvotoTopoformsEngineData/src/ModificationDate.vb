@@ -6,11 +6,11 @@ Imports Welvoto.Topoforms.Engine.API
 Public Class ModificationDate
     Implements IValueGenerator
 
-    Protected m_pParent As Engine.API.IObject
+    Protected m_pParent As IObject
     Protected m_pxmlElement As System.Xml.XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
-    Public Sub Create(ByVal Parent As Engine.API.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements API.IObject.Create
+    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IObject.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
         With New XML(XMLElement)
@@ -18,7 +18,7 @@ Public Class ModificationDate
             .SetAttribute(m_pAttributes, "on_update_only", True, "boolean")
         End With
     End Sub
-    Public Sub Destroy() Implements API.IObject.Destroy
+    Public Sub Destroy() Implements IObject.Destroy
     End Sub
 
     ''' <summary>
@@ -41,7 +41,7 @@ Public Class ModificationDate
     ''' <summary>
     ''' Returns enumerator attribute value
     ''' </summary>
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IValueGenerator.Attribute
         Get
             Try
                 If Not m_pAttributes.Contains(Name) Then
@@ -60,7 +60,7 @@ Public Class ModificationDate
     ''' Returns current value generator object workspace
     ''' </summary>
     ''' -----------------------------------------------------------------------------
-    Public Overridable ReadOnly Property Workspace() As API.IWorkspace Implements IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IValueGenerator.Workspace
         Get
             If m_pParent Is Nothing Then Return Nothing
             If Not TypeOf m_pParent Is IDataObject Then Return Nothing
@@ -71,7 +71,7 @@ Public Class ModificationDate
     ''' <summary>
     ''' Compute and affect value of the specified column
     ''' </summary>
-    Public Sub SetValue(ByVal column As API.IColumn, ByVal row As API.IRow) Implements IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As IColumn, ByVal row As IRow) Implements IValueGenerator.SetValue
         If column Is Nothing Then Exit Sub
         If row Is Nothing Then Exit Sub
         ' The row must be a System.Data.DataRow, or the cast throws. Unchanged rows are

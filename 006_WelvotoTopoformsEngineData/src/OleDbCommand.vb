@@ -45,7 +45,7 @@ Public Class OleDbCommand
 		' The inner command must exist before the connection is assigned, because the
 		' Connection setter writes to it.
 		m_pCommand = New System.Data.OleDb.OleDbCommand
-		Connection = Workspace(Attribute("connection_name", Nothing))
+		ICommand_Connection = Workspace.Connection(Attribute("connection_name", Nothing))
 		m_pCommand.CommandText = pXML.LoadTag("command_text", "string", True, False, True, Nothing)
 		' command_type is parsed as a CommandType name and defaults to Text, the only type
 		' AddWhereClause acts on.
@@ -118,7 +118,7 @@ Public Class OleDbCommand
 		End Set
 	End Property
 
-	Public Property NestedCommand() As System.Data.IDbCommand
+	Public Property NestedCommand() As System.Data.IDbCommand Implements ICommand.NestedCommand
 		Get
 			NestedCommand = m_pCommand
 		End Get

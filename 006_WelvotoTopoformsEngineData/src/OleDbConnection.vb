@@ -19,7 +19,7 @@ Public Class OleDbConnection
     End Sub
 
 #Region "PUBLIC IConnection"
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement)
+    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IConnection.Create
 
         Dim xconn As XML
         ' With no element, no OLE DB connection is created, so members that use it cannot be
@@ -204,11 +204,11 @@ Public Class OleDbConnection
         Next
         MessTrace = String.Join(";", s)
 
-        App.Trace("tdDLLxmlDATA-Connection-Close:" + MessTrace, App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-Close:" + MessTrace, App.logSeverity.Debug)
         ' Close runs after the masked string is traced, so the trace records the attempt even when
         ' Close throws.
         m_pOleDbConnection.Close()
-        App.Trace("tdDLLxmlDATA-Connection-Close-OK", App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-Close-OK", App.logSeverity.Debug)
     End Sub
 
     ''' <summary>
@@ -225,7 +225,7 @@ Public Class OleDbConnection
 
     Public ReadOnly Property ConnectionTimeout() As Integer Implements IDbConnection.ConnectionTimeout
         Get
-            App.Trace("tdDLLxmlDATA-ConnectionTimeout:" + CStr(m_pOleDbConnection.ConnectionTimeout), App.logSeverity.Trace)
+            App.Trace("tdDLLxmlDATA-ConnectionTimeout:" + CStr(m_pOleDbConnection.ConnectionTimeout), App.logSeverity.Debug)
             Return m_pOleDbConnection.ConnectionTimeout
         End Get
     End Property
@@ -248,9 +248,9 @@ Public Class OleDbConnection
             If s(i).Trim().StartsWith("Password", StringComparison.OrdinalIgnoreCase) OrElse s(i).Trim().StartsWith("Pwd", StringComparison.OrdinalIgnoreCase) Then s(i) = "Password=xxxxxx"
         Next
         MessTrace = String.Join(";", s)
-        App.Trace("tdDLLxmlDATA-Connection-Dispose:" + MessTrace, App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-Dispose:" + MessTrace, App.logSeverity.Debug)
         m_pOleDbConnection.Dispose()
-        App.Trace("tdDLLxmlDATA-Connection-Dispose:", App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-Dispose:", App.logSeverity.Debug)
     End Sub
 
     Public Sub OpenDbConnection()
@@ -261,11 +261,11 @@ Public Class OleDbConnection
             If s(i).Trim().StartsWith("Password", StringComparison.OrdinalIgnoreCase) OrElse s(i).Trim().StartsWith("Pwd", StringComparison.OrdinalIgnoreCase) Then s(i) = "Password=xxxxxx"
         Next
         MessTrace = String.Join(";", s)
-        App.Trace("tdDLLxmlDATA-Connection-OpenDbConnection:" + MessTrace, App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-OpenDbConnection:" + MessTrace, App.logSeverity.Debug)
         ' The masked string is traced before Open, so the log shows which connection failed when
         ' Open throws.
         m_pOleDbConnection.Open()
-        App.Trace("tdDLLxmlDATA-Connection-OpenDbConnection-OK", App.logSeverity.Trace)
+        App.Trace("tdDLLxmlDATA-Connection-OpenDbConnection-OK", App.logSeverity.Debug)
     End Sub
 
     Private Sub IDbConnection_Open() Implements IDbConnection.Open

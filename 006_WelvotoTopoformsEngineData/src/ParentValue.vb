@@ -19,9 +19,9 @@ Public Class ParentValue : Implements IValueGenerator
         ' column.
         xElement.SetAttribute(m_pAttributes, "on_update_only", False, "empty")
         xElement.SetAttribute(m_pAttributes, "relation", String.Empty, "empty")
-        If m_pAttributes("relation") = String.Empty Then App.Trace(ResMan.GetString("ERR_PARENTVALUE_RELATION"), App.logSeverity.Error_, Nothing, XMLElement)
+        If m_pAttributes("relation") = String.Empty Then App.Trace(ResMan.GetString("ERR_PARENTVALUE_RELATION"), App.logSeverity.Error, Nothing, XMLElement)
         xElement.SetAttribute(m_pAttributes, "columns", String.Empty, "empty")
-        If m_pAttributes("columns") = String.Empty Then App.Trace(ResMan.GetString("ERR_PARENTVALUE_COLUMNS"), App.logSeverity.Error_, Nothing, XMLElement)
+        If m_pAttributes("columns") = String.Empty Then App.Trace(ResMan.GetString("ERR_PARENTVALUE_COLUMNS"), App.logSeverity.Error, Nothing, XMLElement)
     End Sub
     Public Sub Destroy() Implements IObject.Destroy
     End Sub

@@ -50,7 +50,7 @@ Public Class Relation
 
     End Sub
 
-    ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+    ReadOnly Property Workspace() As IWorkspace Implements IDataObject.Workspace
         Get
             If m_pParent Is Nothing Then Return Nothing
             ' A parent that is not an IDataObject has no workspace.

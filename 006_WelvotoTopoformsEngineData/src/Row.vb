@@ -27,11 +27,11 @@ Public Class Row
 #End Region
 
 #Region " Delegates "
-    Public Event OnRowUpdating As IRowEvents.OnRowUpdatingEventHandler
-    Public Event OnRowUpdate As IRowEvents.OnRowUpdateEventHandler
-    Public Event OnRowDeleting As IRowEvents.OnRowDeletingEventHandler
-    Public Event OnRowDelete As IRowEvents.OnRowDeleteEventHandler
-    Public Event OnRowUndo As IRowEvents.OnRowUndoEventHandler
+    Public Event OnRowUpdating As IRowEvents.OnRowUpdatingEventHandler Implements IRowEvents.OnRowUpdating
+    Public Event OnRowUpdate As IRowEvents.OnRowUpdateEventHandler Implements IRowEvents.OnRowUpdate
+    Public Event OnRowDeleting As IRowEvents.OnRowDeletingEventHandler Implements IRowEvents.OnRowDeleting
+    Public Event OnRowDelete As IRowEvents.OnRowDeleteEventHandler Implements IRowEvents.OnRowDelete
+    Public Event OnRowUndo As IRowEvents.OnRowUndoEventHandler Implements IRowEvents.OnRowUndo
 #End Region
 
 #Region " Members "
@@ -128,7 +128,7 @@ Public Class Row
         Me.DeleteChildRows()
         ' ItemArray is read before MyBase.Delete, because the current values of a Deleted row
         ' cannot be read.
-        App.Trace("tfDLLxmlData-Row-Delete-" & MyBase.Table.TableName & "-" & Me.ItemArray(0), App.logSeverity.Debugging)
+        App.Trace("tfDLLxmlData-Row-Delete-" & MyBase.Table.TableName & "-" & Me.ItemArray(0), App.logSeverity.Debug)
         MyBase.Delete()
 
         ' The deletion is saved at once by Update below; each cascaded child row has already

@@ -42,18 +42,18 @@ Public Class RowEnum
         m_dirty = False
     End Sub
 
-    Public Sub Create(Parent As IObject, XMLElement As XmlElement)
+    Public Sub Create(Parent As IObject, XMLElement As XmlElement) Implements IRowEnum.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
     End Sub
 
-    Public Sub Destroy()
+    Public Sub Destroy() Implements IRowEnum.Destroy
     End Sub
 
     ''' <summary>
     ''' Unlike the constructor, this stores Nothing as it is.
     ''' </summary>
-    Public Sub SetRows(pRows As IRow()) Implements Welvoto.Topoforms.Engine.API.IRowEnum.SetRows
+    Public Sub SetRows(pRows As IRow()) Implements IRowEnum.SetRows
         m_rows = pRows
     End Sub
 #End Region
@@ -62,7 +62,7 @@ Public Class RowEnum
     ''' Precedence is "identifier", then "name", then the XML element name. The last one needs
     ''' Create to have been called.
     ''' </summary>
-    Public ReadOnly Property Identifier As String Implements Welvoto.Topoforms.Engine.API.IRowEnum.Identifier
+    Public ReadOnly Property Identifier As String Implements IRowEnum.Identifier
         Get
             If m_pAttributes.Contains("identifier") Then
                 Return CStr(m_pAttributes("identifier"))
@@ -74,7 +74,7 @@ Public Class RowEnum
         End Get
     End Property
 
-    Public ReadOnly Property Attribute(Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.API.IRowEnum.Attribute
+    Public ReadOnly Property Attribute(Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IRowEnum.Attribute
         Get
             Try
                 If Not m_pAttributes.Contains(Name) Then
@@ -87,7 +87,7 @@ Public Class RowEnum
         End Get
     End Property
 
-    Public Property AddedInTransaction As Boolean Implements Welvoto.Topoforms.Engine.API.IRowEnum.AddedInTransaction
+    Public Property AddedInTransaction As Boolean Implements IRowEnum.AddedInTransaction
         Get
             Return (m_bAddedInTransaction)
         End Get
@@ -96,7 +96,7 @@ Public Class RowEnum
         End Set
     End Property
 
-    Public Property DeletedInTransaction As Boolean Implements Welvoto.Topoforms.Engine.API.IRowEnum.DeletedInTransaction
+    Public Property DeletedInTransaction As Boolean Implements IRowEnum.DeletedInTransaction
         Get
             Return (m_bDeletedInTransaction)
         End Get
@@ -105,19 +105,19 @@ Public Class RowEnum
         End Set
     End Property
 
-    Public ReadOnly Property Workspace As API.IWorkspace Implements Welvoto.Topoforms.Engine.API.IRowEnum.Workspace
+    Public ReadOnly Property Workspace As IWorkspace Implements IRowEnum.Workspace
         Get
             ' A workspace is available only when the parent is an IDataObject.
-            If m_pParent Is Nothing OrElse Not TypeOf (m_pParent) Is API.IDataObject Then
+            If m_pParent Is Nothing OrElse Not TypeOf (m_pParent) Is IDataObject Then
                 Return Nothing
             End If
-            Return CType(m_pParent, API.IDataObject).Workspace
+            Return CType(m_pParent, IDataObject).Workspace
         End Get
     End Property
 
 #Region "Accesseur Item"
 
-    Public Property Item(ColumnName As String) As Object Implements Welvoto.Topoforms.Engine.API.IRowEnum.Item
+    Public Property Item(ColumnName As String) As Object Implements IRowEnum.Item
         Get
             ' A value is shared only if every non-null row holds an equal one. For "A", "A",
             ' "B" the result is DBNull, and an empty group also gives DBNull.
@@ -141,7 +141,7 @@ Public Class RowEnum
         Set(Value As Object)
             ' Writes are ignored while no form status is set, so nothing reaches the rows
             ' outside an edit.
-            If App.CurrentFormStatus = App.enumFormStatus.None Then Return
+            If App.CurrentFormStatus = App.enumFormStatus.Other Then Return
             Dim rowTmp As IRow
             For Each rowTmp In m_rows
                 If rowTmp Is Nothing Then
@@ -158,7 +158,7 @@ Public Class RowEnum
     End Property
 #End Region
 
-    Public ReadOnly Property TableID As String Implements Welvoto.Topoforms.Engine.API.IRowEnum.TableID
+    Public ReadOnly Property TableID As String Implements IRowEnum.TableID
         Get
             ' Only the first row is consulted. Table, by contrast, uses the first non-null
             ' row.
@@ -173,7 +173,7 @@ Public Class RowEnum
     ''' Indicates whether a value is valid for the column
     ''' </summary>
     Public Function IsValid(ByVal columnName As String, ByVal Value As Object, ByRef msgError As String) As Boolean _
-         Implements Welvoto.Topoforms.Engine.API.IRowEnum.IsValid
+         Implements IRowEnum.IsValid
         Try
             If m_rows.Length = 0 Then Return True
             If TypeOf (Value) Is DBNull Then Return True
@@ -198,7 +198,7 @@ Public Class RowEnum
 
     End Function
 
-    Public ReadOnly Property Table As API.ITable Implements Welvoto.Topoforms.Engine.API.IRowEnum.Table
+    Public ReadOnly Property Table As ITable Implements IRowEnum.Table
         Get
             If m_rows.Length = 0 Then Return Nothing
             For i As Integer = 0 To m_rows.Length - 1
@@ -236,7 +236,7 @@ Public Class RowEnum
     ''' <summary>
     ''' Return dirty status
     ''' </summary>
-    Public Overridable Property Dirty As Boolean Implements Welvoto.Topoforms.Engine.API.IRowEnum.Dirty
+    Public Overridable Property Dirty As Boolean Implements IRowEnum.Dirty
         Get
             ' The getter is computed from the rows, and one dirty row makes the whole group
             ' dirty. The field written by the setter is not read here.
@@ -253,73 +253,89 @@ Public Class RowEnum
         End Set
     End Property
 
-    Public Overridable Function HasPrivilege(ByVal IdRole As Decimal) As Boolean Implements Welvoto.Topoforms.Engine.API.IRowEnum.HasPrivilege
+    Public Overridable Function HasPrivilege(ByVal IdRole As Decimal) As Boolean Implements IRowEnum.HasPrivilege
         ' Every role is granted the privilege.
         Return True
     End Function
 
 #Region "Gestion de l'enregistrement de la table"
-    Public Sub Delete() Implements Welvoto.Topoforms.Engine.API.IRowEnum.Delete
-        For Each row As API.IRow In m_rows
+    Public Sub Delete() Implements IRowEnum.Delete
+        For Each row As IRow In m_rows
             row.Delete()
         Next
     End Sub
 
+    Public Sub Remove() Implements IRowEnum.Remove
+        For Each row As IRow In m_rows
+            row.Remove()
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Like TableID, only the first row is consulted.
+    ''' </summary>
+    Public ReadOnly Property PrimaryQuery(Optional ByVal Separator As String = ", ") As String Implements IRowEnum.PrimaryQuery
+        Get
+            If m_rows.Length = 0 OrElse m_rows(0) Is Nothing Then Return String.Empty
+            Return m_rows(0).PrimaryQuery(Separator)
+        End Get
+    End Property
+
     Public Function Update(Optional ByVal bUpdateOnDirty As Boolean = False) As Integer _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.Update
+        Implements IRowEnum.Update
         ' Every row is updated whatever bUpdateOnDirty says. The return value is the size of
         ' the group, not a count reported by the rows.
-        For Each row As API.IRow In m_rows
+        For Each row As IRow In m_rows
             row.Update(False)
         Next
         Me.Dirty = False
         Return m_rows.Length
     End Function
 
-    Public Sub Undo() Implements Welvoto.Topoforms.Engine.API.IRowEnum.Undo
-        For Each row As API.IRow In m_rows
+    Public Sub Undo() Implements IRowEnum.Undo
+        For Each row As IRow In m_rows
             row.Undo()
         Next
         ' Undo and Refresh clear the group's dirty flag, but Reload does not.
         Me.Dirty = False
     End Sub
 
-    Public Sub Refresh() Implements Welvoto.Topoforms.Engine.API.IRowEnum.Refresh
-        For Each row As API.IRow In m_rows
+    Public Sub Refresh() Implements IRowEnum.Refresh
+        For Each row As IRow In m_rows
             row.Refresh()
         Next
         Me.Dirty = False
     End Sub
 
-    Public Sub Reload() Implements Welvoto.Topoforms.Engine.API.IRowEnum.Reload
-        For Each row As API.IRow In m_rows
+    Public Sub Reload() Implements IRowEnum.Reload
+        For Each row As IRow In m_rows
             row.Reload()
         Next
     End Sub
 #End Region
 
-    Public Sub CopyItemValue(rowToCopy As API.IRow, Optional ByVal withKey As Boolean = False) _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.CopyItemValue
-        For Each row As API.IRow In m_rows
+    Public Sub CopyItemValue(rowToCopy As IRow, Optional ByVal withKey As Boolean = False) _
+        Implements IRowEnum.CopyItemValue
+        For Each row As IRow In m_rows
             row.CopyItemValue(rowToCopy, withKey)
         Next
     End Sub
 
-    Public Sub CopyParentItemValue(rowToCopy As API.IRow, Optional ByVal withKey As Boolean = False) _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.CopyParentItemValue
-        For Each row As API.IRow In m_rows
+    Public Sub CopyParentItemValue(rowToCopy As IRow, Optional ByVal withKey As Boolean = False) _
+        Implements IRowEnum.CopyParentItemValue
+        For Each row As IRow In m_rows
             row.CopyParentItemValue(rowToCopy, withKey)
         Next
     End Sub
 
 #Region "Lecture dans les relations"
-    Public Function GetChildRow(ByVal RelationName As String) As API.IRow _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.GetChildRow
+    Public Function GetChildRow(ByVal RelationName As String) As IRow _
+        Implements IRowEnum.GetChildRow
         If m_rows.Length = 0 Then Return Nothing
         ' The result keeps one entry per row, in the same order, so position i holds the child
         ' of row i.
-        Dim rowArray(m_rows.Length - 1) As API.IRow
-        Dim row As API.IRow
+        Dim rowArray(m_rows.Length - 1) As IRow
+        Dim row As IRow
         Dim i As Integer = 0
         For Each row In m_rows
             rowArray(i) = row.GetChildRow(RelationName)
@@ -328,20 +344,20 @@ Public Class RowEnum
         Return New RowEnum(rowArray)
     End Function
 
-    Public Function GetChildRows(ByVal RelationName As String) As API.IRow() _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.GetChildRows
+    Public Function GetChildRows(ByVal RelationName As String) As IRow() _
+        Implements IRowEnum.GetChildRows
         ' Children of all rows are joined in row order and duplicates are kept. Rows with 2
         ' and 3 children give one wrapper of 5 rows, and Nothing is returned if there are
         ' none.
         If m_rows.Length = 0 Then Return Nothing
-        Dim row As API.IRow
-        Dim array As API.IRow()
+        Dim row As IRow
+        Dim array As IRow()
         Dim i As Integer = 0
-        Dim mainArray As API.IRow()
+        Dim mainArray As IRow()
         For Each row In m_rows
             array = row.GetChildRows(RelationName)
             If Not array Is Nothing Then
-                For Each rowTmp As API.IRow In array
+                For Each rowTmp As IRow In array
                     ' The first element needs a plain ReDim because mainArray starts
                     ' unassigned. Later elements grow the array by one and keep its contents.
                     If i = 0 Then
@@ -360,7 +376,7 @@ Public Class RowEnum
     End Function
 
     Public Function HasChildren(ByVal RelationName As String) As Boolean _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.HasChildren
+        Implements IRowEnum.HasChildren
         If m_rows.Length = 0 Then Return False
         Dim hasChild As Boolean
         Dim i As Integer = 0
@@ -374,11 +390,11 @@ Public Class RowEnum
         Return False
     End Function
 
-    Public Function GetParentRow(ByVal RelationName As String) As API.IRow _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.GetParentRow
+    Public Function GetParentRow(ByVal RelationName As String) As IRow _
+        Implements IRowEnum.GetParentRow
         If m_rows.Length = 0 Then Return Nothing
-        Dim rowArray(m_rows.Length - 1) As API.IRow
-        Dim row As API.IRow
+        Dim rowArray(m_rows.Length - 1) As IRow
+        Dim row As IRow
         Dim i As Integer = 0
         For Each row In m_rows
             rowArray(i) = row.GetParentRow(RelationName)
@@ -387,17 +403,17 @@ Public Class RowEnum
         Return New RowEnum(rowArray)
     End Function
 
-    Public Function GetParentRows(ByVal RelationName As String) As API.IRow() _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.GetParentRows
+    Public Function GetParentRows(ByVal RelationName As String) As IRow() _
+        Implements IRowEnum.GetParentRows
         ' An empty group gives an empty array here, whereas GetChildRows gives Nothing.
-        If m_rows.Length = 0 Then Return New API.IRow() {}
+        If m_rows.Length = 0 Then Return New IRow() {}
         Dim i As Integer = 0
-        Dim row As API.IRow
-        Dim array As API.IRow()
-        Dim mainArray As API.IRow() = Nothing
+        Dim row As IRow
+        Dim array As IRow()
+        Dim mainArray As IRow() = Nothing
         For Each row In m_rows
             array = row.GetParentRows(RelationName)
-            For Each rowTmp As API.IRow In array
+            For Each rowTmp As IRow In array
                 If i = 0 Then
                     ReDim mainArray(i)
                     mainArray(i) = rowTmp
@@ -413,11 +429,11 @@ Public Class RowEnum
         Return New RowEnum() {New RowEnum(mainArray)}
     End Function
 
-    Public Sub SetParent(ByVal parentRow As API.IRow, ByVal relationName As String) _
-        Implements Welvoto.Topoforms.Engine.API.IRowEnum.SetParent
+    Public Sub SetParent(ByVal parentRow As IRow, ByVal relationName As String) _
+        Implements IRowEnum.SetParent
         Try
             ' The loop stops at the first failure. Rows handled before it keep the new parent.
-            For Each row As API.IRow In m_rows
+            For Each row As IRow In m_rows
                 row.SetParent(parentRow, relationName)
             Next
         Catch ex As AppException
@@ -432,15 +448,15 @@ Public Class RowEnum
 
 
 #Region "ATTENTION non porté"
-    Public Overridable Sub Locate() Implements Welvoto.Topoforms.Engine.API.IRowEnum.Locate
+    Public Overridable Sub Locate() Implements IRowEnum.Locate
     End Sub
 
-    Public Sub OnRowDeleted() Implements Welvoto.Topoforms.Engine.API.IRowEnum.OnRowDeleted
+    Public Sub OnRowDeleted() Implements IRowEnum.OnRowDeleted
     End Sub
 
-    Public Overridable Sub AddToSelection() Implements Welvoto.Topoforms.Engine.API.IRowEnum.AddToSelection
+    Public Overridable Sub AddToSelection() Implements IRowEnum.AddToSelection
     End Sub
-    Public Overridable Sub ValueUpdated() Implements Welvoto.Topoforms.Engine.API.IRowEnum.ValueUpdated
+    Public Overridable Sub ValueUpdated() Implements IRowEnum.ValueUpdated
     End Sub
 #End Region
 
@@ -451,7 +467,7 @@ Public Class RowEnum
     ''' is Nothing.
     ''' </summary>
     Public Sub AddRow(rowEnum As RowEnum)
-        For Each row As API.IRow In rowEnum.GetRows
+        For Each row As IRow In rowEnum.GetRows
             If m_rows Is Nothing OrElse m_rows.Length = 0 Then
                 ReDim m_rows(0)
                 m_rows(0) = row

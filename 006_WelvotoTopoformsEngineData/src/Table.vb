@@ -37,7 +37,7 @@ Public Class Table
         m_pXmlElement = XMLElement
 
         Dim xml As New Welvoto.Topoforms.Engine.API.Xml(XMLElement)
-        Me.TableName = xml.LoadTag("name", , True, , True) 'XML : Name of the table
+        Me.TableName = xml.LoadTag("name", "string", True, , True) 'XML : Name of the table
         xml.SetAttribute(m_pAttributes, "source_table_name", Me.TableName)
         xml.SetAttribute(m_pAttributes, "auto_number_column_name")
         xml.SetAttribute(m_pAttributes, "sequence_name", Me.TableName & "_S")
@@ -63,7 +63,7 @@ Public Class Table
         If CBool(Attribute("fill", False)) = True Then Me.Open()
     End Sub
     Public Overridable Sub Destroy() Implements IObject.Destroy
-        App.Trace("tfDLLXmlDATA-Table-Destroy:" & TableName, App.logSeverity.Debug3)
+        App.Trace("tfDLLXmlDATA-Table-Destroy:" & TableName, App.logSeverity.Debug)
         'COMMANDS
         If m_commands IsNot Nothing Then
             Call m_commands.Destroy()
@@ -92,7 +92,7 @@ Public Class Table
     '----------------------------------------------------------------------------
     '                        ITABLE INTERFACE
     '----------------------------------------------------------------------------
-    ReadOnly Property Identifier() As String Implements Engine.ITable.Identifier
+    ReadOnly Property Identifier() As String Implements ITable.Identifier
         Get
             Return Attribute("identifier")
         End Get
@@ -113,7 +113,7 @@ Public Class Table
     ''' <summary>
     ''' Link to the Workspace object
     ''' </summary>
-    ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+    ReadOnly Property Workspace() As IWorkspace Implements IDataObject.Workspace
         Get
             If m_pParent Is Nothing OrElse TypeOf (m_pParent) IsNot IDataObject Then
                 Return Nothing
@@ -150,9 +150,32 @@ Public Class Table
             Return m_transactionConnection
         End Get
     End Property
-    Overloads ReadOnly Property Column(ByVal Name As String) As Engine.IColumn Implements ITable.Column
+    Overloads ReadOnly Property Column(ByVal Name As String) As IColumn Implements ITable.Column
         Get
             Return Me.Columns(Name)
+        End Get
+    End Property
+    Private ReadOnly Property ITable_Item(ByVal Name As String) As IColumn Implements ITable.Item
+        Get
+            Return Me.Columns(Name)
+        End Get
+    End Property
+    Private Property ITable_TableName() As String Implements ITable.TableName
+        Get
+            Return MyBase.TableName
+        End Get
+        Set(ByVal Value As String)
+            MyBase.TableName = Value
+        End Set
+    End Property
+    Private ReadOnly Property ITable_ChildRelations() As DataRelationCollection Implements ITable.ChildRelations
+        Get
+            Return MyBase.ChildRelations
+        End Get
+    End Property
+    Private ReadOnly Property ITable_ParentRelations() As DataRelationCollection Implements ITable.ParentRelations
+        Get
+            Return MyBase.ParentRelations
         End Get
     End Property
     ReadOnly Property Command(ByVal Name As String) As System.Data.IDbCommand Implements ITable.Command
@@ -268,7 +291,7 @@ Public Class Table
         End If
 
         Try
-            App.Trace("tfDLLXmlDATA-Table-Open:" & m_dataAdapter.SelectCommand.CommandText, App.logSeverity.Debug3)
+            App.Trace("tfDLLXmlDATA-Table-Open:" & m_dataAdapter.SelectCommand.CommandText, App.logSeverity.Debug)
             CType(m_dataAdapter, System.Data.Common.DbDataAdapter).Fill(Me)
             AfterFill()
 
@@ -296,8 +319,8 @@ Public Class Table
         Me.Open()
     End Sub
 
-    Public Overridable Sub ClearRows() Implements Engine.ITable.ClearRows
-        App.Trace("tfDLLXmlDATA-Table-ClearRows:" & TableName, App.logSeverity.Debug3)
+    Public Overridable Sub ClearRows() Implements ITable.ClearRows
+        App.Trace("tfDLLXmlDATA-Table-ClearRows:" & TableName, App.logSeverity.Debug)
         Me.Rows.Clear()
         m_fillClauses.Clear()
     End Sub
@@ -309,10 +332,10 @@ Public Class Table
         Me.BeforeSelect(WhereClauseOracle)
         Return Engine.API.Data.GenerateIRows(MyBase.Select(WhereClause, SortOrder), maxRow)
     End Function
-    Overridable Function AddNewRow() As IRow Implements Engine.ITable.AddNewRow
+    Overridable Function AddNewRow() As IRow Implements ITable.AddNewRow
         Dim pRow As IRow
         Try
-            App.Trace("tfDLLXmlDATA-Table-AddNewRow:" & TableName, App.logSeverity.Debug3)
+            App.Trace("tfDLLXmlDATA-Table-AddNewRow:" & TableName, App.logSeverity.Debug)
             pRow = CType(NewRow(), IRow)
             If pRow IsNot Nothing Then
                 Rows.Add(pRow)
@@ -348,7 +371,7 @@ Public Class Table
     '------------------------------------------------------------------------------------
     '               ITABLE : RELATED TABLE & RELATED COLUMN
     '------------------------------------------------------------------------------------
-    Public Function FindRelatedTable(ByVal relatedTableName As String) As ITable Implements Engine.ITable.FindRelatedTable
+    Public Function FindRelatedTable(ByVal relatedTableName As String) As ITable Implements ITable.FindRelatedTable
         Dim parentTable As ITable
         Dim childTable As ITable
         Dim relation As DataRelation
@@ -367,7 +390,7 @@ Public Class Table
         Next
         Return Nothing
     End Function
-    Public Function FindRelation(ByVal relatedTableName As String) As DataRelation Implements Engine.ITable.FindRelation
+    Public Function FindRelation(ByVal relatedTableName As String) As DataRelation Implements ITable.FindRelation
         Dim parentTable As ITable
         Dim childTable As ITable
         Dim relation As DataRelation
@@ -514,19 +537,19 @@ Public Class Table
 
         If m_dataAdapter Is Nothing Then
             For Each row In rows
-                App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug3)
+                App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug)
                 row.AcceptChanges()
             Next
         ElseIf m_dataAdapter.UpdateCommand Is Nothing Then
-            App.Trace("tfDLLXmlData-Table-Update: No update adapter", App.logSeverity.debug3)
+            App.Trace("tfDLLXmlData-Table-Update: No update adapter", App.logSeverity.Debug)
             For Each row In rows
-                App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug3)
+                App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug)
                 row.AcceptChanges()
             Next
         Else
             Dim drRows(rows.Length - 1) As DataRow
             rows.CopyTo(drRows, 0)
-            App.Trace("tfDLLXmlData-Table-Update: " & m_dataAdapter.UpdateCommand.CommandText, App.logSeverity.Debug3)
+            App.Trace("tfDLLXmlData-Table-Update: " & m_dataAdapter.UpdateCommand.CommandText, App.logSeverity.Debug)
             xAdap = CType(m_dataAdapter, System.Data.Common.DbDataAdapter)
             xAdap.Update(drRows)
         End If
@@ -621,7 +644,7 @@ Public Class Table
         pRow = CType(Engine.API.Assembly.CreateInstance(strAssembly, strClass, New Object() {builder}), IRow)
         If pRow Is Nothing Then
             Trace.Assert(False)
-            App.Trace(ResMan.GetString("ERR_TABLE_CAN_NOT_CREATE_TABLE_TYPE_"), App.logSeverity.Error, , m_pXmlElement, Attribute("row_assembly_name"), Attribute("row_class_name"))
+            App.Trace(ResMan.GetString("ERR_TABLE_CAN_NOT_CREATE_TABLE_TYPE_"), App.logSeverity.Error, Nothing, m_pXmlElement, Attribute("row_assembly_name"), Attribute("row_class_name"))
         Else
             pRow.Create(CType(Me, IObject), m_pXmlElement)
         End If
@@ -732,7 +755,7 @@ Public Class Table
         pXml = New Engine.API.Xml(pXMLElement)
         column_type = "Field.Simple"
 
-        If pXMLElement.HasAttribute("field_type") Then column_type = CType(pXml.LoadTag("field_type", , True, , True), String)
+        If pXMLElement.HasAttribute("field_type") Then column_type = CType(pXml.LoadTag("field_type", "string", True, , True), String)
 
         ' do not create a column for Aggregate types
         If column_type = "Field.Aggregate" Then Exit Sub
@@ -744,7 +767,7 @@ Public Class Table
             Try
                 pColumn.Create(CType(Me, Engine.IObject), pXMLElement)
                 If pColumn IsNot Nothing Then
-                    Me.Columns.Add(pColumn)
+                    Me.Columns.Add(CType(pColumn, DataColumn))
                     If pColumn.IsPartOfKey Then
                         ReDim pPrimaryKey(PrimaryKey.Length)
                         pPrimaryKey(0) = pColumn
@@ -777,7 +800,7 @@ Public Class Table
         pTempXML = New Engine.API.Xml(pXML)
         column_type = "Field.Simple"
 
-        If pXML.HasAttribute("field_type") Then column_type = CType(pTempXML.LoadTag("field_type", , True, , True), String)
+        If pXML.HasAttribute("field_type") Then column_type = CType(pTempXML.LoadTag("field_type", "string", True, , True), String)
 
         If column_type = "Field.Aggregate" Then
 
@@ -785,15 +808,15 @@ Public Class Table
 
             If pColumn Is Nothing Then
                 App.Trace(modGlobal.ResMan.GetString("ERR_TABLE_CAN_NOT_CREATE_COLUMN_TYPE_"), App.logSeverity.Error, Nothing, pXML, _
-                          CType(pTempXML.LoadTag("assembly_name"), String), _
-                          CType(pTempXML.LoadTag("class_name"), String))
+                          CType(pTempXML.LoadTag("assembly_name", "string"), String), _
+                          CType(pTempXML.LoadTag("class_name", "string"), String))
             Else
                 Try
                     pColumn.Create(CType(Me, Engine.IObject), pXML)
 
                     If Not pColumn Is Nothing Then
                         pColumn.IsAggregate = True
-                        Me.Columns.Add(pColumn)
+                        Me.Columns.Add(CType(pColumn, DataColumn))
                         If pColumn.IsPartOfKey Then
                             ReDim pPrimaryKey(PrimaryKey.Length)
                             pPrimaryKey(0) = pColumn
@@ -826,7 +849,7 @@ Public Class Table
                         If Me.Columns("AGGREGATE_MODIFIED") Is Nothing Then
                             pColModified = New Column("AGGREGATE_MODIFIED", System.Type.GetType("System.Decimal"), "")
                             pColModified.DefaultValue = 0
-                            Me.Columns.Add(pColModified)
+                            Me.Columns.Add(CType(pColModified, DataColumn))
                         End If
                     End If
 

@@ -21,11 +21,11 @@ Public Class TableValue : Implements IValueGenerator
         xElement.SetAttribute(m_pAttributes, "update_on_load", False, "boolean")
         xElement.SetAttribute(m_pAttributes, "table_name", String.Empty, "empty")
         ' Missing settings are only traced at load. SetValue throws for them, naming the column.
-        If m_pAttributes("table_name") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_NAME"), App.logSeverity.Error_, Nothing, XMLElement)
+        If m_pAttributes("table_name") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_NAME"), App.logSeverity.Error, Nothing, XMLElement)
         xElement.SetAttribute(m_pAttributes, "column_name", String.Empty, "empty")
-        If m_pAttributes("column_name") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_COLUMNNAME"), App.logSeverity.Error_, Nothing, XMLElement)
+        If m_pAttributes("column_name") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_COLUMNNAME"), App.logSeverity.Error, Nothing, XMLElement)
         xElement.SetAttribute(m_pAttributes, "where_clause", String.Empty, "empty")
-        If m_pAttributes("where_clause") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_EXPRESSION"), App.logSeverity.Error_, Nothing, XMLElement)
+        If m_pAttributes("where_clause") = String.Empty Then App.Trace(ResMan.GetString("ERR_TABLEVALUE_EXPRESSION"), App.logSeverity.Error, Nothing, XMLElement)
     End Sub
     Public Sub Destroy() Implements IObject.Destroy
     End Sub
@@ -52,7 +52,7 @@ Public Class TableValue : Implements IValueGenerator
     Public Sub SetValue(ByVal column As IColumn, ByVal row As IRow) Implements IValueGenerator.SetValue
         If column Is Nothing OrElse row Is Nothing Then Exit Sub
         ' While the form is loading, lookups are skipped unless "update_on_load" is set.
-        If Me.Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.FormLoading Then Exit Sub
+        If Me.Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading Then Exit Sub
         Try
             ' Only DBNull, "0" or blank cells are filled, unless "update_if_not_null" forces an
             ' overwrite.

@@ -18,7 +18,7 @@ Public Class Workspace : Implements IWorkspace
     ''' An empty name maps to the "default" entry for both get and set. An unknown name returns
     ''' Nothing.
     ''' </summary>
-    Property Connection(Optional ByVal ConnectionName As String = "") As IConnection
+    Property Connection(Optional ByVal ConnectionName As String = "") As IConnection Implements IWorkspace.Connection
         Get
             If m_pConnections Is Nothing Then Return Nothing
             Try
@@ -67,7 +67,7 @@ Public Class Workspace : Implements IWorkspace
         End If
     End Sub
 
-    ReadOnly Property Connections() As System.Collections.Hashtable
+    ReadOnly Property Connections() As System.Collections.Hashtable Implements IWorkspace.Connections
         Get
             Return m_pConnections
         End Get

@@ -119,7 +119,7 @@ Namespace Hierarchic
 
                 Catch pException As InvalidCastException
                     ' The Child Table is not a Custom Table.
-                    App.Trace(ResMan.GetString("ERR_REL_CUSTOM_ROW_WRONG_TYPE_"), App.logSeverity.logSeverityError, Nothing, Nothing, pObjectCustomTable.Name, "Hierarchic.IObjectCustomRow")
+                    App.Trace(ResMan.GetString("ERR_REL_CUSTOM_ROW_WRONG_TYPE_"), App.logSeverity.Error, Nothing, Nothing, pObjectCustomTable.Name, "Hierarchic.IObjectCustomRow")
                 End Try
             End If
 

@@ -45,7 +45,7 @@ Namespace Hierarchic
             End Set
         End Property
 
-        Public Property ParentID() As Decimal
+        Public Property ParentID() As Decimal Implements IHierarchyRow.ParentID
             Get
                 Return Me(m_pParent.Attribute("parent_id_field_name", Nothing))
             End Get

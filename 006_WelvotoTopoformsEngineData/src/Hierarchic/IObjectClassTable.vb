@@ -2,6 +2,9 @@ Namespace Hierarchic
     Public Interface IObjectClassTable
         Inherits IArborescenceTable
 
+        ReadOnly Property ClassRow(ByVal classGUID As String) As IObjectClassRow
+        ReadOnly Property ClassRow(ByVal classID As Decimal) As IObjectClassRow
+
         ''' <summary>
         ''' classGUID picks the class the flag is read for, in addition to the flag name.
         ''' </summary>

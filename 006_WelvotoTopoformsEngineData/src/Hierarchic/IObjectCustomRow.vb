@@ -2,6 +2,8 @@ Namespace Hierarchic
     Public Interface IObjectCustomRow
         Inherits IRow
 
+        Property CustomRelation() As ICustomRelation
+
         ''' <summary>
         ''' Takes the object row, so the custom relation can set link values before the row is
         ''' written.

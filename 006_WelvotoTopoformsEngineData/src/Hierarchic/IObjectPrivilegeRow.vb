@@ -2,6 +2,9 @@ Namespace Hierarchic
     Public Interface IObjectPrivilegeRow
         Inherits IRow
 
+        ReadOnly Property IdGroup() As Decimal
+        ReadOnly Property IdRole() As Decimal
+
         ''' <summary>
         ''' Sets group, role and object id, then writes. The other overload sets only the object id.
         ''' </summary>

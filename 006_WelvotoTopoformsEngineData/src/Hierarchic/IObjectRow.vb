@@ -2,6 +2,9 @@ Namespace Hierarchic
     Public Interface IObjectRow
         Inherits IRow
 
+        Property ObjectID() As Decimal
+        Property Name() As String
+
         ''' <summary>
         ''' commandName names the command that checks whether a child name already exists under
         ''' parentRow. Both name and commandName may be omitted.

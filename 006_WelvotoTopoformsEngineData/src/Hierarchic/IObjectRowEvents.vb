@@ -1,5 +1,10 @@
 Namespace Hierarchic
     Public Interface IObjectRowEvents
+        Event OnChildAdd As OnChildAddEventHandler
+        Event OnChildAddAfter As OnChildAddAfterEventHandler
+        Event OnChildRemove As OnChildRemoveEventHandler
+        Event OnChildRemoved As OnChildRemovedEventHandler
+        Event OnChildUpdate As OnChildUpdateEventHandler
         ''' <summary>
         ''' The After handler also gets newIndex, the child's position once added. OnChildRemoved
         ''' carries no row at all.

@@ -34,7 +34,7 @@ Namespace Hierarchic
             Return Me.Update()
         End Function
 
-        Public Property CustomRelation() As ICustomRelation
+        Public Property CustomRelation() As ICustomRelation Implements IObjectCustomRow.CustomRelation
             Get
                 Return m_customRelation
             End Get

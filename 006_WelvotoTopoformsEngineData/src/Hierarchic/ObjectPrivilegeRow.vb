@@ -18,13 +18,13 @@ Namespace Hierarchic
             MyBase.New(rb)
         End Sub
 
-        Public ReadOnly Property IdGroup() As Decimal
+        Public ReadOnly Property IdGroup() As Decimal Implements IObjectPrivilegeRow.IdGroup
             Get
                 Return Me(m_pParent.Attribute("id_group_field_name", Nothing))
             End Get
         End Property
 
-        Public ReadOnly Property IdRole() As Decimal
+        Public ReadOnly Property IdRole() As Decimal Implements IObjectPrivilegeRow.IdRole
             Get
                 Return Me(m_pParent.Attribute("id_role_field_name", Nothing))
             End Get

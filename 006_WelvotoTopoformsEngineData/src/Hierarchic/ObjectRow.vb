@@ -547,7 +547,7 @@ Namespace Hierarchic
         ''' Every column name is read from the table's attributes at each access, so these
         ''' properties depend on those attributes being set.
         ''' </summary>
-        Public Property Name() As String
+        Public Property Name() As String Implements IObjectRow.Name
             Get
                 ' A null name returns a placeholder instead of throwing.
                 If TypeOf Me.Item(CStr(m_pParent.Attribute("name_field_name"))) Is DBNull Then
@@ -561,7 +561,7 @@ Namespace Hierarchic
                 Me.Item(CStr(m_pParent.Attribute("name_field_name"))) = Value
             End Set
         End Property
-        Public Property ObjectID() As Decimal
+        Public Property ObjectID() As Decimal Implements IObjectRow.ObjectID
             Get
                 Return CType(Me.Item(CStr(m_pParent.Attribute("object_id_field_name"))), Decimal)
             End Get

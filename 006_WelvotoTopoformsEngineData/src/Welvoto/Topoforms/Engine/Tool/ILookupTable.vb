@@ -3,6 +3,8 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
    Public Interface ILookupTable
       Inherits IDataObject
 
+      ReadOnly Property ReplaceValue(ByVal sourceValue As Object) As Object
+
       ''' <summary>
       ''' Maps a replacement value back to the source value it stands for.
       ''' </summary>

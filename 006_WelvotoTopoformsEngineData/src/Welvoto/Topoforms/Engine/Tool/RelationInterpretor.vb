@@ -28,7 +28,7 @@ Implements IRelationInterpretor
 
         ' A missing or unreadable relation is only traced as a warning. m_pRelation then stays
         ' Nothing, and GetRow, GetRows, CreateRow and UpdateRelation return Nothing, an empty
-        ' array or nothing at all. If the parent is not an IDataObject, Workspace is Nothing and
+        ' array or nothing at all. If the parent is not an Data.IDataObject, Workspace is Nothing and
         ' the lookup fails here as well.
         Try
             m_pRelation = Workspace.Dataset(CType(Me.Attribute("dataset_name"), String)).Relation(CType(Me.Attribute("relation_name"), String))
@@ -92,8 +92,8 @@ Implements IRelationInterpretor
 
     ReadOnly Property Workspace() As IWorkspace Implements IInterpretor.workspace
         Get
-            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is IDataObject Then Return Nothing
-            Return CType(m_pParent, IDataObject).Workspace
+            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Data.IDataObject Then Return Nothing
+            Return CType(m_pParent, Data.IDataObject).Workspace
         End Get
     End Property
 

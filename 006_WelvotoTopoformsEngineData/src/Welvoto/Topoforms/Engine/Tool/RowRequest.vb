@@ -37,11 +37,11 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
                 End If
 
             Catch e As AppException
-                App.Trace(e, App.logSeverity.logSeverityError)
+                App.Trace(e, App.logSeverity.Error)
             Catch e As Exception
                 ' The general exceptions here come from resolving the workspace or dataset. They
                 ' are logged and not rethrown, so m_pTable stays Nothing.
-                App.Trace(ResMan.GetString("ERR_TOOL_GET_RELATION_ERROR_"), App.logSeverity.logSeverityError, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), e.Message)
+                App.Trace(ResMan.GetString("ERR_TOOL_GET_RELATION_ERROR_"), App.logSeverity.Error, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), e.Message)
             End Try
         End Sub
 
@@ -81,10 +81,10 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
         ''' <summary>owner workspace</summary>
         Public ReadOnly Property Workspace() As IWorkspace Implements IRowRequest.Workspace
             Get
-                ' Without a parent that is an IDataObject this is Nothing, and table resolution in
+                ' Without a parent that is an Data.IDataObject this is Nothing, and table resolution in
                 ' Create then fails.
-                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is IDataObject) Then Return Nothing
-                Return CType(m_pParent, IDataObject).Workspace
+                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is Data.IDataObject) Then Return Nothing
+                Return CType(m_pParent, Data.IDataObject).Workspace
             End Get
         End Property
 
@@ -204,13 +204,13 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
         ''' <summary>owner workspace</summary>
         Public ReadOnly Property Workspace() As IWorkspace Implements ILookupTable.Workspace
             Get
-                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is IDataObject) Then Return Nothing
-                Return CType(m_pParent, IDataObject).Workspace
+                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is Data.IDataObject) Then Return Nothing
+                Return CType(m_pParent, Data.IDataObject).Workspace
             End Get
         End Property
 
         ''' <summary>looks up the replace Value of a Value</summary>
-        Public ReadOnly Property ReplaceValue(ByVal sourceValue As Object) As Object
+        Public ReadOnly Property ReplaceValue(ByVal sourceValue As Object) As Object Implements ILookupTable.ReplaceValue
             Get
                 ' ReplaceValue resolves in this order: DBNull is looked up under @null@, and other
                 ' values under their lower-cased text. A miss falls back to the @else@ entry and
@@ -354,8 +354,8 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
         ''' <summary>owner workspace</summary>
         Public ReadOnly Property Workspace() As IWorkspace Implements IFilter.Workspace
             Get
-                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is IDataObject) Then Return Nothing
-                Return CType(m_pParent, IDataObject).Workspace
+                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is Data.IDataObject) Then Return Nothing
+                Return CType(m_pParent, Data.IDataObject).Workspace
             End Get
         End Property
 
@@ -424,9 +424,9 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
                 End If
 
             Catch e As AppException
-                App.Trace(e, App.logSeverity.logSeverityError)
+                App.Trace(e, App.logSeverity.Error)
             Catch e As Exception
-                App.Trace(ResMan.GetString("ERR_TOOL_GET_TABLE_ERROR_"), App.logSeverity.logSeverityError, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), e.Message)
+                App.Trace(ResMan.GetString("ERR_TOOL_GET_TABLE_ERROR_"), App.logSeverity.Error, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), e.Message)
             End Try
 
             ' The filter is created even when the table lookup failed. Without a query_node no
@@ -468,8 +468,8 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
         ''' <summary>owner workspace</summary>
         Public ReadOnly Property Workspace() As IWorkspace Implements IRowRequest.Workspace
             Get
-                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is IDataObject) Then Return Nothing
-                Return CType(m_pParent, IDataObject).Workspace
+                If (m_pParent Is Nothing) OrElse Not (TypeOf m_pParent Is Data.IDataObject) Then Return Nothing
+                Return CType(m_pParent, Data.IDataObject).Workspace
             End Get
         End Property
 

@@ -1,0 +1,7 @@
+Namespace Hierarchic
+    Public Interface IHierarchySelectionRow
+        Inherits IHierarchyRow
+
+        Property SelectionID() As Decimal
+    End Interface
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Hierarchic
+    Public Interface IObjectCustomGroupTable
+        Inherits IObjectCustomTable
+    End Interface
+End Namespace
