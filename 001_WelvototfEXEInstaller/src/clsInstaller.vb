@@ -328,6 +328,8 @@ Imports System.IO
 
                                     End If
 
+                                    ' Disposed, or under Mono a message box it owned fails when finalized at exit.
+                                    frmAutoGenerateLocalXml.Dispose()
                                     frmAutoGenerateLocalXml = Nothing
 
                                     intI += 1

@@ -25,9 +25,9 @@ Friend Module modGlobal
         Try
             Dim sargs() As String
             Dim pInstaller As New clsInstaller
-            ' Command() returns everything after the executable name as one string. Its fields
-            ' are split on "|" and are not trimmed.
-            Dim sCommand As String = Microsoft.VisualBasic.Command()
+            ' Everything after the executable name as one string, as typed (Command() would quote
+            ' an argument holding a space). Its fields are split on "|" and are not trimmed.
+            Dim sCommand As String = String.Join(" ", Environment.GetCommandLineArgs(), 1, Environment.GetCommandLineArgs().Length - 1)
 
             sargs = Split(sCommand, "|")
 
@@ -65,13 +65,14 @@ Friend Module modGlobal
             End Try
 
             Try
-                ' A failing setter is ignored and the property keeps its previous value.
-                pInstaller.SourceDir = sargs(1)
+                ' A failing setter is ignored and the property keeps its previous value. Paths are
+                ' made absolute, as Mono maps the "\" joined to them only in an absolute path.
+                pInstaller.SourceDir = IO.Path.GetFullPath(sargs(1))
             Catch pExc As Exception
             End Try
 
             Try
-                pInstaller.TargetDir = sargs(2)
+                pInstaller.TargetDir = IO.Path.GetFullPath(sargs(2))
             Catch pExc As Exception
             End Try
 

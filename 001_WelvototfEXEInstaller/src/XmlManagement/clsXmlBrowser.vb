@@ -511,9 +511,8 @@ Public Class clsXmlBrowser
             End If
 
             'Forza il valore e salva il file
-            forElement.ChildNodes(0).Value = sValue
-            Dim fiIndex As Int16 = Me.m_pXmlDocument.BaseURI.IndexOf("///") + 3
-            Me.m_pXmlDocument.Save(Me.m_pXmlDocument.BaseURI.Remove(0, fiIndex))
+            forElement.InnerText = sValue
+            Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
             Return True
 
         Catch ex As clsError
@@ -574,10 +573,9 @@ Public Class clsXmlBrowser
             End If
 
             'salva il file
-            Dim fiIndex As Int16 = Me.m_pXmlDocument.BaseURI.IndexOf("///") + 3
             ' The file is rewritten after every single change, so three Set calls mean three
             ' saves.
-            Me.m_pXmlDocument.Save(Me.m_pXmlDocument.BaseURI.Remove(0, fiIndex))
+            Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
 
         Catch ex As clsError
             If m_bErrorEnabled Then Throw ex
@@ -605,8 +603,7 @@ Public Class clsXmlBrowser
             ' match that is the root element is removed. A deeper match throws and is logged as
             ' "Cannot remove property".
             m_pXmlDocument.RemoveChild(forElement)
-            Dim fiIndex As Int16 = Me.m_pXmlDocument.BaseURI.IndexOf("///") + 3
-            Me.m_pXmlDocument.Save(Me.m_pXmlDocument.BaseURI.Remove(0, fiIndex))
+            Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
             Return True
         Catch ex As Exception
             m_bHasError = True
@@ -626,8 +623,7 @@ Public Class clsXmlBrowser
             ' RemoveAttribute does nothing when the attribute is absent, so the file is still
             ' saved and True is returned.
             forElement.RemoveAttribute(sAttribute)
-            Dim fiIndex As Int16 = Me.m_pXmlDocument.BaseURI.IndexOf("///") + 3
-            Me.m_pXmlDocument.Save(Me.m_pXmlDocument.BaseURI.Remove(0, fiIndex))
+            Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
             Return True
         Catch ex As Exception
             m_bHasError = True
