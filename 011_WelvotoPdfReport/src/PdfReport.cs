@@ -105,20 +105,26 @@ namespace Welvoto.Pdf.Report
                 // the parser would read nothing.
                 htmlMemoryStream.Seek(0, SeekOrigin.Begin);
 
+                // The package leaves the stream open on Close; it is disposed at the end of this block.
+                using FileStream tmpStream = new FileStream(tmpFilePath, FileMode.Create, FileAccess.Write);
+                bool parsed = false;
                 try
                 {
-                    PdfWriter writer = PdfWriter.GetInstance(document, new FileStream(tmpFilePath, FileMode.Create, FileAccess.Write));
+                    PdfWriter writer = PdfWriter.GetInstance(document, tmpStream);
                     document.Open();
                     using (StreamReader sr = new StreamReader(htmlMemoryStream))
                     {
                         iTextSharp.tool.xml.XMLWorkerHelper.GetInstance().ParseXHtml(writer, document, sr);
                     }
+                    parsed = true;
                 }
                 finally
                 {
                     // Closing the document flushes and closes the temporary file, which must
-                    // happen before PdfReader opens it below.
-                    document.Close();
+                    // happen before PdfReader opens it below. After a failed parse, closing may
+                    // throw too ("no pages"); the parse error is the one raised.
+                    try { document.Close(); }
+                    catch (Exception) when (!parsed) { }
                 }
             }
 
@@ -153,6 +159,7 @@ namespace Welvoto.Pdf.Report
             {
                 Document document = new Document(pageSize, leftMargin, rightMargin, topMargin, bottomMargin);
                 PdfCopy copy = new PdfCopy(document, stream);
+                bool copied = false;
                 try
                 {
                     document.Open();
@@ -163,10 +170,13 @@ namespace Welvoto.Pdf.Report
                             copy.AddDocument(reader);
                         }
                     }
+                    copied = true;
                 }
                 finally
                 {
-                    document.Close();
+                    // After a failed copy, closing may throw too; the copy error is the one raised.
+                    try { document.Close(); }
+                    catch (Exception) when (!copied) { }
                 }
             }
 
@@ -218,9 +228,10 @@ namespace Welvoto.Pdf.Report
             // No margins are needed, because every imported page is placed at 0,0 covering the
             // whole page.
             Document document = new Document(pageSize);
+            using FileStream outputStream = new FileStream(outputFilePath, FileMode.Create, FileAccess.Write);
             try
             {
-                PdfWriter writer = PdfWriter.GetInstance(document, new FileStream(outputFilePath, FileMode.Create, FileAccess.Write));
+                PdfWriter writer = PdfWriter.GetInstance(document, outputStream);
                 document.Open();
                 PdfContentByte cb = writer.DirectContent;
                 // PDF pages are numbered from 1, so the loop runs from 1 to NumberOfPages

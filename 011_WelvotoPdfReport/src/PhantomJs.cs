@@ -79,12 +79,14 @@ namespace Welvoto.Pdf.Report
             try
             {
                 p.Start();
+                // Standard error is read before waiting, so a full pipe cannot block PhantomJS.
+                string error = p.StandardError.ReadToEnd();
                 p.WaitForExit();
                 // A non-zero exit code, including the exit(1) used when a page fails to open, is
                 // reported with the captured standard error.
                 if (p.ExitCode != 0)
                 {
-                    throw new Exception("Erreur à l'exécution de PhantomJs: " + p.StandardError.ReadToEnd());
+                    throw new Exception("Erreur à l'exécution de PhantomJs: " + error);
                 }
             }
             catch (System.Exception ex)

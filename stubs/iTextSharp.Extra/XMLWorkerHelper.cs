@@ -1,0 +1,28 @@
+// Stand-in for the XML worker's XMLWorkerHelper, which iTextSharp.LGPLv2.Core does not hold:
+// the XHTML is parsed into elements by the package's html.simpleparser.HtmlWorker.
+using System.IO;
+using System.Text.RegularExpressions;
+using iTextSharp.text;
+using iTextSharp.text.html.simpleparser;
+using iTextSharp.text.pdf;
+
+namespace iTextSharp.tool.xml
+{
+    public class XMLWorkerHelper
+    {
+        private static readonly XMLWorkerHelper instance = new XMLWorkerHelper();
+
+        public static XMLWorkerHelper GetInstance()
+        {
+            return instance;
+        }
+
+        /// <summary>Parses the XHTML read from reader into the open document written by writer.
+        /// The head (title, style) is not drawn.</summary>
+        public void ParseXHtml(PdfWriter writer, Document document, TextReader reader)
+        {
+            string xhtml = Regex.Replace(reader.ReadToEnd(), "<head[\\s>].*?</head>", "", RegexOptions.Singleline | RegexOptions.IgnoreCase);
+            new HtmlWorker(document).Parse(new StringReader(xhtml));
+        }
+    }
+}
