@@ -162,21 +162,21 @@ Public Class AddToDate
                        ' With Option Strict Off the value converts to Date implicitly. A non-date
                        ' value throws here and is wrapped below.
                        Dim row_val As Date = row.Item(parentColumn)
-                       Dim result_date As Date
+                       Dim result_date As Date = row_val
 
                        If num_of_days <> 0 Then
                            ' Days keep their fraction: 1.5 adds 36 hours.
-                           result_date = row_val.AddDays(num_of_days)
+                           result_date = result_date.AddDays(num_of_days)
                        End If
                        If num_of_months <> 0 Then
                            ' CInt rounds months and years, so "1.6" adds 2. AddMonths clamps to
                            ' the month's last day, so the 31st plus one month can land on the
                            ' 30th or earlier.
-                           result_date = row_val.AddMonths(CInt(num_of_months))
+                           result_date = result_date.AddMonths(CInt(num_of_months))
                        End If
 
                        If num_of_years <> 0 Then
-                           result_date = row_val.AddYears(CInt(num_of_years))
+                           result_date = result_date.AddYears(CInt(num_of_years))
                        End If
 
                        row.Item(column.ColumnName) = result_date

@@ -128,7 +128,7 @@ Public Class Row
         Me.DeleteChildRows()
         ' ItemArray is read before MyBase.Delete, because the current values of a Deleted row
         ' cannot be read.
-        App.Trace("tfDLLxmlData-Row-Delete-" & MyBase.Table.TableName & "-" & Me.ItemArray(0), App.logSeverity.Debug)
+        App.Trace(CStr("tfDLLxmlData-Row-Delete-" & MyBase.Table.TableName & "-" & Me.ItemArray(0)), App.logSeverity.Debug)
         MyBase.Delete()
 
         ' The deletion is saved at once by Update below; each cascaded child row has already
@@ -611,11 +611,11 @@ Public Class Row
 
                     Dim foundRows() As DataRow
                     foundRows = MyBase.Table.Select(where)
-                    count = CType(foundRows, System.Array).Length
-                    ' More than one match fails; one match is tolerated, such as this row
-                    ' itself when it already holds the value. msgError keeps its message on
-                    ' failure and is cleared on success.
-                    If count > 1 Then
+                    count = foundRows.Count(Function(r) r IsNot Me)
+                    ' Any other row holding the value fails; this row itself, when it already
+                    ' holds the value, does not count. msgError keeps its message on failure
+                    ' and is cleared on success.
+                    If count > 0 Then
                         Return False
                     Else
                         msgError = ""

@@ -338,7 +338,7 @@ Public Class Table
             App.Trace("tfDLLXmlDATA-Table-AddNewRow:" & TableName, App.logSeverity.Debug)
             pRow = CType(NewRow(), IRow)
             If pRow IsNot Nothing Then
-                Rows.Add(pRow)
+                Rows.Add(CType(pRow, DataRow))
             End If
             AfterFill()
             Return pRow

@@ -67,7 +67,7 @@ Public Class ValueFromRegistry : Implements IValueGenerator
         Else
             row(column.ColumnName) = reg.GetValue(Me.Attribute("registry_key"), "")
         End If
-        App.Trace("Value from registry generated: " & row(column.ColumnName), App.logSeverity.Inform)
+        App.Trace(CStr("Value from registry generated: " & row(column.ColumnName)), App.logSeverity.Inform)
     End Sub
 
 #End Region
