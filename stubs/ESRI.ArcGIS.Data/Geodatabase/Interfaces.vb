@@ -416,8 +416,6 @@ Namespace ESRI.ArcGIS.Geodatabase
         ReadOnly Property IDs() As IEnumIDs
         ReadOnly Property Target() As ITable
         Sub Add(ByVal OID As Integer)
-        Sub AddList(ByVal Count As Integer, ByRef OIDList As Integer)
-        Sub RemoveList(ByVal Count As Integer, ByRef OIDList As Integer)
         Sub Search(ByVal QueryFilter As IQueryFilter, ByVal Recycling As Boolean, ByRef Cursor As ICursor)
         Function [Select](ByVal QueryFilter As IQueryFilter, ByVal selType As esriSelectionType, ByVal selOption As esriSelectionOption, ByVal selectionContainer As IWorkspace) As ISelectionSet
         Sub Combine(ByVal otherSet As ISelectionSet, ByVal setOp As esriSetOperation, ByRef resultSet As ISelectionSet)
