@@ -261,8 +261,7 @@ Public Class LocalXml
             Dim pXmlNode As System.Xml.XmlNode = pXmlDocument.SelectSingleNode(sElement)
             If pXmlNode Is Nothing Then Throw New Exception(Engine.modGlobal.ResMan.GetString("ERR_SETTING_XML_VALUE"))
             pXmlNode.ChildNodes(0).Value = sValue
-            Dim iCharIndex As Short = pXmlDocument.BaseURI.IndexOf("///") + 3
-            pXmlDocument.Save(pXmlDocument.BaseURI.Remove(0, iCharIndex))
+            pXmlDocument.Save(New Uri(pXmlDocument.BaseURI).LocalPath)
         Catch ex As Exception
             ' Every failure, including a missing node, surfaces as ERR_LOCAL_CANNOT_WRITE.
             Throw New AppException(Engine.modGlobal.ResMan.GetString("ERR_LOCAL_CANNOT_WRITE").Replace("%0", pXmlDocument.BaseURI), m_pxmlElement)

@@ -9,7 +9,7 @@ Public Module Config
 
     ''' <summary>PARENT 1-n CHILD with a cascading constraint. Tables have no adapter_node: created with
     ''' App.ShowErrorMessage off they get no data adapter and keep their rows in memory.</summary>
-    Public Function Xml(Optional ByVal extraTables As String = "", Optional ByVal extraRelations As String = "", Optional ByVal childCols As String = "") As String
+    Public Function Xml(Optional ByVal extraTables As String = "", Optional ByVal extraRelations As String = "", Optional ByVal childCols As String = "", Optional ByVal parentCols As String = "") As String
         Return "<root><d>" &
             "<table " & Asm & "class_name=""Welvoto.Topoforms.Engine.Data.Table"" row_assembly_name=""WelvotoTopoformsEngineData"" row_class_name=""Welvoto.Topoforms.Engine.Data.Row"" commands_node=""#/root/d/commands""/>" &
             "<col " & Asm & "class_name=""Welvoto.Topoforms.Engine.Data.Column""/><commands assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.Hashtable""/>" &
@@ -18,7 +18,7 @@ Public Module Config
             "<dataset " & Asm & "class_name=""Welvoto.Topoforms.Engine.Data.Dataset"" tables_node=""tables"" relations_node=""relations""><tables>" &
             "<PARENT name=""PARENT"" columns_node=""columns"" default=""#/root/d/table""><columns>" &
             "<ID type=""System.Int32"" key=""true"" default=""#/root/d/col""/>" &
-            "<NAME type=""System.String"" mandatory=""true"" default=""#/root/d/col""/></columns></PARENT>" &
+            "<NAME type=""System.String"" mandatory=""true"" default=""#/root/d/col""/>" & parentCols & "</columns></PARENT>" &
             "<CHILD name=""CHILD"" columns_node=""columns"" default=""#/root/d/table""><columns>" &
             "<CID type=""System.Int32"" key=""true"" default=""#/root/d/col""/>" &
             "<PID type=""System.Int32"" parent_must_exist=""true"" default=""#/root/d/col""/>" &
@@ -44,6 +44,12 @@ Public Module Config
             App.ShowErrorMessage = True
         End Try
         Return ws
+    End Function
+
+    ''' <summary>A column element with a value generator of the given class and attributes.</summary>
+    Public Function GenCol(ByVal name As String, ByVal type As String, ByVal generator As String, Optional ByVal attributes As String = "") As String
+        Return "<" & name & " type=""System." & type & """ default=""#/root/d/col"" value_generator_node=""g""><g " & Asm &
+            "class_name=""Welvoto.Topoforms.Engine.Data." & generator & """ " & attributes & "/></" & name & ">"
     End Function
 
     ''' <summary>Adds a row through Table.AddNewRow and sets its values by name/value pairs.</summary>
