@@ -133,7 +133,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As IWorkspace
+    Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IButton.Workspace
         Get
 
             ' Returns Nothing when there is no parent or the parent is not an IDataObject.
@@ -149,7 +149,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
     ''' Empty input keeps the previous bound rows and only enables the button for Add or None. The
     ''' Behaviour argument is ignored, and the result is always Nothing.
     ''' </summary>
-    Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object
+    Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements IButton.BindData
 
         If pRows.Length = 0 Then
 
@@ -175,7 +175,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
     ''' <summary>
     ''' Follows the same rules as BindData.
     ''' </summary>
-    Public Function BindNewData(ByVal pRows() As IRow) As Object
+    Public Function BindNewData(ByVal pRows() As IRow) As Object Implements IButton.BindNewData
 
         If pRows.Length = 0 Then
 
@@ -199,7 +199,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
     ''' <summary>
     ''' Nothing or an empty array clears the bound rows. eTransaction is ignored.
     ''' </summary>
-    Public Overridable Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As transactionAction)
+    Public Overridable Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As transactionAction) Implements IButton.UnbindData
 
 
         If pRows Is Nothing OrElse pRows.Length = 0 Then
@@ -225,51 +225,51 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
         End If
     End Sub
 
-    Public Sub UpdateRow(ByRef cancel As Boolean)
+    Public Sub UpdateRow(ByRef cancel As Boolean) Implements IButton.UpdateRow
 
 
     End Sub
 
 
-    Public Overridable Sub UndoRow()
+    Public Overridable Sub UndoRow() Implements IButton.UndoRow
 
     End Sub
 
-    Public Sub AddRow()
+    Public Sub AddRow() Implements IButton.AddRow
 
     End Sub
 
-    Public Sub CopyRow(ByVal pRowToCopy As IRow)
+    Public Sub CopyRow(ByVal pRowToCopy As IRow) Implements IButton.CopyRow
 
     End Sub
 
-    Public Sub DeleteRow(ByRef cancel As Boolean)
+    Public Sub DeleteRow(ByRef cancel As Boolean) Implements IButton.DeleteRow
 
     End Sub
 
-    Public Overridable Sub RefreshRow()
+    Public Overridable Sub RefreshRow() Implements IButton.RefreshRow
 
     End Sub
 
-    Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object
+    Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements IButton.GetInfoRow
 
         Return Nothing
 
     End Function
 
-    Public Sub Locate()
+    Public Sub Locate() Implements IButton.Locate
 
     End Sub
 
-    Public Sub AddToSelection()
+    Public Sub AddToSelection() Implements IButton.AddToSelection
 
     End Sub
 
-    Public Sub SetRelated(ByVal relatedRow As IRow)
+    Public Sub SetRelated(ByVal relatedRow As IRow) Implements IButton.SetRelated
 
     End Sub
 
-    Public Function GetBindedRows() As IRow()
+    Public Function GetBindedRows() As IRow() Implements IButton.GetBindedRows
 
         Return m_pRows
 
@@ -289,7 +289,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
     End Sub
 
-    Public Property AlwaysDisabled() As Boolean
+    Public Property AlwaysDisabled() As Boolean Implements IButton.AlwaysDisabled
         Get
             Return Me.m_bAlwaysDisabled
         End Get
@@ -595,15 +595,15 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                         ' by throwing, whatever GetInfoRow leaves in bSilent.
                         Dim bSilent As Boolean = True
 
-                        ' Status is Validating while the check runs and becomes UpdateError before
+                        ' Status is Validating while the check runs and goes back to Other before
                         ' the throw when validation fails.
-                        App.CurrentFormStatus = App.enumFormStatus.Validating
+                        App.CurrentFormStatus = App.enumFormStatus.IsValidating
 
                         Dim Msg As Object = m_pDataSender.GetInfoRow("IsValid", bSilent, Nothing)
 
                         If Msg Is Nothing = False Then
 
-                            App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                            App.CurrentFormStatus = App.enumFormStatus.Other
 
                             Dim sMsg As String = Msg + vbCrLf + ResMan.GetString("INF_UPDATE_NOTDONE")
 
@@ -613,7 +613,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                    App.CurrentFormStatus = App.enumFormStatus.IsSaving
 
                     ' DeleteSilent is passed ByRef. If UpdateRow sets it to True, the sender is
                     ' not unbound afterwards.
@@ -935,7 +935,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
 
-                        App.CurrentFormStatus = App.enumFormStatus.Validating
+                        App.CurrentFormStatus = App.enumFormStatus.IsValidating
 
                         Dim bSilent As Boolean = True
 
@@ -943,7 +943,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                         If Msg Is Nothing = False Then
 
-                            App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                            App.CurrentFormStatus = App.enumFormStatus.Other
 
                             Dim sMsg As String = Msg + vbCrLf + ResMan.GetString("INF_UPDATE_NOTDONE")
 
@@ -951,7 +951,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                         End If
 
-                        App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                        App.CurrentFormStatus = App.enumFormStatus.IsSaving
 
                     End If
 
@@ -977,7 +977,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
 
 
-                        App.CurrentFormStatus = App.enumFormStatus.Validating
+                        App.CurrentFormStatus = App.enumFormStatus.IsValidating
 
                         Dim bSilent As Boolean = True
 
@@ -985,7 +985,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                         If Msg Is Nothing = False Then
 
-                            App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                            App.CurrentFormStatus = App.enumFormStatus.Other
 
                             Dim sMsg As String = Msg + vbCrLf + ResMan.GetString("INF_UPDATE_NOTDONE")
 
@@ -993,7 +993,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                         End If
 
-                        App.CurrentFormStatus = App.enumFormStatus.UpdateError
+                        App.CurrentFormStatus = App.enumFormStatus.IsSaving
 
                     End If
 

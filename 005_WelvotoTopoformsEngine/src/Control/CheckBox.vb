@@ -22,7 +22,7 @@ Namespace Control
   <ToolboxBitmapAttribute(GetType(System.Windows.Forms.CheckBox))> _
   Public Class CheckBox
     Inherits System.Windows.Forms.CheckBox
-    Implements Welvoto.Topoforms.Engine.Container.IObject
+    Implements Welvoto.Topoforms.Engine.Data.IDataObject
     Implements Welvoto.Topoforms.Engine.Binding.Class.ICheckBox
 
 #Region "Protected Members"
@@ -52,7 +52,7 @@ Namespace Control
     ''' Both helpers are optional. When a reference tag is missing, the field stays Nothing and the
     ''' step that uses it is skipped.
     ''' </summary>
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.Container.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Container.IObject.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Data.IDataObject.Create
       m_pParent = Parent
       m_pXmlElement = XMLElement
 
@@ -69,11 +69,11 @@ Namespace Control
       ReDim m_pRows(-1)
     End Sub
 
-    Public Sub Destroy() Implements Container.IObject.Destroy
+    Public Sub Destroy() Implements Data.IDataObject.Destroy
       Call UnbindData(Nothing, 0)
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Container.IObject.Identifier
+    Public ReadOnly Property Identifier() As String Implements Data.IDataObject.Identifier
       Get
         ' Lookup order is the "identifier" attribute, then "name", then the XML element name as
         ' the fallback.
@@ -93,7 +93,7 @@ Namespace Control
     ''' <summary>
     ''' Returns the default when the key is absent or when the lookup throws.
     ''' </summary>
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Container.IObject.Attribute
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Data.IDataObject.Attribute
       Get
         Try
           If m_pAttributes.Contains(Name) = False Then
@@ -106,7 +106,7 @@ Namespace Control
         End Try
       End Get
     End Property
-    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Container.IObject.Workspace
+    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         ' A parent that does not implement IDataObject yields no workspace rather than an error.
@@ -283,9 +283,9 @@ Namespace Control
       Dim l_enumOldStatus As Engine.App.enumFormStatus = Engine.App.CurrentFormStatus
 
       Try
-        If l_enumOldStatus = Engine.App.enumFormStatus.eLoading Then
+        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
           ' The status reads eLoaded while the base event and the sender run.
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.eLoaded
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
 
           MyBase.OnCheckedChanged(e)
 
@@ -318,7 +318,7 @@ Namespace Control
       m_pDataSender = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pDataSender Is Nothing = False Then
-        CType(m_pDataSender, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pDataSender, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 
@@ -333,7 +333,7 @@ Namespace Control
       m_pRowRequest = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pRowRequest Is Nothing = False Then
-        CType(m_pRowRequest, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pRowRequest, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 

@@ -24,7 +24,7 @@ Namespace Control
   <ToolboxBitmapAttribute(GetType(System.Windows.Forms.CheckBox))> _
   Public Class CheckBoxAddDelete
     Inherits System.Windows.Forms.CheckBox
-    Implements Welvoto.Topoforms.Engine.Container.IObject
+    Implements Welvoto.Topoforms.Engine.Data.IDataObject
     Implements Welvoto.Topoforms.Engine.Binding.Class.ICheckBox
 
 #Region "Protected Members"
@@ -55,7 +55,7 @@ Namespace Control
     ''' All three helpers are optional. Without a create_row_node tag, toggling neither creates nor
     ''' deletes rows.
     ''' </summary>
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.Container.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Container.IObject.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Data.IDataObject.Create
       m_pParent = Parent
       m_pXmlElement = XMLElement
 
@@ -75,11 +75,11 @@ Namespace Control
       ReDim m_pRows(-1)
     End Sub
 
-    Public Sub Destroy() Implements Container.IObject.Destroy
+    Public Sub Destroy() Implements Data.IDataObject.Destroy
       Call UnbindData(Nothing, 0)
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Container.IObject.Identifier
+    Public ReadOnly Property Identifier() As String Implements Data.IDataObject.Identifier
       Get
         If m_pAttributes.Contains("identifier") = True Then
           Return m_pAttributes.Item("identifier")
@@ -94,7 +94,7 @@ Namespace Control
     End Property
 
 
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Container.IObject.Attribute
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Data.IDataObject.Attribute
       Get
         Try
           If m_pAttributes.Contains(Name) = False Then
@@ -107,7 +107,7 @@ Namespace Control
         End Try
       End Get
     End Property
-    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Container.IObject.Workspace
+    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         If TypeOf (m_pParent) Is Engine.Data.IDataObject = False Then Return Nothing
@@ -279,10 +279,10 @@ Namespace Control
       Dim l_enumOldStatus As Engine.App.enumFormStatus = Engine.App.CurrentFormStatus
 
       Try
-        If l_enumOldStatus = Engine.App.enumFormStatus.eLoading Then
+        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
           ' The status reads eLoaded while the base event, the row creation or deletion, and the
           ' sender run.
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.eLoaded
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
 
           MyBase.OnCheckedChanged(e)
 
@@ -349,7 +349,7 @@ Namespace Control
       m_pDataSender = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pDataSender Is Nothing = False Then
-        CType(m_pDataSender, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pDataSender, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 
@@ -363,7 +363,7 @@ Namespace Control
       m_pRowRequest = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pRowRequest Is Nothing = False Then
-        CType(m_pRowRequest, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pRowRequest, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 
@@ -379,7 +379,7 @@ Namespace Control
       m_pRowCreate = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pRowCreate Is Nothing = False Then
-        CType(m_pRowCreate, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pRowCreate, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 

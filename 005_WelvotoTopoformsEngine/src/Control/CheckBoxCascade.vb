@@ -22,7 +22,7 @@ Namespace Control
   <ToolboxBitmapAttribute(GetType(System.Windows.Forms.CheckBox))> _
   Public Class CheckBoxCascade
     Inherits System.Windows.Forms.CheckBox
-    Implements Welvoto.Topoforms.Engine.Container.IObject
+    Implements Welvoto.Topoforms.Engine.Data.IDataObject
     Implements Welvoto.Topoforms.Engine.Binding.Class.ICheckBox
 
 #Region "Protected Members"
@@ -56,7 +56,7 @@ Namespace Control
     ''' The field name and both values are read as strings. update_on_uncheck decides whether
     ''' unchecking writes anything at all.
     ''' </summary>
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.Container.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Container.IObject.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Data.IDataObject.Create
       m_pParent = Parent
       m_pXmlElement = XMLElement
 
@@ -78,11 +78,11 @@ Namespace Control
       ReDim m_pRows(-1)
     End Sub
 
-    Public Sub Destroy() Implements Container.IObject.Destroy
+    Public Sub Destroy() Implements Data.IDataObject.Destroy
       Call UnbindData(Nothing, 0)
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Container.IObject.Identifier
+    Public ReadOnly Property Identifier() As String Implements Data.IDataObject.Identifier
       Get
         If m_pAttributes.Contains("identifier") = True Then
           Return m_pAttributes.Item("identifier")
@@ -97,7 +97,7 @@ Namespace Control
     End Property
 
 
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Container.IObject.Attribute
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Data.IDataObject.Attribute
       Get
         Try
           If m_pAttributes.Contains(Name) = False Then
@@ -110,7 +110,7 @@ Namespace Control
         End Try
       End Get
     End Property
-    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Container.IObject.Workspace
+    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         If TypeOf (m_pParent) Is Engine.Data.IDataObject = False Then Return Nothing
@@ -286,8 +286,8 @@ Namespace Control
       Try
         ' Acts only when the form status is eLoading. The status reads eLoaded while the cascade
         ' runs.
-        If l_enumOldStatus = Engine.App.enumFormStatus.eLoading Then
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.eLoaded
+        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
 
           MyBase.OnCheckedChanged(e)
 
@@ -364,7 +364,7 @@ Namespace Control
       m_pRowRequest = pXmlApi.CreateInstance("assembly_name", "class_name", Nothing)
 
       If m_pRowRequest Is Nothing = False Then
-        CType(m_pRowRequest, Engine.Container.IObject).Create(Me, pXMLElement)
+        CType(m_pRowRequest, Engine.Data.IDataObject).Create(Me, pXMLElement)
       End If
     End Sub
 

@@ -74,7 +74,7 @@ Namespace Control
 			End Get
 		End Property
 
-		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
 			Get
 				If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is IDataObject Then Return Nothing
 
@@ -82,7 +82,7 @@ Namespace Control
 			End Get
 		End Property
 
-		Public Function BindData(ByVal pRows() As Data.IRow, Optional ByVal Behaviour As String = "") As Object Implements Binding.IBinder.BindData
+		Public Function BindData(ByVal pRows() As Data.IRow, Optional ByVal Behaviour As String = "") As Object Implements Binding.IDataReceiver.BindData
 			' Clearing first keeps repeated binds from adding the operators twice.
 			Items.Clear()
 
@@ -108,7 +108,7 @@ Namespace Control
 			Return Nothing
 		End Function
 
-		Public Function BindNewData(ByVal pRows() As IRow) As Object Implements IBinder.BindNewData
+		Public Function BindNewData(ByVal pRows() As IRow) As Object Implements Binding.IDataReceiver.BindNewData
 			' Binding new data rebuilds the same fixed list.
 			Return BindData(pRows)
 		End Function
@@ -116,41 +116,41 @@ Namespace Control
 		''' <summary>
 		''' The remaining row operations are deliberately empty for this control.
 		''' </summary>
-		Public Sub UnbindData(ByVal pRows() As Data.IRow, ByVal eTransaction As Binding.transactionAction) Implements Binding.IBinder.UnbindData
+		Public Sub UnbindData(ByVal pRows() As Data.IRow, ByVal eTransaction As Binding.transactionAction) Implements Binding.IDataReceiver.UnbindData
 		End Sub
 
-		Public Sub UpdateRow(ByRef cancel As Boolean) Implements Binding.IBinder.UpdateRow
+		Public Sub UpdateRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.UpdateRow
 		End Sub
 
-		Public Sub UndoRow() Implements Binding.IBinder.UndoRow
+		Public Sub UndoRow() Implements Binding.IDataReceiver.UndoRow
 		End Sub
 
-		Public Sub AddRow() Implements Binding.IBinder.AddRow
+		Public Sub AddRow() Implements Binding.IDataReceiver.AddRow
 		End Sub
 
-		Public Sub CopyRow(ByVal pRowToCopy As Data.IRow) Implements Binding.IBinder.CopyRow
+		Public Sub CopyRow(ByVal pRowToCopy As Data.IRow) Implements Binding.IDataReceiver.CopyRow
 		End Sub
 
-		Public Sub DeleteRow(ByRef cancel As Boolean) Implements Binding.IBinder.DeleteRow
+		Public Sub DeleteRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.DeleteRow
 		End Sub
 
-		Public Sub RefreshRow() Implements Binding.IBinder.RefreshRow
+		Public Sub RefreshRow() Implements Binding.IDataReceiver.RefreshRow
 		End Sub
 
-		Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements Binding.IBinder.GetInfoRow
+		Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements Binding.IDataReceiver.GetInfoRow
 			Return Nothing
 		End Function
 
-		Public Sub Locate() Implements Binding.IBinder.Locate
+		Public Sub Locate() Implements Binding.IDataReceiver.Locate
 		End Sub
 
-		Public Sub AddToSelection() Implements Binding.IBinder.AddToSelection
+		Public Sub AddToSelection() Implements Binding.IDataReceiver.AddToSelection
 		End Sub
 
-		Public Sub SetRelated(ByVal relatedRow As Data.IRow) Implements Binding.IBinder.SetRelated
+		Public Sub SetRelated(ByVal relatedRow As Data.IRow) Implements Binding.IDataReceiver.SetRelated
 		End Sub
 
-		Public Function GetBindedRows() As Data.IRow() Implements Binding.IBinder.GetBindedRows
+		Public Function GetBindedRows() As Data.IRow() Implements Binding.IDataReceiver.GetBindedRows
 			' Returns Nothing rather than an empty array, so callers must check before looping.
 			Return Nothing
 		End Function

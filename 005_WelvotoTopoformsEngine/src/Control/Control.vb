@@ -101,7 +101,7 @@ Namespace Control
         ''' <summary>
         ''' Return the workspace
         ''' </summary>
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
 
                 ' Only a parent that implements IDataObject supplies a workspace. Any other
@@ -126,7 +126,7 @@ Namespace Control
         ''' <summary>
         ''' Return the name of the row class
         ''' </summary>
-        Public ReadOnly Property RowClassName() As String Implements Welvoto.Topoforms.Engine.Binding.IContainer.RowClassName
+        Public ReadOnly Property RowClassName() As String Implements Welvoto.Topoforms.Engine.Control.IContainer.RowClassName
             Get
                 Return String.Empty
             End Get
@@ -530,7 +530,7 @@ Namespace Control
         ''' <summary>
         ''' Return the workspace
         ''' </summary>
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 If Me.m_pParent Is Nothing OrElse Not TypeOf (Me.m_pParent) Is Data.IDataObject Then Return Nothing
                 Return CType(Me.m_pParent, Data.IDataObject).Workspace
@@ -543,7 +543,7 @@ Namespace Control
 
 #Region " IContainer "
 
-        Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements IContainer.BindData
+        Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements ITextBox.BindData
             ' An empty array leaves the current binding as it is. pRows must not be Nothing,
             ' because Length is read directly.
             If pRows.Length = 0 Then Return Nothing
@@ -560,7 +560,7 @@ Namespace Control
         End Function
 
 
-        Public Function BindNewData(ByVal pRows() As IRow) As Object Implements IContainer.BindNewData
+        Public Function BindNewData(ByVal pRows() As IRow) As Object Implements ITextBox.BindNewData
             ' This behaves the same as BindData: an empty input keeps the previous rows.
             If pRows.Length = 0 Then Return Nothing
 
@@ -577,7 +577,7 @@ Namespace Control
         ''' Unassign the row
         ''' </summary>
         ''' <remarks></remarks>
-        Public Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As Binding.transactionAction) Implements IContainer.UnbindData
+        Public Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As Binding.transactionAction) Implements ITextBox.UnbindData
             ' The arguments are not read, so any unbind drops every bound row.
             ReDim m_pRows(-1)
         End Sub
@@ -587,7 +587,7 @@ Namespace Control
         ''' Update row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub UpdateRow(ByRef cancel As Boolean) Implements IContainer.UpdateRow
+        Sub UpdateRow(ByRef cancel As Boolean) Implements ITextBox.UpdateRow
 
         End Sub
 
@@ -595,14 +595,14 @@ Namespace Control
         ''' Undo Row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub UndoRow() Implements IContainer.UndoRow
+        Sub UndoRow() Implements ITextBox.UndoRow
         End Sub
 
         ''' <summary>
         ''' Add Row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub AddRow() Implements IContainer.AddRow
+        Sub AddRow() Implements ITextBox.AddRow
         End Sub
 
 
@@ -611,21 +611,21 @@ Namespace Control
         ''' Copy row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub CopyRow(ByVal pRowToCopy As IRow) Implements IContainer.CopyRow
+        Sub CopyRow(ByVal pRowToCopy As IRow) Implements ITextBox.CopyRow
         End Sub
 
         ''' <summary>
         ''' Delete row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub DeleteRow(ByRef cancel As Boolean) Implements IContainer.DeleteRow
+        Sub DeleteRow(ByRef cancel As Boolean) Implements ITextBox.DeleteRow
         End Sub
 
         ''' <summary>
         ''' Refresh row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub RefreshRow() Implements IContainer.RefreshRow
+        Sub RefreshRow() Implements ITextBox.RefreshRow
         End Sub
 
         ''' <param name="name">"00_IObject::GetInfo"</param>
@@ -635,7 +635,7 @@ Namespace Control
         ''' </summary>
         ''' <param name="propagate">"00_IObject::GetInfo"</param>
         ''' <remarks></remarks>
-        Public Overloads Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements IContainer.GetInfoRow
+        Public Overloads Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements ITextBox.GetInfoRow
             Return Nothing
         End Function
 
@@ -643,7 +643,7 @@ Namespace Control
         ''' Move to the row in bound
         ''' </summary>
         ''' <remarks></remarks>
-        Sub Locate() Implements IContainer.Locate
+        Sub Locate() Implements ITextBox.Locate
             ' NOP
         End Sub
 
@@ -652,7 +652,7 @@ Namespace Control
         ''' Add all binded rows to selection
         ''' </summary>
         ''' <remarks></remarks>
-        Sub AddToSelection() Implements IContainer.AddToSelection
+        Sub AddToSelection() Implements ITextBox.AddToSelection
             ' NOP
         End Sub
 
@@ -661,7 +661,7 @@ Namespace Control
         ''' Set related row
         ''' </summary>
         ''' <remarks></remarks>
-        Sub SetRelated(ByVal relatedRow As IRow) Implements IContainer.SetRelated
+        Sub SetRelated(ByVal relatedRow As IRow) Implements ITextBox.SetRelated
             'NOP
         End Sub
 
@@ -669,7 +669,7 @@ Namespace Control
         ''' Return all binded IRows
         ''' </summary>
         ''' <remarks></remarks>
-        Public Function GetBindedRows() As Data.IRow() Implements IContainer.GetBindedRows
+        Public Function GetBindedRows() As Data.IRow() Implements ITextBox.GetBindedRows
             ' This returns the live array, not a copy.
             Return m_pRows
         End Function

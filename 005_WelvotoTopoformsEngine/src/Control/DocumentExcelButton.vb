@@ -222,7 +222,7 @@ Public Property ExcelTemplateName() As String
     ''' wrong headers. A header uses Description, falling back to ColumnName when it is empty.
     ''' </summary>
     Private Function CreateHeaders(ByVal pExcel As clsExcel, ByVal lig As Integer, ByVal col As Integer, ByVal pTable As ITable) As Integer
-        For Each pColumn As System.Data.DataColumn In pTable.Columns()
+        For Each pColumn As System.Data.DataColumn In CType(pTable, System.Data.DataTable).Columns
             If (TypeOf pColumn Is IColumn) Then
                 Dim pCol As IColumn = CType(pColumn, IColumn)
                 If pCol.SaveExcel Then
@@ -241,7 +241,7 @@ Public Property ExcelTemplateName() As String
     Private Function CreateDataRow(ByVal pExcel As clsExcel, ByVal lig As Integer, ByVal pTable As ITable, ByVal pRow As IRow) As Integer
         Try
             Dim col As Integer = 1
-            For Each pColumn As System.Data.DataColumn In pTable.Columns()
+            For Each pColumn As System.Data.DataColumn In CType(pTable, System.Data.DataTable).Columns
                 If (TypeOf pColumn Is IColumn) Then
                     Dim pCol As IColumn = CType(pColumn, IColumn)
                     If pCol.SaveExcel Then
@@ -263,7 +263,7 @@ Public Property ExcelTemplateName() As String
                             For Each pSubRelation As System.Data.DataRelation In pTable.ParentRelations
                                 If pSubRelation.ChildColumns(0).ColumnName = pColumn.ColumnName Then
                                     Dim pParentRow As IRow = pRow.GetParentRow(pSubRelation.RelationName)
-                                    If pParentRow Is Nothing OrElse Not pParentRow.Table.Columns.Contains("description") Then
+                                    If pParentRow Is Nothing OrElse Not CType(pParentRow.Table, System.Data.DataTable).Columns.Contains("description") Then
                                         Exit For
                                     End If
                                     pExcel.SetCellValue(lig, col, pParentRow("description").ToString().Trim)

@@ -174,7 +174,7 @@ Namespace Control
                         ' the template copy. Saving before opening lets the system handler see the
                         ' merged content.
                         myDoc.MainDocumentPart.Document.Save()
-                        myDoc.Close()
+                        myDoc.Dispose()
                     Catch ex As Exception
                         Throw ex
                     End Try
@@ -199,7 +199,7 @@ Namespace Control
         Private Function OpenSystemFile(ByVal fileInfo As System.IO.FileInfo) As System.Diagnostics.Process
             Try
                 ' Verifier que le fichier existe.
-                If Not fileInfo.Exists Then Throw New Topoforms.Engine.API.AppException(Topoforms.Engine.ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), MessageBoxIcon.Information)
+                If Not fileInfo.Exists Then Throw New Topoforms.Engine.API.AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), MessageBoxIcon.Information)
 
                 ' Tenter une ouverture par défaut via le gestionnaire du système.
                 Return System.Diagnostics.Process.Start(fileInfo.FullName)

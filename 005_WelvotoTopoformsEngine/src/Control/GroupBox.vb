@@ -61,7 +61,7 @@ Namespace Control
 		''' A workspace exists only when the parent is an IDataObject; otherwise this returns
 		''' Nothing.
 		''' </summary>
-		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
 			Get
 				' S'assurer que le Parent est un Object de données.
 				If m_pParent Is Nothing OrElse (Not TypeOf m_pParent Is IDataObject) Then Return Nothing

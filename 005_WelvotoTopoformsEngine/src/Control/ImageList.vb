@@ -85,13 +85,13 @@ Namespace Control
 		Public Sub Destroy() Implements IObject.Destroy
 		End Sub
 
-		Public ReadOnly Property ImageList() As System.Windows.Forms.ImageList
+		Public ReadOnly Property ImageList() As System.Windows.Forms.ImageList Implements IImageList.ImageList
 			Get
 				Return m_pImages
 			End Get
 		End Property
 
-		Public ReadOnly Property ImageIndex(ByVal imageName As String) As Int32
+		Public ReadOnly Property ImageIndex(ByVal imageName As String) As Int32 Implements IImageList.ImageIndex
 			Get
 				Try
 					' Gives -1 when the name is absent. The comparison is case-sensitive.

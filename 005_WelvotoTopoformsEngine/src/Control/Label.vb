@@ -33,7 +33,7 @@ Public Class Label
 
     Public Sub Destroy() Implements IObject.Destroy
         ' Destroy unbinds with rollback.
-        UnbindData(Nothing, Binding.transactionAction.rollbackTransaction)
+        UnbindData(Nothing, Binding.transactionAction.Rollback)
     End Sub
 
     Public ReadOnly Property Identifier() As String Implements IObject.Identifier
@@ -74,7 +74,7 @@ Public Class Label
     End Property
 
 
-    Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements IDataReceiver.BindData
+    Public Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements Binding.IDataReceiver.BindData
         ' An empty array leaves the previously bound rows in place.
         If pRows.Length = 0 Then Return Nothing
 
@@ -82,58 +82,58 @@ Public Class Label
 
     End Function
 
-    Public Function BindNewData(ByVal pRows() As IRow) As Object Implements IDataReceiver.BindNewData
+    Public Function BindNewData(ByVal pRows() As IRow) As Object Implements Binding.IDataReceiver.BindNewData
         ' New rows are bound exactly like existing ones.
         Return BindData(pRows)
     End Function
 
-    Public Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As Binding.transactionAction) Implements IDataReceiver.UnbindData
+    Public Sub UnbindData(ByVal pRows() As IRow, ByVal eTransaction As Binding.transactionAction) Implements Binding.IDataReceiver.UnbindData
 
     End Sub
 
-    Public Sub UpdateRow(ByRef cancel As Boolean) Implements Engine.Data.IRowExecuter.UpdateRow
+    Public Sub UpdateRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.UpdateRow
 
     End Sub
 
-    Public Sub UndoRow() Implements Engine.Data.IRowExecuter.UndoRow
+    Public Sub UndoRow() Implements Binding.IDataReceiver.UndoRow
 
     End Sub
 
-    Public Sub AddRow() Implements Engine.Data.IRowExecuter.AddRow
+    Public Sub AddRow() Implements Binding.IDataReceiver.AddRow
 
     End Sub
 
-    Public Sub CopyRow(ByVal pRowToCopy As IRow) Implements Engine.Data.IRowExecuter.CopyRow
-
-    End Sub
-
-
-    Public Sub DeleteRow(ByRef cancel As Boolean) Implements Engine.Data.IRowExecuter.DeleteRow
+    Public Sub CopyRow(ByVal pRowToCopy As IRow) Implements Binding.IDataReceiver.CopyRow
 
     End Sub
 
 
-    Public Sub RefreshRow() Implements Engine.Data.IRowExecuter.RefreshRow
+    Public Sub DeleteRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.DeleteRow
 
     End Sub
 
-    Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements Engine.Data.IRowExecuter.GetInfoRow
+
+    Public Sub RefreshRow() Implements Binding.IDataReceiver.RefreshRow
+
+    End Sub
+
+    Public Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object Implements Binding.IDataReceiver.GetInfoRow
 
     End Function
 
 
-    Public Sub Locate() Implements Engine.Data.IRowExecuter.Locate
+    Public Sub Locate() Implements Binding.IDataReceiver.Locate
 
     End Sub
-    Public Sub AddToSelection() Implements Engine.Data.IRowExecuter.AddToSelection
-
-    End Sub
-
-    Public Sub SetRelated(ByVal relatedRow As IRow) Implements Engine.Data.IRowExecuter.SetRelated
+    Public Sub AddToSelection() Implements Binding.IDataReceiver.AddToSelection
 
     End Sub
 
-    Public Function GetBindedRows() As Engine.Data.IRow() Implements Engine.Data.IRowExecuter.GetBindedRows
+    Public Sub SetRelated(ByVal relatedRow As IRow) Implements Binding.IDataReceiver.SetRelated
+
+    End Sub
+
+    Public Function GetBindedRows() As Engine.Data.IRow() Implements Binding.IDataReceiver.GetBindedRows
 
     End Function
 

@@ -50,7 +50,7 @@ Namespace Control
         End Try
       End Get
     End Property
-    Public Overridable ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+    Public Overridable ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         If Not (TypeOf (m_pParent) Is Data.IDataObject) Then Return Nothing

@@ -90,7 +90,7 @@ Namespace Control
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 ' Nothing when there is no parent or the parent is not an IDataObject.
                 If m_pParent Is Nothing Then Return Nothing
@@ -203,7 +203,7 @@ Namespace Control
         ''' <summary>
         ''' Only stored here; this class does not change Enabled from it.
         ''' </summary>
-        Public Property AlwaysDisabled() As Boolean Implements Binding.IDataReceiver.AlwaysDisabled
+        Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
             Get
                 AlwaysDisabled = m_bAlwaysDisabled
             End Get

@@ -97,7 +97,7 @@ Namespace Control
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 If m_pParent Is Nothing Then Return Nothing
                 If Not TypeOf m_pParent Is IDataObject Then Return Nothing
@@ -194,7 +194,7 @@ Namespace Control
             GetBindedRows = Me.m_pRows
         End Function
 
-        Public Property AlwaysDisabled() As Boolean Implements Binding.IDataReceiver.AlwaysDisabled
+        Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
             Get
                 AlwaysDisabled = m_bAlwaysDisabled
             End Get

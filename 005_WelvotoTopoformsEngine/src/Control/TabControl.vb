@@ -82,7 +82,7 @@ Namespace Control
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 If m_pParent Is Nothing Then Return Nothing
                 If Not TypeOf m_pParent Is IDataObject Then Return Nothing
@@ -117,7 +117,7 @@ Namespace Control
         ''' <summary>
         ''' Accepts any row.
         ''' </summary>
-        Public Overridable Function IsClassName(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Boolean Implements Binding.IDataReceiver.IsClassName
+        Public Overridable Function IsClassName(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Boolean Implements ITabControl.IsClassName
             Return True
         End Function
 

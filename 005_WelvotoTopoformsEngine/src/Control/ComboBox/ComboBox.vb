@@ -20,7 +20,7 @@ Namespace Control.ComboBox
         Protected m_bAlwaysDisabled As Boolean = False
 
         Protected m_pDataSender As IDataReceiver
-        Protected m_pFillerManager As IManager
+        Protected m_pFillerManager As Filler.IManager
         Protected m_pBindingItemClasses As IDataReceiver
 
         Protected m_previousSelectedItem As Integer = -1                'combo box : définit quel ComboItem doit être désélectionné lorsqu'on en réssélectionne un autre
@@ -318,7 +318,7 @@ Namespace Control.ComboBox
         End Sub
 
         'IComboBox
-        Public Sub SetRelated(ByVal relatedRow As IRow)
+        Public Sub SetRelated(ByVal relatedRow As IRow) Implements ISynchronizable.SetRelated
 
             ' With no bound rows there is nothing to link the related row to, so nothing is done.
             If Me.m_pRows.Length = 0 Then Return
@@ -545,7 +545,7 @@ Namespace Control.ComboBox
             comboItem.Remove()
         End Sub
 
-        Public Property AlwaysDisabled() As Boolean
+        Public Property AlwaysDisabled() As Boolean Implements IComboBox.AlwaysDisabled
             Get
                 Return m_bAlwaysDisabled
             End Get
@@ -601,8 +601,8 @@ Namespace Control.ComboBox
                 'sauvegarde de létat de lapplication
 
                 'si le combo est relatif à un sous type forcer le status de l'application en consultation pour ne pas que les combos impactent le changement d'état.
-                If Me.m_pAttributes("is_subtype") = True And enumFormStatus = App.enumFormStatus.Retrieving Then
-                    App.CurrentFormStatus = App.enumFormStatus.Browsing
+                If Me.m_pAttributes("is_subtype") = True And enumFormStatus = App.enumFormStatus.IsLoading Then
+                    App.CurrentFormStatus = App.enumFormStatus.Other
                 End If
 
                 MyBase.OnSelectedIndexChanged(e)
@@ -861,7 +861,7 @@ Namespace Control.ComboBox
             Dim pXML As New XML(pXMLElement)
 
             'instanciate the class
-            Me.m_pFillerManager = CType(pXML.CreateInstance("assembly_name", "class_name", Nothing), IManager)
+            Me.m_pFillerManager = CType(pXML.CreateInstance("assembly_name", "class_name", Nothing), Filler.IManager)
 
             'créer le filler 
             If Not Me.m_pFillerManager Is Nothing Then

@@ -58,7 +58,7 @@ Namespace Control.ComboBox
 			End Get
 		End Property
 
-		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+		Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
 			Get
 				' Workspace is Nothing unless the parent implements IDataObject.
 				If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is IDataObject Then Return Nothing
@@ -76,19 +76,19 @@ Namespace Control.ComboBox
 			End Set
 		End Property
 
-		Public Overridable ReadOnly Property Name() As String
+		Public Overridable ReadOnly Property Name() As String Implements IControlItem.Name
 			Get
 				Return Text
 			End Get
 		End Property
 
-		Public ReadOnly Property ParentItem() As IControlItem
+		Public ReadOnly Property ParentItem() As IControlItem Implements IControlItem.ParentItem
 			Get
 				Return Nothing
 			End Get
 		End Property
 
-		Public ReadOnly Property ChildClasses() As Data.IRow()
+		Public ReadOnly Property ChildClasses() As Data.IRow() Implements IControlItem.ChildClasses
 			Get
 				' Returns an empty array rather than Nothing, so callers can loop over it without
 				' a null check.
@@ -120,7 +120,7 @@ Namespace Control.ComboBox
 			End Set
 		End Property
 
-		Public Property Text() As Object
+		Public Property Text() As Object Implements IComboItem.Text
 			Get
 				Text = m_sText
 			End Get

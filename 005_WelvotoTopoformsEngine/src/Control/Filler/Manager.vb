@@ -76,7 +76,7 @@ Namespace Control.Filler
             If m_pTrigger IsNot Nothing Then m_pTrigger.Destroy()
         End Sub
 
-        Public ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+        Public ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 ' S'assurer que le Parent est un Object de données.
                 If m_pParent Is Nothing OrElse (Not TypeOf m_pParent Is IDataObject) Then Return Nothing

@@ -25,8 +25,8 @@ Namespace Control.ListView
         Private m_pListCombo As Hashtable()
         Private m_bDoubleClick As Boolean = False
 
-        Private m_pAcceptButton As Control
-        Private m_pCancelButton As Control
+        Private m_pAcceptButton As System.Windows.Forms.Control
+        Private m_pCancelButton As System.Windows.Forms.Control
 
         Protected Overrides Sub WndProc(ByRef msg As System.Windows.Forms.Message)
             ' Scrolling moves focus to the list, so an open editor loses focus. Its LostFocus
@@ -157,7 +157,7 @@ Namespace Control.ListView
 
                     ' AddedInTransaction is cleared only once the row reads Unchanged after
                     ' saving.
-                    If pRow.AddedInTransaction And pRow.RowState = DataRowState.Unchanged Then
+                    If pRow.AddedInTransaction And DirectCast(pRow, System.Data.DataRow).RowState = DataRowState.Unchanged Then
                         pRow.AddedInTransaction = False
                     End If
                 Next
@@ -175,8 +175,8 @@ Namespace Control.ListView
         ''' </summary>
         Private Sub SelectedChangedCombobox(ByVal sender As Object, ByVal e As System.EventArgs)
             Try
-                If TypeOf sender Is ComboBox Then
-                    Dim pComboBox As ComboBox = sender
+                If TypeOf sender Is System.Windows.Forms.ComboBox Then
+                    Dim pComboBox As System.Windows.Forms.ComboBox = sender
                     pComboBox.Visible = False
                 End If
             Catch ex As Exception
@@ -191,15 +191,15 @@ Namespace Control.ListView
                 Exit Sub
             End If
 
-            If Not TypeOf sender Is ComboBox Then
+            If Not TypeOf sender Is System.Windows.Forms.ComboBox Then
                 Exit Sub
             End If
 
-            Dim pComboBox As ComboBox = sender
+            Dim pComboBox As System.Windows.Forms.ComboBox = sender
 
             Try
                 ' The changed-data state is set before the cell and row are written.
-                CurrentDataChangedState = True
+                App.CurrentDataChangedState = True
 
                 If m_iSubItemSelected = 0 Then
                     m_pListViewItem.Text = pComboBox.Text
@@ -225,7 +225,7 @@ Namespace Control.ListView
                         ' An invalid value is not kept. The field is set to DBNull and the row is
                         ' still saved, so the cell text and the row can differ.
                         Dim sErr As String = sMsg & vbCrLf & ResMan.GetString("INF_UPDATE_NOTDONE")
-                        InfoMsgBox.Show(sErr, ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+                        App.InfoMsgBox.Show(sErr, ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
                         pRow.Item(pEditableColumn.Attribute("field_name")) = DBNull.Value
                         pRow.Update(False)
                     Else
@@ -275,7 +275,7 @@ Namespace Control.ListView
                     sValue = pDateTimePicker.Value.ToShortDateString
                 End If
 
-                CurrentDataChangedState = True
+                App.CurrentDataChangedState = True
 
                 If m_iSubItemSelected = 0 Then
                     m_pListViewItem.Text = sValue
@@ -333,7 +333,7 @@ Namespace Control.ListView
                 Dim bRetour As Boolean
                 Dim sValue As String = String.Empty
 
-                CurrentDataChangedState = True
+                App.CurrentDataChangedState = True
 
                 If m_iSubItemSelected = 0 Then
                     m_pListViewItem.Text = pTextbox.Text
@@ -355,7 +355,7 @@ Namespace Control.ListView
                 bRetour = pRow.IsValid(pEditableColumn.Attribute("field_name"), pTextbox.Text, sMsg)
                 If Not bRetour Then
                     Dim sErr As String = sMsg & vbCrLf & ResMan.GetString("INF_UPDATE_NOTDONE")
-                    InfoMsgBox.Show(sErr, ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+                    App.InfoMsgBox.Show(sErr, ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
                     ' On failure the field is cleared to DBNull and saved. Exit Sub inside Try
                     ' still runs the Finally block, so the box is hidden and the buttons restored.
                     pRow.Item(pEditableColumn.Attribute("field_name")) = DBNull.Value
@@ -452,9 +452,9 @@ Namespace Control.ListView
 
         Private Sub EditableListView_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
 
-            Dim pControl As Control
+            Dim pControl As System.Windows.Forms.Control
             For Each pControl In Me.Controls
-                If TypeOf pControl Is ComboBox Then
+                If TypeOf pControl Is System.Windows.Forms.ComboBox Then
                     ' Only combo boxes are hidden here; text boxes and date pickers close through
                     ' their own LostFocus.
                     If pControl.Visible = True Then
@@ -526,7 +526,7 @@ Namespace Control.ListView
 
                 If sDate.ToUpper = "DATE" Then
                     Dim pDateTimePicker As DateTimePicker = Nothing
-                    Dim pControl As Control
+                    Dim pControl As System.Windows.Forms.Control
                     For Each pControl In Controls
                         ' Editors are cached per column by a name ending in the column index, such
                         ' as "Dtp2". Handlers are attached only when an editor is first created,
@@ -573,7 +573,7 @@ Namespace Control.ListView
                     pDateTimePicker.Focus()
                 ElseIf sDate.ToUpper = "TEXT" Then
                     Dim pTextbox As TextBox = Nothing
-                    Dim pControl As Control
+                    Dim pControl As System.Windows.Forms.Control
                     For Each pControl In Controls
                         If pControl.Name.EndsWith("Txt" & CStr(m_iSubItemSelected)) Then
                             pTextbox = pControl
@@ -622,8 +622,8 @@ Namespace Control.ListView
                     Dim pTable As ITable = pRow.Table.Dataset.Tables(sTableName)
                     Dim pRows As IRow() = pTable.Select(sWhereClause, sOrderBy, -1)
 
-                    Dim pComboBox As ComboBox = Nothing
-                    Dim pControl As Control
+                    Dim pComboBox As System.Windows.Forms.ComboBox = Nothing
+                    Dim pControl As System.Windows.Forms.Control
                     For Each pControl In Controls
                         If pControl.Name.EndsWith("Cbo" & CStr(m_iSubItemSelected)) Then
                             pComboBox = pControl
@@ -632,7 +632,7 @@ Namespace Control.ListView
                     Next
 
                     If pComboBox Is Nothing Then
-                        pComboBox = New ComboBox
+                        pComboBox = New System.Windows.Forms.ComboBox
                         Dim pRectangle As New Rectangle(iStartPos, m_pListViewItem.Bounds.Y, iEndPos, m_pListViewItem.Bounds.Bottom)
                         pComboBox.Size = New Drawing.Size(iEndPos - iStartPos, m_pListViewItem.Bounds.Bottom - m_pListViewItem.Bounds.Top)
                         pComboBox.Visible = False

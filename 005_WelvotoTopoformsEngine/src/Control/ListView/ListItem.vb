@@ -79,7 +79,7 @@ Public Class ListItem
         Get
             ' The row must be a System.Data.DataRow for this cast. A detached row is reloaded
             ' before it is handed out.
-            If m_row IsNot Nothing AndAlso DirectCast(m_row, System.Data.DataRow).RowState = Data.DataRowState.Detached Then
+            If m_row IsNot Nothing AndAlso DirectCast(m_row, System.Data.DataRow).RowState = System.Data.DataRowState.Detached Then
                 m_row.Reload()
             End If
             Return m_row
@@ -89,10 +89,10 @@ Public Class ListItem
         End Set
     End Property
 
-    Public Overridable ReadOnly Property RequestData() As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.IControlItem.RequestData
+    Public Overridable ReadOnly Property RequestData() As Welvoto.Topoforms.Engine.Data.IRow Implements IListItem.RequestData
         Get
             'return a new copy row
-            If m_row IsNot Nothing AndAlso DirectCast(m_row, System.Data.DataRow).RowState = Data.DataRowState.Detached Then
+            If m_row IsNot Nothing AndAlso DirectCast(m_row, System.Data.DataRow).RowState = System.Data.DataRowState.Detached Then
                 m_row.Reload()
             End If
 
@@ -131,7 +131,7 @@ Public Class ListItem
     ''' <summary>
     ''' Add a new BinderType
     ''' </summary>
-    Public Sub AddBinderType(ByVal pBinderType As Welvoto.Topoforms.Engine.Binding.Type.IObject)
+    Public Sub AddBinderType(ByVal pBinderType As Welvoto.Topoforms.Engine.Binding.Type.IObject) Implements IControlItem.AddBinderType
         If m_binderTypes Is Nothing Then
             m_binderTypes = New ArrayList
         End If

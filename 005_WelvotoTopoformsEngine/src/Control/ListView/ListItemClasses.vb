@@ -14,7 +14,7 @@ Namespace Control.ListView
         Implements IDataReceiver
 
         Protected m_pParent As IObject
-        Protected m_pxmlElement As Xml.XmlElement
+        Protected m_pxmlElement As System.Xml.XmlElement
 
         Protected m_pAttributes As New Hashtable
 
@@ -56,7 +56,7 @@ Namespace Control.ListView
                 End Try
             End Get
         End Property
-        ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+        ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
             Get
                 ' Nothing unless the parent is a data object.
                 If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Data.IDataObject Then Return Nothing
@@ -209,15 +209,15 @@ Namespace Control.ListView
             Dim pClassEntry As ArrayList = Nothing
             ' Only element children count, and the one XML helper is re-pointed at each of them.
             ' Elements whose instance cannot be created are skipped.
-            For Each pXmlNode As Xml.XmlNode In m_pxmlElement.ChildNodes
-                If pXmlNode.NodeType = Xml.XmlNodeType.Element Then
-                    xmlapi.XMLElement = CType(pXmlNode, Xml.XmlElement)
+            For Each pXmlNode As System.Xml.XmlNode In m_pxmlElement.ChildNodes
+                If pXmlNode.NodeType = System.Xml.XmlNodeType.Element Then
+                    xmlapi.XMLElement = CType(pXmlNode, System.Xml.XmlElement)
                     Dim pBinder As IBinder = CType(xmlapi.CreateInstance("assembly_name", "class_name", Nothing), IBinder)
 
                     If pBinder IsNot Nothing Then
                         ' Create must run before RowClassName is read, because the name comes from
                         ' the attributes Create loads.
-                        CType(pBinder, IObject).Create(m_pParent, CType(pXmlNode, Xml.XmlElement))
+                        CType(pBinder, IObject).Create(m_pParent, CType(pXmlNode, System.Xml.XmlElement))
                         ' Binders sharing a row class name go into one list in XML order, which is
                         ' the order BindData tests them.
                         pClassEntry = CType(Me(pBinder.RowClassName), ArrayList)
@@ -406,7 +406,7 @@ Namespace Control.ListView
                 Return m_rowRequest
             End Get
         End Property
-        ReadOnly Property Menu(ByVal listItem As Engine.Control.ListView.IListItem) As Engine.Control.Menu.IMenu Implements IListItemClass.Menu
+        ReadOnly Property Menu(ByVal listItem As Engine.Control.IListItem) As Engine.Control.Menu.IMenu Implements IListItemClass.Menu
             Get
                 ' Always throws, so callers must not read this property.
                 Throw New NotImplementedException("ListItemClass.Menu")

@@ -352,7 +352,7 @@ Namespace Control.ListView
         '-----------------------------------------
         '   Retorna el Workspace de la clase SubListItemClasses
         '---------------------------------------
-        Public ReadOnly Property Workspace() As Data.IWorkspace
+        Public ReadOnly Property Workspace() As Data.IWorkspace Implements Binding.IDataReceiver.Workspace
             Get
                 ' A workspace exists only when the parent is an IDataObject; any other parent
                 ' gives Nothing.

@@ -111,7 +111,7 @@ Public Class SubListItem
     ''' <summary>
     ''' Add a new BinderType
     ''' </summary>
-    Public Sub AddBinderType(ByVal pBinderType As Welvoto.Topoforms.Engine.Binding.Type.IObject)
+    Public Sub AddBinderType(ByVal pBinderType As Welvoto.Topoforms.Engine.Binding.Type.IObject) Implements IControlItem.AddBinderType
         If m_binderTypes Is Nothing Then
             m_binderTypes = New ArrayList
         End If

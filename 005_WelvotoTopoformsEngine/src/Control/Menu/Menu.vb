@@ -55,7 +55,7 @@ Namespace Control.Menu
         End Try
       End Get
     End Property
-    Public ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+    Public ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         If Not (TypeOf (m_pParent) Is Data.IDataObject) Then Return Nothing
@@ -241,13 +241,13 @@ Namespace Control.Menu
       Return infoRow
     End Function
 
-    Public Sub Locate() Implements IBinder.Locate
+    Public Sub Locate() Implements Binding.IDataReceiver.Locate
     End Sub
 
-    Public Sub AddToSelection() Implements IBinder.AddToSelection
+    Public Sub AddToSelection() Implements Binding.IDataReceiver.AddToSelection
     End Sub
 
-    Public Sub SetRelated(ByVal relatedRow As Data.IRow) Implements IBinder.SetRelated
+    Public Sub SetRelated(ByVal relatedRow As Data.IRow) Implements Binding.IDataReceiver.SetRelated
     End Sub
     Public Function GetBindedRows() As Data.IRow() Implements Binding.IDataReceiver.GetBindedRows
       Return Me.m_pRows
@@ -459,7 +459,7 @@ Namespace Control.Menu
         End Try
       End Get
     End Property
-    Public ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+    Public ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
       Get
         If m_pParent Is Nothing Then Return Nothing
         If Not (TypeOf (m_pParent) Is Data.IDataObject) Then Return Nothing

@@ -52,7 +52,7 @@ Namespace Control.TreeView
 
 #Region " IObject implementation "
 
-        Public Overridable Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement)
+        Public Overridable Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
             m_pParent = Parent
             m_pXmlElement = XMLElement
         End Sub
@@ -60,7 +60,7 @@ Namespace Control.TreeView
         ''' <summary>
         ''' Same cleanup as Remove: binders, child nodes, row handlers and attributes.
         ''' </summary>
-        Public Overridable Sub Destroy()
+        Public Overridable Sub Destroy() Implements IObject.Destroy
             Remove()
         End Sub
 
@@ -90,7 +90,7 @@ Namespace Control.TreeView
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As IWorkspace Implements Data.IDataObject.Workspace
             Get
                 If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then Return Nothing
                 Return CType(m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject).Workspace
@@ -102,7 +102,7 @@ Namespace Control.TreeView
         ''' on the new one after, so swapping the steps would unhook the new row and leave the old
         ''' one attached. Setting Nothing only unhooks.
         ''' </summary>
-        Public Overridable Property Data() As IRow Implements IObject.Data
+        Public Overridable Property Data() As IRow Implements IControlItem.Data
             Get
                 Data = m_pRow
             End Get

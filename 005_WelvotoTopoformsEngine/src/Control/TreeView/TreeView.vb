@@ -67,7 +67,7 @@ Namespace Control.TreeView
       m_pAttributes = New Hashtable
     End Sub
 
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement)
+    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Binding.IDataReceiver.Create
       m_pParent = Parent
       m_pXmlElement = XMLElement
       CreateCollection()
@@ -76,7 +76,7 @@ Namespace Control.TreeView
     ''' <summary>
     ''' Every binder is destroyed before the lists and the table are cleared.
     ''' </summary>
-    Public Sub Destroy()
+    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Binding.IDataReceiver.Destroy
 
       Dim m_pNodeClass As IObject
       Dim pNodeClassList As ArrayList

@@ -3,12 +3,12 @@ Option Explicit On
 Imports Welvoto.Topoforms.Engine
 Imports System.Data
 Imports System.Windows.Forms
-Imports Welvoto.Zenvelin.Engine.API
-Imports Welvoto.Zenvelin.Engine.Data
-Imports Welvoto.Zenvelin.Engine.Binding.Type
+Imports Welvoto.Topoforms.Engine.API
+Imports Welvoto.Topoforms.Engine.Data
+Imports Welvoto.Topoforms.Engine.Binding.Type
 
 
-Namespace Global.Welvoto.Zenvelin.Engine.Control.ListView
+Namespace Control.ListView
 <System.Drawing.ToolboxBitmap(GetType(System.Windows.Forms.ListView))> _
 Public Class ListView
     Inherits System.Windows.Forms.ListView
@@ -88,13 +88,13 @@ Public Class ListView
         End Get
     End Property
 
-    ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+    ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
         Get
             'Retourne le workspace de la fiche (correspond normalement à celui d'edb).
             If m_parent Is Nothing Then Return Nothing
             ' Returns Nothing unless the parent is an IDataObject.
-            If Not TypeOf m_parent Is IDataObject Then Return Nothing
-            Return CType(m_parent, IDataObject).Workspace
+            If Not TypeOf m_parent Is Data.IDataObject Then Return Nothing
+            Return CType(m_parent, Data.IDataObject).Workspace
         End Get
     End Property
 #End Region
@@ -524,7 +524,7 @@ Public Class ListView
 #End Region
 
 #Region "Events"
-    Property AlwaysDisabled() As Boolean Implements IControl.AlwaysDisabled
+    Property AlwaysDisabled() As Boolean Implements IListView.AlwaysDisabled
         Get
             Return m_bAlwaysDisabled
         End Get
@@ -635,7 +635,7 @@ Public Class ListView
     Protected Sub CreateColumnHeaders(ByVal xmlElement As System.Xml.XmlElement)
         If xmlElement Is Nothing Then Exit Sub
         Dim pXml As New API.XML(xmlElement)
-        Dim nodeManager As IObject = CType(pXml.CreateInstance("assembly_name", "class_name", Me), IObject)
+        Dim nodeManager As IObject = CType(pXml.CreateInstance("assembly_name", "class_name", New Object() {Me}), IObject)
         If nodeManager IsNot Nothing Then nodeManager.Create(Me, xmlElement)
     End Sub
     Protected Sub CreateFillerManager(ByVal xmlElement As System.Xml.XmlElement)

@@ -1,18 +1,18 @@
 Imports Welvoto.Topoforms.Engine
-Imports Welvoto.Zenvelin.Engine.API
-Imports Welvoto.Zenvelin.Engine.Control.Filler
-Imports Welvoto.Zenvelin.Engine.Control.Menu
-Imports Welvoto.Zenvelin.Engine.Data
+Imports Welvoto.Topoforms.Engine.API
+Imports Welvoto.Topoforms.Engine.Control.Filler
+Imports Welvoto.Topoforms.Engine.Control.Menu
+Imports Welvoto.Topoforms.Engine.Data
 Imports System.ComponentModel
-Imports Welvoto.Zenvelin.Engine.Binding
+Imports Welvoto.Topoforms.Engine.Binding
 Imports System.Xml
 Imports System.Drawing
 Imports System.Windows.Forms
-Imports Welvoto.Zenvelin.Engine.Resource
+Imports Welvoto.Topoforms.Engine.Resource
 Imports System.Runtime.InteropServices
 
 
-Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
+Namespace Control.TreeView
 
 ''' <summary>
 ''' Tree of data rows configured from XML. A filler manager supplies child rows, node classes turn
@@ -22,13 +22,13 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 <ToolboxBitmap(GetType(System.Windows.Forms.TreeView))> Public Class TreeView
 
 	Inherits System.Windows.Forms.TreeView
-	Implements Welvoto.Zenvelin.Engine.Control.TreeView.ITreeView
+	Implements Welvoto.Topoforms.Engine.Control.TreeView.ITreeView
 
 	Protected m_pParent As IObject
 	Protected m_pXmlElement As XmlElement
 	Protected m_pAttributes As Hashtable
 	Protected m_bAlwaysDisabled As Boolean = False
-    Protected m_fillerManager As IManager
+    Protected m_fillerManager As Filler.IManager
     Protected m_treeNodeClasses As TreeNodeClasses
     Protected m_imageList As IImageList
     Protected m_overlayImageList As IImageList
@@ -50,7 +50,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 		' MouseDown skips all menu work when ContextMenu is Nothing, so the menu is created here
 		' before anything else.
 		Me.ContextMenu = New System.Windows.Forms.ContextMenu
-		Dim m_pXmlCtrl As New Welvoto.Zenvelin.Engine.API.XML(XMLElement)
+		Dim m_pXmlCtrl As New Welvoto.Topoforms.Engine.API.XML(XMLElement)
 
 		m_pXmlCtrl.SetAttribute(m_pAttributes, "waiting_text", Nothing, "empty")
 		CreateFillerManager(m_pXmlCtrl.LoadReferenceTag("filler_manager_node",
@@ -92,13 +92,13 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 		End Get
 	End Property
 
-	Public ReadOnly Property Workspace() As Data.IWorkspace Implements Engine.IObject.Workspace
+	Public ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
 		Get
 			' Only a parent that is an IDataObject supplies a workspace.
-			If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Zenvelin.Engine.Data.IDataObject Then
+			If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then
 				Return Nothing
 			Else
-				Return (CType(m_pParent, Welvoto.Zenvelin.Engine.Data.IDataObject)).Workspace
+				Return (CType(m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject)).Workspace
 			End If
 		End Get
 	End Property
@@ -108,7 +108,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 #Region "IDataReceiver"
 
 	Public Sub UnbindData(ByVal pRows() As Data.IRow, ByVal eTransaction As transactionAction) Implements Binding.IDataReceiver.UnbindData
-		Trace("tfDLLxmlCONTROL-TreeView-UnbindData", logSeverity.Verbose)
+		App.Trace("tfDLLxmlCONTROL-TreeView-UnbindData", App.logSeverity.Debug)
 
 		For Each pNode As TreeNode In Me.Nodes
 			pNode.Remove()
@@ -121,7 +121,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 	End Sub
 
 	Public Overridable Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object Implements Binding.IDataReceiver.BindData
-		Trace("tfDLLxmlCONTROL-TreeView-BindData", logSeverity.Verbose)
+		App.Trace("tfDLLxmlCONTROL-TreeView-BindData", App.logSeverity.Debug)
 
 		' Every bind starts from an empty tree. Nothing or an empty array loads the filler
 		' manager's root rows; otherwise each given row becomes a root with at most a placeholder
@@ -156,7 +156,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 	''' Appends to the current roots without clearing or sorting; pRows must not be Nothing.
 	''' </summary>
 	Public Function BindNewData(ByVal pRows() As Data.IRow) As Object Implements Binding.IDataReceiver.BindNewData
-		Trace("tfDLLxmlCONTROL-TreeView-BindNewData", logSeverity.Verbose)
+		App.Trace("tfDLLxmlCONTROL-TreeView-BindNewData", App.logSeverity.Debug)
 		Me.BeginUpdate()
 
 		For Each pRow As Data.IRow In pRows
@@ -301,10 +301,10 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 		Dim pParentRow As Data.IRow
 
 		If pParentNode Is Nothing Then
-			Trace("tfDLLxmlCONTROL-TreeView-Populate-NoParent", logSeverity.Verbose)
+			App.Trace("tfDLLxmlCONTROL-TreeView-Populate-NoParent", App.logSeverity.Debug)
 			pParentRow = Nothing
 		Else
-			Trace("tfDLLxmlCONTROL-TreeView-Populate:" + pParentNode.Text, logSeverity.Verbose)
+			App.Trace("tfDLLxmlCONTROL-TreeView-Populate:" + pParentNode.Text, App.logSeverity.Debug)
 
 			' The placeholder is removed only when real children are about to be added; a negative
 			' Depth leaves it in place.
@@ -328,7 +328,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
                 If pParentNode Is Nothing Then
                     Continue For
                 Else
-                    Dim notdoit As TreeNode = New Welvoto.Zenvelin.Engine.Control.TreeView.WaitingNode
+                    Dim notdoit As TreeNode = New Welvoto.Topoforms.Engine.Control.TreeView.WaitingNode
                     If notdoit Is Nothing Then
                         Exit For
                     Else
@@ -398,7 +398,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Public Overloads Sub AddNode(ByVal pParentNode As TreeNode, ByVal pChildNode As TreeNode, ByVal newIndex As Integer) Implements ITreeView.AddNode
         If pChildNode Is Nothing Then Exit Sub
 
-        Trace("tfDLLxmlCONTROL-TreeView-AddNode:" + pChildNode.Text, logSeverity.Verbose)
+        App.Trace("tfDLLxmlCONTROL-TreeView-AddNode:" + pChildNode.Text, App.logSeverity.Debug)
 
         Dim cancel As Boolean = False
 
@@ -513,7 +513,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
 
 #Region "AlwaysDisabled"
 
-    Public Property AlwaysDisabled() As Boolean
+    Public Property AlwaysDisabled() As Boolean Implements ITreeView.AlwaysDisabled
         Get
             Return m_bAlwaysDisabled
         End Get
@@ -616,7 +616,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
                 Dim poItem As Menu.IMenuItem
 
                 poItem = CType(m_contextMenu, System.Windows.Forms.Menu).MenuItems.Item(0)
-                Me.ContextMenu.MenuItems.Add(poItem)
+                Me.ContextMenu.MenuItems.Add(CType(poItem, System.Windows.Forms.MenuItem))
               End While
             End If
           End If
@@ -628,7 +628,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Private Sub TreeView_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) _
       Handles Me.DoubleClick
 
-      If TypeOf Me.SelectedNode Is Welvoto.Zenvelin.Engine.Control.TreeView.TreeNode Then
+      If TypeOf Me.SelectedNode Is Welvoto.Topoforms.Engine.Control.TreeView.TreeNode Then
         Dim pNode As TreeNode = Me.SelectedNode
 
         pNode.OnDoubleClick()
@@ -867,7 +867,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Protected Sub CreateFillerManager(ByVal pXMLElement As System.Xml.XmlElement)
       If pXMLElement Is Nothing Then Exit Sub
 
-      Dim pXML As New Welvoto.Zenvelin.Engine.API.XML(pXMLElement)
+      Dim pXML As New Welvoto.Topoforms.Engine.API.XML(pXMLElement)
 
       m_fillerManager = pXML.CreateInstance(  _
           "assembly_name", "class_name", Nothing)
@@ -879,7 +879,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Protected Sub CreateTreeNodeClasses(ByVal pXMLElement As System.Xml.XmlElement)
       If pXMLElement Is Nothing Then Exit Sub
 
-      Dim pXML As New Welvoto.Zenvelin.Engine.API.XML(pXMLElement)
+      Dim pXML As New Welvoto.Topoforms.Engine.API.XML(pXMLElement)
 
       m_treeNodeClasses = pXML.CreateInstance(  _
           "assembly_name", "class_name", Nothing)
@@ -891,7 +891,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Protected Sub CreateImageList(ByVal pXMLElement As System.Xml.XmlElement)
       If pXMLElement Is Nothing Then Exit Sub
 
-      Dim pXML As New Welvoto.Zenvelin.Engine.API.XML(pXMLElement)
+      Dim pXML As New Welvoto.Topoforms.Engine.API.XML(pXMLElement)
 
       m_imageList = CType(pXML.CreateInstance(  _
           "assembly_name", "class_name", Nothing), IImageList)
@@ -905,7 +905,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Protected Sub CreateOverlayImageList(ByVal pXMLElement As System.Xml.XmlElement)
       If pXMLElement Is Nothing Then Exit Sub
 
-      Dim pXML As New Welvoto.Zenvelin.Engine.API.XML(pXMLElement)
+      Dim pXML As New Welvoto.Topoforms.Engine.API.XML(pXMLElement)
       Dim imageIndex As Integer
 
       m_overlayImageList = CType(pXML.CreateInstance(  _
@@ -928,7 +928,7 @@ Namespace Global.Welvoto.Zenvelin.Engine.Control.TreeView
     Protected Sub CreateContextMenu(ByVal pXMLElement As System.Xml.XmlElement)
       If pXMLElement Is Nothing Then Exit Sub
 
-      Dim pXML As New Welvoto.Zenvelin.Engine.API.XML(pXMLElement)
+      Dim pXML As New Welvoto.Topoforms.Engine.API.XML(pXMLElement)
 
       m_contextMenu = CType(pXML.CreateInstance(  _
           "assembly_name", "class_name", Nothing), Menu.IMenu)
