@@ -44,16 +44,16 @@ Namespace Data
             pXML.SetAttribute(m_pAttributes, "table_name", String.Empty, "empty")
             ' Create only logs a missing setting at critical level and does not stop. SetValue
             ' checks each setting again and throws when the generator is actually used.
-            If m_pAttributes("table_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLESTATISTICS_NAME"), Welvoto.Topoforms.Engine.App.logSeverity.logCritical,
+            If m_pAttributes("table_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLESTATISTICS_NAME"), Welvoto.Topoforms.Engine.App.logSeverity.Error,
                                                                                                    Nothing, XMLElement)
             pXML.SetAttribute(m_pAttributes, "where_clause", String.Empty, "empty")
-            If m_pAttributes("where_clause") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_EXPRESSION"), Welvoto.Topoforms.Engine.App.logSeverity.logCritical,
+            If m_pAttributes("where_clause") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_EXPRESSION"), Welvoto.Topoforms.Engine.App.logSeverity.Error,
                                                                                                    Nothing, XMLElement)
             pXML.SetAttribute(m_pAttributes, "column_name", String.Empty, "empty")
-            If m_pAttributes("column_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_COLUMN"), Welvoto.Topoforms.Engine.App.logSeverity.logCritical,
+            If m_pAttributes("column_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_COLUMN"), Welvoto.Topoforms.Engine.App.logSeverity.Error,
                                                                                                    Nothing, XMLElement)
             pXML.SetAttribute(m_pAttributes, "statistic", String.Empty, "empty")
-            If m_pAttributes("statistic") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_STATISTIC"), Welvoto.Topoforms.Engine.App.logSeverity.logCritical,
+            If m_pAttributes("statistic") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLETATISTICS_STATISTIC"), Welvoto.Topoforms.Engine.App.logSeverity.Error,
                                                                                                  Nothing, XMLElement)
         End Sub
 
@@ -74,7 +74,7 @@ Namespace Data
         ''' Returns the default when the key is missing or the lookup throws, so callers never get
         ''' an exception from this property.
         ''' </summary>
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     If Not m_pAttributes.Contains(Name) Then Return [default]
@@ -98,8 +98,8 @@ Namespace Data
             If column Is Nothing OrElse row Is Nothing Then Return
             ' Both flags default to True, so by default the value is generated while a form is
             ' loading and while it is saving. Setting either flag to False skips that phase.
-            If Attribute("update_on_load", Nothing) = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.formLoaded Then Return
-            If Attribute("update_on_save", Nothing) = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.formSaved Then Return
+            If Attribute("update_on_load", Nothing) = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading Then Return
+            If Attribute("update_on_save", Nothing) = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsSaving Then Return
             Dim pCursor As ICursor = Nothing
 
             ' A field counts as empty when it is DBNull, compares equal to "0", or is blank after
@@ -108,7 +108,7 @@ Namespace Data
             Try
 
                 '-- Si la valeur du champ est déja renseignée, on sort.
-                If (TypeOf row.Value(column.ColumnName) Is DBNull OrElse row.Value(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Value(column.ColumnName)))) OrElse Attribute("update_if_not_null", Nothing) Then ' conditions de mise à jour
+                If (TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName)))) OrElse Attribute("update_if_not_null", Nothing) Then ' conditions de mise à jour
                     Dim pTable As ITable
                     Dim pTableQueryFilter As IQueryFilter
                     Dim pTableESRI As Global.ESRI.ArcGIS.Geodatabase.ITable
@@ -169,17 +169,17 @@ Namespace Data
                             Case "count"
                                 ' A filter that matches no rows still yields a count, which is
                                 ' then written to the field.
-                                row.Value(column.ColumnName) = pRes.Count
+                                row.Item(column.ColumnName) = pRes.Count
                             Case "max"
-                                row.Value(column.ColumnName) = pRes.Maximum
+                                row.Item(column.ColumnName) = pRes.Maximum
                             Case "min"
-                                row.Value(column.ColumnName) = pRes.Minimum
+                                row.Item(column.ColumnName) = pRes.Minimum
                             Case "mean"
-                                row.Value(column.ColumnName) = pRes.Mean
+                                row.Item(column.ColumnName) = pRes.Mean
                             Case "standardDev"
-                                row.Value(column.ColumnName) = pRes.StandardDeviation
+                                row.Item(column.ColumnName) = pRes.StandardDeviation
                             Case "sum"
-                                row.Value(column.ColumnName) = pRes.Sum
+                                row.Item(column.ColumnName) = pRes.Sum
                             Case Else
                                 Throw New Welvoto.Topoforms.Engine.API.AppException(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLESTATISTICS_INVALID_").Replace("%0", sStatistic), m_pxmlElement)
 
@@ -202,7 +202,7 @@ Namespace Data
             Finally
                 ' The cursor is released on every path. On the early return it was never opened,
                 ' so it is still Nothing here.
-                If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+                If Not pCursor Is Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End Try
 
         End Sub
@@ -256,7 +256,7 @@ Namespace Data
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     If Not m_pAttributes.Contains(Name) Then Return [default]
@@ -283,7 +283,7 @@ Namespace Data
             Try
                 '-- Si la valeur du champ est déja renseignée, on sort.
 
-                If TypeOf row.Value(column.ColumnName) Is DBNull OrElse row.Value(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Value(column.ColumnName))) Then
+                If TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName))) Then
 
                     Dim newID As Integer = 0
                     Dim pDataset As IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
@@ -314,7 +314,7 @@ Namespace Data
                     ' is never saved still uses up that number.
                     OneRow.Store()
 
-                    row.Value(column.ColumnName) = newID
+                    row.Item(column.ColumnName) = newID
 
                 End If
 
@@ -323,7 +323,7 @@ Namespace Data
             Catch ex As Exception
                 Throw New Welvoto.Topoforms.Engine.API.AppException(ex, Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_UNIQUEID_GENERATE_").Replace("%0", column.ColumnName), m_pxmlElement)
             Finally
-                If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+                If Not pCursor Is Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End Try
 
         End Sub
@@ -376,7 +376,7 @@ Namespace Data
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     If Not m_pAttributes.Contains(Name) Then Return [default]
@@ -402,7 +402,7 @@ Namespace Data
 
             Try
                 '-- Si la valeur du champ est déja renseignée, on sort.
-                If TypeOf row.Value(column.ColumnName) Is DBNull OrElse row.Value(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Value(column.ColumnName))) Then
+                If TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName))) Then
 
                     Dim pDataset As IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
                     Dim pFeatureESRI As IFeatureWorkspace = CType(pDataset.Workspace, IFeatureWorkspace)
@@ -417,7 +417,7 @@ Namespace Data
 
                         ' Prepare their properties
                         .Fields = column.ColumnName
-                        .set_Ascending(column.ColumnName, False)
+                        .Ascending(column.ColumnName) = False
 
                         ' Set the query filter and sort columns to optimize performance
                         ' The sort is performed on the list of query filter table columns
@@ -463,7 +463,7 @@ Namespace Data
                             End If
                         End If
                     End If
-                    row.Value(column.ColumnName) = column.LastNumberGenerated
+                    row.Item(column.ColumnName) = column.LastNumberGenerated
 
                 End If
 
@@ -472,7 +472,7 @@ Namespace Data
                 ' AppException.
                 Throw ex
             Finally
-                If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+                If Not pCursor Is Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End Try
 
         End Sub
@@ -512,7 +512,7 @@ Namespace Data
             pXML.SetAttribute(m_pAttributes, "on_update_only", False, "boolean")
             pXML.SetAttribute(m_pAttributes, "sequence_name", String.Empty, "empty")
 
-            If m_pAttributes("sequence_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_NAME"), Welvoto.Topoforms.Engine.App.logSeverity.logCritical, Nothing, XMLElement)
+            If m_pAttributes("sequence_name") = String.Empty Then Welvoto.Topoforms.Engine.App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_NAME"), Welvoto.Topoforms.Engine.App.logSeverity.Error, Nothing, XMLElement)
 
         End Sub
 
@@ -527,7 +527,7 @@ Namespace Data
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     If Not m_pAttributes.Contains(Name) Then Return [default]
@@ -554,7 +554,7 @@ Namespace Data
             Try
 
                 '-- Si la valeur du champ est déja renseignée, on sort.
-                If TypeOf row.Value(column.ColumnName) Is DBNull OrElse row.Value(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Value(column.ColumnName))) Then
+                If TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName))) Then
 
                     ' Create only logged the missing name, so this is the point where a missing
                     ' sequence name stops generation.
@@ -576,7 +576,7 @@ Namespace Data
                     Dim pRow As Global.ESRI.ArcGIS.Geodatabase.IRow = pCursor.NextRow
 
                     ' The value is assigned exactly as the database returns it.
-                    row.Value(column.ColumnName) = pRow.Value(0)
+                    row.Item(column.ColumnName) = pRow.Value(0)
 
                 End If
 
@@ -585,7 +585,7 @@ Namespace Data
             Catch ex As Exception
                 Throw New Welvoto.Topoforms.Engine.API.AppException(ex, Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_GENERATE_").Replace("%0", CStr(m_pAttributes("sequence_name"))), m_pxmlElement)
             Finally
-                If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+                If Not pCursor Is Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End Try
 
         End Sub

@@ -14,14 +14,14 @@ Namespace Data
 ''' sampled at the feature's location.
 ''' </summary>
 Public Class PixelValue
-    Implements Welvoto.Topoforms.Engine.IValueGenerator
+    Implements Welvoto.Topoforms.Engine.Data.IValueGenerator
 
     Protected m_pParent As Welvoto.Topoforms.Engine.IObject
     Protected m_pxmlElement As XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
 
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.IValueGenerator.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
 
@@ -35,18 +35,18 @@ Public Class PixelValue
             ' A missing raster_name is only logged here, so the generator is still built; SetValue
             ' throws for the same condition on every call.
             If m_pAttributes("raster_name") = String.Empty Then
-                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_RASTER_NAME"), App.logSeverity.logError, Nothing, XMLElement)
+                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_RASTER_NAME"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
         End With
 
     End Sub
 
-    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.IValueGenerator.Destroy
+    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy
 
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.IValueGenerator.Identifier
+    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Identifier
         Get
             ' Lookup order is identifier, then name, then the XML element name.
             If m_pAttributes.Contains("identifier") Then
@@ -73,18 +73,18 @@ Public Class PixelValue
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.IWorkspace Implements Welvoto.Topoforms.Engine.IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Workspace
         Get
-            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.IDataObject Then Return Nothing
-            Return CType(m_pParent, Welvoto.Topoforms.Engine.IDataObject).Workspace
+            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then Return Nothing
+            Return CType(m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject).Workspace
         End Get
     End Property
 
-    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.IColumn, ByVal row As Welvoto.Topoforms.Engine.IRow) Implements Welvoto.Topoforms.Engine.IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.Data.IColumn, ByVal row As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.SetValue
         If column Is Nothing Then Exit Sub ' no object to set value to
         If row Is Nothing Then Exit Sub ' no data to read, should probably inform...
         ' While the form is loading, nothing is generated unless update_on_load is set.
-        If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.Loading Then
+        If Attribute("update_on_load") = False And App.CurrentFormStatus = App.enumFormStatus.IsLoading Then
             Exit Sub
         End If
         Try

@@ -9,13 +9,13 @@ Namespace Data
 ''' polyline near this feature.
 ''' </summary>
 Public Class RelatedSegmentAngle
-    Implements Welvoto.Topoforms.Engine.IValueGenerator
+    Implements Welvoto.Topoforms.Engine.Data.IValueGenerator
 
     Protected m_pParent As Welvoto.Topoforms.Engine.IObject
     Protected m_pxmlElement As XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.IValueGenerator.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
 
@@ -30,11 +30,11 @@ Public Class RelatedSegmentAngle
 
     End Sub
 
-    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.IValueGenerator.Destroy
+    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy
 
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.IValueGenerator.Identifier
+    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Identifier
         Get
             If m_pAttributes.Contains("identifier") Then
                 Return m_pAttributes("identifier")
@@ -60,14 +60,14 @@ Public Class RelatedSegmentAngle
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.IWorkspace Implements Welvoto.Topoforms.Engine.IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Workspace
         Get
-            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.IDataObject Then Return Nothing
-            Return CType(m_pParent, Welvoto.Topoforms.Engine.IDataObject).Workspace
+            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then Return Nothing
+            Return CType(m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject).Workspace
         End Get
     End Property
 
-    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.IColumn, ByVal row As Welvoto.Topoforms.Engine.IRow) Implements Welvoto.Topoforms.Engine.IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.Data.IColumn, ByVal row As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.SetValue
         ' HitTest needs an existing point to write the hit location into.
         Dim pHitPoint As IPoint = New PointClass()
         If column Is Nothing Then Exit Sub ' no object to set value to

@@ -8,13 +8,13 @@ Namespace Data
 ''' spatial_field.
 ''' </summary>
 Public Class SpatialInfo
-    Implements Welvoto.Topoforms.Engine.IValueGenerator
+    Implements Welvoto.Topoforms.Engine.Data.IValueGenerator
 
     Protected m_pParent As Welvoto.Topoforms.Engine.IObject
     Protected m_pxmlElement As XmlElement
     Protected m_pAttributes As Hashtable = New Hashtable
 
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.IValueGenerator.Create
+    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
         m_pParent = Parent
         m_pxmlElement = XMLElement
 
@@ -25,18 +25,18 @@ Public Class SpatialInfo
             ' Only the exact values "x", "y" and "z" are accepted; anything else is just logged
             ' here, and SetValue throws later.
             If m_pAttributes("spatial_field") <> "x" And m_pAttributes("spatial_field") <> "y" And m_pAttributes("spatial_field") <> "z" Then
-                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALINFO_FIELD"), App.logSeverity.logError, Nothing, XMLElement)
+                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALINFO_FIELD"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
         End With
 
     End Sub
 
-    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.IValueGenerator.Destroy
+    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy
 
     End Sub
 
-    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.IValueGenerator.Identifier
+    Public ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Identifier
         Get
             If m_pAttributes.Contains("identifier") Then
                 Return m_pAttributes("identifier")
@@ -62,14 +62,14 @@ Public Class SpatialInfo
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.IWorkspace Implements Welvoto.Topoforms.Engine.IValueGenerator.Workspace
+    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Workspace
         Get
-            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.IDataObject Then Return Nothing
-            Return CType(m_pParent, Welvoto.Topoforms.Engine.IDataObject).Workspace
+            If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then Return Nothing
+            Return CType(m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject).Workspace
         End Get
     End Property
 
-    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.IColumn, ByVal row As Welvoto.Topoforms.Engine.IRow) Implements Welvoto.Topoforms.Engine.IValueGenerator.SetValue
+    Public Sub SetValue(ByVal column As Welvoto.Topoforms.Engine.Data.IColumn, ByVal row As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.SetValue
         If column Is Nothing Then Exit Sub ' no object to set value to
         If row Is Nothing Then Exit Sub ' no data to read, should probably inform...
         Try
@@ -112,7 +112,7 @@ Public Class SpatialInfo
                     Catch e As System.Exception
                         ' it appears the layer has no spatial information
                         ' just don't sample
-                        App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALINFO_NOSHAPE_"), App.logSeverity.logWarning, Nothing, m_pxmlElement, New String() {column.ColumnName, pFeature.OID})
+                        App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALINFO_NOSHAPE_"), App.logSeverity.Warning, Nothing, m_pxmlElement, New String() {column.ColumnName, pFeature.OID})
                     End Try
                 End If
             End If

@@ -25,10 +25,10 @@ Namespace Data
             pXML.SetAttribute(m_pAttributes, "table_name", String.Empty, "empty")
             ' A missing table_name or column_name is only logged here. SetValue throws for it when
             ' a value has to be generated.
-            If (m_pAttributes("table_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALQUERY_TABLE"), App.logSeverity.HIGH, , XMLElement)
+            If (m_pAttributes("table_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALQUERY_TABLE"), App.logSeverity.Error, , XMLElement)
 
             pXML.SetAttribute(m_pAttributes, "column_name", String.Empty, "empty")
-            If (m_pAttributes("column_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALQUERY_COLUMN"), App.logSeverity.HIGH, , XMLElement)
+            If (m_pAttributes("column_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SPATIALQUERY_COLUMN"), App.logSeverity.Error, , XMLElement)
 
             ' Defaults are a comma separator, unique off, invalid_value -99999, and an empty
             ' buffer, which means no buffering.
@@ -219,9 +219,9 @@ Namespace Data
                     Finally
                         ' The COM objects are released here on every exit path, including errors
                         ' and early returns, instead of being left to garbage collection.
-                        If Not pFCur Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur)
-                        If Not pQFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQFilter)
-                        If Not pFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFilter)
+                        If Not pFCur Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pFCur) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFCur)
+                        If Not pQFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pQFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQFilter)
+                        If Not pFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pFilter)
                     End Try
                 End If
 

@@ -27,10 +27,10 @@ Namespace Data
             pXML.SetAttribute(m_pAttributes, "table_name", String.Empty, "empty")
             ' Missing settings are only logged here. SetValue throws for them once a value
             ' actually has to be generated.
-            If (m_pAttributes("table_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLECOUNT_NAME"), App.logSeverity.HIGH, , XMLElement)
+            If (m_pAttributes("table_name") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLECOUNT_NAME"), App.logSeverity.Error, , XMLElement)
             '#### where_clause
             pXML.SetAttribute(m_pAttributes, "where_clause", String.Empty, "empty")
-            If (m_pAttributes("where_clause") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLECOUNT_EXPRESSION"), App.logSeverity.HIGH, , XMLElement)
+            If (m_pAttributes("where_clause") = String.Empty) Then App.Trace(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_TABLECOUNT_EXPRESSION"), App.logSeverity.Error, , XMLElement)
         End Sub
 
         Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy

@@ -28,13 +28,13 @@ Namespace Data
             'Attribute Table_name
             pxmlAPI.SetAttribute(m_pAttributes, "table_name", String.Empty, "empty")
             If m_pAttributes("table_name") = String.Empty Then
-                App.Trace(ESRI.Data.ResMan.GetString("ERR_SPATIALQUERY_TABLE"), App.logSeverity.AE_Error, , XMLElement)
+                App.Trace(ESRI.Data.ResMan.GetString("ERR_SPATIALQUERY_TABLE"), App.logSeverity.Error, , XMLElement)
             End If
 
             'Attribute Column_name
             pxmlAPI.SetAttribute(m_pAttributes, "column_name", String.Empty, "empty")
             If m_pAttributes("column_name") = String.Empty Then
-                App.Trace(ESRI.Data.ResMan.GetString("ERR_SPATIALQUERY_COLUMN"), App.logSeverity.AE_Error, , XMLElement)
+                App.Trace(ESRI.Data.ResMan.GetString("ERR_SPATIALQUERY_COLUMN"), App.logSeverity.Error, , XMLElement)
             End If
 
             'Attribute invalid_value
@@ -254,7 +254,7 @@ Namespace Data
                 Throw New AppException(ex, modGlobal.ResMan.GetString("ERR_PARENTCODE_GENERATE_").Replace("%0", column.ColumnName), m_pxmlElement)
             Finally
                 If Not pCursor Is Nothing Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                    If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                 End If
             End Try
 
@@ -350,7 +350,7 @@ Namespace Data
                 Catch
 
                 Finally
-                    If Not pMxDocument Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDocument)
+                    If Not pMxDocument Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pMxDocument) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDocument)
                 End Try
 
             End If
@@ -378,14 +378,14 @@ Namespace Data
 
             pxmlAPI.SetAttribute(m_pAttributes, "fromfield_name", "", "string")
             If m_pAttributes("fromfield_name") = String.Empty Then
-                App.Trace(ESRI.Data.ResMan.GetString("ERR_GETCONNECTED_FIELD"), App.logSeverity.AE_Error, , XMLElement)
+                App.Trace(ESRI.Data.ResMan.GetString("ERR_GETCONNECTED_FIELD"), App.logSeverity.Error, , XMLElement)
             End If
 
             pxmlAPI.SetAttribute(m_pAttributes, "fromlast_part", "", "string")
 
             pxmlAPI.SetAttribute(m_pAttributes, "tofield_name", "", "string")
             If m_pAttributes("tofield_name") = String.Empty Then
-                App.Trace(ESRI.Data.ResMan.GetString("ERR_GETCONNECTED_FIELD"), App.logSeverity.AE_Error, , XMLElement)
+                App.Trace(ESRI.Data.ResMan.GetString("ERR_GETCONNECTED_FIELD"), App.logSeverity.Error, , XMLElement)
             End If
 
             pxmlAPI.SetAttribute(m_pAttributes, "tolast_part", "", "string")

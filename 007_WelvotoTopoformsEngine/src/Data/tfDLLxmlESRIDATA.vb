@@ -30,12 +30,12 @@ Public Class UniqueIDByStoredProc
             .SetAttribute(m_pAttributes, "on_update_only", False, "boolean")
             .SetAttribute(m_pAttributes, "stored_procedure_name", String.Empty, "empty")
             If m_pAttributes("stored_procedure_name") = String.Empty Then
-                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_STORED_PROCEDURE_NAME"), App.logSeverity.Severity_Error, , XMLElement)
+                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_STORED_PROCEDURE_NAME"), App.logSeverity.Error, , XMLElement)
             End If
 
             .SetAttribute(m_pAttributes, "stored_table_name", String.Empty, "empty")
             If m_pAttributes("stored_table_name") = String.Empty Then
-                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_STORED_TABLE_NAME"), App.logSeverity.Severity_Error, , XMLElement)
+                App.Trace(ESRI.Data.modGlobal.ResMan.GetString("ERR_STORED_TABLE_NAME"), App.logSeverity.Error, , XMLElement)
             End If
 
         End With
@@ -134,7 +134,7 @@ setValue:
         Finally
             ' The cursor is a COM object and is released even when reading fails.
             If pCursor IsNot Nothing Then
-                ReleaseComObject(pCursor)
+                If IsComObject(pCursor) Then ReleaseComObject(pCursor)
             End If
         End Try
     End Sub
@@ -184,6 +184,8 @@ Public Interface IConnection
     Function OpenDomain(ByVal domainName As String) As Global.ESRI.ArcGIS.Geodatabase.IDomain
 
     Function StartEdit() As Boolean
+    ReadOnly Property ESRIWorkspace() As Global.ESRI.ArcGIS.Geodatabase.IWorkspace
+    Property AutoStartEdit() As Boolean
 End Interface
 
 Public Interface IRow

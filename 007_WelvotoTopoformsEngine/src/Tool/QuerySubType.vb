@@ -15,7 +15,7 @@ Namespace Tool
 ''' attributes dataset_name, subtype_field_name and field_name, with an optional query_node filter.
 ''' </summary>
 Public Class QuerySubType
-	Implements Welvoto.Topoforms.Engine.IRowRequest
+	Implements Welvoto.Topoforms.Engine.Tool.IRowRequest
 
   Protected m_pParent As Welvoto.Topoforms.Engine.IObject
   Protected m_pXmlElement As System.Xml.XmlElement
@@ -72,7 +72,7 @@ Public Class QuerySubType
     End Get
   End Property
 
-	Public ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IQuery.Workspace
+	Public ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.Workspace
 		Get
       ' Only a parent that is an IDataObject supplies a workspace. Otherwise GetRows ends up
       ' returning an empty array.
@@ -81,7 +81,7 @@ Public Class QuerySubType
 		End Get
 	End Property
 
-  Public Function GetRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Data.IQuery.GetRow
+  Public Function GetRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.GetRow
     Dim rows() As Welvoto.Topoforms.Engine.Data.IRow = GetRows(pRow)
 
     If rows.Length > 0 Then Return rows(0)
@@ -91,7 +91,7 @@ Public Class QuerySubType
   ''' <summary>
   ''' Never throws. A null row, a missing domain or table, or any error gives an empty array.
   ''' </summary>
-  Public Function GetRows(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow() Implements Welvoto.Topoforms.Engine.Data.IQuery.GetRows
+  Public Function GetRows(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow() Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.GetRows
 		Try
 			Dim rows() As Welvoto.Topoforms.Engine.Data.IRow
 
@@ -165,11 +165,11 @@ Public Class QuerySubType
 		End Try
 	End Function
 
-  Public Function CreateRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Data.IQuery.CreateRow
+  Public Function CreateRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.CreateRow
     Return Nothing
   End Function
 
-  Public Sub UpdateRelation(ByVal pRow1 As Welvoto.Topoforms.Engine.Data.IRow, ByVal pRow2 As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Data.IQuery.UpdateRelation
+  Public Sub UpdateRelation(ByVal pRow1 As Welvoto.Topoforms.Engine.Data.IRow, ByVal pRow2 As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.UpdateRelation
 
   End Sub
 

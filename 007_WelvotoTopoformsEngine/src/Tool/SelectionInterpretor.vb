@@ -15,7 +15,7 @@ Namespace Tool
 ''' Returns rows for the current map selection on the layers behind the configured selection_table.
 ''' </summary>
 Public Class SelectionInterpretor
-	Implements Welvoto.Topoforms.Engine.IRowRequest
+	Implements Welvoto.Topoforms.Engine.Tool.IRowRequest
 
   Protected m_pParent As Welvoto.Topoforms.Engine.IObject
   Protected m_pXmlElement As System.Xml.XmlElement
@@ -62,7 +62,7 @@ Public Class SelectionInterpretor
     End Get
   End Property
 
-	Public ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IQuery.Workspace
+	Public ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.Workspace
 		Get
       If (Me.m_pParent Is Nothing OrElse Not TypeOf Me.m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject) Then Return Nothing
       Return CType(Me.m_pParent, Welvoto.Topoforms.Engine.Data.IDataObject).Workspace
@@ -72,7 +72,7 @@ Public Class SelectionInterpretor
   ''' <summary>
   ''' Only GetRows yields rows here.
   ''' </summary>
-  Public Function GetRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Data.IQuery.GetRow
+  Public Function GetRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.GetRow
     Return Nothing
   End Function
 
@@ -80,7 +80,7 @@ Public Class SelectionInterpretor
   ''' Returns Nothing, not an empty array, when the table or its layers are missing. Errors are not
   ''' caught.
   ''' </summary>
-  Public Function GetRows(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow() Implements Welvoto.Topoforms.Engine.Data.IQuery.GetRows
+  Public Function GetRows(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow() Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.GetRows
     Dim pSelectionData As Welvoto.Topoforms.Engine.ESRI.Data.ITable
 
     ' The table is looked up in the dataset named by an empty string.
@@ -109,11 +109,11 @@ Public Class SelectionInterpretor
     Return CType(pSelectionData, Welvoto.Topoforms.Engine.ESRI.Data.LayerTable).Fill(pFeatureSelection.SelectionSet)
 	End Function
 
-  Public Function CreateRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Data.IQuery.CreateRow
+  Public Function CreateRow(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.CreateRow
     Return Nothing
   End Function
 
-  Public Sub UpdateRelation(ByVal pRow1 As Welvoto.Topoforms.Engine.Data.IRow, ByVal pRow2 As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Data.IQuery.UpdateRelation
+  Public Sub UpdateRelation(ByVal pRow1 As Welvoto.Topoforms.Engine.Data.IRow, ByVal pRow2 As Welvoto.Topoforms.Engine.Data.IRow) Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.UpdateRelation
 
   End Sub
 End Class

@@ -66,7 +66,7 @@ Public Class Connection
     Sub Destroy() Implements IConnection.Destroy
         ' The workspace is released only here; Open releases just the factory and property set it
         ' creates.
-        If Not m_pWorkspace Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(m_pWorkspace)
+        If Not m_pWorkspace Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(m_pWorkspace) Then Runtime.InteropServices.Marshal.ReleaseComObject(m_pWorkspace)
         m_pWorkspace = Nothing
     End Sub
 #End Region
@@ -248,8 +248,8 @@ Public Class Connection
             Throw New AppException(ex, "Impossible d'ouvrir la connection '" + m_pAttributes("name").ToString + "'")
         Finally
             ' The factory and property set are released whether or not the open succeeded.
-            Runtime.InteropServices.Marshal.ReleaseComObject(pWSF2)
-            If Not pPSet Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pPSet)
+            If Runtime.InteropServices.Marshal.IsComObject(pWSF2) Then Runtime.InteropServices.Marshal.ReleaseComObject(pWSF2)
+            If Not pPSet Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pPSet) Then Runtime.InteropServices.Marshal.ReleaseComObject(pPSet)
         End Try
     End Sub
 #End Region
@@ -332,7 +332,7 @@ Public Class Connection
                 pView.Refresh()
             Catch
             Finally
-                If Not pDoc Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pDoc)
+                If Not pDoc Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pDoc)
             End Try
         End If
     End Sub

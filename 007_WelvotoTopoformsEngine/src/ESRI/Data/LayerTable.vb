@@ -152,7 +152,7 @@ Namespace ESRI.Data
 			Finally
 				' reactivate events 
 				If Not pMxDoc Is Nothing Then
-					Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+					If Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
 				End If
 				App.CancelEvents = False
 			End Try
@@ -352,7 +352,7 @@ Namespace ESRI.Data
 			Try
 				' Release errors are ignored so Destroy always reaches MyBase.Destroy.
 				If Not m_esriDomain Is Nothing Then
-					Runtime.InteropServices.Marshal.ReleaseComObject(m_esriDomain)
+					If Runtime.InteropServices.Marshal.IsComObject(m_esriDomain) Then Runtime.InteropServices.Marshal.ReleaseComObject(m_esriDomain)
 				End If
 			Catch
 			End Try
@@ -401,7 +401,7 @@ Namespace ESRI.Data
 			m_fillClauses.Clear()
 		End Sub
 
-		Public Overloads Overrides Function Select_TF(Optional ByVal WhereClause As String = "", Optional ByVal SortOrder As String = "", Optional ByVal maxRow As Integer = -1) As Topoforms.Engine.Data.IRow()
+		Public Overloads Overrides Function [Select](Optional ByVal WhereClause As String = "", Optional ByVal SortOrder As String = "", Optional ByVal maxRow As Integer = -1) As Topoforms.Engine.Data.IRow()
 			' Load data from the ESRI domain
 			BeforeSelect(WhereClause)
 
@@ -521,12 +521,12 @@ Namespace ESRI.Data
 
 		End Function
 
-		Public Overrides Function Clone_TF() As Welvoto.Topoforms.Engine.Data.ITable
+		Public Overrides Function Clone() As Welvoto.Topoforms.Engine.Data.ITable
 			' Clone the table
 			Dim clonedTable As DomainTable
 			' The clone holds the same domain object as the original, so Destroy on either one
 			' releases the reference both use.
-			clonedTable = CType(MyBase.Clone_TF(), DomainTable)
+			clonedTable = CType(MyBase.Clone(), DomainTable)
 
 			' Add the domain table
 			clonedTable.m_esriDomain = m_esriDomain
@@ -538,7 +538,7 @@ Namespace ESRI.Data
 
 			' Get the Connection from this Table
 			Dim lConnection As IConnection
-			With CType(sourceTable.ESRITable, IDataset)
+			With CType(sourceTable.ESRITable, Global.ESRI.ArcGIS.Geodatabase.IDataset)
 				lConnection = New Connection(.Workspace)
 			End With
 
@@ -604,9 +604,9 @@ Namespace ESRI.Data
 			Catch topoAppExc As AppException
 				' Fill errors are only traced, so a failure leaves a partly filled table and no
 				' exception for the caller.
-				App.Trace("Fill domain error : %0", App.logSeverity.MAJOR, topoAppExc, m_pXmlElement, Name)
+				App.Trace("Fill domain error : %0", App.logSeverity.Error, topoAppExc, m_pXmlElement, Name)
 			Catch excep As Exception
-				App.Trace("Fill domain error : %0", App.logSeverity.MAJOR, excep, m_pXmlElement, Name)
+				App.Trace("Fill domain error : %0", App.logSeverity.Error, excep, m_pXmlElement, Name)
 			Finally
 			End Try
 		End Sub
@@ -626,7 +626,7 @@ Namespace ESRI.Data
 			Get
 				Try
 					' With no table loaded or any lookup error the result is Nothing.
-					Return Workspace.ExistingConnection(New Connection(CType(m_esriTable, IDataset).Workspace))
+					Return Workspace.ExistingConnection(New Connection(CType(m_esriTable, Global.ESRI.ArcGIS.Geodatabase.IDataset).Workspace))
 				Catch
 					Return Nothing
 				End Try
@@ -639,7 +639,7 @@ Namespace ESRI.Data
 			If Not layerTable Is m_esriTable Then
 				' Use the layer workspace instead of the layer workspace connection.
 				' This connection will be destroyed after 
-				Dim con As IConnection = New Connection(CType(layerTable, IDataset).Workspace)
+				Dim con As IConnection = New Connection(CType(layerTable, Global.ESRI.ArcGIS.Geodatabase.IDataset).Workspace)
 				' The workspace connection is registered once; an equal connection already
 				' registered is reused.
 				Dim connectionExisting As IConnection = CType(Workspace.ExistingConnection(con), IConnection)
@@ -700,8 +700,8 @@ Namespace ESRI.Data
 			' Constraints are off while rows load, and the saved setting is restored in Finally on
 			' success and failure.
 			If Not Me.DataSet Is Nothing Then
-				eenforceConstraints = Me.DataSet.EnforceConstraints
-				Me.DataSet.EnforceConstraints = False
+				eenforceConstraints = Me.DataSet.EnableConstraint
+				Me.DataSet.EnableConstraint = False
 			End If
 
 			Try
@@ -742,7 +742,7 @@ Namespace ESRI.Data
 				Throw ex
 
 			Finally
-				If Not Me.DataSet Is Nothing Then Me.DataSet.EnforceConstraints = eenforceConstraints
+				If Not Me.DataSet Is Nothing Then Me.DataSet.EnableConstraint = eenforceConstraints
 			End Try
 		End Function
 
@@ -784,7 +784,7 @@ Namespace ESRI.Data
 
 			' Get the Connection from this Table
 			Dim lConnection As IConnection
-			With CType(sourceTable.ESRITable, IDataset)
+			With CType(sourceTable.ESRITable, Global.ESRI.ArcGIS.Geodatabase.IDataset)
 				lConnection = New Connection(.Workspace)
 			End With
 

@@ -43,7 +43,10 @@ Public Class Row
         MyBase.Destroy()
     End Sub
 
-    Default Public Overrides WriteOnly Property Item(ByVal ColumnName As String) As Object
+    Default Public Overrides Property Item(ByVal ColumnName As String) As Object
+        Get
+            Return MyBase.Item(ColumnName)
+        End Get
         Set(ByVal Value As Object)
             MyBase.Item(ColumnName) = Value
         End Set
@@ -89,7 +92,7 @@ Public Class Row
 
 	    Finally 
 		    ' The filter is released even when Fill throws.
-		    If Not (l_pQueryFilter Is Nothing) Then Marshal.ReleaseComObject(l_pQueryFilter)
+		    If Not (l_pQueryFilter Is Nothing) AndAlso Marshal.IsComObject(l_pQueryFilter) Then Marshal.ReleaseComObject(l_pQueryFilter)
 	    End Try 
     End Sub
 
@@ -98,7 +101,7 @@ Public Class Row
     	' its ESRI row.
     	If RowState = System.Data.DataRowState.Detached Then
     		With CType(Table,ITable)
-    			Table.Rows.Add(Me)
+    			CType(Table, System.Data.DataTable).Rows.Add(Me)
                 .ReLoadData(Me, Me.ESRIRow, True)
     		End With
     	End If 	
@@ -118,7 +121,7 @@ Public Class Row
 		    Try
 			    ' Children and event handlers see Rollback while changes are undone. The Finally
 			    ' restores the old mode even on error.
-			    m_currentProcessing = Welvoto.Topoforms.Engine.Data.Row.Processing.Rollback
+			    m_currentProcessing = Welvoto.Topoforms.Engine.Data.Row.Processing.Undo
 			    UndoChildRows()
 			    ' RejectChanges changes RowState: Added becomes Detached, Modified becomes
 			    ' Unchanged. So the state is read before it runs.
@@ -163,7 +166,7 @@ Public Class Row
 				    ' When the parent is itself new in this transaction and is going away, its new
 				    ' children are undone and older ones deleted. Otherwise every child is undone.
 				    If (AddedInTransaction) And (RowState = DataRowState.Added) Then
-					    If (l_pRowChild.AddedInTransaction) And (l_pRowChild.RowState = DataRowState.Added) Then 
+					    If (l_pRowChild.AddedInTransaction) And (CType(l_pRowChild, System.Data.DataRow).RowState = DataRowState.Added) Then 
 						    ' Annulation de l'enfant s'il a été créé dans la transaction en cours 	
 						    l_pRowChild.Undo()
 					    Else
@@ -214,7 +217,7 @@ Public Class Row
 
 
                 ' Libération objet ESRI
-                If Not (pMxDoc Is Nothing) Then Marshal.ReleaseComObject(pMxDoc)
+                If Not (pMxDoc Is Nothing) AndAlso Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
 
             Else
                 Dim l_Table As Welvoto.Topoforms.Engine.Data.ITable = Table
@@ -328,7 +331,7 @@ Public Class Row
         Catch ex As Exception
             Throw New AppException(ex)
         Finally
-            If Not (mxDoc Is Nothing) Then Marshal.ReleaseComObject(mxDoc)
+            If Not (mxDoc Is Nothing) AndAlso Marshal.IsComObject(mxDoc) Then Marshal.ReleaseComObject(mxDoc)
         End Try
     End Sub
 

@@ -29,7 +29,7 @@ Namespace ESRI.Data
                 If m_esriSubTypes IsNot Nothing Then
                     ' Errors while releasing are swallowed, so Destroy always reaches the base
                     ' cleanup.
-                    Runtime.InteropServices.Marshal.ReleaseComObject(m_esriSubTypes)
+                    If Runtime.InteropServices.Marshal.IsComObject(m_esriSubTypes) Then Runtime.InteropServices.Marshal.ReleaseComObject(m_esriSubTypes)
                 End If
             Catch
             End Try
@@ -145,7 +145,7 @@ Namespace ESRI.Data
             Throw New NotSupportedException(ResMan.GetString("ERR_SUBTYPE_NOT_UPDATED").Replace("%0", Name))
         End Function
 
-        Public Overrides Function Clone_TF() As Welvoto.Topoforms.Engine.Data.ITable
+        Public Overrides Function Clone() As Welvoto.Topoforms.Engine.Data.ITable
             Return Nothing
         End Function
 
@@ -200,7 +200,7 @@ Namespace ESRI.Data
                 ' Fill errors are logged, not rethrown. Rows loaded before the failure stay in the
                 ' table.
                 App.Trace("Fill SubType error : %0", _
-                    App.logSeverity.logError, _
+                    App.logSeverity.Error, _
                     ex, _
                     m_pXmlElement, _
                     Name

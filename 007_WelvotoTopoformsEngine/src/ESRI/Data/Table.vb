@@ -59,15 +59,15 @@ Namespace ESRI.Data
         ''' always runs.
         ''' </summary>
         Public Overrides Sub Destroy()
-            App.Trace("tfDLLXmlESRIDATA-Table-Destroy: " & TableName, App.logSeverity.Information)
+            App.Trace("tfDLLXmlESRIDATA-Table-Destroy: " & TableName, App.logSeverity.Inform)
 
             Try
                 'Libérer la table
                 If m_esriTable IsNot Nothing Then
                     If TypeOf m_esriTable Is Global.ESRI.ArcGIS.Geodatabase.IObjectClassEvents_Event Then
-                        Marshal.ReleaseComObject(m_objectClassEvents)
+                        If Marshal.IsComObject(m_objectClassEvents) Then Marshal.ReleaseComObject(m_objectClassEvents)
                     End If
-                    Marshal.ReleaseComObject(m_esriTable)
+                    If Marshal.IsComObject(m_esriTable) Then Marshal.ReleaseComObject(m_esriTable)
                 End If
             Catch
             End Try
@@ -217,7 +217,7 @@ Namespace ESRI.Data
         ''' Constrained child tables are cleared too, recursively.
         ''' </summary>
         Public Overrides Sub ClearRows()
-            App.Trace("tfDLLXmlESRIDATA-Table-ClearRows: " & TableName, App.logSeverity.Information)
+            App.Trace("tfDLLXmlESRIDATA-Table-ClearRows: " & TableName, App.logSeverity.Inform)
             m_deletedRows.Clear()
             ClearChildRows()
             Rows.Clear()
@@ -242,7 +242,7 @@ Namespace ESRI.Data
         ''' applies defaults and ResetTONullOnCreate to rows whose OID is -1.
         ''' </summary>
         Public Overrides Function AddNewRow() As Engine.Data.IRow
-            App.Trace("tfDLLXmlESRIDATA-Table-AddNewRow: " & TableName, App.logSeverity.Information)
+            App.Trace("tfDLLXmlESRIDATA-Table-AddNewRow: " & TableName, App.logSeverity.Inform)
             'this method must be called only if table is an arcview table.
             OpenTable()
 
@@ -276,8 +276,8 @@ Namespace ESRI.Data
         ''' The clone shares this table's COM object and field index array, so destroying either one
         ''' releases the object both use.
         ''' </summary>
-        Public Overrides Function Clone_TF() As Engine.Data.ITable
-            Dim newTable As Table = CType(MyBase.Clone_TF, Table)
+        Public Overrides Function Clone() As Engine.Data.ITable
+            Dim newTable As Table = CType(MyBase.Clone, Table)
             newTable.m_esriFieldIndex = m_esriFieldIndex
             newTable.m_esriTable = m_esriTable
             Return newTable
@@ -301,7 +301,7 @@ Namespace ESRI.Data
                     Dim pFeatLayer As IFeatureLayer
                     Dim pFeatClass As IFeatureClass
                     Dim pSTLayer As IStandaloneTable
-                    Dim pSubTypes As ISubtypes = Nothing
+                    Dim pSubTypes As Global.ESRI.ArcGIS.Geodatabase.ISubtypes = Nothing
                     pClass = Me.m_esriTable
                     If TypeOf pClass Is IFeatureLayer Then
                         pFeatLayer = GetLayer(SourceName)
@@ -362,8 +362,8 @@ Namespace ESRI.Data
             'à partir du findArray on cré un dataset
             Dim prevEnforceConstraint As Boolean
             If Not DataSet Is Nothing Then
-                prevEnforceConstraint = DataSet.EnforceConstraints
-                DataSet.EnforceConstraints = False
+                prevEnforceConstraint = DataSet.EnableConstraint
+                DataSet.EnableConstraint = False
             End If
             Try
                 Dim nb As Integer
@@ -380,7 +380,7 @@ Namespace ESRI.Data
                     pRows(i) = LoadData(findfeature.Feature)
                 Next
                 AfterFill()
-                If Not DataSet Is Nothing Then DataSet.EnforceConstraints = prevEnforceConstraint
+                If Not DataSet Is Nothing Then DataSet.EnableConstraint = prevEnforceConstraint
                 Return pRows
             Catch ex As API.AppException
                 ' Rows with errors are removed before the exception is rethrown.
@@ -401,7 +401,7 @@ Namespace ESRI.Data
                 Next
                 Throw ex
             Finally
-                If Not DataSet Is Nothing Then DataSet.EnforceConstraints = prevEnforceConstraint
+                If Not DataSet Is Nothing Then DataSet.EnableConstraint = prevEnforceConstraint
             End Try
         End Function
 
@@ -496,7 +496,7 @@ Namespace ESRI.Data
         ''' </summary>
         Protected Sub OpenTable()
             If m_esriTable IsNot Nothing Then Exit Sub 'Arcview's table is already loaded
-            App.Trace("tfDLLXmlESRIDATA-Table-OpenTable: " & TableName, App.logSeverity.Information)
+            App.Trace("tfDLLXmlESRIDATA-Table-OpenTable: " & TableName, App.logSeverity.Inform)
             'retrouver la connexion associée à cette table
             Dim pConnection As IConnection = Nothing
             If TypeOf Workspace.Connection(Attribute("connection_name")) Is IConnection Then pConnection = Workspace.Connection(Attribute("connection_name"))
@@ -657,8 +657,8 @@ Namespace ESRI.Data
                             pCursor = pESRITable.Search(pQueryFilter, False)
                             'execute synchrone
                             Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = pCursor.NextRow
-                            If pCursor IsNot Nothing Then Marshal.ReleaseComObject(pCursor)
-                            If pQueryFilter IsNot Nothing Then Marshal.ReleaseComObject(pQueryFilter)
+                            If pCursor IsNot Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
+                            If pQueryFilter IsNot Nothing AndAlso Marshal.IsComObject(pQueryFilter) Then Marshal.ReleaseComObject(pQueryFilter)
                             If Not esriRow Is Nothing Then Return True
                         End If
                     Else
@@ -671,8 +671,8 @@ Namespace ESRI.Data
                     Diagnostics.Trace.Assert(False, ex.Message & vbCrLf & ex.StackTrace)
                     Return False
                 Finally
-                    If pCursor IsNot Nothing Then Marshal.ReleaseComObject(pCursor)
-                    If pQueryFilter IsNot Nothing Then Marshal.ReleaseComObject(pQueryFilter)
+                    If pCursor IsNot Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
+                    If pQueryFilter IsNot Nothing AndAlso Marshal.IsComObject(pQueryFilter) Then Marshal.ReleaseComObject(pQueryFilter)
                 End Try
             End If
             Return False
@@ -753,13 +753,13 @@ Namespace ESRI.Data
                 queryFilter = New QueryFilter
                 queryFilter.WhereClause = WhereClause
                 Fill(queryFilter)
-                If queryFilter IsNot Nothing Then Marshal.ReleaseComObject(queryFilter)
+                If queryFilter IsNot Nothing AndAlso Marshal.IsComObject(queryFilter) Then Marshal.ReleaseComObject(queryFilter)
             Catch ae As Engine.API.AppException
                 Diagnostics.Trace.Assert(False, ae.Message & vbCrLf & ae.StackTrace)
             Catch ex As Exception
                 Diagnostics.Trace.Assert(False, ex.Message & vbCrLf & ex.StackTrace)
             Finally
-                If queryFilter IsNot Nothing Then Marshal.ReleaseComObject(queryFilter)
+                If queryFilter IsNot Nothing AndAlso Marshal.IsComObject(queryFilter) Then Marshal.ReleaseComObject(queryFilter)
             End Try
         End Sub
 
@@ -770,7 +770,7 @@ Namespace ESRI.Data
         Public Function DeleteRow(ByVal esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow) As Boolean
             Dim success As Boolean = False
             Try
-                App.Trace("tfDLLXmlESRIDATA-Table-DeleteRow: " & TableName & " OID" & esriRow.OID, App.logSeverity.Information)
+                App.Trace("tfDLLXmlESRIDATA-Table-DeleteRow: " & TableName & " OID" & esriRow.OID, App.logSeverity.Inform)
                 Try
                     ESRITable.GetRow(esriRow.OID).Delete()
                     success = True
@@ -795,7 +795,7 @@ Namespace ESRI.Data
                     Catch
                         success = False
                     End Try
-                    If queryFilter IsNot Nothing Then Marshal.ReleaseComObject(queryFilter)
+                    If queryFilter IsNot Nothing AndAlso Marshal.IsComObject(queryFilter) Then Marshal.ReleaseComObject(queryFilter)
                 End If
 
                 'retour
@@ -849,7 +849,7 @@ Namespace ESRI.Data
                                 End If
                                 queryfilter.WhereClause &= "=" & pOID.ToString
                                 pESRITable.ESRITable.DeleteSearchedRows(queryfilter)
-                                If queryfilter IsNot Nothing Then Marshal.ReleaseComObject(queryfilter)
+                                If queryfilter IsNot Nothing AndAlso Marshal.IsComObject(queryfilter) Then Marshal.ReleaseComObject(queryfilter)
                             End If
                             pESRITable.DeletedRows.Remove(pOID)
                         Next i
@@ -891,7 +891,7 @@ Namespace ESRI.Data
             ' Rows listed in m_deletedRows are skipped so deleted rows do not come back. For a
             ' feature layer the layer is searched first, and its feature class is searched only
             ' when the layer returns nothing.
-            App.Trace("tfDLLXmlESRIDATA-Table-Fill: " & queryFilter.WhereClause, App.logSeverity.Information)
+            App.Trace("tfDLLXmlESRIDATA-Table-Fill: " & queryFilter.WhereClause, App.logSeverity.Inform)
             OpenTable()
             If m_esriTable Is Nothing Then Exit Sub
 
@@ -910,7 +910,7 @@ Namespace ESRI.Data
                     pF = pFC.NextFeature
                     absolute = True
                 End While
-                If pFC IsNot Nothing Then Marshal.ReleaseComObject(pFC)
+                If pFC IsNot Nothing AndAlso Marshal.IsComObject(pFC) Then Marshal.ReleaseComObject(pFC)
                 If absolute Then
                     AfterFill()
                     Exit Sub
@@ -928,8 +928,8 @@ Namespace ESRI.Data
             If pCursor Is Nothing Then Exit Sub
             ' Constraints are off while rows load and are restored in Finally, even on error.
             If Not DataSet Is Nothing Then
-                prevEnforceConstraint = DataSet.EnforceConstraints
-                DataSet.EnforceConstraints = False
+                prevEnforceConstraint = DataSet.EnableConstraint
+                DataSet.EnableConstraint = False
             End If
 
             Try
@@ -943,9 +943,9 @@ Namespace ESRI.Data
                     esriRow = pCursor.NextRow
                 End While
                 'release the resources
-                If pCursor IsNot Nothing Then Marshal.ReleaseComObject(pCursor)
+                If pCursor IsNot Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                 AfterFill()
-                If Not DataSet Is Nothing Then DataSet.EnforceConstraints = prevEnforceConstraint
+                If Not DataSet Is Nothing Then DataSet.EnableConstraint = prevEnforceConstraint
             Catch ex As API.AppException
                 'Raise error an destroy dataset
                 Dim er() As DataRow = GetErrors()
@@ -965,8 +965,8 @@ Namespace ESRI.Data
                 Next
                 Throw ex
             Finally
-                If pCursor IsNot Nothing Then Marshal.ReleaseComObject(pCursor)
-                If Not DataSet Is Nothing Then DataSet.EnforceConstraints = prevEnforceConstraint
+                If pCursor IsNot Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
+                If Not DataSet Is Nothing Then DataSet.EnableConstraint = prevEnforceConstraint
             End Try
         End Sub
 

@@ -149,7 +149,7 @@ Public Module modGlobal
             Throw ex
         Finally
             ' Releases the document reference taken at the start, on every exit path.
-            If Not (pMapDocument Is Nothing) Then Marshal.ReleaseComObject(pMapDocument)
+            If Not (pMapDocument Is Nothing) AndAlso Marshal.IsComObject(pMapDocument) Then Marshal.ReleaseComObject(pMapDocument)
         End Try
     End Function
 
@@ -229,7 +229,7 @@ Public Module modGlobal
         Catch ex As Exception
             Throw ex
         Finally
-            If Not (pMapDocument Is Nothing) Then Marshal.ReleaseComObject(pMapDocument)
+            If Not (pMapDocument Is Nothing) AndAlso Marshal.IsComObject(pMapDocument) Then Marshal.ReleaseComObject(pMapDocument)
         End Try
     End Function
 
@@ -278,7 +278,7 @@ Public Module modGlobal
         Catch ex As Exception
             Throw ex
         Finally
-            If Not (pMapDocument Is Nothing) Then Marshal.ReleaseComObject(pMapDocument)
+            If Not (pMapDocument Is Nothing) AndAlso Marshal.IsComObject(pMapDocument) Then Marshal.ReleaseComObject(pMapDocument)
         End Try
     End Function
     ''' <summary>

@@ -8,7 +8,7 @@ Namespace ESRI.Data.Hierarchic
 ''' </summary>
 Public Class ObjectCustomRow
     Inherits Row
-    Implements IObjectCustomRow
+    Implements IObjectCustomRow, IRow
 
 #Region "Members"
     Protected m_customRelation As ICustomRelation
@@ -33,10 +33,10 @@ Public Class ObjectCustomRow
 #End Region
 
 #Region "Update"
-    Public Overrides Function Update(Optional ByVal bUpdateOnDirty As Boolean = False) As Integer Implements ITopoformRow.Update
+    Public Overrides Function Update(Optional ByVal bUpdateOnDirty As Boolean = False) As Integer Implements IRow.Update
         Return MyBase.Update()
     End Function
-    Public Function Update(ByVal objectRow As IObjectRow) As Integer Implements IObjectCustomRow.Update
+    Public Overloads Function Update(ByVal objectRow As IObjectRow) As Integer Implements IObjectCustomRow.Update
         ' The relation value from the object row is written into this row before the save. Without
         ' a relation, the row is saved as is.
         If Not CustomRelation Is Nothing Then CustomRelation.UpdateRelationValue(objectRow, Me)
