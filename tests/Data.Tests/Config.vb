@@ -20,7 +20,7 @@ Public Module Config
             "<ID type=""System.Int32"" key=""true"" default=""#/root/d/col""/>" &
             "<NAME type=""System.String"" mandatory=""true"" default=""#/root/d/col""/>" & parentCols & "</columns></PARENT>" &
             "<CHILD name=""CHILD"" columns_node=""columns"" default=""#/root/d/table""><columns>" &
-            "<CID type=""System.Int32"" key=""true"" default=""#/root/d/col""/>" &
+            "<CID type=""System.Int32"" key=""true"" auto_increment=""true"" auto_increment_seed=""100"" auto_increment_step=""1"" default=""#/root/d/col""/>" &
             "<PID type=""System.Int32"" parent_must_exist=""true"" default=""#/root/d/col""/>" &
             "<CODE type=""System.String"" unique_in_relation=""PC"" default=""#/root/d/col""/>" & childCols &
             "</columns></CHILD>" & extraTables &
