@@ -93,7 +93,7 @@ ErrorHandler:
     ''' <summary>
     ''' Nothing unless the owner is an IDataObject.
     ''' </summary>
-    ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+    ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
         Get
             If m_pParent Is Nothing Then Return Nothing
             If (Not TypeOf m_pParent Is Data.IDataObject) Then Return Nothing

@@ -77,7 +77,7 @@ Namespace [Class]
         End Property
 
 
-        Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Engine.Data.IDataObject.Workspace
             Get
                 If m_pParent Is Nothing Then Return Nothing
                 ' Gives Nothing when there is no parent or the parent is not an IDataObject.
@@ -465,7 +465,7 @@ Namespace Control
         ''' <remarks>
         ''' Return the <see cref="Engine.Data.IWorkspace"/> of the parent object.
         ''' </remarks>
-        Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Engine.IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Engine.Data.IDataObject.Workspace
             Get
                 If Me.m_pParent Is Nothing Then Return Nothing
                 If Not TypeOf (Me.m_pParent) Is Engine.Data.IDataObject Then Return Nothing
@@ -698,12 +698,12 @@ Namespace Control
         End Function
 
         ''' <summary>
-        ''' <see cref="IDataReceiver.RowClassName"/>
+        ''' <see cref="IBinder.RowClassName"/>
         ''' </summary>
         ''' <remarks>
         ''' Simply request for the identifier
         ''' </remarks>
-        Public Overridable ReadOnly Property RowClassName() As String Implements Engine.Binding.IDataReceiver.RowClassName
+        Public Overridable ReadOnly Property RowClassName() As String Implements IBinder.RowClassName
             Get
                 ' Reads the identifier written back in Create, which already holds the fallback to
                 ' name or element name when no identifier key was stored.

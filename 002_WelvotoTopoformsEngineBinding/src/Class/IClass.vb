@@ -14,5 +14,9 @@ Namespace [Class]
         ' create binding object
         Function CreateBindingType(ByVal pObject As Object) As Binding.Type.IObject
 
+        ReadOnly Property BindingInfo() As Info.IObject
+        Default Property BindingValue(ByVal pRow As Data.IRow, Optional ByVal autoUpdate As Boolean = True) As Object
+        ReadOnly Property BindingNullValue() As Object
+
     End Interface
 End Namespace

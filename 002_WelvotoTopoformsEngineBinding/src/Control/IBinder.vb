@@ -6,6 +6,9 @@ Namespace Control
         Inherits Binding.IDataReceiver
 
         Function IsClassName(ByVal pRow As Data.IRow) As Boolean
+        ReadOnly Property RowClassName() As String
+        ReadOnly Property BindingObject() As Object
+        ReadOnly Property BindingClasses() As Object
 
     End Interface
 

@@ -48,7 +48,7 @@ Namespace Info
 
 #Region " Properties "
 
-        Public Overridable ReadOnly Property Identifier() As String
+        Public Overridable ReadOnly Property Identifier() As String Implements Welvoto.Topoforms.Engine.IObject.Identifier
             Get
                 ' The order is the identifier attribute, then the name attribute, then the XML
                 ' element name.
@@ -57,7 +57,7 @@ Namespace Info
                 Return m_pXmlElement.Name
             End Get
         End Property
-        Public ReadOnly Property [Attribute](ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property [Attribute](ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.IObject.Attribute
             Get
                 Try
                     ' A missing key or a failed read both give the caller's default.
@@ -73,7 +73,7 @@ Namespace Info
         ''' The base binding supports none of these members. Subclasses such as Property must
         ''' override them.
         ''' </summary>
-        Public Overridable Property BindingValue(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow, Optional ByVal autoUpdate As Boolean = True) As Object
+        Public Overridable Property BindingValue(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow, Optional ByVal autoUpdate As Boolean = True) As Object Implements Info.IObject.BindingValue
             Get
                 Throw New NotSupportedException
             End Get
@@ -81,7 +81,7 @@ Namespace Info
                 Throw New NotSupportedException
             End Set
         End Property
-        Public Overridable ReadOnly Property BindingNullValue() As Object
+        Public Overridable ReadOnly Property BindingNullValue() As Object Implements Info.IObject.BindingNullValue
             Get
                 Throw New NotSupportedException
             End Get
@@ -243,7 +243,7 @@ Namespace Info
                         ' No row and no table leaves only the configured null value.
                         If (pTable Is Nothing) Then Return MyBase.FormatValue([Attribute]("null_value"))
 
-                        Dim rType As Type = pTable.GetType
+                        Dim rType As System.Type = pTable.GetType
                         Dim rPropertyInfo As Reflection.PropertyInfo = GetProperty(BindingPropertyName, rType, Params)
 
                         If rPropertyInfo Is Nothing Then Throw New API.AppException(ResMan.GetString("ERR_INFO_PROPERTY_PROPERTY_NAME_DOES_NOT_EXIST_").Replace("%0", BindingPropertyName).Replace("%1", rType.Name), m_pXmlElement, MessageBoxIcon.Exclamation)
@@ -254,7 +254,7 @@ Namespace Info
                             Throw New API.AppException(ex, ResMan.GetString("ERR_INFO_PROPERTY_PROPERTY_INVOKE_ERROR_").Replace("%0", BindingPropertyName).Replace("%1", rType.Name), m_pXmlElement, MessageBoxIcon.Exclamation)
                         End Try
                     Else
-                        Dim rType As Type = pRow.GetType
+                        Dim rType As System.Type = pRow.GetType
                         Dim rPropertyInfo As Reflection.PropertyInfo = GetProperty(BindingPropertyName, rType, Params)
 
                         If rPropertyInfo Is Nothing Then Throw New API.AppException(ResMan.GetString("ERR_INFO_PROPERTY_PROPERTY_NAME_DOES_NOT_EXIST_").Replace("%0", BindingPropertyName).Replace("%1", rType.Name), m_pXmlElement, MessageBoxIcon.Exclamation)
@@ -277,7 +277,7 @@ Namespace Info
                 ' does nothing. Missing or read-only properties are skipped the same way. The
                 ' value is written as given, without DeformatValue.
                 Try
-                    Dim rType As Type = pRow.GetType
+                    Dim rType As System.Type = pRow.GetType
                     Dim Params() As Object = Me.BindingPropertyParameters(pRow)
                     Dim rPropertyInfo As Reflection.PropertyInfo = GetProperty(BindingPropertyName, rType, Params)
 
@@ -299,7 +299,7 @@ Namespace Info
                 Return [Attribute]("binding_property_name")
             End Get
         End Property
-        Public ReadOnly Property BindingPropertyParameter() As String
+        Public ReadOnly Property BindingPropertyParameter() As String Implements [Info].IField.BindingPropertyParameter
             Get
                 ' This passes Nothing as the object, so a bracketed reference resolves to Nothing
                 ' here.
@@ -363,7 +363,7 @@ Namespace Info
                 End If
             End Set
         End Property
-        Public ReadOnly Property ItemPropertyName() As String
+        Public ReadOnly Property ItemPropertyName() As String Implements [Info].IField.ItemPropertyName
             Get
                 Return [Attribute]("item_property_name")
             End Get
@@ -377,7 +377,7 @@ Namespace Info
                 End Try
             End Get
         End Property
-        Public ReadOnly Property ItemPropertyChangeEvent() As String
+        Public ReadOnly Property ItemPropertyChangeEvent() As String Implements [Info].IField.ItemPropertyChangeEvent
             Get
                 If m_pAttributes.Contains("item_property_change_event") Then Return m_pAttributes("item_property_change_event")
                 ' Same default rule as BindingPropertyChangeEvent, applied to the item property.
@@ -389,7 +389,7 @@ Namespace Info
 
 #Region " Protected "
 
-        Protected Overloads Function GetProperty(ByVal propertyName As String, ByVal objectType As Type, ByVal parameters() As Object) As Reflection.PropertyInfo
+        Protected Overloads Function GetProperty(ByVal propertyName As String, ByVal objectType As System.Type, ByVal parameters() As Object) As Reflection.PropertyInfo
             If (objectType Is Nothing) Then Return Nothing
 
             Dim propertyInfo As Reflection.PropertyInfo = Nothing
@@ -403,10 +403,10 @@ Namespace Info
                 ' stays Nothing.
                 Try
                     If Not (parameters Is Nothing) AndAlso (parameters.Length > 0) Then
-                        Dim types(parameters.Length - 1) As Type
+                        Dim types(parameters.Length - 1) As System.Type
                         For i As Integer = 0 To parameters.Length - 1
                             If (parameters(i) Is Nothing) Then
-                                types(i) = Type.GetType("System.Object", False)
+                                types(i) = System.Type.GetType("System.Object", False)
                             Else
                                 types(i) = parameters(i).GetType
                             End If

@@ -218,10 +218,10 @@ Public Class Field
 			' Validation is also skipped while the form owns other forms, and for disabled
 			' controls, controls without a form and read-only text boxes. Any exception ends in
 			' Nothing.
-			Dim pControl2 As Control = CType(pControl, Control)
+			Dim pControl2 As System.Windows.Forms.Control = CType(pControl, System.Windows.Forms.Control)
 			If pControl2.FindForm.OwnedForms.Length > 0 Then Return Nothing
 			If pControl2.Enabled = False Then Return Nothing
-			If CType(pControl, Control).FindForm Is Nothing Then Return Nothing
+			If CType(pControl, System.Windows.Forms.Control).FindForm Is Nothing Then Return Nothing
 			If TypeOf pControl Is TextBoxBase Then
 				If CType(pControl, TextBoxBase).ReadOnly Then
 					Return Nothing
@@ -295,13 +295,13 @@ Public Class Field
 		End Get
 	End Property
 
-	Public ReadOnly Property BindingPropertyParameter() As String
+	Public ReadOnly Property BindingPropertyParameter() As String Implements IField.BindingPropertyParameter
 		Get
 			Return m_pAttributes.Item("binding_field_name")
 		End Get
 	End Property
 
-	Public ReadOnly Property ItemPropertyChangeEvent() As String
+	Public ReadOnly Property ItemPropertyChangeEvent() As String Implements IField.ItemPropertyChangeEvent
 		Get
 			If m_pAttributes.Contains("property_change_event") Then
 				Return m_pAttributes.Item("property_change_event")
@@ -313,7 +313,7 @@ Public Class Field
 		End Get
 	End Property
 
-	Public ReadOnly Property ItemPropertyName() As String
+	Public ReadOnly Property ItemPropertyName() As String Implements IField.ItemPropertyName
 		Get
 			Try
 				Return Me.Attribute("property_name", String.Empty)

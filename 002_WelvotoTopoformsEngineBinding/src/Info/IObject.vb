@@ -16,6 +16,20 @@ Namespace Info
         ''' params.
         ''' </summary>
         Function GetInfoRow(ByVal name As String, ByRef propagate As Boolean, ByVal ParamArray params() As Object) As Object
+        Property BindingValue(ByVal pRow As Data.IRow, Optional ByVal autoUpdate As Boolean = True) As Object
+        ReadOnly Property BindingNullValue() As Object
+    End Interface
+
+    ''' <summary>
+    ''' Binding info of one row value: the row side (BindingPropertyParameter) and the control
+    ''' property with its change event.
+    ''' </summary>
+    Public Interface IField
+        Inherits Info.IObject
+
+        ReadOnly Property BindingPropertyParameter() As String
+        ReadOnly Property ItemPropertyName() As String
+        ReadOnly Property ItemPropertyChangeEvent() As String
     End Interface
 
     ''' <summary>

@@ -280,7 +280,7 @@ Namespace Type
                     ' check
                     If API.Data.IsEqual(objBinding, objValue) = False Then
                         ' set
-                        App.CurrentDataChangedState() = True
+                        App.CurrentDataChangedState = True
                     End If
                 End If
 
