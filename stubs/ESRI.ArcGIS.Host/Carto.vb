@@ -304,7 +304,6 @@ Namespace ESRI.ArcGIS.Carto
 
     Public Interface IGroupLayer
         Inherits ILayer
-        Sub Add(ByVal Layer As ILayer)
     End Interface
 
     Public Interface IFeatureLayer
@@ -735,54 +734,6 @@ Namespace ESRI.ArcGIS.Carto
         Public ReadOnly Property Feature() As IFeature Implements IFeatureFindData2.Feature
             Get
                 Return m_feature
-            End Get
-        End Property
-    End Class
-
-    Public Class GroupLayer
-        Implements IGroupLayer, ICompositeLayer
-
-        Private ReadOnly m_layers As New List(Of ILayer)
-        Private m_name As String
-        Private m_visible As Boolean = True
-
-        Public Sub Add(ByVal Layer As ILayer) Implements IGroupLayer.Add
-            m_layers.Add(Layer)
-        End Sub
-
-        Public ReadOnly Property Count() As Integer Implements ICompositeLayer.Count
-            Get
-                Return m_layers.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property Layer(ByVal Index As Integer) As ILayer Implements ICompositeLayer.Layer
-            Get
-                Return m_layers(Index)
-            End Get
-        End Property
-
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_name
-            End Get
-            Set(ByVal value As String)
-                m_name = value
-            End Set
-        End Property
-
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_visible = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
-            Get
-                Return True
             End Get
         End Property
     End Class

@@ -65,6 +65,22 @@ Namespace ESRI.ArcGIS.Output
                 End Using
                 image.Save(m_fileName, ImageFormat.Jpeg)
             End Using
+            WriteDensity()
+        End Sub
+
+        ''' <summary>Puts the resolution in the file's JFIF header (the encoder here leaves it at
+        ''' 1:1 without unit).</summary>
+        Private Sub WriteDensity()
+            Using file As New IO.FileStream(m_fileName, IO.FileMode.Open, IO.FileAccess.ReadWrite)
+                Dim header(17) As Byte
+                If file.Read(header, 0, 18) < 18 OrElse Global.System.Text.Encoding.ASCII.GetString(header, 6, 4) <> "JFIF" Then Return
+                Dim dpi As Integer = CInt(Math.Round(m_resolution))
+                header(13) = 1
+                header(14) = CByte(dpi >> 8) : header(15) = CByte(dpi And 255)
+                header(16) = header(14) : header(17) = header(15)
+                file.Position = 0
+                file.Write(header, 0, 18)
+            End Using
         End Sub
 
         Public Sub Cleanup() Implements IExport.Cleanup
