@@ -276,16 +276,16 @@ Namespace Control
 #Region "Events and Handlers"
 
     ''' <summary>
-    ''' Acts only when the form status is eLoading. In any other state, even the base CheckedChanged
+    ''' Acts only when the form status is Other (no form activity). In any other state, even the base CheckedChanged
     ''' event is not raised.
     ''' </summary>
     Protected Overrides Sub OnCheckedChanged(ByVal e As EventArgs)
       Dim l_enumOldStatus As Engine.App.enumFormStatus = Engine.App.CurrentFormStatus
 
       Try
-        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
-          ' The status reads eLoaded while the base event and the sender run.
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
+        If l_enumOldStatus = Engine.App.enumFormStatus.Other Then
+          ' The status reads IsLoading while the base event and the sender run.
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading
 
           MyBase.OnCheckedChanged(e)
 

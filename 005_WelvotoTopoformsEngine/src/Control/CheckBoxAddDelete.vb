@@ -272,17 +272,17 @@ Namespace Control
 #Region "Events and Handlers"
 
     ''' <summary>
-    ''' Acts only when the form status is eLoading. Otherwise nothing runs, including the base
+    ''' Acts only when the form status is Other (no form activity). Otherwise nothing runs, including the base
     ''' CheckedChanged event.
     ''' </summary>
     Protected Overrides Sub OnCheckedChanged(ByVal e As EventArgs)
       Dim l_enumOldStatus As Engine.App.enumFormStatus = Engine.App.CurrentFormStatus
 
       Try
-        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
-          ' The status reads eLoaded while the base event, the row creation or deletion, and the
+        If l_enumOldStatus = Engine.App.enumFormStatus.Other Then
+          ' The status reads IsLoading while the base event, the row creation or deletion, and the
           ' sender run.
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading
 
           MyBase.OnCheckedChanged(e)
 

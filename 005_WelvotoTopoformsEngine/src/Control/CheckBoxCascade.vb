@@ -284,10 +284,10 @@ Namespace Control
       Dim l_enumOldStatus As Engine.App.enumFormStatus = Engine.App.CurrentFormStatus
 
       Try
-        ' Acts only when the form status is eLoading. The status reads eLoaded while the cascade
+        ' Acts only when the form status is Other (no form activity). The status reads IsLoading while the cascade
         ' runs.
-        If l_enumOldStatus = Engine.App.enumFormStatus.IsLoading Then
-          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Other
+        If l_enumOldStatus = Engine.App.enumFormStatus.Other Then
+          Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading
 
           MyBase.OnCheckedChanged(e)
 
