@@ -4,9 +4,9 @@ Namespace Global.Welvoto.ConnectWorkspace
 
 ''' <summary>
 ''' Reads the server connection properties of a connection element: SERVER, DATABASE, INSTANCE,
-''' USER, VERSION and PASSWORD, each written as a child element named by the key in lower case
-''' (&lt;server&gt;, &lt;database&gt;, ...). A missing one throws, so that the caller uses the
-''' element's attributes instead.
+''' USER, VERSION and PASSWORD, each an attribute named by the key in lower case (server,
+''' database, ...). A missing one throws, so that the caller builds the property set from the
+''' attributes that are there.
 ''' </summary>
 Public Class clsConnect
 
@@ -21,9 +21,8 @@ Public Class clsConnect
     Public Function GetKeyValuePropertySetConnect(ByVal connectionElement As XmlElement) As Dictionary(Of String, String)
         Dim pConnect As New Dictionary(Of String, String)
         For Each key As String In New String() {"SERVER", "DATABASE", "INSTANCE", "USER", "VERSION", "PASSWORD"}
-            Dim pNode As XmlNode = connectionElement.SelectSingleNode(key.ToLower())
-            If pNode Is Nothing Then Throw New ArgumentException("Propriété de connexion '" & key & "' absente de '" & connectionElement.Name & "'")
-            pConnect(key) = pNode.InnerText
+            If Not connectionElement.HasAttribute(key.ToLower()) Then Throw New ArgumentException("Propriété de connexion '" & key & "' absente de '" & connectionElement.Name & "'")
+            pConnect(key) = connectionElement.GetAttribute(key.ToLower())
         Next
         Return pConnect
     End Function

@@ -286,7 +286,7 @@ Namespace Data
                 If TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName))) Then
 
                     Dim newID As Integer = 0
-                    Dim pDataset As IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
+                    Dim pDataset As Global.ESRI.ArcGIS.Geodatabase.IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
                     Dim pFeatureESRI As IFeatureWorkspace = CType(pDataset.Workspace, IFeatureWorkspace)
                     Dim OneRow As Global.ESRI.ArcGIS.Geodatabase.IRow
                     Dim newTable As Global.ESRI.ArcGIS.Geodatabase.ITable
@@ -404,7 +404,7 @@ Namespace Data
                 '-- Si la valeur du champ est déja renseignée, on sort.
                 If TypeOf row.Item(column.ColumnName) Is DBNull OrElse row.Item(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row.Item(column.ColumnName))) Then
 
-                    Dim pDataset As IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
+                    Dim pDataset As Global.ESRI.ArcGIS.Geodatabase.IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
                     Dim pFeatureESRI As IFeatureWorkspace = CType(pDataset.Workspace, IFeatureWorkspace)
 
                     Dim pTable As Global.ESRI.ArcGIS.Geodatabase.ITable = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
@@ -560,7 +560,7 @@ Namespace Data
                     ' sequence name stops generation.
                     If m_pAttributes("sequence_name") = String.Empty Then Throw New Welvoto.Topoforms.Engine.API.AppException(Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_NAME_").Replace("%0", column.ColumnName), m_pxmlElement)
 
-                    Dim pDataset As IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
+                    Dim pDataset As Global.ESRI.ArcGIS.Geodatabase.IDataset = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
                     Dim pFeatureESRI As IFeatureWorkspace = CType(pDataset.Workspace, IFeatureWorkspace)
                     Dim pQueryDef As IQueryDef = pFeatureESRI.CreateQueryDef
 

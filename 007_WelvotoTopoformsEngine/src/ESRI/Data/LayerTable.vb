@@ -410,9 +410,9 @@ Namespace ESRI.Data
 			' A configured sort_column replaces the caller's sort order and always sorts
 			' ascending.
 			If sSort = String.Empty Then
-				Return API.Data.GenerateIRows(MyBase.Select(WhereClause, SortOrder), maxRow)
+				Return API.Data.GenerateIRows(CType(Me, DataTable).Select(WhereClause, SortOrder), maxRow)
 			Else
-				Return API.Data.GenerateIRows(MyBase.Select(WhereClause, sSort & " ASC"), maxRow)
+				Return API.Data.GenerateIRows(CType(Me, DataTable).Select(WhereClause, sSort & " ASC"), maxRow)
 			End If
 		End Function
 

@@ -328,7 +328,7 @@ Namespace ESRI.Data
         ''' </summary>
         Public Function GetRow(ByVal id As Integer) As IRow Implements ITable.GetRow
             Try
-                Dim aRows() As System.Data.DataRow = MyBase.Select("OBJECTID = " & CStr(id))
+                Dim aRows() As System.Data.DataRow = CType(Me, DataTable).Select("OBJECTID = " & CStr(id))
                 If aRows.Length > 0 Then
                     Return aRows(0)
                 Else
