@@ -161,8 +161,10 @@ Namespace Type
             paramsArray(0) = m_pRow
             paramsArray(1) = m_pBindingObject
 
+            ' The caller's own parameters follow them.
             If params IsNot Nothing Then
-                params.CopyTo(paramsArray, 0)
+                ReDim Preserve paramsArray(params.Length + 1)
+                params.CopyTo(paramsArray, 2)
             End If
             Return CType(Me.BindingInfo, Binding.Info.IObject).GetInfoRow(name, propagate, paramsArray)
 
