@@ -358,7 +358,7 @@ Public Class Row
     ''' callers can loop directly.
     ''' </summary>
     Public Function GetChildRows(ByVal RelationName As String) As IRow() Implements IRow.GetChildRows
-        If Me.RowState = DataRowState.Detached Then Return New IRow() {}
+        If Me.RowState = DataRowState.Detached OrElse Me.RowState = DataRowState.Deleted Then Return New IRow() {}
 
         Dim bEnableConstraintBeforeOperation As Boolean
         Dim rowDataset As IDataset = CType(MyBase.Table.DataSet, IDataset)

@@ -79,5 +79,8 @@ Public Class RowTests
         parent("NAME") = "Olten"
         Assert.Equal(0, parent.Update())
         Assert.Equal("Aarau", parent("NAME"))
+        AddHandler CType(parent, IRowEvents).OnRowDeleting, Sub(s, e) e.Cancel = True
+        parent.Delete()
+        Assert.Equal(DataRowState.Unchanged, CType(parent, DataRow).RowState)
     End Sub
 End Class

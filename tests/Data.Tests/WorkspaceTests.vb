@@ -13,4 +13,12 @@ Public Class WorkspaceTests
         Assert.Same(ds, rel.Dataset)
         Assert.NotNull(CType(rel, DataRelation).ChildKeyConstraint)
     End Sub
+
+    <Fact>
+    Public Sub UnnamedRelationThatCannotBeBuiltIsSkipped()
+        Dim bad = "<BAD parent_table=""PARENT"" parent_columns=""ID,NAME"" child_table=""CHILD"" child_columns=""PID"" default=""#/root/d/rel""/>"
+        Dim ds = Config.Open(Config.Xml(extraRelations:=bad)).Dataset()
+        Assert.Null(ds.Relation("BAD"))
+        Assert.NotNull(ds.Relation("PC"))
+    End Sub
 End Class
