@@ -131,6 +131,11 @@ Public Module Fixture
         Return binder
     End Function
 
+    ''' <summary>Calls a protected On... method, as the control does for a user action.</summary>
+    Public Sub Raise(ByVal target As Object, ByVal method As String, ByVal e As Object)
+        target.GetType().GetMethod(method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {e.GetType()}, Nothing).Invoke(target, {e})
+    End Sub
+
     ''' <summary>A data sender node that routes to the receiver registered under the identifier.</summary>
     Public Function Sender(ByVal tag As String, ByVal receiverIdentifier As String) As String
         Return "<" & tag & " " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.DataSender""><r receiver_identifier=""" & receiverIdentifier & """/></" & tag & ">"

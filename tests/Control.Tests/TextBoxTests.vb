@@ -15,7 +15,7 @@ Public Class TextBoxTests
         Assert.Equal("Bern", box.Text)
         box.Text = "Basel"
         Assert.Equal("Basel", row("NAME"))
-        box.GetType().GetMethod("OnValidated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {EventArgs.Empty})
+        Raise(box, "OnValidated", EventArgs.Empty)
         Assert.Same(row, probe.GetBindedRows().Single())
     End Sub
 
@@ -30,7 +30,7 @@ Public Class TextBoxTests
         Assert.True(box.Valid)
         Dim e As New ComponentModel.CancelEventArgs
         box.Text = "AB12"
-        box.GetType().GetMethod("OnValidating", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {e})
+        Raise(box, "OnValidating", e)
         Assert.True(e.Cancel)
     End Sub
 End Class

@@ -197,7 +197,7 @@ Namespace Control
 
 #Region "New Properties"
 
-    Public Property AlwaysDisabled() As Boolean
+    Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
       Get
         Return m_bAlwaysDisabled
       End Get

@@ -196,7 +196,7 @@ Namespace Control
 
 #Region "New Properties"
 
-    Public Property AlwaysDisabled() As Boolean
+    Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
       Get
         Return m_bAlwaysDisabled
       End Get

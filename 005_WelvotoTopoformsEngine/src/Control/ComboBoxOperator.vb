@@ -155,7 +155,7 @@ Namespace Control
 			Return Nothing
 		End Function
 
-		Public Property AlwaysDisabled() As Boolean
+		Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
 			Get
 				Return m_bAlwaysDisabled
 			End Get

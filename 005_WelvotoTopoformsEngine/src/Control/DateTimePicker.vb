@@ -185,7 +185,7 @@ Namespace Control
 			End Set
 		End Property
 
-		Public Property AlwaysDisabled() As Boolean
+		Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
 			Get
 				Return m_bAlwaysDisabled
 			End Get

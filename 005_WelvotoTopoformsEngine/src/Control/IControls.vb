@@ -32,7 +32,7 @@ Namespace Binding.Class
     ''' The check boxes: receivers whose value is written by the box itself.
     ''' </summary>
     Public Interface ICheckBox
-        Inherits Binding.IDataReceiver
+        Inherits Binding.Type.IObject
     End Interface
 End Namespace
 
@@ -114,7 +114,7 @@ Namespace Control
         Inherits IObjectControl
     End Interface
     Public Interface ILabel
-        Inherits Binding.IDataReceiver
+        Inherits Binding.Type.IObject
     End Interface
     Public Interface IRadioButton
         Inherits IObjectControl
@@ -123,11 +123,11 @@ Namespace Control
         Inherits IObjectControl
     End Interface
     Public Interface IDateTimePicker
-        Inherits Binding.IDataReceiver
+        Inherits Binding.Type.IObject
         Property DateValue() As Object
     End Interface
     Public Interface IComboBoxOperator
-        Inherits Binding.IDataReceiver
+        Inherits Binding.Type.IObject
     End Interface
     Public Interface ITabControl
         Inherits IContainer

@@ -137,7 +137,7 @@ Public Class Label
 
     End Function
 
-    Public Property AlwaysDisabled() As Boolean
+    Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
         Get
             Return m_bAlwaysDisabled
         End Get

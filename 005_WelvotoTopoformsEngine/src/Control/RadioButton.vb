@@ -44,10 +44,10 @@ Namespace Control
             Dim dimXML As New XML(XMLElement)
 
             '   get associated data sender
-            CreateDataSender(dimXML.LoadReferenceTag("data_sender_node", True, False, True))
+            CreateDataSender(dimXML.LoadReferenceTag("data_sender_node", False, False, True))
             ' The data sender and the row request are each created with this control as parent and
             ' their own node. Either one is skipped when its node is absent.
-            CreateRequestRow(dimXML.LoadReferenceTag("request_row_node", True, False, True))
+            CreateRequestRow(dimXML.LoadReferenceTag("request_row_node", False, False, True))
 
             ' Bound rows start as an empty array rather than Nothing, so GetBindedRows returns
             ' zero rows before any binding.

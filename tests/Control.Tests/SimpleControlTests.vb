@@ -1,0 +1,52 @@
+''' <summary>Rich text box, date picker, radio button and operator combo bound through Binder.</summary>
+Public Class SimpleControlTests
+    <Fact>
+    Public Sub RichTextBoxShowsTheFieldAndKeepsItsRows()
+        Dim host = NewHost()
+        Dim box As New C.RichTextBox With {.Name = "rtfName"}
+        Dim row = Rows(host, "PARENT", "ID = 1")(0)
+        BindControl(host, box, "<control/>", "NAME").BindData({row})
+        Assert.Equal("Bern", box.Text)
+        box.Text = "Thun"
+        Assert.Equal("Thun", row("NAME"))
+        Assert.Same(row, box.GetBindedRows().Single())
+    End Sub
+
+    <Fact>
+    Public Sub DatePickerStoresTheDateAndDBNullWhenCleared()
+        Dim host = NewHost()
+        Dim picker As New C.DateTimePicker With {.Name = "dtpDay", .ShowCheckBox = True}
+        Dim row = Rows(host, "PARENT", "ID = 1")(0)
+        BindControl(host, picker, "<control/>", "DAY", "DateValue", "ValueChanged").BindData({row})
+        Assert.False(picker.Checked)                    ' DAY is null
+        picker.Checked = True                           ' the user ticks the box and picks a day
+        picker.Value = New Date(2020, 5, 17)
+        Assert.Equal(New Date(2020, 5, 17), CDate(row("DAY")))
+        picker.Checked = False                          ' and clears it; the native control then
+        Raise(picker, "OnValueChanged", EventArgs.Empty) ' notifies a change (Mono's does not)
+        Assert.IsType(Of DBNull)(picker.DateValue)
+        Assert.IsType(Of DBNull)(row("DAY"))
+    End Sub
+
+    <Fact>
+    Public Sub RadioButtonWithoutSenderNodesShowsAndWritesItsField()
+        Dim host = NewHost()
+        Dim radio As New C.RadioButton With {.Name = "optFlag"}
+        Dim row = Rows(host, "PARENT", "ID = 2")(0)
+        row("FLAG") = "True"
+        BindControl(host, radio, "<control/>", "FLAG", "Checked", "CheckedChanged").BindData({row})
+        Assert.True(radio.Checked)
+        radio.Checked = False
+        Assert.Equal("False", row("FLAG"))
+    End Sub
+
+    <Fact>
+    Public Sub OperatorComboOffersOperatorsForTheFieldKind()
+        Dim host = NewHost()
+        Dim ops As New C.ComboBoxOperator With {.Name = "cboOp"}
+        Dim binder = BindControl(host, ops, "<control filled_for_string=""true""/>")
+        binder.BindData(Rows(host, "PARENT"))
+        Assert.Equal({"=", "<>", "like", "not like"}, ops.Items.Cast(Of String)().ToArray())
+        Assert.Equal("=", ops.SelectedItem)
+    End Sub
+End Class
