@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Linq;
 using System.Xml;
 using iTextSharp.text;
 using iTextSharp.text.pdf;
@@ -54,9 +55,9 @@ namespace Welvoto.Pdf.Report.Tests
             return path;
         }
 
-        static TextZone Zone(string text, int align, float x)
+        static TextZone Zone(string text, int align, float x, BaseFont font = null)
         {
-            var zone = new TextZone(text, BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.CP1252, false), 10);
+            var zone = new TextZone(text, font ?? BaseFont.CreateFont(BaseFont.HELVETICA, BaseFont.CP1252, false), 10);
             zone.SetPosition(align, x, 20, 0);
             return zone;
         }
@@ -64,15 +65,21 @@ namespace Welvoto.Pdf.Report.Tests
         [Fact]
         public void GeneratePdfLaysTemplateAndZonesOnEveryPage()
         {
-            string dir = NewDir();
+            string dir = NewDir(), photo = Path.Combine(dir, "photo.png");
+            using (var bitmap = new System.Drawing.Bitmap(800, 100)) bitmap.Save(photo, System.Drawing.Imaging.ImageFormat.Png);
+            // As 005 and 009 do: a TrueType font from a registered folder (fonts-liberation).
+            FontFactory.RegisterDirectory("/usr/share/fonts/truetype/liberation");
             var report = new PdfReport();
             report.SetTemplate(OnePagePdf(dir, "template.pdf", "MODELE JALTERIA"));
-            report.AddTextZone(Zone("Rapport des arbres", PdfContentByte.ALIGN_LEFT, 50));
+            report.AddTextZone(Zone("Rapport des arbres", PdfContentByte.ALIGN_LEFT, 50, FontFactory.GetFont("Liberation Sans", "Cp1252", true).BaseFont));
             report.AddTextPageZone(Zone("Page {0} / {1}", PdfContentByte.ALIGN_RIGHT, 545));
 
-            report.GeneratePdf(Xml(Arbres(60)), Xml(Xslt), dir, "arbres.pdf");
+            report.GeneratePdf(Xml(Arbres(60, photo)), Xml(Xslt), dir, "arbres.pdf");
 
-            string[] pages = Pages(Path.Combine(dir, "arbres.pdf"));
+            string pdf = Path.Combine(dir, "arbres.pdf"), images = Run("pdfimages", "-list \"" + pdf + "\"");
+            Assert.Matches(@"\n +1 +0 image +800 +100 ", images);
+            Assert.Contains("LiberationSans", Run("pdffonts", "\"" + pdf + "\""));
+            string[] pages = Pages(pdf);
             Assert.Equal(2, pages.Length);
             Assert.Contains("Platane 1\n", pages[0]);
             Assert.Contains("Platane 60", pages[1]);
@@ -83,7 +90,7 @@ namespace Welvoto.Pdf.Report.Tests
                 Assert.Contains("Rapport des arbres", pages[i]);
                 Assert.Contains("Page " + (i + 1) + " / 2", pages[i]);
             }
-            Assert.Equal(new[] { "arbres.pdf", "template.pdf" }, Array.ConvertAll(Directory.GetFiles(dir), Path.GetFileName));
+            Assert.Equal(new[] { "arbres.pdf", "photo.png", "template.pdf" }, Directory.GetFiles(dir).Select(Path.GetFileName).OrderBy(n => n));
         }
 
         [Fact]
