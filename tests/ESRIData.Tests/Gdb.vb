@@ -30,25 +30,25 @@ Public Module Gdb
     ''' (PID -> PARCELS), WELLS (points), ROADS (lines), SEQ_GLOBALE (counter), ELEV (raster).</summary>
     Public Function NewFile() As String
         Dim ds As New DataSet("Workspace")
-        Dim parcels = Table(ds, "PARCELS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String", "SHAPE:String:esriFieldTypeGeometry")
+        Dim parcels = Table(ds, "PARCELS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String", "NO:Int32", "SHAPE:String:esriFieldTypeGeometry")
         parcels.ExtendedProperties("ShapeField") = "SHAPE"
         parcels.ExtendedProperties("ShapeType") = "esriGeometryPolygon"
         parcels.ExtendedProperties("SubtypeField") = "KIND"
         parcels.ExtendedProperties("DefaultSubtype") = "1"
         parcels.Columns("ZONE").ExtendedProperties("Domain") = "ZONES"
         parcels.Columns("ZONE").DefaultValue = "R"
-        parcels.Rows.Add(1, "A", "R", 1, 100.0, "P1", "POLYGON ((0 0, 10 0, 10 10, 0 10, 0 0))")
-        parcels.Rows.Add(2, "B", "C", 2, 50.0, "P2", "POLYGON ((20 0, 30 0, 30 10, 20 10, 20 0))")
-        parcels.Rows.Add(3, "C", "R", 1, 70.0, "P3", "POLYGON ((40 0, 50 0, 50 10, 40 10, 40 0))")
+        parcels.Rows.Add(1, "A", "R", 1, 100.0, "12", 10, "POLYGON ((0 0, 10 0, 10 10, 0 10, 0 0))")
+        parcels.Rows.Add(2, "B", "C", 2, 50.0, "1201", 11, "POLYGON ((20 0, 30 0, 30 10, 20 10, 20 0))")
+        parcels.Rows.Add(3, "C", "R", 1, 70.0, "P3", 12, "POLYGON ((40 0, 50 0, 50 10, 40 10, 40 0))")
         Dim owners = Table(ds, "OWNERS", "Table", "OBJECTID:Int32:esriFieldTypeOID", "PID:Int32", "NAME:String", "SHARE:Double")
         owners.Rows.Add(1, 1, "Ann", 0.5)
         owners.Rows.Add(2, 1, "Bob", 0.5)
         owners.Rows.Add(3, 2, "Cid", 1.0)
-        Dim wells = Table(ds, "WELLS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "PARCEL:String", "SHAPE:String:esriFieldTypeGeometry")
+        Dim wells = Table(ds, "WELLS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "PARCEL:String", "ROADID:Int32", "WNO:Int32", "SHAPE:String:esriFieldTypeGeometry")
         wells.ExtendedProperties("ShapeField") = "SHAPE"
         wells.ExtendedProperties("ShapeType") = "esriGeometryPoint"
-        wells.Rows.Add(1, "W1", DBNull.Value, "POINT (5 5)")
-        wells.Rows.Add(2, "W2", DBNull.Value, "POINT (25 12)")
+        wells.Rows.Add(1, "W1", DBNull.Value, 1, 1201, "POINT (5 5)")
+        wells.Rows.Add(2, "W2", DBNull.Value, 1, DBNull.Value, "POINT (25 12)")
         Dim roads = Table(ds, "ROADS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "SHAPE:String:esriFieldTypeGeometry")
         roads.ExtendedProperties("ShapeField") = "SHAPE"
         roads.ExtendedProperties("ShapeType") = "esriGeometryPolyline"
@@ -87,7 +87,7 @@ Public Module Gdb
     ''' <summary>The configuration: connection "gdb" on the file, tables PARCEL (layer table on
     ''' PARCELS, filter KIND = 1 unless given), OWNER (table), WELL, ROAD and the relation PO
     ''' (PARCEL.OBJECTID -> OWNER.PID). extraParcelCols goes into PARCEL's columns, extra into the tables.</summary>
-    Public Function Xml(ByVal file As String, Optional ByVal connection As String = Nothing, Optional ByVal extraParcelCols As String = "", Optional ByVal extra As String = "", Optional ByVal parcelFilter As String = "KIND = 1", Optional ByVal extraOwnerCols As String = "") As String
+    Public Function Xml(ByVal file As String, Optional ByVal connection As String = Nothing, Optional ByVal extraParcelCols As String = "", Optional ByVal extra As String = "", Optional ByVal parcelFilter As String = "KIND = 1", Optional ByVal extraOwnerCols As String = "", Optional ByVal extraWellCols As String = "") As String
         If connection Is Nothing Then connection = "<gdb name=""gdb"" " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Connection"" " & Factory & "connection_file=""" & file & """ auto_start_edit=""true""/>"
         Return "<root><d>" &
             "<t " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Table"" row_assembly_name=""WelvotoTopoformsEngineESRIData"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" connection_name=""gdb""/>" &
@@ -101,10 +101,11 @@ Public Module Gdb
             Cols("OBJECTID:Int32:key=""true""", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String").Replace("</columns>", extraParcelCols & "</columns>") & "</PARCEL>" &
             "<OWNER name=""OWNER"" source_table_name=""OWNERS"" columns_node=""columns"" default=""#/root/d/t"">" &
             Cols("OBJECTID:Int32:key=""true""", "PID:Int32", "NAME:String", "SHARE:Double").Replace("</columns>", extraOwnerCols & "</columns>") & "</OWNER>" &
-            "<WELL name=""WELL"" source_table_name=""WELLS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String", "PARCEL:String") & "</WELL>" &
+            "<WELL name=""WELL"" source_table_name=""WELLS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String", "PARCEL:String", "ROADID:Int32").Replace("</columns>", extraWellCols & "</columns>") & "</WELL>" &
             "<ROAD name=""ROAD"" source_table_name=""ROADS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String") & "</ROAD>" &
             extra & "</tables><relations>" &
             "<PO name=""PO"" parent_table=""PARCEL"" parent_columns=""OBJECTID"" child_table=""OWNER"" child_columns=""PID"" default=""#/root/d/rel""/>" &
+            "<WR name=""WR"" parent_table=""ROAD"" parent_columns=""OBJECTID"" child_table=""WELL"" child_columns=""ROADID"" default=""#/root/d/rel""/>" &
             "</relations></dataset></workspace></root>"
     End Function
 
@@ -127,8 +128,14 @@ Public Module Gdb
         Return ws
     End Function
 
+    ''' <summary>A column element with a value generator of the given class and attributes.</summary>
+    Public Function GenCol(ByVal name As String, ByVal type As String, ByVal generator As String, Optional ByVal attributes As String = "") As String
+        Return "<" & name & " type=""System." & type & """ default=""#/root/d/col"" value_generator_node=""g""><g " & EsriAsm &
+            "class_name=""Welvoto.Topoforms.Engine.Data." & generator & """ " & attributes & "/></" & name & ">"
+    End Function
+
     ''' <summary>An ArcMap stand-in whose map shows a feature layer for each named feature class
-    ''' of the workspace file; it becomes the application the ESRI data layer works with.</summary>
+    ''' of the workspace file and the raster ELEV; it becomes the application the ESRI data layer works with.</summary>
     Public Function Map(ByVal file As String, ByVal ParamArray featureClasses() As String) As MxApplication
         Dim app As New MxApplication()
         Dim fws As IFeatureWorkspace = CType(New ESRI.ArcGIS.DataSourcesGDB.AccessWorkspaceFactoryClass().OpenFromFile(file, 0), IFeatureWorkspace)
@@ -138,6 +145,9 @@ Public Module Gdb
             layer.FeatureClass = fws.OpenFeatureClass(fc)
             doc.FocusMap.AddLayer(layer)
         Next
+        Dim raster As New RasterLayer() With {.Name = "ELEV"}
+        raster.CreateFromRaster(CType(fws, ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2).OpenRasterDataset("ELEV").CreateDefaultRaster())
+        doc.FocusMap.AddLayer(raster)
         Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ArcMap = app
         Return app
     End Function

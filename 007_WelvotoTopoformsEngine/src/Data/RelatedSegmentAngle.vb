@@ -140,7 +140,7 @@ Public Class RelatedSegmentAngle
                         If bHitTest Then
                             ' Create the segment
                             Dim pSegmentCollection As ISegmentCollection = pPolyline
-                            Dim pSegment As ILine = pSegmentCollection.Segment(SegmentIndex - 1)
+                            Dim pSegment As ILine = pSegmentCollection.Segment(Math.Max(SegmentIndex - 1, 0))
                             ' Azimuth is from N clockwise, must change the base to math
                             dblAngle = (pSegment.Angle * 180) / Math.PI
                             ' ILine.Angle is in radians from -π to π; for example, -π/2 gives -90,

@@ -251,7 +251,7 @@ Namespace Data
                 ' column name and the XML element.
                 Throw ex
             Catch ex As Exception
-                Throw New AppException(ex, modGlobal.ResMan.GetString("ERR_PARENTCODE_GENERATE_").Replace("%0", column.ColumnName), m_pxmlElement)
+                Throw New AppException(ex, ESRI.Data.ResMan.GetString("ERR_PARENTCODE_GENERATE_").Replace("%0", column.ColumnName), m_pxmlElement)
             Finally
                 If Not pCursor Is Nothing Then
                     If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
@@ -283,6 +283,7 @@ Namespace Data
             Dim pxmlAPI As New XML(XMLElement)
 
             pxmlAPI.SetAttribute(m_pAttributes, "on_update_only", False, "boolean")
+            pxmlAPI.SetAttribute(m_pAttributes, "factor", 0, "integer")
 
 
         End Sub

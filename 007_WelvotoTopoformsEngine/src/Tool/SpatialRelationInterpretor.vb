@@ -34,13 +34,13 @@ Namespace Tool
                 m_pRelation = Workspace.Dataset(CStr(Me.Attribute("dataset_name"))).Relation(CStr(Me.Attribute("relation_name")))
 
                 If m_pRelation Is Nothing Then
-                    Throw New AppException(ResMan.GetString("ERR_TOOL_RELATION_NOT_FOUND_").Replace("%0", CStr(Me.Attribute("relation_name"))), m_pXmlElement, System.Windows.Forms.MessageBoxIcon.Error)
+                    Throw New AppException(ESRI.Data.ResMan.GetString("ERR_TOOL_RELATION_NOT_FOUND_").Replace("%0", CStr(Me.Attribute("relation_name"))), m_pXmlElement, System.Windows.Forms.MessageBoxIcon.Error)
                 End If
 
             Catch ex As AppException
                 App.Trace(ex, App.logSeverity.Error)
             Catch ex As Exception
-                App.Trace(ResMan.GetString("ERR_TOOL_GET_RELATION_ERROR_"), App.logSeverity.Error, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), ex.Message)
+                App.Trace(ESRI.Data.ResMan.GetString("ERR_TOOL_GET_RELATION_ERROR_"), App.logSeverity.Error, Nothing, m_pXmlElement, CStr(Me.Attribute("relation_name")), ex.Message)
             End Try
 
             pApi.SetAttribute(m_pAttributes, "direction", "child", "empty")

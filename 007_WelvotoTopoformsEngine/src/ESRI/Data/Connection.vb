@@ -325,9 +325,10 @@ Public Class Connection
             m_startEdited = False
 
             ''REFRESH
-            Dim pDoc As IMxDocument = ArcMap.Document
+            Dim pDoc As IMxDocument = Nothing
             ' Refresh failures are ignored, so a committed edit is never reported as failed.
             Try
+                pDoc = ArcMap.Document
                 Dim pView As IActiveView = pDoc.ActiveView
                 pView.Refresh()
             Catch
