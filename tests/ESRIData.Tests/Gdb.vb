@@ -27,7 +27,7 @@ Public Module Gdb
     End Function
 
     ''' <summary>PARCELS (polygons, subtype KIND, ZONE on the coded-value domain ZONES), OWNERS
-    ''' (PID -> PARCELS), WELLS (points), ROADS (lines), SEQ_GLOBALE (counter), ELEV (raster).</summary>
+    ''' (PID -> PARCELS), WELLS (points), ROADS (lines), ZONES_R (ZONE domain of subtype 2), SEQ_GLOBALE (counter), ELEV (raster).</summary>
     Public Function NewFile() As String
         Dim ds As New DataSet("Workspace")
         Dim parcels = Table(ds, "PARCELS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String", "NO:Int32", "SHAPE:String:esriFieldTypeGeometry")
@@ -49,6 +49,7 @@ Public Module Gdb
         wells.ExtendedProperties("ShapeType") = "esriGeometryPoint"
         wells.Rows.Add(1, "W1", DBNull.Value, 1, 1201, "POINT (5 5)")
         wells.Rows.Add(2, "W2", DBNull.Value, 1, DBNull.Value, "POINT (25 12)")
+        wells.Rows.Add(3, "W3", DBNull.Value, 1, DBNull.Value, "POINT (45 5)")
         Dim roads = Table(ds, "ROADS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "SHAPE:String:esriFieldTypeGeometry")
         roads.ExtendedProperties("ShapeField") = "SHAPE"
         roads.ExtendedProperties("ShapeType") = "esriGeometryPolyline"
@@ -65,9 +66,11 @@ Public Module Gdb
         Dim cv = Table(ds, "GDB_CodedValues", "Table", "DomainName:String", "Description:String", "FieldType:String", "Code:String", "Name:String")
         cv.Rows.Add("ZONES", "Zones", "esriFieldTypeString", "R", "Residential")
         cv.Rows.Add("ZONES", "Zones", "esriFieldTypeString", "C", "Commercial")
+        cv.Rows.Add("ZONES_R", "Rural zones", "esriFieldTypeString", "R", "Residential")
         Dim st = Table(ds, "GDB_Subtypes", "Table", "TableName:String", "SubtypeCode:Int32", "SubtypeName:String", "FieldName:String", "DomainName:String", "DefaultValue:String")
         st.Rows.Add("PARCELS", 1, "Urban", "", "", "")
         st.Rows.Add("PARCELS", 2, "Rural", "", "", "")
+        st.Rows.Add("PARCELS", 2, "Rural", "ZONE", "ZONES_R", "")
         Dim dir As String = Path.Combine(Path.GetTempPath(), "esridata-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         Dim file As String = Path.Combine(dir, "gdb.xml")

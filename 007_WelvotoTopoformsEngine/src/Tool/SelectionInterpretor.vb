@@ -96,7 +96,7 @@ Public Class SelectionInterpretor
     ' Several layers can share one source, and the first with a non-empty selection is used. If
     ' none has one, the last layer's empty selection set is passed to Fill.
     layers = Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.GetLayers(pSelectionData.SourceName)
-    If (layers.Length = 0) Then Return Nothing
+    If (layers Is Nothing OrElse layers.Length = 0) Then Return Nothing
     pFeatureSelection = Nothing
 
     For lCPT = 0 To layers.Length - 1
