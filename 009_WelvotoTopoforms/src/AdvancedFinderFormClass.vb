@@ -66,31 +66,31 @@ Public Class AdvancedFinderFormClass
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "groupsearch_control_name", "", "empty")
         ' A missing control name is logged as a severe error, but creation continues.
         If Me.m_pAttributes("groupsearch_control_name") = String.Empty Then
-            App.Trace(ResMan.GetString("ERR_NO_SEARCHPARENTCONTROL_QUERY"), App.logSeverity.Severe_Error, Nothing, XMLElement)
+            App.Trace(ResMan.GetString("ERR_NO_SEARCHPARENTCONTROL_QUERY"), App.logSeverity.[Error], Nothing, XMLElement)
         End If
 
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "clear_control_name", "", "empty")
 
         If Me.m_pAttributes("clear_control_name") = String.Empty Then
-            App.Trace(ResMan.GetString("ERR_NO_CLEARCONTROL_QUERY"), App.logSeverity.Severe_Error, Nothing, XMLElement)
+            App.Trace(ResMan.GetString("ERR_NO_CLEARCONTROL_QUERY"), App.logSeverity.[Error], Nothing, XMLElement)
         End If
 
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "search_control_name", "", "empty")
 
         If Me.m_pAttributes("search_control_name") = String.Empty Then
-            App.Trace(ResMan.GetString("ERR_NO_SEARCHCONTROL_QUERY"), App.logSeverity.Severe_Error, Nothing, XMLElement)
+            App.Trace(ResMan.GetString("ERR_NO_SEARCHCONTROL_QUERY"), App.logSeverity.[Error], Nothing, XMLElement)
         End If
 
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "list_control_name", "", "empty")
 
         If Me.m_pAttributes("list_control_name") = String.Empty Then
-            App.Trace(ResMan.GetString("ERR_NO_LISTCONTROL_QUERY"), App.logSeverity.Severe_Error, Nothing, XMLElement)
+            App.Trace(ResMan.GetString("ERR_NO_LISTCONTROL_QUERY"), App.logSeverity.[Error], Nothing, XMLElement)
         End If
 
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "label_control_name", "", "empty")
 
         If Me.m_pAttributes("label_control_name") = String.Empty Then
-            App.Trace(ResMan.GetString("ERR_NO_LABELCONTROL_QUERY"), App.logSeverity.Severe_Error, Nothing, XMLElement)
+            App.Trace(ResMan.GetString("ERR_NO_LABELCONTROL_QUERY"), App.logSeverity.[Error], Nothing, XMLElement)
         End If
 
         m_pXmlAPI.SetAttribute(Me.m_pAttributes, "max_row_retrieved", -1, "empty")

@@ -75,7 +75,7 @@ Partial Public Class FavoriteButton
                 Call ClearFavorite()
             End If
 
-        Catch ex As API.AppException
+        Catch ex As Engine.API.AppException
             ex.ShowMsg(Me.Name)
         Catch ex As Exception
             Dim pError As New Engine.API.AppException(ex, "Impossible de copier le dernier enregistrement.")

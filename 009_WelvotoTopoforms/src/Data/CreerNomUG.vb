@@ -35,23 +35,23 @@ Public Class CreerNomUG
         xmlProps.SetAttribute(Me.m_pAttributes, "update_on_load", False, "boolean")
         xmlProps.SetAttribute(Me.m_pAttributes, "ug_codetype_column_name", String.Empty, "empty")
         If m_pAttributes("ug_codetype_column_name") = String.Empty Then
-            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_TYPE_COLUMNNAME"), App.logSeverity.logSeverityException, , XMLElement)
+            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_TYPE_COLUMNNAME"), App.logSeverity.[Error], , XMLElement)
         End If
         xmlProps.SetAttribute(Me.m_pAttributes, "ug_codegest_column_name", String.Empty, "empty")
         If m_pAttributes("ug_codegest_column_name") = String.Empty Then
-            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODEGEST_COLUMNNAME"), App.logSeverity.logSeverityException, , XMLElement)
+            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODEGEST_COLUMNNAME"), App.logSeverity.[Error], , XMLElement)
         End If
         xmlProps.SetAttribute(Me.m_pAttributes, "typeug_table_name", String.Empty, "empty")
         If m_pAttributes("typeug_table_name") = String.Empty Then
-            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_TYPEUG_TABLENAME"), App.logSeverity.logSeverityException, , XMLElement)
+            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_TYPEUG_TABLENAME"), App.logSeverity.[Error], , XMLElement)
         End If
         xmlProps.SetAttribute(Me.m_pAttributes, "typeug_code_column_name", String.Empty, "empty")
         If m_pAttributes("typeug_code_column_name") = String.Empty Then
-            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODE_COLUMNNAME"), App.logSeverity.logSeverityException, , XMLElement)
+            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODE_COLUMNNAME"), App.logSeverity.[Error], , XMLElement)
         End If
         xmlProps.SetAttribute(Me.m_pAttributes, "typeug_codetype_column_name", String.Empty, "empty")
         If m_pAttributes("typeug_codetype_column_name") = String.Empty Then
-            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODETYPE_COLUMNNAME"), App.logSeverity.logSeverityException, , XMLElement)
+            App.Trace(modGlobalJALTERIA.ResMan.GetString("ERR_CODETYPE_COLUMNNAME"), App.logSeverity.[Error], , XMLElement)
         End If
 
     End Sub
@@ -87,7 +87,7 @@ Public Class CreerNomUG
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace
+    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements IValueGenerator.Workspace
         Get
             ' Only data objects carry a workspace; any other parent yields Nothing.
             If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then

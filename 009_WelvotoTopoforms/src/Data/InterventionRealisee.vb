@@ -59,7 +59,7 @@ Public Class InterventionRealisee
         End Get
     End Property
 
-    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace
+    Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements IValueGenerator.Workspace
         Get
             If m_pParent Is Nothing OrElse Not TypeOf m_pParent Is Welvoto.Topoforms.Engine.Data.IDataObject Then
                 Return Nothing

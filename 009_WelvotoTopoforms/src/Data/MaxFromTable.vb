@@ -58,7 +58,7 @@ Namespace Data
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     ' Returns the default both when the key is missing and when the lookup throws.
@@ -83,7 +83,7 @@ Namespace Data
             ' When update_on_load is false, the value is not generated while the form is in create
             ' status.
             If Me.Attribute("update_on_load") = False _
-                And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.feCreateForm Then Exit Sub
+                And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading Then Exit Sub
             Dim pCursor As ICursor = Nothing
 
             Try

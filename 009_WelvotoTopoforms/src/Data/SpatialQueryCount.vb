@@ -25,7 +25,7 @@ Namespace Data
         Protected m_pxmlElement As System.Xml.XmlElement
         Protected m_pAttributes As Hashtable = New Hashtable
 
-        Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
+        Public Sub Create(ByVal Parent As Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
             Me.m_pParent = Parent
             Me.m_pxmlElement = XMLElement
 
@@ -88,7 +88,7 @@ Namespace Data
             If row Is Nothing Then Return
 
             ' Si update_on_load activé
-            If Not (Me.Attribute("update_on_load") = True And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Initialisation) Then Return
+            If Not (Me.Attribute("update_on_load") = True And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading) Then Return
             ' Only ESRI-backed rows carry geometry to query with.
             If Not TypeOf row Is Welvoto.Topoforms.Engine.ESRI.Data.IRow Then Return
 

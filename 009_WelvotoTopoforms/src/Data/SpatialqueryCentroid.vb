@@ -60,7 +60,7 @@ Namespace Data
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Engine.Data.IValueGenerator.Attribute
             Get
                 Try
                     If Not m_pAttributes.Contains(Name) Then Return [default]

@@ -70,7 +70,7 @@ Namespace Data
             Dim rowCursor As ESRI.ArcGIS.Geodatabase.ICursor = Nothing
 
             ' Si update_on_load activé
-            If Not (Me.Attribute("update_on_load") = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.Initialisation) Then
+            If Not (Me.Attribute("update_on_load") = False And Welvoto.Topoforms.Engine.App.CurrentFormStatus = Welvoto.Topoforms.Engine.App.enumFormStatus.IsLoading) Then
 
                 Try
                     ' -1 marks "no value found". A stored circumference of -1 is never written.

@@ -51,7 +51,7 @@ Namespace Data
         '----------
         '-- Create
         '----------
-        Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement)
+        Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
             ' Parent and xml node
             m_pParent = Parent
             m_pxmlElement = XMLElement
@@ -65,7 +65,7 @@ Namespace Data
         '-----------
         '-- Destroy
         '-----------
-        Public Sub Destroy()
+        Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy
             ' Do nothing
         End Sub
 

@@ -19,7 +19,7 @@ Namespace Data
         '----------
         '-- Create
         '----------
-        Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement)
+        Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Create
             ' Parent and xml node
             m_pParent = Parent
             m_pxmlElement = XMLElement
@@ -40,7 +40,7 @@ Namespace Data
         '-----------
         '-- Destroy
         '-----------
-        Public Sub Destroy()
+        Public Sub Destroy() Implements Welvoto.Topoforms.Engine.Data.IValueGenerator.Destroy
             ' Do nothing
         End Sub
 
@@ -134,7 +134,7 @@ Namespace Data
                 ' A missing value name also yields the empty-string default given to GetValue.
                 row.Item(column.ColumnName) = pKey.GetValue(Attribute("registry_key"), "")
             End If
-            App.Trace("Value from registry generated: " & row.Item(column.ColumnName), App.logSeverity.Fine)
+            App.Trace("Value from registry generated: " & row.Item(column.ColumnName), App.logSeverity.Debug)
         End Sub
 
     End Class

@@ -7,6 +7,7 @@ Imports Welvoto.Topoforms.UserControls
 Imports Microsoft.Win32
 Imports System.Runtime.InteropServices
 Imports ESRI.ArcGIS.Geodatabase
+Imports ITable = ESRI.ArcGIS.Geodatabase.ITable
 
 Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.ArcGIS.SystemUI
@@ -312,7 +313,7 @@ Public Class Acteur
             iFldNom = pTable.Fields.FindField("NOM")
             iFldPrenom = pTable.Fields.FindField("PRENOM")
             iFldEdition = pTable.Fields.FindField("EDITION")
-            Dim pRow As IRow
+            Dim pRow As ESRI.ArcGIS.Geodatabase.IRow
             ' A null filter returns every row. A non-recycling cursor gives each NextRow its own
             ' row object.
             pCursor = pTable.Search(Nothing, False)
@@ -457,7 +458,7 @@ Public Class Acteur
             pQueryF.WhereClause = "ID_ACTEUR=" & idActeur
             pCursor = pESRITable.Search(pQueryF, False)
 
-            Dim pRow As IRow = pCursor.NextRow
+            Dim pRow As ESRI.ArcGIS.Geodatabase.IRow = pCursor.NextRow
 
             ' An empty string covers a missing row, a null category and any error, including a
             ' missing table or extension.

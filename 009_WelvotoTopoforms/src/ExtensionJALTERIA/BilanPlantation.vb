@@ -74,7 +74,7 @@ Public NotInheritable Class BilanPlantation
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             ' The command is available only while the extension is enabled.
-            If Extension.State <> esriExtensionState.esriESEnabled Then
+            If modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then
                 Return False
             End If
             Return True

@@ -292,7 +292,7 @@ Namespace ExtensionJALTERIA
             ' structure while the extension is off. This line needs m_pCmbContext, which is
             ' created in Startup.
             With CType(m_pCmbContext.TreeView, Engine.Control.TreeView.TreeView)
-                .UnbindData(Nothing, Engine.Binding.transactionAction.actionNone)
+                .UnbindData(Nothing, Engine.Binding.transactionAction.None)
                 m_pConsultationNode = New Engine.Control.TreeView.TreeNode
                 m_pConsultationNode.Text = ResMan.GetString("IDS_TLB_SELECTOR_CONSULTATION_NODE")
                 .AddNode(Nothing, m_pConsultationNode, -1)
@@ -474,7 +474,7 @@ Namespace ExtensionJALTERIA
 
         Dim pMxDoc As IMxDocument
         With CType(m_pCmbContext.TreeView, Engine.Control.TreeView.TreeView)
-            .UnbindData(Nothing, Engine.Binding.transactionAction.actionNone)
+            .UnbindData(Nothing, Engine.Binding.transactionAction.None)
 
             m_pConsultationNode = New Engine.Control.TreeView.TreeNode
             m_pConsultationNode.Text = ResMan.GetString("IDS_TLB_SELECTOR_CONSULTATION_NODE")
@@ -1632,7 +1632,7 @@ Namespace ExtensionJALTERIA
             ' rows unbound. This discards edits held in the form that were never written through
             ' the editor.
             SelectedForm.ManagedTable.Dataset.RollbackMasterTransaction(SelectedForm.ManagedTable.TransactionConnection, True)
-            CType(SelectedForm, Engine.Binding.IDataReceiver).UnbindData(Nothing, Engine.Binding.transactionAction.actionRollbackAll)
+            CType(SelectedForm, Engine.Binding.IDataReceiver).UnbindData(Nothing, Engine.Binding.transactionAction.Rollback)
         End If
 
         Dim pTable As Engine.Data.ITable
@@ -1903,7 +1903,7 @@ Namespace ExtensionJALTERIA
                 Me.Intervention.UnloadIntervention()
             End If
 
-            CType(Forms, Engine.Binding.IDataReceiver).UnbindData(Nothing, Engine.Binding.transactionAction.actionNone)
+            CType(Forms, Engine.Binding.IDataReceiver).UnbindData(Nothing, Engine.Binding.transactionAction.None)
 
         Catch ex As Exception
             Dim ae As New Engine.API.AppException(ex, "Une erreur s'est produite lors de l'appel a l'évènement NewDocument.")

@@ -13,6 +13,7 @@ Imports ESRI.ArcGIS.ADF.CATIDs
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.Carto
+Imports IElement = ESRI.ArcGIS.Carto.IElement
 Imports ESRI.ArcGIS.esriSystem
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Geodatabase
@@ -83,7 +84,7 @@ Public NotInheritable Class FicheArbre
             ' and the tool has no bitmap.
             Me.m_bitmap = New System.Drawing.Bitmap(Me.[GetType]().Assembly.GetManifestResourceStream("Welvoto.Topoforms.FicheArbre.bmp"))
         Catch ex As Exception
-            Trace.WriteLine(ex.Message, "Invalid Bitmap")
+            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
         End Try
 
     End Sub
@@ -111,7 +112,7 @@ Public NotInheritable Class FicheArbre
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             ' The tool is disabled whenever the extension is not in the enabled state.
-            If Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then Return False
+            If modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then Return False
             Return True
         End Get
     End Property
@@ -153,7 +154,7 @@ Public NotInheritable Class FicheArbre
             ' axes. False means an absolute amount, not a ratio.
             pEnv.Expand(ConvertPixelsToMapUnits(pDoc.ActiveView, pSelectionEnvironment.SearchTolerance), ConvertPixelsToMapUnits(pDoc.ActiveView, pSelectionEnvironment.SearchTolerance), False)
 
-            Dim pEngTableArbres As Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("ARBRE")
+            Dim pEngTableArbres As Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE")
             Dim pFeatLayerArray As IFeatureLayer() = GetLayers(pEngTableArbres.SourceName)
 
             If pFeatLayerArray Is Nothing OrElse pFeatLayerArray.Length = 0 Then
@@ -227,7 +228,7 @@ Public NotInheritable Class FicheArbre
 
                     If Not Directory.Exists(sReportPath) Then
                         Directory.CreateDirectory(sReportPath)
-                        InfoMsgBox.Show("La fiche arbre sera sauvegardée dans le répertoire " + sReportPath, "Fiche arbre", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxDefaultButton.Button1)
+                        App.InfoMsgBox.Show("La fiche arbre sera sauvegardée dans le répertoire " + sReportPath, "Fiche arbre", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxDefaultButton.Button1)
                     End If
 
                     'prepare template
@@ -320,36 +321,36 @@ Public NotInheritable Class FicheArbre
 
         Dim ficheData As FicheArbreData
 
-        Dim pEngTableArbres As Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("ARBRE")
+        Dim pEngTableArbres As Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE")
         Dim pEngTableDiagnostic As Engine.ESRI.Data.ITable
         Dim pEngTableEtat As Engine.ESRI.Data.ITable
         Dim pEngTableEnvironnement As Engine.ESRI.Data.ITable
         Dim pEngTableCirconference As Engine.ESRI.Data.ITable
         Dim pEngDocument As Engine.ESRI.Data.ITable
-        Dim pEngTableTaxonomie As Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("TAXONOMIE")
-        Dim pEngTableUGST As Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("UG")
+        Dim pEngTableTaxonomie As Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("TAXONOMIE")
+        Dim pEngTableUGST As Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG")
         Dim pEngParametres As Engine.ESRI.Data.ITable
         Dim pEngTableIntervention As Engine.ESRI.Data.ITable
         Dim pEngTablePlanning As Engine.ESRI.Data.ITable
 
 
-        pEngTableCirconference = Extension.Workspace.Dataset("").Tables("CIRCONFERENCE")
+        pEngTableCirconference = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("CIRCONFERENCE")
 
         'Récupération des données
-        pEngTableIntervention = Extension.Workspace.Dataset("").Tables("INTERVENTION")
+        pEngTableIntervention = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("INTERVENTION")
 
-        pEngTablePlanning = Extension.Workspace.Dataset("").Tables("PLANNING_INTERVENTION")
+        pEngTablePlanning = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("PLANNING_INTERVENTION")
 
-        pEngDocument = Extension.Workspace.Dataset("").Tables("DOCUMENT")
+        pEngDocument = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("DOCUMENT")
 
         'Récupération des données
-        pEngParametres = Extension.Workspace.Dataset("").Tables("PARAMETRE")
+        pEngParametres = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("PARAMETRE")
 
-        pEngTableDiagnostic = Extension.Workspace.Dataset("").Tables("DIAGNOSTIC")
+        pEngTableDiagnostic = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("DIAGNOSTIC")
 
-        pEngTableEtat = Extension.Workspace.Dataset("").Tables("ETAT")
+        pEngTableEtat = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ETAT")
 
-        pEngTableEnvironnement = Extension.Workspace.Dataset("").Tables("ENVIRONNEMENT")
+        pEngTableEnvironnement = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ENVIRONNEMENT")
 
 
         'Récupération des données
@@ -725,7 +726,7 @@ Public NotInheritable Class FicheArbre
             End Using
         End Using
 
-        Return Path.Combine(reportSavePath, reportName)
+        Return System.IO.Path.Combine(reportSavePath, reportName)
 
     End Function
 

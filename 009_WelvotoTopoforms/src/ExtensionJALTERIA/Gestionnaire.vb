@@ -9,12 +9,6 @@ Imports ESRI.ArcGIS.esriSystem
 Imports Microsoft.Win32
 
 Namespace ExtensionJALTERIA
-''' <summary>
-''' This GUID must stay equal to the ComClass class id, because registration builds its CLSID key
-''' from it.
-''' </summary>
-<Guid("4b0ae0d4-9928-4812-b263-1a69f1344b24")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ComClass("4b0ae0d4-9928-4812-b263-1a69f1344b24", "f83e5e86-e24b-431a-a5bc-e66d7ec6b679", "e7f38aeb-a942-42de-b3d4-ef090527e394")> _
 Public Class Gestionnaire
     Inherits System.Windows.Forms.UserControl
@@ -84,7 +78,7 @@ Public Class Gestionnaire
     Public ReadOnly Property Enabled1() As Boolean Implements ICommand.Enabled
         Get
             ' The control is available only while the extension is enabled.
-            If Extension.State <> esriExtensionState.esriESEnabled Then
+            If modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then
                 Return False
             Else
                 Return True
@@ -121,8 +115,8 @@ Public Class Gestionnaire
 
 
     Public Sub OnCreate(ByVal hook As Object) Implements ICommand.OnCreate
-        If Extension Is Nothing = False Then
-            If Extension.State = esriExtensionState.esriESEnabled Then
+        If modGlobalJALTERIA.Extension Is Nothing = False Then
+            If modGlobalJALTERIA.Extension.State = esriExtensionState.esriESEnabled Then
                 Try
                     Load()
                 Catch ex As AppException
@@ -296,10 +290,10 @@ Public Class Gestionnaire
         ' a reload.
         If (m_pListGestionnaire.Count > 0) Then Return
         Try
-            If Not Extension Is Nothing AndAlso Not Extension.Workspace Is Nothing AndAlso Extension.Workspace.Dataset("").Tables.Contains("GESTIONNAIRE") Then
+            If Not modGlobalJALTERIA.Extension Is Nothing AndAlso Not modGlobalJALTERIA.Extension.Workspace Is Nothing AndAlso modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables.Contains("GESTIONNAIRE") Then
                 'charger la table gestionnaire
                 Dim tbl As Engine.ESRI.Data.Table
-                tbl = CType(Extension.Workspace.Dataset("").Tables("GESTIONNAIRE"), Engine.ESRI.Data.Table)
+                tbl = CType(modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("GESTIONNAIRE"), Engine.ESRI.Data.Table)
                 Dim pTable As ESRI.ArcGIS.Geodatabase.ITable = tbl.ESRITable
 
                 ' With no table, both lists are cleared, and LoadGestionnaire returns at once.

@@ -78,7 +78,7 @@ Namespace ExtensionJALTERIA
                 m_pCursor = New System.Windows.Forms.Cursor(Me.GetType().Assembly.GetManifestResourceStream("Welvoto.Topoforms.IdentifyExtended_select.cur"))
 
             Catch ex As Exception
-                Trace.WriteLine(ex.Message)
+                System.Diagnostics.Trace.WriteLine(ex.Message)
             End Try
 
         End Sub
@@ -115,7 +115,7 @@ Namespace ExtensionJALTERIA
         Public ReadOnly Property Enabled() As Boolean Implements ESRI.ArcGIS.SystemUI.ICommand.Enabled
             Get
                 ' The tool is usable only while the extension is enabled.
-                If Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
+                If modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
                     Return False
                 End If
                 Return True
@@ -242,9 +242,9 @@ Namespace ExtensionJALTERIA
 
                         Select Case enmNodeType
                             Case enmNodesType.Consultation
-                                tvnColl = Extension.ConsultationNode
+                                tvnColl = modGlobalJALTERIA.Extension.ConsultationNode
                             Case enmNodesType.Edition
-                                tvnColl = Extension.EditionNode
+                                tvnColl = modGlobalJALTERIA.Extension.EditionNode
                         End Select
 
                         For Each pNode As FormTreeNode In tvnColl.Nodes
@@ -324,7 +324,7 @@ Namespace ExtensionJALTERIA
                         ' Can't select from an invisible layer.
                         If pLayer.Visible And pLayer.Valid Then
                             If TypeOf pLayer Is IFeatureLayer Then
-                                Dim tvnNode As FormTreeNode = Extension.GetNodeByLayer(pLayer)
+                                Dim tvnNode As FormTreeNode = modGlobalJALTERIA.Extension.GetNodeByLayer(pLayer)
                                 If Not IsNothing(tvnNode) Then
                                     pFeatureLayer = pLayer
 
@@ -408,24 +408,24 @@ Namespace ExtensionJALTERIA
 
                 ' The form and dataset are saved before SelectByNode changes them. This lets a
                 ' blocked switch put the dataset back.
-                Dim frmForm As FormClass = Extension.SelectedForm
-                Dim pCurrentDataset As IDataset
+                Dim frmForm As FormClass = modGlobalJALTERIA.Extension.SelectedForm
+                Dim pCurrentDataset As ESRI.ArcGIS.Geodatabase.IDataset
 
                 'Save the current dataset
-                pCurrentDataset = Extension.SelectedDataset
+                pCurrentDataset = modGlobalJALTERIA.Extension.SelectedDataset
 
 
                 Dim tvnNodeToSelect As FormTreeNode = pHash.Item(sLastKey)
                 ' -----------------------
                 ' Sélectionne la classe
                 ' -----------------------
-                Extension.SelectByNode(pHash.Item(sLastKey))
+                modGlobalJALTERIA.Extension.SelectByNode(pHash.Item(sLastKey))
 
 
                 ' The same form is still selected. A visible form with edits inside a master
                 ' transaction blocks the switch. Otherwise its pending row is undone before
                 ' reloading.
-                If frmForm Is Extension.SelectedForm Then
+                If frmForm Is modGlobalJALTERIA.Extension.SelectedForm Then
 
                     If frmForm.Visible Then
 
@@ -434,7 +434,7 @@ Namespace ExtensionJALTERIA
                         If frmForm.ManagedTable.Dataset.InMasterTransaction And CurrentDataChangedState Then
                             'já existe uma transação a decorrer na tabela mestre e foram efectuadas alterações 
                             InfoMsgBox.Show(ResMan.GetString("ERR_OPEN_MASTER_EDITION"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
-                            Extension.SelectedDataset = pCurrentDataset
+                            modGlobalJALTERIA.Extension.SelectedDataset = pCurrentDataset
                             Exit Sub
                         Else
                             frmForm.UndoRow()
@@ -448,7 +448,7 @@ Namespace ExtensionJALTERIA
                     ' the switch is refused and the dataset is restored.
                     If frmForm.Visible Then
                         InfoMsgBox.Show(ResMan.GetString("ERR_OPEN_MASTER"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
-                        Extension.SelectedDataset = pCurrentDataset
+                        modGlobalJALTERIA.Extension.SelectedDataset = pCurrentDataset
                         Exit Sub
                     End If
                 End If
@@ -456,12 +456,12 @@ Namespace ExtensionJALTERIA
 
                 ' Only forms that manage a LayerTable get the map selection and reload below. For
                 ' other forms, processing stops after the tree node is selected.
-                If TypeOf (Extension.SelectedForm.ManagedTable) Is Engine.ESRI.Data.LayerTable Then
-                    Dim pManTable As Engine.ESRI.Data.LayerTable = CType(Extension.SelectedForm.ManagedTable, Engine.ESRI.Data.LayerTable)
+                If TypeOf (modGlobalJALTERIA.Extension.SelectedForm.ManagedTable) Is Engine.ESRI.Data.LayerTable Then
+                    Dim pManTable As Engine.ESRI.Data.LayerTable = CType(modGlobalJALTERIA.Extension.SelectedForm.ManagedTable, Engine.ESRI.Data.LayerTable)
                     'Changed to create LayerTables on the current layer table instance instead of a new on by form.
-                    pManTable.SetLayerTable(Extension.SelectedDataset)
+                    pManTable.SetLayerTable(modGlobalJALTERIA.Extension.SelectedDataset)
 
-                    pTableSelection = Extension.SelectedDataset 'Cast-to-interface
+                    pTableSelection = modGlobalJALTERIA.Extension.SelectedDataset 'Cast-to-interface
                     ' The selection set is read before clearing so it can be put back if nothing
                     ' loads or an error occurs.
                     pSelSet = pTableSelection.SelectionSet
@@ -486,14 +486,14 @@ Namespace ExtensionJALTERIA
                     Dim Rows() As Engine.Data.IRow
                     ' The status is reset before Fill so the reload doesn't start in a leftover
                     ' edit state.
-                    CurrentFormStatus = enumFormStatus.NoStatus
+                    CurrentFormStatus = enumFormStatus.Other
                     Rows = pManTable.Fill(pTableSelection.SelectionSet)
 
                     ' With no rows, the earlier selection set goes back and the view is redrawn,
                     ' so the map isn't left with an empty selection.
                     If Rows.Length > 0 Then
                         ParentForm = Nothing
-                        Dim ifrm As FormClass = Extension.SelectedForm
+                        Dim ifrm As FormClass = modGlobalJALTERIA.Extension.SelectedForm
                         ifrm.Invalidate()
                         ifrm.BindData(Rows, "")
                         ifrm.Invalidate()
@@ -560,7 +560,7 @@ Namespace ExtensionJALTERIA
                     If pLayerTemp.Visible And pLayerTemp.Valid Then
 
                         If TypeOf pLayerTemp Is IFeatureLayer Then
-                            Dim tvnNode As FormTreeNode = Extension.GetNodeByLayer(pLayerTemp)
+                            Dim tvnNode As FormTreeNode = modGlobalJALTERIA.Extension.GetNodeByLayer(pLayerTemp)
                             If Not IsNothing(tvnNode) Then
                                 Dim pFeatureLayer As IFeatureLayer = pLayerTemp
 

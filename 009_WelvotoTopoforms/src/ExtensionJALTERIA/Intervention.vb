@@ -9,6 +9,8 @@ Imports ESRI.ArcGIS.ArcMapUI
 Imports ESRI.ArcGIS.Framework
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.ArcGIS.Geodatabase
+Imports ITable = ESRI.ArcGIS.Geodatabase.ITable
+Imports ICommand = ESRI.ArcGIS.SystemUI.ICommand
 
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
@@ -352,15 +354,15 @@ Namespace ExtensionJALTERIA
                 End If
 
                 Dim acteurInterventionCodeList As ArrayList = New ArrayList
-                If Not Extension Is Nothing Then
-                    If Not Extension.Workspace Is Nothing Then
-                        If Extension.Workspace.Dataset("").Tables.Contains("ACTEUR_INTERVENTION") = True Then
-                            Dim pActeurInterventionTable As Welvoto.Topoforms.Engine.ESRI.Data.Table = Extension.Workspace.Dataset("").Tables("ACTEUR_INTERVENTION")
+                If Not modGlobalJALTERIA.Extension Is Nothing Then
+                    If Not modGlobalJALTERIA.Extension.Workspace Is Nothing Then
+                        If modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables.Contains("ACTEUR_INTERVENTION") = True Then
+                            Dim pActeurInterventionTable As Welvoto.Topoforms.Engine.ESRI.Data.Table = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ACTEUR_INTERVENTION")
                             pActeurInterventionTable.Open()
                             Dim acteurInterventionDataRows As Welvoto.Topoforms.Engine.Data.IRow()
                             ' Only the rows for this operator are read. With no rows, the code
                             ' list stays empty and the combo stays empty.
-                            acteurInterventionDataRows = pActeurInterventionTable.Select_TF("ID_ACTEUR=" + idActeur, "", -1)
+                            acteurInterventionDataRows = pActeurInterventionTable.Select("ID_ACTEUR=" + idActeur, "", -1)
                             Dim oDataRow As Welvoto.Topoforms.Engine.Data.IRow
                             For Each oDataRow In acteurInterventionDataRows
                                 ' Null codes are skipped so they cannot match any CODE value.
@@ -450,11 +452,11 @@ Namespace ExtensionJALTERIA
             Try
                 ' Without a PARAMETRE table, the list is only emptied, so no stale categories stay
                 ' on screen.
-                If Not Extension Is Nothing AndAlso Not Extension.Workspace Is Nothing AndAlso Extension.Workspace.Dataset("").Tables.Contains("PARAMETRE") = True Then
+                If Not modGlobalJALTERIA.Extension Is Nothing AndAlso Not modGlobalJALTERIA.Extension.Workspace Is Nothing AndAlso modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables.Contains("PARAMETRE") = True Then
                     Dim pTable As ITable
                     Dim pTableES As Welvoto.Topoforms.Engine.ESRI.Data.Table
 
-                    pTableES = Extension.Workspace.Dataset("").Tables("PARAMETRE")
+                    pTableES = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("PARAMETRE")
                     pTable = pTableES.ESRITable
 
                     ' Clearing first is required; otherwise LoadIntervention would exit early on
@@ -497,7 +499,7 @@ Namespace ExtensionJALTERIA
                 If sCode <> String.Empty Then
                     Dim pTableES As Welvoto.Topoforms.Engine.ESRI.Data.Table
 
-                    pTableES = Extension.Workspace.Dataset("").Tables("PARAMETRE")
+                    pTableES = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("PARAMETRE")
                     pTN = pTableES.ESRITable
 
                     Dim iIndex As Short

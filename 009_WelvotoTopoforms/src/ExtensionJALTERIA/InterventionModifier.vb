@@ -13,8 +13,7 @@ Imports Welvoto.Topoforms.Engine.App
 Imports Welvoto.Topoforms.Engine.ESRI.Mask
 
 Namespace ExtensionJALTERIA
-<ClassInterface(ClassInterfaceType.None), _
-ComClass(InterventionModifier.ClassId, InterventionModifier.InterfaceId, InterventionModifier.EventsId), _
+<ComClass(InterventionModifier.ClassId, InterventionModifier.InterfaceId, InterventionModifier.EventsId), _
 ProgId("Welvoto.Topoforms.ExtensionJALTERIA.InterventionModifier")> _
 Public NotInheritable Class InterventionModifier
     Inherits BaseCommand
@@ -97,7 +96,7 @@ Public NotInheritable Class InterventionModifier
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             'Renseignement de la mise à disposition de la commande en fonction du nombre d'interventions
-            If Extension.State = esriExtensionState.esriESEnabled And Extension.Intervention.GetCount > 0 Then
+            If modGlobalJALTERIA.Extension.State = esriExtensionState.esriESEnabled And modGlobalJALTERIA.Extension.Intervention.GetCount > 0 Then
                 Return True
             Else
                 Return False
@@ -108,13 +107,13 @@ Public NotInheritable Class InterventionModifier
 
     Public Overrides Sub OnClick()
         Try
-            Dim strCategorie As String = Extension.Intervention.GetCode
+            Dim strCategorie As String = modGlobalJALTERIA.Extension.Intervention.GetCode
             Dim Form As FormClass
             ' The status is set before the finder form is bound.
-            CurrentFormStatus = enumFormStatus.Valid
+            CurrentFormStatus = enumFormStatus.Other
             ' Fixed identifier of the finder form that lists interventions. If it is absent or not
             ' an advanced finder, the click does nothing.
-            Form = Extension.FormByGuid("{f7a6750b-dd96-4063-b9a4-00f9b386eb9a}")
+            Form = modGlobalJALTERIA.Extension.FormByGuid("{f7a6750b-dd96-4063-b9a4-00f9b386eb9a}")
             If Not Form Is Nothing Then
                 If TypeOf (Form) Is AdvancedFinderFormClass Then
                     Dim pformadvancedfinder As AdvancedFinderFormClass = Form

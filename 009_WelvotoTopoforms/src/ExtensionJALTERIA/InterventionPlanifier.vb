@@ -100,7 +100,7 @@ Public NotInheritable Class InterventionPlanifier
         Get
             ' The command is available only when the extension is enabled, an intervention
             ' category is chosen and an edit session is active. OnClick relies on all three.
-            Return Extension.State = ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled And Extension.Intervention.GetCount > 0 And Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing
+            Return modGlobalJALTERIA.Extension.State = ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled And modGlobalJALTERIA.Extension.Intervention.GetCount > 0 And Editor.EditState = ESRI.ArcGIS.Editor.esriEditState.esriStateEditing
         End Get
     End Property
 
@@ -151,13 +151,13 @@ Public NotInheritable Class InterventionPlanifier
             Dim pFeat As ESRI.ArcGIS.Geodatabase.IFeature
             Dim pQueryf As ESRI.ArcGIS.Geodatabase.IQueryFilter = New ESRI.ArcGIS.Geodatabase.QueryFilter
 
-            sCodeIntervention = Extension.Intervention.GetCode()
+            sCodeIntervention = modGlobalJALTERIA.Extension.Intervention.GetCode()
 
-            pTableIntervention = Extension.Workspace.Dataset("").Tables("INTERVENTION")
+            pTableIntervention = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("INTERVENTION")
 
 
-            pTableUGI = Extension.Workspace.Dataset("").Tables("UG_INTERVENTION")
-            pTableUG = Extension.Workspace.Dataset("").Tables("UG")
+            pTableUGI = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG_INTERVENTION")
+            pTableUG = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG")
 
 
             lstFeatureLayerUG = GetLayers(pTableUG.SourceName)
@@ -171,8 +171,8 @@ Public NotInheritable Class InterventionPlanifier
             iFldCodeGest = pFeatClassUG.FindField(pTableUG.Column("CODE_GESTIONNAIRE").SourceColumnName)
 
 
-            sCodeGestionnaire = Extension.Gestionnaire.GetCode
-            sCodeActeur = Extension.Acteur.GetCode()
+            sCodeGestionnaire = modGlobalJALTERIA.Extension.Gestionnaire.GetCode
+            sCodeActeur = modGlobalJALTERIA.Extension.Acteur.GetCode()
 
             pIMxDocument = CType(m_application.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
             ' This counts selections on all layers of the focus map. A selection only on other
@@ -208,7 +208,7 @@ Public NotInheritable Class InterventionPlanifier
             If pUGList.Count = 0 Then Throw New Engine.API.AppException("La sélection doit comporter au moins une UG active.")
 
 
-            sNomIntervention = Extension.Intervention.GetText()
+            sNomIntervention = modGlobalJALTERIA.Extension.Intervention.GetText()
 
             ' bStart True makes this call open and close its own edit operation.
             pRowInter = CreerIntervention(True, pUGList, pFeatClassUG, pTableUG, pTableIntervention, pTableUGI, sNomIntervention, sCodeGestionnaire, sCodeActeur, sCodeIntervention)
@@ -274,8 +274,8 @@ Public NotInheritable Class InterventionPlanifier
 
         Dim pFeat As ESRI.ArcGIS.Geodatabase.IFeature
 
-        pTblArbre = Extension.Workspace.Dataset("").Tables("ARBRE")
-        pTblUGArbre = Extension.Workspace.Dataset("").Tables("UG_ARBRE")
+        pTblArbre = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE")
+        pTblUGArbre = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG_ARBRE")
 
         pTbl = pTblUGArbre.ESRITable
         iFldUGA = pTbl.FindField(pTblUGArbre.Column("ID_UG").SourceColumnName)
@@ -420,7 +420,7 @@ Public NotInheritable Class InterventionPlanifier
             iFldIDInterventionA = pTblUIQ.FindField(pTblUGIntervention.Column("ID_INTERVENTION").SourceColumnName)
             iFldCreezA = pTblUIQ.FindField(pTblUGIntervention.Column("CREE").SourceColumnName)
 
-            pTblParam = Extension.Workspace.Dataset("").Tables("PARAMETRE")
+            pTblParam = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("PARAMETRE")
 
             ' On crée l'intervention
             pRowI = pTblIQ.CreateRow()
@@ -472,7 +472,7 @@ Public NotInheritable Class InterventionPlanifier
 
             Next
 
-            Engine.App.CurrentFormStatus = Engine.App.enumFormStatus.efsNormal
+            Engine.App.CurrentFormStatus = Engine.App.enumFormStatus.Other
 
             ReDim oRow(0)
             ' The form binds an array of engine rows, so the stored row is wrapped in a
@@ -490,7 +490,7 @@ Public NotInheritable Class InterventionPlanifier
 
             oRow(0).Item("TY_INTERVENTION") = pResult(0).Item("ID_PARAM")
 
-            pForm = CType(Extension.FormByGuid("{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}"), Engine.Mask.FormClass)
+            pForm = CType(modGlobalJALTERIA.Extension.FormByGuid("{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}"), Engine.Mask.FormClass)
 
             Engine.App.ParentForm = Nothing
             pForm.Invalidate()

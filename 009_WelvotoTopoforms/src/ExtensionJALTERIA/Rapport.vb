@@ -97,7 +97,7 @@ Namespace ExtensionJALTERIA
             Get
                 ' The command is enabled only while the extension is enabled and holds at least
                 ' one intervention. Both operands of And are evaluated.
-                If Extension.State = ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled And Extension.Intervention.GetCount > 0 Then
+                If modGlobalJALTERIA.Extension.State = ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled And modGlobalJALTERIA.Extension.Intervention.GetCount > 0 Then
                     Return True
                 Else
                     Return False

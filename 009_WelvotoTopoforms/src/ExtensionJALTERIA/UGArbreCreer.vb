@@ -82,7 +82,7 @@ Public NotInheritable Class UGArbreCreer
         Get
             ' Enabled only while the extension is enabled and an edit session is open.
             ' StartEditOperation requires that session.
-            If Extension.State <> esriExtensionState.esriESEnabled Then Return False
+            If modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then Return False
             If Editor.EditState = esriEditState.esriStateEditing Then Return True
             Return False
         End Get
@@ -100,9 +100,9 @@ Public NotInheritable Class UGArbreCreer
         Dim pCursor As ICursor = Nothing
         Dim pFC As IFeatureCursor = Nothing
         Try
-            Dim tblArbre As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("ARBRE")
-            Dim tblUG As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("UG")
-            Dim tblUGArbre As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("UG_ARBRE")
+            Dim tblArbre As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE")
+            Dim tblUG As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG")
+            Dim tblUGArbre As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG_ARBRE")
             Dim pFLArbre() As IFeatureLayer
             pFLArbre = GetLayers(tblArbre.SourceName)
             If pFLArbre Is Nothing OrElse pFLArbre.Length = 0 Then Throw New AppException(ResMan.GetString("ERR_LAYER_NOTLOADED_").Replace("%0", tblArbre.SourceName))
@@ -110,8 +110,8 @@ Public NotInheritable Class UGArbreCreer
             If pFLUG Is Nothing Then Throw New AppException(ResMan.GetString("ERR_LAYER_NOTLOADED_").Replace("%0", tblUG.SourceName))
 
             'Pas de différents projets donc on prend le 1er de la liste
-            Dim sCodeGest As String = Extension.Gestionnaire.GetCode()
-            Dim sCodeActeur As String = Extension.Acteur.GetCode()
+            Dim sCodeGest As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
+            Dim sCodeActeur As String = modGlobalJALTERIA.Extension.Acteur.GetCode()
 
             'Définition du QueryFilter pour ne sélectionner que les arbres valides pour la création d'ug
             Dim pQueryFilter As IQueryFilter = New QueryFilter
@@ -201,7 +201,7 @@ Public NotInheritable Class UGArbreCreer
         Dim pProgress As frmProgressBar = Nothing
         Dim pPreviousCursor As System.Windows.Forms.Cursor = Nothing
 
-        Dim tblTypeUG As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("TYPE_UG")
+        Dim tblTypeUG As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("TYPE_UG")
         ' Exactly one TYPE_UG row flagged UG_ARBRE=1 must exist for the manager. Zero or several
         ' rows stop the command before any edit starts.
         Dim pRowsTypeUG = tblTypeUG.Select("UG_ARBRE=1 AND CODE_GESTIONNAIRE='" & Replace(sCodeGestionnaire, "'", "''") & "'", "", -1)
@@ -219,7 +219,7 @@ Public NotInheritable Class UGArbreCreer
         pProgress.Show()
         pProgress.Maximum = iNbATraiter
         System.Windows.Forms.Application.DoEvents()
-        Dim pDS As IDataset = pFLArbre.FeatureClass
+        Dim pDS As ESRI.ArcGIS.Geodatabase.IDataset = pFLArbre.FeatureClass
         pWkpEdit = pDS.Workspace
         Dim bEditing As Boolean = False
 
@@ -379,14 +379,14 @@ Public NotInheritable Class UGArbreCreer
 
             'Remplir les champs de diagnostic avec ceux de l'arbre sur lequel on se trouve
             If Not idTaxon = 0 Then
-                Dim tblTaxo As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("TAXONOMIE")
+                Dim tblTaxo As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("TAXONOMIE")
                 Dim pTaxoRows() = tblTaxo.Select("ID_TAXON=" & idTaxon, "", -1)
                 If Not pTaxoRows Is Nothing AndAlso pTaxoRows.Length > 0 Then
                     pFUG.Value(iFldUG_ConditEn) = pTaxoRows(0).Item("NOM_GENRE")
                 End If
             End If
 
-            Dim tblDiag As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("DIAGNOSTIC")
+            Dim tblDiag As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("DIAGNOSTIC")
             ' Rows are sorted by DT_OBSERVATION, so the last row is the latest observation and
             ' supplies all four diagnostic values.
             Dim pDiagRows() = tblDiag.Select("ID_ARBRE=" & idArbre, "DT_OBSERVATION", -1)
@@ -398,7 +398,7 @@ Public NotInheritable Class UGArbreCreer
                 pFUG.Value(iFldUG_EtatGene) = pDiagRows(pDiagRows.Length - 1).Item("ETAT_GLOBAL")
             End If
 
-            Dim tblEnviro As Welvoto.Topoforms.Engine.ESRI.Data.ITable = Extension.Workspace.Dataset("").Tables("ENVIRONNEMENT")
+            Dim tblEnviro As Welvoto.Topoforms.Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ENVIRONNEMENT")
             ' Sorted by DT_OBSERVATION as well, so the conduite comes from the latest environment
             ' observation.
             Dim pEnviroRows() = tblEnviro.Select("ID_ARBRE=" & idArbre, "DT_OBSERVATION", -1)

@@ -49,7 +49,7 @@ Public NotInheritable Class UGConsulter
             ' A missing bitmap is only traced, so the tool is still created, without an icon.
             MyBase.m_bitmap = New Bitmap(Me.GetType().Assembly.GetManifestResourceStream("Welvoto.Topoforms.UGConsulter.bmp"))
         Catch ex As Exception
-            Trace.WriteLine(ex.Message, "Invalid Bitmap")
+            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
         End Try
     End Sub
 
@@ -158,7 +158,7 @@ Public NotInheritable Class UGConsulter
 
             ' The ARBRE table is always searched, whichever layer is active.
             Dim pTable As Welvoto.Topoforms.Engine.ESRI.Data.ITable = CType(modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE"), Welvoto.Topoforms.Engine.ESRI.Data.ITable) 'On récupère toujours la table ARBRE
-            Dim pFeatureLayer As IFeatureLayer = modGlobal.GetLayer(pTable.SourceName)
+            Dim pFeatureLayer As IFeatureLayer = Engine.ESRI.Data.modGlobal.GetLayer(pTable.SourceName)
             ' This is caught below, and the Catch shows no message; it only restores the
             ' selection.
             If (pFeatureLayer Is Nothing) Then Throw New AppException(modGlobalJALTERIA.ResMan.GetString("ERR_LAYER_NOTLOADED_").Replace("%0", pTable.SourceName))
@@ -194,7 +194,7 @@ Public NotInheritable Class UGConsulter
             ' previous dataset is put back.
             If frm IsNot modGlobalJALTERIA.Extension.SelectedForm Then
                 If frm.Visible Then
-                    InfoMsgBox.Show(modGlobalJALTERIA.ResMan.GetString("ERR_OPEN_MASTER"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
+                    App.InfoMsgBox.Show(modGlobalJALTERIA.ResMan.GetString("ERR_OPEN_MASTER"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
                     modGlobalJALTERIA.Extension.SelectedDataset = ds
                     Exit Sub
                 End If
@@ -204,7 +204,7 @@ Public NotInheritable Class UGConsulter
                     ' has changed data. Otherwise its pending row edits are discarded by UndoRow
                     ' before the new record loads.
                     If frm.ManagedTable.Dataset.InMasterTransaction And CurrentDataChangedState Then
-                        InfoMsgBox.Show(modGlobalJALTERIA.ResMan.GetString("ERR_OPEN_MASTER_EDITION"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
+                        App.InfoMsgBox.Show(modGlobalJALTERIA.ResMan.GetString("ERR_OPEN_MASTER_EDITION"), GetProductNameExtended(), MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
                         modGlobalJALTERIA.Extension.SelectedDataset = ds
                         Exit Sub
                     Else
@@ -235,7 +235,7 @@ Public NotInheritable Class UGConsulter
                 modGlobalJALTERIA.UpdateSelectionContentsView(pMxDoc)
 
                 'Mise à jour table attributaire
-                CurrentFormStatus = enumFormStatus.esf_FormUndoInProgress
+                CurrentFormStatus = enumFormStatus.IsLoading
                 Dim rows As Welvoto.Topoforms.Engine.Data.IRow() = layerTbl.Fill(ITabSel.SelectionSet)
 
                 ' When Fill returns no rows, the form is left unchanged and the previous selection

@@ -7,6 +7,7 @@ Imports System.Windows.Forms
 
 Imports ESRI.ArcGIS
 Imports ESRI.ArcGIS.SystemUI
+Imports ICommand = ESRI.ArcGIS.SystemUI.ICommand
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.Geodatabase
@@ -275,7 +276,7 @@ Namespace ExtensionJALTERIA
                 ' data.
                 pTopoOp.Cut(pPolyline, pleftGeom, prightGeom)
 
-                Dim pDataset As IDataset = CType(pFeatLayer.FeatureClass, IDataset)
+                Dim pDataset As ESRI.ArcGIS.Geodatabase.IDataset = CType(pFeatLayer.FeatureClass, ESRI.ArcGIS.Geodatabase.IDataset)
                 Dim pWS As IWorkspaceEdit = CType(pDataset.Workspace, IWorkspaceEdit)
 
                 ' Tracks whether an operation is open, so Abort is called only after a successful

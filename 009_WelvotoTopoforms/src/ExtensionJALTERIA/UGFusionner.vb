@@ -22,7 +22,6 @@ Namespace ExtensionJALTERIA
 ''' status changed.
 ''' </summary>
 <ComClass(UGFusionner.ClassId, UGFusionner.InterfaceId, UGFusionner.EventsId)> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ProgId("Welvoto.Topoforms.ExtensionJALTERIA.UGFusionner")> _
 Public NotInheritable Class UGFusionner
     Inherits BaseCommand
@@ -80,7 +79,7 @@ Public NotInheritable Class UGFusionner
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             ' Available only while the extension is enabled and an edit session is open.
-            If (Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled) Then Return False
+            If (modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled) Then Return False
             If (Editor.EditState <> esriEditState.esriStateEditing) Then Return False
             Return True
         End Get
@@ -99,11 +98,11 @@ Public NotInheritable Class UGFusionner
             UgCreerType = enmUgCreerType.Fusion
 
             Dim hasEdit As Boolean
-            With Extension.Workspace.Dataset(String.Empty)
+            With modGlobalJALTERIA.Extension.Workspace.Dataset(String.Empty)
                 Dim iciFLUG As ESRI.ArcGIS.Geodatabase.IFeatureClass
                 Dim tUg As Engine.ESRI.Data.ITable = .Tables("UG")
 
-                Dim Layers() As ESRI.ArcGIS.Carto.IFeatureLayer = modGlobal.GetLayers(tUg.SourceName)
+                Dim Layers() As ESRI.ArcGIS.Carto.IFeatureLayer = Engine.ESRI.Data.modGlobal.GetLayers(tUg.SourceName)
                 If Layers Is Nothing OrElse Layers.Length = 0 Then _
                     Throw New AppException(ResMan.GetString("ERR_LAYER_NOTLOADED_").Replace("%0", tUg.SourceName))
                 iciFLUG = Layers(0).FeatureClass
@@ -140,8 +139,8 @@ Public NotInheritable Class UGFusionner
                 If ciSelection.Count < 2 Then _
                     Throw New AppException("Vous devez sélectionner au moins 2 UG.")
 
-                Dim sCodeGestionnaire As String = Extension.Gestionnaire.GetCode
-                Dim sCodeActeur As String = Extension.Acteur.GetCode
+                Dim sCodeGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode
+                Dim sCodeActeur As String = modGlobalJALTERIA.Extension.Acteur.GetCode
                 Dim sCodeTypeUg As String = String.Empty
 
                 Dim ue As IEditor3 = Editor
@@ -199,7 +198,7 @@ Public NotInheritable Class UGFusionner
 
                 Dim polyUg As IPolygon = tOprtr
 
-                Dim dataset As IDataset = iciFLUG
+                Dim dataset As ESRI.ArcGIS.Geodatabase.IDataset = iciFLUG
                 Dim ciWorkspaceEdit As IWorkspaceEdit = dataset.Workspace
                 hasEdit = False
 

@@ -20,7 +20,6 @@ Namespace ExtensionJALTERIA
 ''' then makes that unit the only selection and opens the edit form.
 ''' </summary>
 <ComClass(UGModifier.ClassId, UGModifier.InterfaceId, UGModifier.EventsId)> _
-<ClassInterface(ClassInterfaceType.None)> _
 <ProgId("Welvoto.Topoforms.ExtensionJALTERIA.UGModifier")> _
 Public NotInheritable Class UGModifier
 	Inherits BaseTool
@@ -87,7 +86,7 @@ Public NotInheritable Class UGModifier
 
 	Public Overrides ReadOnly Property Enabled() As Boolean
 		Get
-			If (Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled) Then Return False
+			If (modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled) Then Return False
 			If (Editor.EditState <> esriEditState.esriStateEditing) Then Return False
 			Return True
 		End Get
@@ -133,8 +132,8 @@ Public NotInheritable Class UGModifier
             gEnveloppe.Expand(ConvertPixelsToMapUnits(pMxDoc.ActiveView, ciSelectionEnvironment.SearchTolerance), ConvertPixelsToMapUnits(pMxDoc.ActiveView, ciSelectionEnvironment.SearchTolerance), False)
 
             Dim iciFLUG As ESRI.ArcGIS.Geodatabase.IFeatureClass
-            Dim tUg As Engine.ESRI.Data.ITable = Extension.Workspace.Dataset(String.Empty).Tables("UG")
-            Dim Layers() As ESRI.ArcGIS.Carto.IFeatureLayer = modGlobal.GetLayers(tUg.SourceName)
+            Dim tUg As Engine.ESRI.Data.ITable = modGlobalJALTERIA.Extension.Workspace.Dataset(String.Empty).Tables("UG")
+            Dim Layers() As ESRI.ArcGIS.Carto.IFeatureLayer = Engine.ESRI.Data.modGlobal.GetLayers(tUg.SourceName)
             If Layers Is Nothing OrElse Layers.Length = 0 Then _
             Throw New AppException(ResMan.GetString("ERR_LAYER_NOTLOADED_").Replace("%0", tUg.SourceName))
             iciFLUG = Layers(0).FeatureClass
@@ -155,7 +154,7 @@ Public NotInheritable Class UGModifier
                 ciFeatureLayer = ciUGLayer
                 Dim ciFeature As IFeature = ciCursor.NextFeature
                 If Not ciFeature Is Nothing Then
-                    Dim sCodeGestionnaire As String = Extension.Gestionnaire.GetCode()
+                    Dim sCodeGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
                     ' The manager check runs before the selection is touched, so a rejected unit
                     ' leaves the map selection unchanged.
                     If ciFeature.Value(iFieldIndex_ValueGestionnaire) <> sCodeGestionnaire Then _

@@ -93,7 +93,7 @@ Public NotInheritable Class UGSelectionCreer
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             ' Available only when the extension is enabled and an edit session is open.
-            If Extension.State <> esriExtensionState.esriESEnabled Then Return False
+            If modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then Return False
             If Editor.EditState <> esriEditState.esriStateEditing Then Return False
             Return True
         End Get
@@ -126,9 +126,9 @@ Public NotInheritable Class UGSelectionCreer
         Dim pNode As FormTreeNode
         Dim pFUG As IFeature
         Try
-            pTblDemo = Extension.Workspace.Dataset("").Tables("ARBRE")
-            pTblUGArbre = Extension.Workspace.Dataset("").Tables("UG_ARBRE")
-            pTblUG = Extension.Workspace.Dataset("").Tables("UG")
+            pTblDemo = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("ARBRE")
+            pTblUGArbre = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG_ARBRE")
+            pTblUG = modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG")
             pFl = Engine.ESRI.Data.modGlobal.GetLayer(pTblDemo.SourceName)
             If pFl Is Nothing Then
                 Throw New AppException("La couche des arbres n'est pas présente dans le projet.")
@@ -156,9 +156,9 @@ Public NotInheritable Class UGSelectionCreer
                 Throw New AppException("Un modèle de création d'UG doit être sélectionné.")
             End If
             'recupérer le code du gestionnaire
-            sCodeGestionnaire = Extension.Gestionnaire.GetCode()
+            sCodeGestionnaire = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
             'recupérer le code de l'acteur
-            sCodeActeur = Extension.Acteur.GetCode()
+            sCodeActeur = modGlobalJALTERIA.Extension.Acteur.GetCode()
             qfArbre = New QueryFilter
             ' Only selected trees of the current manager with a non-null ID_ARBRE are read. Other
             ' selected trees are skipped without a message.
@@ -178,8 +178,8 @@ Public NotInheritable Class UGSelectionCreer
                 ' The Selection mode is set only around the creation call. Finally puts it back to
                 ' Autre even on error.
                 UgCreerType = enmUgCreerType.Selection
-                pNode = Extension.GetNodeByLayer(pLayers(0))
-                Extension.SelectByNode(pNode)
+                pNode = modGlobalJALTERIA.Extension.GetNodeByLayer(pLayers(0))
+                modGlobalJALTERIA.Extension.SelectByNode(pNode)
                 ' The unit is always created in the first UG layer found, even when the template
                 ' belongs to another UG layer.
                 pFUG = CreerUgSelection(pFCArbre, pFl, pTblDemo, pLayers(0), pTblUG, pTblUGArbre, sCodeTypeUG, sCodeGestionnaire, sCodeActeur)
@@ -229,7 +229,7 @@ Public NotInheritable Class UGSelectionCreer
         Dim pRing As Ring
         Dim lArbrePresent As Long
         Dim lTempo As Long
-        Dim pDataset As IDataset
+        Dim pDataset As ESRI.ArcGIS.Geodatabase.IDataset
         Dim pWorkspaceEdit As IWorkspaceEdit
         Dim pRow As Welvoto.Topoforms.Engine.ESRI.Data.IRow
         Dim pRows() As Welvoto.Topoforms.Engine.Data.IRow
@@ -249,7 +249,7 @@ Public NotInheritable Class UGSelectionCreer
         Dim colID_ARBRE As ArrayList
         Dim pFtrCol As ArrayList
 
-        pITypeUG = DirectCast(Extension.Workspace.Dataset("").Tables("TYPE_UG"), Welvoto.Topoforms.Engine.ESRI.Data.ITable)
+        pITypeUG = DirectCast(modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("TYPE_UG"), Welvoto.Topoforms.Engine.ESRI.Data.ITable)
         With pITypeUG
             ' Exactly one TYPE_UG row must match both the type and the manager. Quotes are doubled
             ' so that codes containing an apostrophe stay valid in the filter.
@@ -268,7 +268,7 @@ Public NotInheritable Class UGSelectionCreer
             lDebut = CLng(pRows(0).Item("CODE_DEBUT"))
             sCodeTypeUG1 = CStr(pRows(0).Item("CODE_TY_UG"))
         End With
-        pDataset = DirectCast(pFLArbre.FeatureClass, IDataset)
+        pDataset = DirectCast(pFLArbre.FeatureClass, ESRI.ArcGIS.Geodatabase.IDataset)
         pWorkspaceEdit = DirectCast(pDataset.Workspace, IWorkspaceEdit)
         bStartEdit = False
 

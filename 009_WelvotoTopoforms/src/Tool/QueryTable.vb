@@ -38,9 +38,9 @@ Public Class QueryTable
 			End If
 
 		Catch ex As Engine.API.AppException
-			Engine.App.Trace(ex, Engine.App.logSeverity.Exception)
+			Engine.App.Trace(ex, Engine.App.logSeverity.[Error])
 		Catch ex As Exception
-			Engine.App.Trace(Engine.Data.modGlobal.ResMan.GetString("ERR_TOOL_GET_TABLE_ERROR_"), Engine.App.logSeverity.Exception, Nothing, m_pXmlElement, CStr(Attribute("relation_name")), ex.Message)
+			Engine.App.Trace(Engine.Data.modGlobal.ResMan.GetString("ERR_TOOL_GET_TABLE_ERROR_"), Engine.App.logSeverity.[Error], Nothing, m_pXmlElement, CStr(Attribute("relation_name")), ex.Message)
 		End Try
 
 		' The filter is built even when the table lookup failed; without a query_node, GetRows

@@ -107,8 +107,8 @@ Public Class AutoCompleteComboBox
         Try
 
             ' A missing key compares as False.
-            If m_pAttributes("is_subtype") = True And oldStatus = App.enumFormStatus.fsModified Then
-                App.CurrentFormStatus = App.enumFormStatus.fsLinkGeometry
+            If m_pAttributes("is_subtype") = True And oldStatus = App.enumFormStatus.Other Then
+                App.CurrentFormStatus = App.enumFormStatus.IsChangingSubType
             End If
 
             MyBase.OnSelectedIndexChanged(e)
@@ -198,7 +198,7 @@ Public Class AutoCompleteComboBox
 					AddItem(pRow)
 				Next pRow
 			Catch ex As AppException
-				App.Trace(ex, App.logSeverity.lsError)
+				App.Trace(ex, App.logSeverity.[Error])
 			End Try
 		End If
 	End Sub

@@ -19,6 +19,8 @@ Imports Welvoto.Topoforms.Engine.Binding.API
 Imports Welvoto.Topoforms.Engine.Data
 Imports Welvoto.Topoforms.Engine.Tool
 Imports System.Data.OleDb
+Imports OleDbConnection = System.Data.OleDb.OleDbConnection
+Imports OleDbCommand = System.Data.OleDb.OleDbCommand
 Imports System.Windows.Forms.TextBox
 
 Namespace Control.ComboBox
@@ -28,7 +30,7 @@ Namespace Control.ComboBox
         Implements ITextBox
 
 #Region "IObject Implementation"
-        Protected m_pParent As IObject
+        Protected m_pParent As Engine.IObject
         Protected m_pXmlElement As XmlElement
         Protected m_pAttributes As Hashtable
 #End Region
@@ -41,7 +43,7 @@ Namespace Control.ComboBox
 #Region "Control Declarations"
         Protected m_pDataSender As IDataReceiver = Nothing
         Protected m_pRowRequest As IRowRequest
-        Protected m_pRows() As IRow
+        Protected m_pRows() As Engine.Data.IRow
         Protected m_pTaxoTable As Welvoto.Topoforms.Engine.Data.ITable
 
 
@@ -68,8 +70,8 @@ Namespace Control.ComboBox
         Private m_iMinTypedCharacters As Integer
         Private m_OriginalForeColor As Color
 
-        Private m_pAcceptButton As Control
-        Private m_pCancelButton As Control
+        Private m_pAcceptButton As System.Windows.Forms.Control
+        Private m_pCancelButton As System.Windows.Forms.Control
 #End Region
 
 #Region "Constructor"
@@ -149,7 +151,7 @@ Namespace Control.ComboBox
 #End Region
 
 #Region "IObject Implementation"
-        Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IObject.Create
+        Public Sub Create(ByVal Parent As Engine.IObject, ByVal XMLElement As System.Xml.XmlElement) Implements Engine.IObject.Create
             m_pParent = Parent
             m_pXmlElement = XMLElement
 
@@ -158,11 +160,11 @@ Namespace Control.ComboBox
 
         End Sub
 
-        Public Sub Destroy() Implements IObject.Destroy
+        Public Sub Destroy() Implements Engine.IObject.Destroy
             Me.UnbindData(Nothing, transactionAction.None)
         End Sub
 
-        Public ReadOnly Property Identifier() As String Implements IObject.Identifier
+        Public ReadOnly Property Identifier() As String Implements Engine.IObject.Identifier
             Get
                 ' Name precedence: "identifier", then "name", then the XML element name.
                 If Me.m_pAttributes.Contains("identifier") Then
@@ -174,7 +176,7 @@ Namespace Control.ComboBox
             End Get
         End Property
 
-        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
+        Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Engine.IObject.Attribute
             Get
                 Try
                     If Not Me.m_pAttributes.Contains(Name) Then
@@ -188,7 +190,7 @@ Namespace Control.ComboBox
             End Get
         End Property
 
-        Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements IObject.Workspace
+        Public Overridable ReadOnly Property Workspace() As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Engine.Data.IDataObject.Workspace
 
             Get
                 ' Only a parent implementing IDataObject supplies a workspace; otherwise Nothing.
@@ -234,7 +236,7 @@ Namespace Control.ComboBox
 
         End Function
 
-        Public Function BindNewData(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow) As Object
+        Public Function BindNewData(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow) As Object Implements Welvoto.Topoforms.Engine.Binding.IDataReceiver.BindNewData
 
             If pRows.Length = 0 Then Return Nothing
 

@@ -24,15 +24,15 @@ Namespace Control.ListView
 #End Region
 
 #Region "Variables privées"
-    Private m_pComboBox() As ComboBox
+    Private m_pComboBox() As System.Windows.Forms.ComboBox
     Private m_pListViewItem As ListItem
     Private m_iSubItemSelected As Short
     Private m_iPosX As Short
     Private m_iPosY As Short
     Private m_pListCombo() As Hashtable
     Private m_bDoubleClick As Boolean = False
-    Private m_pAcceptButton As Control
-    Private m_pCancelButton As Control
+    Private m_pAcceptButton As System.Windows.Forms.Control
+    Private m_pCancelButton As System.Windows.Forms.Control
     Private m_pSortOrder As System.Windows.Forms.SortOrder = SortOrder.Ascending
 #End Region
 
@@ -71,7 +71,7 @@ Namespace Control.ListView
           ' function returns Nothing.
           For i As Integer = Me.Items.Count - 1 To 0 Step -1
 
-            Dim pRow As Data.IRow = CType(Me.Items(i), ListItem).Data
+            Dim pRow As Engine.Data.IRow = CType(Me.Items(i), ListItem).Data
 
             For iColumn As Integer = Me.Columns.Count - 1 To 0 Step -1
               If TypeOf Me.Columns(iColumn) Is EditableColumnHeader Then
@@ -111,14 +111,14 @@ Namespace Control.ListView
                 ' is Unchanged.
                 For i As Integer = Me.Items.Count - 1 To 0 Step -1
                     Dim item As ListItem = CType(Me.Items(i), ListItem)
-                    Dim row As Data.IRow = item.Data
+                    Dim row As Engine.Data.IRow = item.Data
                     If row.Dirty Then
                         row.Update()
                     End If
 
                     'Maj des enfants
-                    For Each relation As Data.IRelation In CType(row.Table, System.Data.DataTable).ChildRelations
-                        Dim rowChild As Data.IRow = row.GetChildRow(relation.Name)
+                    For Each relation As Engine.Data.IRelation In CType(row.Table, System.Data.DataTable).ChildRelations
+                        Dim rowChild As Engine.Data.IRow = row.GetChildRow(relation.Name)
                         If Not rowChild Is Nothing Then
                             rowChild.Update()
                         End If
@@ -146,9 +146,9 @@ Namespace Control.ListView
 #Region "Méthodes privées et gestion des evenements"
     Private Sub SelectedChangedCombobox(ByVal sender As Object, ByVal e As EventArgs)
       Try
-        If TypeOf sender Is ComboBox Then
+        If TypeOf sender Is System.Windows.Forms.ComboBox Then
 
-          Dim cbo As ComboBox = CType(sender, ComboBox)
+          Dim cbo As System.Windows.Forms.ComboBox = CType(sender, System.Windows.Forms.ComboBox)
 
           ' Hiding the focused combo takes the focus from it, so its LostFocus handler
           ' ExitCombobox writes the chosen value to the row.
@@ -162,9 +162,9 @@ Namespace Control.ListView
     Private Sub ExitCombobox(ByVal sender As Object, ByVal e As EventArgs)
       If m_pListViewItem Is Nothing Then Return
       If m_iSubItemSelected = -1 Then Return
-      If Not (TypeOf sender Is ComboBox) Then Return
+      If Not (TypeOf sender Is System.Windows.Forms.ComboBox) Then Return
 
-      Dim cbo As ComboBox = CType(sender, ComboBox)
+      Dim cbo As System.Windows.Forms.ComboBox = CType(sender, System.Windows.Forms.ComboBox)
 
       Try
         Welvoto.Topoforms.Engine.App.CurrentDataChangedState = True
@@ -176,7 +176,7 @@ Namespace Control.ListView
         End If
 
         Dim item As IControlItem = m_pListViewItem
-        Dim myRow As Data.IRow = item.Data
+        Dim myRow As Engine.Data.IRow = item.Data
 
         If TypeOf Me.Columns(m_iSubItemSelected) Is EditableColumnHeader Then
           Dim pHeaderCallBack As EditableColumnHeader = CType(Me.Columns(m_iSubItemSelected), EditableColumnHeader)
@@ -192,8 +192,8 @@ Namespace Control.ListView
             ' A value that fails the check is reported, then the field is cleared to DBNull and
             ' the row is saved without it.
             If Not bIsValid Then
-              Dim sSupMsg As String = sMsg & vbCrLf & modGlobal.ResMan.GetString("INF_UPDATE_NOTDONE")
-              Welvoto.Topoforms.Engine.App.InfoMsgBox.Show(sSupMsg, modGlobal.ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
+              Dim sSupMsg As String = sMsg & vbCrLf & Engine.Control.modGlobal.ResMan.GetString("INF_UPDATE_NOTDONE")
+              Welvoto.Topoforms.Engine.App.InfoMsgBox.Show(sSupMsg, Engine.Control.modGlobal.ResMan.GetString("INF_NOTVALID_TITLE"), MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
               myRow.Item(CStr(pHeaderCallBack.Attribute("field_name"))) = DBNull.Value
               myRow.Update()
             Else
@@ -217,9 +217,9 @@ Namespace Control.ListView
 
     Private Sub ValidatedDatePicker(ByVal sender As Object, ByVal e As EventArgs)
       Try
-        If TypeOf sender Is DateTimePicker Then
+        If TypeOf sender Is System.Windows.Forms.DateTimePicker Then
 
-          Dim dtp As DateTimePicker = CType(sender, DateTimePicker)
+          Dim dtp As System.Windows.Forms.DateTimePicker = CType(sender, System.Windows.Forms.DateTimePicker)
 
           dtp.Visible = False
 
@@ -233,9 +233,9 @@ Namespace Control.ListView
     Private Sub ExitDatePicker(ByVal sender As Object, ByVal e As EventArgs)
       If m_pListViewItem Is Nothing Then Return
 
-      If TypeOf sender Is DateTimePicker Then
+      If TypeOf sender Is System.Windows.Forms.DateTimePicker Then
 
-        Dim dtp As DateTimePicker = CType(sender, DateTimePicker)
+        Dim dtp As System.Windows.Forms.DateTimePicker = CType(sender, System.Windows.Forms.DateTimePicker)
 
         Try
           Dim sDate As String = String.Empty
@@ -253,7 +253,7 @@ Namespace Control.ListView
           End If
 
           Dim item As IControlItem = m_pListViewItem
-          Dim myRow As Data.IRow = item.Data
+          Dim myRow As Engine.Data.IRow = item.Data
           Dim pHeaderCallBack As EditableColumnHeader = CType(Me.Columns(m_iSubItemSelected), EditableColumnHeader)
           ' An unchecked picker stands for no date: the cell is emptied and the field set to
           ' DBNull.
@@ -314,7 +314,7 @@ Namespace Control.ListView
             ' Appuyer sur le bouton d'ajout
             If Not btnAdd Is Nothing AndAlso btnAdd.Enabled Then
               m_bDoubleClick = False
-              btnAdd.DoClick()
+              btnAdd.PerformClick()
             End If
 
           Else
@@ -329,7 +329,7 @@ Namespace Control.ListView
             Next
             'on ne peut editer que si la table est eedtable (test dans PopulateList)
 
-            Dim currentDataRow As Data.IRow
+            Dim currentDataRow As Engine.Data.IRow
             currentDataRow = m_pListViewItem.Data
             Dim pRect As Rectangle
             pRect = info.SubItem.Bounds
@@ -371,7 +371,7 @@ Namespace Control.ListView
       For Each pControl As Windows.Forms.Control In Me.Controls
         ' Combos left visible, for example after a scroll moved the focus back here, are hidden.
         ' Date pickers hide through their own LostFocus.
-        If TypeOf pControl Is ComboBox AndAlso pControl.Visible Then
+        If TypeOf pControl Is System.Windows.Forms.ComboBox AndAlso pControl.Visible Then
           pControl.Hide()
         End If
       Next
@@ -417,7 +417,7 @@ Namespace Control.ListView
 
         If m_iSubItemSelected = -1 Then Exit Sub
 
-        Dim currentRow As Data.IRow
+        Dim currentRow As Engine.Data.IRow
         currentRow = m_pListViewItem.Data
         'chercher si déjà fait
 
@@ -430,21 +430,21 @@ Namespace Control.ListView
             ' The editor opens only when the table has no "CREE" column or the row passes this
             ' status check; otherwise nothing is shown.
             If currentRow.Table.Column("CREE") Is Nothing OrElse currentRow.Status("columnValue|CREE|1") Then
-              Dim dtp As DateTimePicker = Nothing
+              Dim dtp As System.Windows.Forms.DateTimePicker = Nothing
 
               For Each pControl As Windows.Forms.Control In Me.Controls
 
                 ' Editors are kept as child controls named "Dtp" or "Cbo" plus the column index
                 ' and are reused, so a column has at most one picker and one combo.
                 If pControl.Name.EndsWith("Dtp" & m_iSubItemSelected) Then
-                  dtp = CType(pControl, DateTimePicker)
+                  dtp = CType(pControl, System.Windows.Forms.DateTimePicker)
                   Exit For
                 End If
 
               Next
               If dtp Is Nothing Then
 
-                dtp = New DateTimePicker()
+                dtp = New System.Windows.Forms.DateTimePicker()
                 Dim rect As New Rectangle(iStartPos, Me.m_pListViewItem.Bounds.Y, iEndPos, Me.m_pListViewItem.Bounds.Bottom)
                 ' Width spans the sub-item and height spans the row. For example, a sub-item at
                 ' X=120 with width 80 in a row from Y=40 to 57 gives an 80 x 17 editor.
@@ -514,13 +514,13 @@ Namespace Control.ListView
                 sWhere = sWhere.Replace("%CODE_GESTIONNAIRE%", code)
               End If
 
-              Dim pRows() As Data.IRow = pTable.Select(sWhere, sSort, -1)
-              Dim cbo As ComboBox = Nothing
+              Dim pRows() As Engine.Data.IRow = pTable.Select(sWhere, sSort, -1)
+              Dim cbo As System.Windows.Forms.ComboBox = Nothing
 
               For Each pControl As Windows.Forms.Control In Me.Controls
 
                 If pControl.Name.EndsWith("Cbo" & m_iSubItemSelected) Then
-                  cbo = CType(pControl, ComboBox)
+                  cbo = CType(pControl, System.Windows.Forms.ComboBox)
                   Exit For
                 End If
 
@@ -530,7 +530,7 @@ Namespace Control.ListView
               ' edits of the column, on any row, reuse the same items and lookup table.
               If cbo Is Nothing Then
 
-                cbo = New ComboBox
+                cbo = New System.Windows.Forms.ComboBox
                 Dim rect As New Rectangle(iStartPos, Me.m_pListViewItem.Bounds.Y, iEndPos, Me.m_pListViewItem.Bounds.Bottom)
                 cbo.Size = New Size(iEndPos - iStartPos, Me.m_pListViewItem.Bounds.Bottom - Me.m_pListViewItem.Bounds.Top)
 

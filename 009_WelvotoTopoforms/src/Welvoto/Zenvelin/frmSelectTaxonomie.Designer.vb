@@ -1,5 +1,5 @@
 Imports Welvoto.Topoforms
-Namespace Global.Welvoto.Zenvelin
+Namespace Global.Welvoto.Topoforms
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class frmSelectTaxonomie
     Inherits System.Windows.Forms.Form

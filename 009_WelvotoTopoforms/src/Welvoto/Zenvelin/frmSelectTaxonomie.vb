@@ -4,11 +4,11 @@ Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.esriSystem
 Imports System.Data.OleDb
 
-Imports Welvoto.Zenvelin.Engine
-Imports Welvoto.Zenvelin.Engine.API
-Imports Welvoto.Zenvelin.Engine.App
+Imports Welvoto.Topoforms.Engine
+Imports Welvoto.Topoforms.Engine.API
+Imports Welvoto.Topoforms.Engine.App
 
-Namespace Global.Welvoto.Zenvelin
+Namespace Global.Welvoto.Topoforms
 ''' <summary>
 ''' Dialog that picks a taxon through linked lists over the cached TAXONOMIE table. Every list is
 ''' filtered by the choices in the others, and a selection made in any list refilters all of them.
@@ -425,7 +425,7 @@ Public Class frmSelectTaxonomie
             Cursor.Current = Cursors.WaitCursor
             '
             If Me.m_iIDTaxon = 0 Then
-                InfoMsgBox.Show("Veuillez sélectionner au moins un nom dans les listes déroulantes.", _
+                App.InfoMsgBox.Show("Veuillez sélectionner au moins un nom dans les listes déroulantes.", _
                                 "Taxonomie", _
                                 MessageBoxButtons.OK, _
                                 MessageBoxIcon.Information, _

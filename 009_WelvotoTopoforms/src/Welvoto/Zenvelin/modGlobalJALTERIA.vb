@@ -1,5 +1,5 @@
 Imports Welvoto.Topoforms
-Namespace Global.Welvoto.Zenvelin
+Namespace Global.Welvoto.Topoforms
 Module modGlobalJALTERIA
 
     Private m_pResMan As Resources.ResourceManager
@@ -41,7 +41,7 @@ Module modGlobalJALTERIA
             Try
                 Dim pExtUID As ESRI.ArcGIS.esriSystem.UID = New ESRI.ArcGIS.esriSystem.UIDClass()
                 pExtUID.Value = "{00482370-3dea-498e-a7d4-946766e5272b}"
-                Return CType(ArcMAP.FindExtensionByCLSID(pExtUID), Welvoto.Zenvelin.ExtensionJALTERIA.Extension)
+                Return CType(ArcMAP.FindExtensionByCLSID(pExtUID), Welvoto.Topoforms.ExtensionJALTERIA.Extension)
 
             Catch ex As Exception
                 Return Nothing
@@ -189,7 +189,7 @@ Module modGlobalJALTERIA
                 ' A DATABASE path ending in ".gdb" raises an AppException. Any other non-remote
                 ' workspace is opened as a personal geodatabase through Jet OLE DB.
                 If pConnectionProperties.GetProperty("DATABASE").EndsWith(".gdb") Then
-                    Throw New Welvoto.Zenvelin.Engine.API.AppException("Not supported yet")
+                    Throw New Welvoto.Topoforms.Engine.API.AppException("Not supported yet")
                 Else
                     m_pDatabaseType = enmDatabaseType.Access
                     'Creer connection string ADO pour acces PO
@@ -226,7 +226,7 @@ Module modGlobalJALTERIA
         Catch ex As Engine.API.AppException
             Throw ex
         Catch ex As Exception
-            Throw New Welvoto.Zenvelin.Engine.API.AppException(ex)
+            Throw New Welvoto.Topoforms.Engine.API.AppException(ex)
         End Try
     End Function
 
