@@ -49,6 +49,7 @@ Public Class MapHost
     Public ReadOnly Toolbars As New List(Of ToolStrip)
     Private ReadOnly m_items As New Dictionary(Of ToolStripItem, ICommandItem)
     Private ReadOnly m_map As New MapPanel
+    Private ReadOnly m_status As New StatusStrip
     Private ReadOnly m_timer As New Timer With {.Interval = 300}
 
     ''' <summary>Writes the installation's values when given, then opens the workspace file.</summary>
@@ -92,6 +93,8 @@ Public Class MapHost
         m_map.Dock = DockStyle.Fill
         Controls.Add(m_map)
         Controls.Add(top)
+        m_status.Items.Add(New ToolStripStatusLabel)
+        Controls.Add(m_status)
         top.Controls.Add(EditorToolbar())
 
         Reflection.Assembly.Load("WelvotoTopoforms")
@@ -201,6 +204,7 @@ Public Class MapHost
     End Sub
 
     Private Sub UpdateItems(ByVal sender As Object, ByVal e As EventArgs)
+        m_status.Items(0).Text = MxApp.StatusBar.Message(0)
         For Each entry In m_items
             Try
                 entry.Key.Enabled = entry.Value.Command.Enabled
@@ -295,7 +299,11 @@ Public Class MapHost
                     t.FromMapPoint(points.Point(k), x, y)
                     pixels.Add(New Drawing.Point(x, y))
                 Next
-                If pixels.Count > 1 Then g.DrawLines(pen, pixels.ToArray())
+                If pixels.Count > 1 AndAlso TypeOf shape Is IPolygon Then
+                    g.DrawPolygon(pen, pixels.ToArray())
+                ElseIf pixels.Count > 1 Then
+                    g.DrawLines(pen, pixels.ToArray())
+                End If
             Next
         End Using
     End Sub
