@@ -187,14 +187,14 @@ Public Class frmModifierUG
 
             ' When nothing is selected, every eligible row in the list is moved.
             If Me.lsvAssocies.SelectedItems.Count > 0 Then
-                For Each LI As ListViewItem In Me.lsvAssocies.SelectedItems
+                For Each LI As ListViewItem In New ArrayList(Me.lsvAssocies.SelectedItems)
                     'Déplace seulement si c'est un arbre issu du périmètre spatial
                     If LI.BackColor = Color.LightBlue Then
                         MoveListItem(Me.lsvAssocies, Me.lsvPresents, LI, Color.White)
                     End If
                 Next
             Else
-                For Each LI As ListViewItem In Me.lsvAssocies.Items
+                For Each LI As ListViewItem In New ArrayList(Me.lsvAssocies.Items)
                     'Déplace seulement si c'est un arbre issu du périmètre spatial
                     If LI.BackColor = Color.LightBlue Then
                         MoveListItem(Me.lsvAssocies, Me.lsvPresents, LI, Color.White)
@@ -215,11 +215,11 @@ Public Class frmModifierUG
         Try
 
             If Me.lsvPresents.SelectedItems.Count > 0 Then
-                For Each LI As ListViewItem In Me.lsvPresents.SelectedItems
+                For Each LI As ListViewItem In New ArrayList(Me.lsvPresents.SelectedItems)
                     MoveListItem(Me.lsvPresents, Me.lsvAssocies, LI, Color.LightBlue)
                 Next
             Else
-                For Each LI As ListViewItem In Me.lsvPresents.Items
+                For Each LI As ListViewItem In New ArrayList(Me.lsvPresents.Items)
                     MoveListItem(Me.lsvPresents, Me.lsvAssocies, LI, Color.LightBlue)
                 Next
             End If
@@ -284,14 +284,14 @@ Public Class frmModifierUG
         Try
 
             If Me.lsvAssocies.SelectedItems.Count > 0 Then
-                For Each LI As ListViewItem In Me.lsvAssocies.SelectedItems
+                For Each LI As ListViewItem In New ArrayList(Me.lsvAssocies.SelectedItems)
                     ' Only LightPink trees, attached but outside the perimeter, may be detached.
                     If LI.BackColor = Color.LightPink Then
                         MoveListItem(Me.lsvAssocies, Me.lsvSupprimes, LI, Color.White)
                     End If
                 Next
             Else
-                For Each LI As ListViewItem In Me.lsvAssocies.Items
+                For Each LI As ListViewItem In New ArrayList(Me.lsvAssocies.Items)
                     If LI.BackColor = Color.LightPink Then
                         MoveListItem(Me.lsvAssocies, Me.lsvSupprimes, LI, Color.White)
                     End If
@@ -310,13 +310,13 @@ Public Class frmModifierUG
         Try
 
             If Me.lsvSupprimes.SelectedItems.Count > 0 Then
-                For Each LI As ListViewItem In Me.lsvSupprimes.SelectedItems
+                For Each LI As ListViewItem In New ArrayList(Me.lsvSupprimes.SelectedItems)
                     ' Restored trees get LightPink again, so save neither re-inserts them nor
                     ' closes their attachment.
                     MoveListItem(Me.lsvSupprimes, Me.lsvAssocies, LI, Color.LightPink)
                 Next
             Else
-                For Each LI As ListViewItem In Me.lsvSupprimes.Items
+                For Each LI As ListViewItem In New ArrayList(Me.lsvSupprimes.Items)
                     MoveListItem(Me.lsvSupprimes, Me.lsvAssocies, LI, Color.LightPink)
                 Next
             End If
@@ -477,7 +477,7 @@ Public Class frmModifierUG
         Finally
             ' Releases the COM cursor in every case, error or not.
             If pCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
         End Try
@@ -528,7 +528,7 @@ Public Class frmModifierUG
             Throw New AppException(ex, "Une erreur s'est produte lors de la récupération des arbres associés.")
         Finally
             If pOrigFCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pOrigFCursor)
+                If Marshal.IsComObject(pOrigFCursor) Then Marshal.ReleaseComObject(pOrigFCursor)
             End If
         End Try
     End Function
@@ -596,7 +596,7 @@ Public Class frmModifierUG
             Throw New AppException(ex, "Une erreur s'est produite lors de la requête spatiale permettant de retrouver les arbres.")
         Finally
             If pOrigFCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pOrigFCursor)
+                If Marshal.IsComObject(pOrigFCursor) Then Marshal.ReleaseComObject(pOrigFCursor)
             End If
         End Try
     End Function

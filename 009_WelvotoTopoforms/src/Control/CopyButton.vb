@@ -267,7 +267,7 @@ Public Class CopyButton
             Throw New AppException(ex, "Une erreur s'est produite lors de la récupération du dernier enregistrement créé.", MessageBoxIcon.Error)
         Finally
             ' The cursor is released on every path, including when an exception is thrown.
-            If Not pCursor Is Nothing Then Marshal.ReleaseComObject(pCursor)
+            If Not pCursor Is Nothing AndAlso Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
         End Try
         Return pReturnRow
     End Function

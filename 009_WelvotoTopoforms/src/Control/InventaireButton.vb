@@ -282,7 +282,7 @@ Public Class InventaireButton
             ArcMap.CurrentTool = m_pPreviousCommand
             pMxDoc.UpdateContents()
             m_bReceiveEvents = False
-            If pMxDoc IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+            If pMxDoc IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
         End Try
     End Sub
 
@@ -371,7 +371,7 @@ Public Class InventaireButton
         Catch ex As Exception
             Throw New AppException(ex, "Une erreur s'est produite lors de la mise à jour de la valeur par sélection sur la carte.")
         Finally
-            If pMxDoc IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+            If pMxDoc IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
         End Try
     End Sub
 
@@ -412,7 +412,7 @@ Public Class InventaireButton
             Throw New AppException(ex, Welvoto.Topoforms.Engine.ESRI.Mask.modGlobal.ResMan.GetString("ERR_SET_SELECTABLE"))
         Finally
             If pMxDoc IsNot Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+                If Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
             End If
         End Try
     End Sub
@@ -465,7 +465,7 @@ Public Class InventaireButton
             Throw New AppException(ex, Welvoto.Topoforms.Engine.ESRI.Mask.modGlobal.ResMan.GetString("ERR_SET_SELECTABLE"))
         Finally
             If pMxDoc IsNot Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+                If Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
             End If
         End Try
     End Sub

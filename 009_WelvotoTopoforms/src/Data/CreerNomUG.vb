@@ -192,7 +192,7 @@ Public Class CreerNomUG
                 Throw New AppException(ex, modGlobalJALTERIA.ResMan.GetString("ERR_PARENTVALUE_GENERATE_").Replace("%0", column.ColumnName), Me.m_pxmlElement)
             Finally
                 If Not pcursor Is Nothing Then
-                    Marshal.ReleaseComObject(pcursor)
+                    If Marshal.IsComObject(pcursor) Then Marshal.ReleaseComObject(pcursor)
                 End If
             End Try
         End If

@@ -150,7 +150,7 @@ Namespace Data
             Finally
                 ' Finally also runs on the early Exit Sub paths, so the cursor is released on
                 ' every route out.
-                If Not pCursor Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                If Not pCursor Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             End Try
         End Sub
     End Class

@@ -204,9 +204,9 @@ Namespace Data
             Finally
                 ' The release happens in Finally, so the cursor is freed even when the query
                 ' throws.
-                If Not pCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
-                If Not pQueryFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
-                If Not pSpatialFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialFilter)
+                If Not pCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                If Not pQueryFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pQueryFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
+                If Not pSpatialFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pSpatialFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialFilter)
             End Try
         End Sub
     End Class

@@ -195,9 +195,9 @@ Namespace Data
                     Finally
                         ' Finally also runs on the Exit Sub paths, so this release happens on
                         ' every route out.
-                        If Not pFCursor Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
-                        If Not pQueryFilter Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
-                        If Not pSpatialFilter Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialFilter)
+                        If Not pFCursor Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pFCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                        If Not pQueryFilter Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pQueryFilter) Then Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
+                        If Not pSpatialFilter Is Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pSpatialFilter) Then Runtime.InteropServices.Marshal.ReleaseComObject(pSpatialFilter)
                     End Try
                 End If
             End If

@@ -114,7 +114,7 @@ Namespace Data
                 Catch ex As Exception
                     Throw ex
                 Finally
-                    If Not rowCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
+                    If Not rowCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rowCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
                 End Try
             End If
 
@@ -169,7 +169,7 @@ Namespace Data
                 End Try
             Finally
                 'Libérer le curseur
-                If Not rowCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
+                If Not rowCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rowCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
             End Try
         End Function
 
@@ -217,7 +217,7 @@ Namespace Data
                 End Try
             Finally
                 'Libérer le curseur
-                If Not rowCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
+                If Not rowCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rowCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
             End Try
         End Function
 
@@ -246,7 +246,7 @@ Namespace Data
                 Throw ex
             Finally
                 'Libérer le curseur
-                If Not rowCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
+                If Not rowCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(rowCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(rowCursor)
             End Try
         End Function
     End Class

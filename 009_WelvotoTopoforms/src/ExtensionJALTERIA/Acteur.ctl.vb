@@ -325,7 +325,7 @@ Public Class Acteur
                 ' Every row goes into m_pListActeur, so a duplicate ID_ACTEUR makes Hashtable.Add
                 ' throw and aborts the whole load. The text "NOM - PRENOM" is the only link back
                 ' from the combo to the id.
-                Me.m_pListActeur.Add(pRow.Value(iFldId), pRow.Value(iFldNom) & " - " & pRow.Value(iFldPrenom))
+                Me.m_pListActeur.Add(CInt(pRow.Value(iFldId)), pRow.Value(iFldNom) & " - " & pRow.Value(iFldPrenom))
                 ' When the table has no EDITION field, every actor is listed. Otherwise only rows
                 ' with EDITION = 1 are shown, though hidden ones stay in m_pListActeur.
                 If CBool((iFldEdition = -1)) OrElse CBool(((Not (iFldEdition = -1)) And (pRow.Value(iFldEdition) = 1))) Then
@@ -353,7 +353,7 @@ Public Class Acteur
         Finally
             ' Runs on success and on error, so the cursor COM object is always released.
             If Not (pCursor Is Nothing) Then
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End If
             pCursor = Nothing
         End Try
@@ -478,7 +478,7 @@ Public Class Acteur
             Return String.Empty
         Finally
             If Not (pCursor Is Nothing) Then
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
             End If
             pCursor = Nothing
         End Try

@@ -175,7 +175,7 @@ Namespace ExtensionJALTERIA
         If Not pMxDoc Is Nothing Then
             ' All runtime wrapper references to the document are released until the count reaches
             ' zero, so ArcMap can free the document when it shuts down.
-            While (System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc) > 0)
+            While System.Runtime.InteropServices.Marshal.IsComObject(pMxDoc) AndAlso System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc) > 0
             End While
             pMxDoc = Nothing
         End If
@@ -337,7 +337,7 @@ Namespace ExtensionJALTERIA
             End If
             Dim aFolder() As String = Directory.GetDirectories(sWorkspacePath + "ThematicsJALTERIA\")
             If aFolder.Length = 0 Then
-                Throw New Engine.API.AppException(ResMan.GetString("ERR_WORKSPACE_NO_THEMATIC").Replace("%0", sWorkspacePath + "Thematics\"))
+                Throw New Engine.API.AppException(ResMan.GetString("ERR_WORKSPACE_NO_THEMATIC").Replace("%0", sWorkspacePath + "ThematicsJALTERIA\"))
             End If
 
             m_pDocEvents = ArcMAP.Document
@@ -556,7 +556,7 @@ Namespace ExtensionJALTERIA
 
             Finally
                 If Not pMxDoc Is Nothing Then
-                    Marshal.ReleaseComObject(pMxDoc)
+                    If Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
                 End If
 
             End Try
@@ -1143,7 +1143,7 @@ Namespace ExtensionJALTERIA
             pMxDoc.UpdateContents()
         Finally
             If Not pMxDoc Is Nothing Then
-                Marshal.ReleaseComObject(pMxDoc)
+                If Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
             End If
         End Try
 
@@ -1378,13 +1378,13 @@ Namespace ExtensionJALTERIA
             Throw ex
         Finally
             If Not pFeatureCursor Is Nothing Then
-                Marshal.ReleaseComObject(pFeatureCursor)
+                If Marshal.IsComObject(pFeatureCursor) Then Marshal.ReleaseComObject(pFeatureCursor)
             End If
             If Not pQueryFilter Is Nothing Then
-                Marshal.ReleaseComObject(pQueryFilter)
+                If Marshal.IsComObject(pQueryFilter) Then Marshal.ReleaseComObject(pQueryFilter)
             End If
             If Not pSpatialFilter Is Nothing Then
-                Marshal.ReleaseComObject(pSpatialFilter)
+                If Marshal.IsComObject(pSpatialFilter) Then Marshal.ReleaseComObject(pSpatialFilter)
             End If
         End Try
     End Sub
@@ -1756,7 +1756,7 @@ Namespace ExtensionJALTERIA
 
                 'ajout extension
                 'si c'est une creation dans UG faire le lien avec arbre
-                If newUgCode.Table.Name = "UG" And (UgCreerType = enmUgCreerType.Autre Or UgCreerType = enmUgCreerType.Fusion Or UgCreerType = enmUgCreerType.Decoupage) Then
+                If Not newUgCode Is Nothing AndAlso newUgCode.Table.Name = "UG" And (UgCreerType = enmUgCreerType.Autre Or UgCreerType = enmUgCreerType.Fusion Or UgCreerType = enmUgCreerType.Decoupage) Then
                     FinirCreerUG(newUgCode, CType(obj, IRow))
                 End If
 
@@ -1910,7 +1910,7 @@ Namespace ExtensionJALTERIA
             ae.ShowMsg(Name)
         Finally
             If Not pMxDoc Is Nothing Then
-                Marshal.ReleaseComObject(pMxDoc)
+                If Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
             End If
         End Try
 
@@ -1965,7 +1965,7 @@ Namespace ExtensionJALTERIA
             ae.ShowMsg(Name)
         Finally
             If Not pMxDoc Is Nothing Then
-                Marshal.ReleaseComObject(pMxDoc)
+                If Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
             End If
         End Try
     End Sub

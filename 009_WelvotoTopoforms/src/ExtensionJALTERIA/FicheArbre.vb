@@ -243,7 +243,7 @@ Public NotInheritable Class FicheArbre
                     sReportName = String.Empty
 
                     'nom du fichier
-                    If ficheArbreToReport.noInventaire = String.Empty Then
+                    If ficheArbreToReport.noInventaire = String.Empty Or ficheArbreToReport.noInventaire = "Non définie" Then
                         sReportName = String.Concat(GetReportId(ficheArbreToReport.idArbre), ".pdf")
                     Else
                         sReportName = String.Concat(GetReportId(ficheArbreToReport.noInventaire), ".pdf")
@@ -281,14 +281,14 @@ Public NotInheritable Class FicheArbre
             System.Windows.Forms.Application.DoEvents()
         Finally
             If Not pCursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             End If
 
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             If pDoc IsNot Nothing Then
                 ' The document reference obtained at the start is released here, after the cursor
                 ' release.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(pDoc)
+                If System.Runtime.InteropServices.Marshal.IsComObject(pDoc) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pDoc)
             End If
             System.Windows.Forms.Cursor.Current = pPreviousCursor
         End Try
@@ -413,7 +413,7 @@ Public NotInheritable Class FicheArbre
                     Dim iRef As Integer
                     'Récupére la photo ayant le 1er rang
                     For Each iRowDocument In arrIRowDocument
-                        iRef = CInt(GetValue(iRowDocument, pEngDocument.Column("REFERENCE").SourceColumnName, "Non définie"))
+                        iRef = CInt(GetValue(iRowDocument, pEngDocument.Column("REFERENCE").SourceColumnName, "0"))
 
                         ' The first document always fills photoRef. Any later row with REFERENCE 1
                         ' overwrites it, so the last rank-1 document wins.
@@ -847,7 +847,7 @@ Public NotInheritable Class FicheArbre
             ' with a directory separator. The PDF path goes through Path.Combine and does not need
             ' one.
             reportSavePath = CType(Preferences.Property("report_save_path"), String)
-            If ficheData.noInventaire = String.Empty Then
+            If ficheData.noInventaire = String.Empty Or ficheData.noInventaire = "Non définie" Then
                 pExport.ExportFileName = String.Concat(reportSavePath, GetReportId(ficheData.idArbre), ".jpg")
             Else
                 pExport.ExportFileName = String.Concat(reportSavePath, GetReportId(ficheData.noInventaire), ".jpg")

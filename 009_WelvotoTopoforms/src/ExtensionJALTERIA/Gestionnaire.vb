@@ -279,7 +279,7 @@ Public Class Gestionnaire
             If (Not pCursor Is Nothing) Then
                 ' The COM cursor is released now rather than left to the garbage collector. This
                 ' runs even when reading rows fails.
-                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             End If
             pCursor = Nothing
         End Try

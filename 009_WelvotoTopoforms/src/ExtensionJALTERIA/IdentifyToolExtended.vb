@@ -307,7 +307,7 @@ Namespace ExtensionJALTERIA
                                         pFeature = pCursor.NextFeature
                                     Loop
                                     If Not pCursor Is Nothing Then
-                                        Marshal.ReleaseComObject(pCursor)
+                                        If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                                     End If
                                 End If
                             End If
@@ -365,7 +365,7 @@ Namespace ExtensionJALTERIA
                                         pFeature = pCursor.NextFeature
                                     Loop
                                     If Not pCursor Is Nothing Then
-                                        Marshal.ReleaseComObject(pCursor)
+                                        If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                                     End If
                                 End If
 
@@ -515,12 +515,12 @@ Namespace ExtensionJALTERIA
                 System.Windows.Forms.Application.DoEvents()
             Finally
                 If Not pCursor Is Nothing Then
-                    Marshal.ReleaseComObject(pCursor)
+                    If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                 End If
                 ' Finally restores the cursor saved at entry, on every path including early exits.
                 System.Windows.Forms.Cursor.Current = Cursors.Default
                 If Not pMxDoc Is Nothing Then
-                    Marshal.ReleaseComObject(pMxDoc)
+                    If Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
                 End If
                 System.Windows.Forms.Cursor.Current = pCurrentCursor
             End Try
@@ -588,7 +588,7 @@ Namespace ExtensionJALTERIA
                                     pFeature2 = pISearchFeature.NextFeature
                                 Loop
                                 If Not pISearchFeature Is Nothing Then
-                                    Marshal.ReleaseComObject(pISearchFeature)
+                                    If Marshal.IsComObject(pISearchFeature) Then Marshal.ReleaseComObject(pISearchFeature)
                                 End If
                             End If
 

@@ -401,7 +401,7 @@ Namespace ExtensionJALTERIA
                         If acteurInterventionCodeList.Contains(pRow.Value(itemnDX)) Or (acteurInterventionCodeList.Count = 1 And acteurInterventionCodeList.Item(0) = "*") Then
                             ' Hashtable.Add throws if the same ID_PARAM occurs twice. The id is
                             ' the key and the label is the value.
-                            m_pListIntervention.Add(pRow.Value(itemID), pRow.Value(itemlIB))
+                            m_pListIntervention.Add(CInt(pRow.Value(itemID)), pRow.Value(itemlIB))
                             cmbList.Items.Add(pRow.Value(itemlIB))
 
                             ' This list keeps the offered ids as strings, in table order.
@@ -420,8 +420,8 @@ Namespace ExtensionJALTERIA
                         Else
                             ' If the stored id is not among the offered categories, nothing is
                             ' selected and the registry keeps "-1".
-                            If m_pListIntervention.ContainsKey(Value) Then
-                                st = CType(m_pListIntervention.Item(Value), String)
+                            If m_pListIntervention.ContainsKey(CInt(Value)) Then
+                                st = CType(m_pListIntervention.Item(CInt(Value)), String)
                                 ' The item is found by its label because sorting breaks any link
                                 ' between row order and combo index.
                                 itemindex = cmbList.Items.IndexOf(st)
@@ -437,7 +437,7 @@ Namespace ExtensionJALTERIA
             Catch ex As Exception
                 Throw ex
             Finally
-                If Not pCr Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCr)
+                If Not pCr Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCr) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCr)
                 pCr = Nothing
             End Try
         End Sub
@@ -516,8 +516,6 @@ Namespace ExtensionJALTERIA
                     If Not pRow Is Nothing Then
                         nId = pRow.Value(iIndex)
 
-                        ' A boxed Integer only equals a key of the same boxed type, so the lookup
-                        ' depends on how ID_PARAM values were added as keys.
                         If m_pListIntervention.ContainsKey(nId) Then
                             Dim sText As String
                             sText = CType(m_pListIntervention.Item(nId), String)
@@ -530,7 +528,7 @@ Namespace ExtensionJALTERIA
             Catch ex As Exception
                 Throw ex
             Finally
-                If Not pCr Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCr)
+                If Not pCr Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCr) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCr)
                 pCr = Nothing
             End Try
 

@@ -243,14 +243,14 @@ Public NotInheritable Class InterventionPlanifier
             ' Releasing the cursor frees the geodatabase cursor now instead of at garbage
             ' collection. Only the cursor of the last searched layer is still referenced here.
             If pFCursor IsNot Nothing Then
-                Marshal.ReleaseComObject(pFCursor)
+                If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
 
             End If
             If Not pCursor Is Nothing Then
-                Marshal.ReleaseComObject(pCursor)
+                If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
                 GC.Collect()
                 GC.WaitForPendingFinalizers()

@@ -180,12 +180,12 @@ Public NotInheritable Class UGArbreCreer
             UgCreerType = enmUgCreerType.Autre
             ' In the selection path, pFC and pCursor refer to the same cursor object.
             If Not pFC Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
+                If Runtime.InteropServices.Marshal.IsComObject(pFC) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFC)
                 pFC = Nothing
                 GC.Collect() : GC.WaitForPendingFinalizers()
             End If
             If Not pCursor Is Nothing Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
+                If Runtime.InteropServices.Marshal.IsComObject(pCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
                 pCursor = Nothing
                 GC.Collect() : GC.WaitForPendingFinalizers()
             End If

@@ -269,9 +269,9 @@ Public NotInheritable Class UGConsulter
                 Application.DoEvents()
             End If
         Finally
-            If Not (m_pSearchFeatureCursor Is Nothing) Then Marshal.ReleaseComObject(m_pSearchFeatureCursor)
+            If Not (m_pSearchFeatureCursor Is Nothing) AndAlso Marshal.IsComObject(m_pSearchFeatureCursor) Then Marshal.ReleaseComObject(m_pSearchFeatureCursor)
             System.Windows.Forms.Cursor.Current = Cursors.Default
-            If Not (pMxDoc Is Nothing) Then Marshal.ReleaseComObject(pMxDoc)
+            If Not (pMxDoc Is Nothing) AndAlso Marshal.IsComObject(pMxDoc) Then Marshal.ReleaseComObject(pMxDoc)
             ' The Default cursor set just above is immediately replaced; the cursor saved at the
             ' start is what remains.
             System.Windows.Forms.Cursor.Current = OldCursor

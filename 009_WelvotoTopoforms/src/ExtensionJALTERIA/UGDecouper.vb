@@ -7,7 +7,6 @@ Imports System.Windows.Forms
 
 Imports ESRI.ArcGIS
 Imports ESRI.ArcGIS.SystemUI
-Imports ICommand = ESRI.ArcGIS.SystemUI.ICommand
 Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Catalog
 Imports ESRI.ArcGIS.Geodatabase
@@ -52,7 +51,7 @@ Namespace ExtensionJALTERIA
 #End Region
 
         Private m_application As IApplication
-        Private m_pPreviousCommand As ICommand = Nothing
+        Private m_pPreviousCommand As ICommandItem = Nothing
         ''' <summary>
         ''' Assigning the editor here subscribes OnSketchFinished, and setting it to Nothing
         ''' unsubscribes. While it is set, every finished sketch runs the cut.
@@ -211,7 +210,7 @@ Namespace ExtensionJALTERIA
 
                 Dim pSketchUID As UID = New UIDClass()
                 pSketchUID.Value = "esriEditor.SketchTool"
-                Dim pCommand As ICommand = CType(m_application.Document.CommandBars.Find(pSketchUID, False, False), ICommand)
+                Dim pCommand As ICommandItem = m_application.Document.CommandBars.Find(pSketchUID, False, False)
                 m_application.CurrentTool = pCommand
 
                 'setup listening to editor events
@@ -224,13 +223,13 @@ Namespace ExtensionJALTERIA
             Finally
                 ' Cursors are released explicitly rather than left to the finalizer.
                 If Not pFeatCursor Is Nothing Then
-                    Marshal.ReleaseComObject(pFeatCursor)
+                    If Marshal.IsComObject(pFeatCursor) Then Marshal.ReleaseComObject(pFeatCursor)
                     pFeatCursor = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
                 End If
                 If Not pCursorUG Is Nothing Then
-                    Marshal.ReleaseComObject(pCursorUG)
+                    If Marshal.IsComObject(pCursorUG) Then Marshal.ReleaseComObject(pCursorUG)
                     pCursorUG = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
@@ -342,13 +341,13 @@ Namespace ExtensionJALTERIA
                 modGlobalJALTERIA.UgCreerType = enmUgCreerType.Autre
 
                 If Not pFeatCursor Is Nothing Then
-                    Marshal.ReleaseComObject(pFeatCursor)
+                    If Marshal.IsComObject(pFeatCursor) Then Marshal.ReleaseComObject(pFeatCursor)
                     pFeatCursor = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
                 End If
                 If Not pCursorUG Is Nothing Then
-                    Marshal.ReleaseComObject(pCursorUG)
+                    If Marshal.IsComObject(pCursorUG) Then Marshal.ReleaseComObject(pCursorUG)
                     pCursorUG = Nothing
                     GC.Collect()
                     GC.WaitForPendingFinalizers()

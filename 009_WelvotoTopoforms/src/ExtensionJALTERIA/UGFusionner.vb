@@ -255,13 +255,13 @@ Public NotInheritable Class UGFusionner
             ' The cursors are released and collected here so their COM objects are freed right
             ' away instead of waiting for finalization.
             If Not Cursor Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Cursor)
+                If System.Runtime.InteropServices.Marshal.IsComObject(Cursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(Cursor)
                 Cursor = Nothing
                 System.GC.Collect()
                 System.GC.WaitForPendingFinalizers()
             End If
             If Not CursorUG Is Nothing Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(CursorUG)
+                If System.Runtime.InteropServices.Marshal.IsComObject(CursorUG) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(CursorUG)
                 CursorUG = Nothing
                 System.GC.Collect()
                 System.GC.WaitForPendingFinalizers()

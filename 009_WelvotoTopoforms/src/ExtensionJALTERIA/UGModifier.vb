@@ -197,10 +197,10 @@ Public NotInheritable Class UGModifier
             Exit Try
         Finally
             If Not ciCursor Is Nothing Then _
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ciCursor)
+            If System.Runtime.InteropServices.Marshal.IsComObject(ciCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(ciCursor)
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
             If Not pMxDoc Is Nothing Then _
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
+            If System.Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
             ' The mouse cursor goes back to the one shown before the click.
             System.Windows.Forms.Cursor.Current = ciOldCursor
         End Try

@@ -197,13 +197,13 @@ Public NotInheritable Class UGSelectionCreer
             ' the garbage collector gets to them.
             UgCreerType = enmUgCreerType.Autre
             If pFCArbre IsNot Nothing Then
-                Marshal.ReleaseComObject(pFCArbre)
+                If Marshal.IsComObject(pFCArbre) Then Marshal.ReleaseComObject(pFCArbre)
                 pFCArbre = Nothing
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
             End If
             If pCurArbre IsNot Nothing Then
-                Marshal.ReleaseComObject(pCurArbre)
+                If Marshal.IsComObject(pCurArbre) Then Marshal.ReleaseComObject(pCurArbre)
                 pCurArbre = Nothing
                 GC.Collect()
                 GC.WaitForPendingFinalizers()
@@ -327,6 +327,7 @@ Public NotInheritable Class UGSelectionCreer
 
                 'Créer les paramètres dendroscopiques «par défaut»
                 CreerParamDendro(pFLUG.FeatureClass, pTblUG, pFUG, Nothing, pFtrCol, pTblArbre, pFLArbre.FeatureClass)
+                pFUG.Store()
 
                 ' ID_UG is read from the feature after CreerUg has stored it, and is used as the
                 ' key of every link.

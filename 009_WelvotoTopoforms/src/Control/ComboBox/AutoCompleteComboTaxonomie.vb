@@ -434,7 +434,7 @@ Namespace Control.ComboBox
 
                     Dim sFileName As String
                     sFileName = sConx.Substring(0, sConx.Length - 1)
-                    sFileName = sFileName.Substring(0, sFileName.LastIndexOf(""))
+                    sFileName = sFileName.Substring(0, sFileName.LastIndexOf(";"))
                     ' The file path is taken as everything after the first "=".
                     sFileName = sFileName.Substring(sFileName.IndexOf("=") + 1)
                     Cnxn = New OleDbConnection("Provider=ESRI.GeoDB.OleDB.1;Data Source=" & sFileName & ";Extended Properties=workspacetype=esriDataSourcesGDB.AccessWorkspaceFactory.1;Geometry=WKB;")

@@ -338,7 +338,7 @@ Module modGlobalJALTERIA
 
             ' Obtenir champs lien
             iFldIDARbre_IDTaxon = pFCArbre.FindField(pTblArbre.Column("ID_TAXON").SourceColumnName)
-            iFldIDArbre = pFCArbre.FindField(pTblUG.Column("ID_ARBRE").SourceColumnName)
+            iFldIDArbre = pFCArbre.FindField(pTblArbre.Column("ID_ARBRE").SourceColumnName)
 
             ' Obtenir les tables des arbres
             pTblTaxonomie = Extension.Workspace.Dataset("").Tables("TAXONOMIE")
