@@ -251,6 +251,8 @@ Imports System.IO
 
         Catch ex As Exception
 
+            ' A failure before the action is chosen (source path, window) has no message of its own yet.
+            If sErrMsg = String.Empty Then sErrMsg = ex.Message
             Throw (New System.Configuration.Install.InstallException(sErrMsg, ex))
 
         Finally

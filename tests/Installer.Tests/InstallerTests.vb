@@ -47,6 +47,13 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
+    Public Sub CopyWithoutSourceFolderReportsTheCause()
+        ' Main leaves SourceDir unset for an empty field ("FILES||dst/")
+        Dim inst As New clsInstaller With {.InstallMode = Mode.CopyFiles, .InstallAction = Action.Install, .TargetDir = "/tmp/"}
+        Assert.NotEmpty(Assert.Throws(Of Configuration.Install.InstallException)(Function() inst.RunCopyFiles()).Message)
+    End Sub
+
+    <Fact>
     Public Sub AutogenerateRefusesANonNumericStartThenWritesTheValues()
         Dim root As String = NewSource()
         Dim inst As clsInstaller = NewInstaller(root, Mode.Autogenerate, Action.Install)
