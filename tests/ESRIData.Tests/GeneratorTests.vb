@@ -71,4 +71,43 @@ Public Class GeneratorTests
         Assert.Equal(250.0, well("SCALE"))
         Assert.Equal(90.0, well("ANGLE"))                  ' the northward segment of road R1
     End Sub
+
+    <Fact>
+    Public Sub SequenceAndStoredProcedureFailuresNameTheirSource()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("SEQ", "Int32", "UniqueIDBySequence", "sequence_name=""SEQ_WELL"""))).Dataset()
+        ds("ROAD").Select("OBJECTID = 1")
+        Dim ex = Assert.Throws(Of Welvoto.Topoforms.Engine.API.AppException)(Sub() NewWell(ds, 5, 5).Update())
+        Assert.Contains("SEQ_WELL", ex.Message)
+        ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("SP", "Int32", "UniqueIDByStoredProc", "stored_procedure_name=""NEXT_ID"" stored_table_name=""SEQ_GLOBALE"""))).Dataset()
+        ds("ROAD").Select("OBJECTID = 1")
+        ex = Assert.Throws(Of Welvoto.Topoforms.Engine.API.AppException)(Sub() NewWell(ds, 5, 5).Update())
+        Assert.Contains("NEXT_ID", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub NoOrSeveralMatchesGiveTheInvalidValue()
+        Dim file = Gdb.NewFile()
+        Dim cols = Gdb.GenCol("INPARCEL", "String", "SpatialQuery", "table_name=""PARCEL"" column_name=""NAME"" unique=""true""") &
+            Gdb.GenCol("NEAR", "String", "SpatialQuery", "table_name=""PARCEL"" column_name=""NAME"" unique=""true"" buffer=""16""") &
+            Gdb.GenCol("WNO", "Int32", "CreateParentCode", "table_name=""PARCEL"" column_name=""CODE""")
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=cols)).Dataset()
+        Gdb.Map(file, "PARCELS")
+        ds("ROAD").Select("OBJECTID = 1")
+        Dim well = NewWell(ds, 15, 5)
+        well.Update()
+        Assert.Equal("-99999", well("INPARCEL"))                    ' no parcel under the well
+        Assert.Equal("-99999", well("NEAR"))                        ' two parcels within the buffer
+        Assert.Equal(-99999, well("WNO"))
+    End Sub
+
+    <Fact>
+    Public Sub AngleNextToTheFirstVertexUsesTheFirstSegment()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("ANGLE", "Double", "RelatedSegmentAngle", "relation=""WR"" rotation_style=""Geographic"""))).Dataset()
+        ds("ROAD").Select("OBJECTID = 1")
+        Dim well = NewWell(ds, 1, 0)
+        well.Update()
+        Assert.Equal(90.0, well("ANGLE"))                            ' the eastward first segment, as a bearing
+    End Sub
 End Class

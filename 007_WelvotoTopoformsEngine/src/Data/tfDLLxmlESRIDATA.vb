@@ -130,7 +130,7 @@ setValue:
 		Catch appEx As API.AppException
 			Throw appEx
         Catch ex As Exception
-            Throw New API.AppException(ex, ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_GENERATE_").Replace("%0", m_pAttributes("sequence_name")), m_pxmlElement)
+            Throw New API.AppException(ex, ESRI.Data.modGlobal.ResMan.GetString("ERR_SEQUENCE_GENERATE_").Replace("%0", m_pAttributes("stored_procedure_name")), m_pxmlElement)
         Finally
             ' The cursor is a COM object and is released even when reading fails.
             If pCursor IsNot Nothing Then
