@@ -533,8 +533,8 @@ Public Class AdvancedFinderFormClass
 
         ' The table must wrap a geodatabase table, or the cast throws. The workspace type picks
         ' the date literal syntax below.
-        Dim pDataset As IDataset = CType(CType(queryTable, Engine.ESRI.Data.ITable).ESRITable, IDataset)
-        Dim pWorkSpace As IWorkspace = pDataset.Workspace
+        Dim pDataset As ESRI.ArcGIS.Geodatabase.IDataset = CType(CType(queryTable, Engine.ESRI.Data.ITable).ESRITable, ESRI.ArcGIS.Geodatabase.IDataset)
+        Dim pWorkSpace As ESRI.ArcGIS.Geodatabase.IWorkspace = pDataset.Workspace
 
         Dim pDataRecep As Engine.Binding.IDataReceiver = Engine.Binding.DataReceiverCollection.DataReceiver(String.Concat(Me.Identifier, ".", pControl.Name))
         If pDataRecep Is Nothing Then Exit Sub
