@@ -19,7 +19,7 @@ Public Class ComboBoxTests
     Public Sub ComboFilledFromATableSelectsTheRowValueAndWritesTheChoice()
         Dim host = NewHost()
         Dim combo As New C.ComboBox.ComboBox With {.Name = "cboParent"}
-        Dim child = Rows(host, "CHILD", "CID = 10")(0)
+        Dim child = Rows(host, "CHILD", "CID = '10'")(0)
         BindControl(host, combo, ComboXml("add_null_item=""true"""), "PID", "SelectedCode", "SelectedIndexChanged").BindData({child})
         Assert.Equal(",Bern,Aarau", Items(combo))
         Assert.Equal(1, combo.SelectedCode)
@@ -33,7 +33,7 @@ Public Class ComboBoxTests
     Public Sub DomainComboKeepsItsItemsAndSelectsALoneItem()
         Dim host = NewHost()
         Dim combo As New C.ComboBox.ComboBox With {.Name = "cboDomain"}
-        Dim child = Rows(host, "CHILD", "CID = 11")(0)
+        Dim child = Rows(host, "CHILD", "CID = '11'")(0)
         child("PID") = DBNull.Value
         Dim binder = BindControl(host, combo, ComboXml("filled_with_domain=""true""", "ID = 2"), "PID", "SelectedCode", "SelectedIndexChanged")
         binder.BindData({child})

@@ -52,7 +52,7 @@ Public Module Fixture
             "<FLAG type=""System.String"" default=""#/root/d/col""/>" &
             "<DAY type=""System.DateTime"" default=""#/root/d/col""/></columns></PARENT>" &
             "<CHILD name=""CHILD"" columns_node=""columns"" default=""#/root/d/table""><columns>" &
-            "<CID type=""System.Int32"" key=""true"" default=""#/root/d/col""/>" &
+            "<CID type=""System.String"" key=""true"" default=""#/root/d/col"" value_generator_node=""g""><g " & Data & "class_name=""Welvoto.Topoforms.Engine.Data.UniqueIDByGUID"" format=""N""/></CID>" &
             "<PID type=""System.Int32"" default=""#/root/d/col""/>" &
             "<CODE type=""System.String"" default=""#/root/d/col""/>" &
             "<FLAG type=""System.String"" default=""#/root/d/col""/></columns></CHILD>" &
@@ -88,8 +88,8 @@ Public Module Fixture
         Dim ds = ws.Dataset()
         Add(ds("PARENT"), "ID", 1, "NAME", "Bern")
         Add(ds("PARENT"), "ID", 2, "NAME", "Aarau")
-        Add(ds("CHILD"), "CID", 10, "PID", 1, "CODE", "A")
-        Add(ds("CHILD"), "CID", 11, "PID", 1, "CODE", "B")
+        Add(ds("CHILD"), "CID", "10", "PID", 1, "CODE", "A")
+        Add(ds("CHILD"), "CID", "11", "PID", 1, "CODE", "B")
         For Each t As String In {"PARENT", "CHILD"}
             For Each r As IRow In ds(t).Select()
                 r.Update()
@@ -129,6 +129,11 @@ Public Module Fixture
         Dim binder As New Welvoto.Topoforms.Engine.Binding.Control.Binder
         binder.Create(host, Load(xml)("binder"))
         Return binder
+    End Function
+
+    ''' <summary>A text of the controls' string table.</summary>
+    Public Function ControlRes(ByVal key As String) As String
+        Return Welvoto.Topoforms.Engine.Control.modGlobal.ResMan.GetString(key)
     End Function
 
     ''' <summary>Calls a protected On... method, as the control does for a user action.</summary>
