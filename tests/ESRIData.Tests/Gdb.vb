@@ -102,7 +102,7 @@ Public Module Gdb
             "<dataset " & Dat & "class_name=""Welvoto.Topoforms.Engine.Data.Dataset"" tables_node=""tables"" relations_node=""relations""><tables>" &
             "<PARCEL name=""PARCEL"" source_table_name=""PARCELS"" filter=""" & parcelFilter & """ columns_node=""columns"" default=""#/root/d/l"">" &
             Cols("OBJECTID:Int32:key=""true""", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String").Replace("</columns>", extraParcelCols & "</columns>") & "</PARCEL>" &
-            "<OWNER name=""OWNER"" source_table_name=""OWNERS"" columns_node=""columns"" default=""#/root/d/t"">" &
+            "<OWNER name=""OWNER"" source_table_name=""OWNERS"" relation_to_locate=""PO"" columns_node=""columns"" default=""#/root/d/t"">" &
             Cols("OBJECTID:Int32:key=""true""", "PID:Int32", "NAME:String", "SHARE:Double").Replace("</columns>", extraOwnerCols & "</columns>") & "</OWNER>" &
             "<WELL name=""WELL"" source_table_name=""WELLS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String", "PARCEL:String", "ROADID:Int32").Replace("</columns>", extraWellCols & "</columns>") & "</WELL>" &
             "<ROAD name=""ROAD"" source_table_name=""ROADS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String") & "</ROAD>" &

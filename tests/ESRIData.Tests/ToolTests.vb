@@ -77,4 +77,30 @@ Public Class ToolTests
         ids.Reset()
         Assert.Equal(3, ids.Next())
     End Sub
+
+    <Fact>
+    Public Sub RowEnumSelectsAndLocatesFeaturesAndRowsThroughTheirRelation()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()
+        Dim app = Gdb.Map(file, "PARCELS")
+        Dim view = CType(app.Document, IMxDocument).ActiveView
+        Dim c = ds("PARCEL").Select("NAME = 'C'").Single()
+        Dim w3 = ds("WELL").Select("NAME = 'W3'").Single()       ' its layer is not in the map
+        Call New EEsri.RowEnum({c, w3}).AddToSelection()
+        Assert.Equal(1, CType(Layer(app, 0), IFeatureSelection).SelectionSet.Count)
+
+        Dim bob = ds("PARCEL").Select("NAME = 'A'").Single().GetChildRows("PO").First(Function(o) CStr(o("NAME")) = "Bob")
+        Call New EEsri.RowEnum({bob}).Locate()                          ' an owner is located by its parcel
+        Assert.InRange(view.Extent.XMin, -4, 0)
+        Assert.InRange(view.Extent.XMax, 10, 14)
+
+        EEsri.modGlobal.SelectedZoomFactor = "5000:ScaleRatio"
+        Try
+            c.Locate()
+            Assert.Equal(5000.0, CType(app.Document, IMxDocument).FocusMap.MapScale, 6)
+            Assert.InRange((view.Extent.XMin + view.Extent.XMax) / 2, 44.999, 45.001)
+        Finally
+            EEsri.modGlobal.SelectedZoomFactor = Nothing
+        End Try
+    End Sub
 End Class

@@ -119,7 +119,7 @@ Namespace ESRI.Data
 								sTable = prow.Table.SourceName
 							End If
 							' Add the row to the selection set 
-							For j = 0 To aFLayers.Length - 1
+							For j = 0 To If(aFLayers Is Nothing, -1, aFLayers.Length - 1)
 								' Check if the Feature belongs to this FeatureClass
 								FLayer = aFLayers(j)
 								' The feature is added to the first layer whose feature class
