@@ -105,4 +105,25 @@ Public Class TableTests
         Dim kinds = ds("KINDS").Select()
         Assert.Equal({"Urban", "Rural"}, kinds.Select(Function(k) CStr(k("NAME"))).ToArray())
     End Sub
+
+    <Fact>
+    Public Sub UndoRevertsTheRowAndItsChildrenAndCopyGivesAShapeCopy()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()
+        Dim a = ds("PARCEL").Select("NAME = 'A'").Single()
+        Dim bob = a.GetChildRows("PO").First(Function(o) CStr(o("NAME")) = "Bob")
+        a("AREA") = 1.0
+        bob("SHARE") = 0.9
+        a.Undo()
+        Assert.Equal(100.0, a("AREA"))
+        Assert.Equal(0.5, bob("SHARE"))
+
+        Dim copy = ds("PARCEL").AddNewRow()
+        copy.CopyItemValue(a)
+        Dim shape = CType(CType(copy, EEsri.IRow).ESRIRow, IFeature).Shape
+        Dim original = CType(CType(a, EEsri.IRow).ESRIRow, IFeature).Shape
+        Assert.NotSame(original, shape)
+        Assert.True(CType(shape, ESRI.ArcGIS.Geometry.IRelationalOperator).Equals(original))
+        Assert.Equal("A", copy("NAME"))
+    End Sub
 End Class
