@@ -217,7 +217,7 @@ Public Class ChildGeneratorButton
                     If m_sLevel2_RelationName.Length > 0 Then
                         For Each pRow In pGeneration
                             If IsDBNull(m_pRows(0).Item(m_sCodeColumnName)) Then
-                                pGeneration = GenerateChildRows(pRow, m_sLevel2_RelationName, m_sLevel2_ParentColumnName, m_sLevel2_ChildColumnName, 0, m_sLevel2_ChildIncrementColumnName, m_sLevel2_DeleteMessage)
+                                pGenerationLevel2 = GenerateChildRows(pRow, m_sLevel2_RelationName, m_sLevel2_ParentColumnName, m_sLevel2_ChildColumnName, 0, m_sLevel2_ChildIncrementColumnName, m_sLevel2_DeleteMessage)
                             Else
                                 pGenerationLevel2 = GenerateChildRows(pRow, m_sLevel2_RelationName, m_sLevel2_ParentColumnName, m_sLevel2_ChildColumnName, GetChildCount(m_pRows(0).Item(m_sCodeColumnName), m_sCodeSeparator, m_nLevel2_CodeIndex), m_sLevel2_ChildIncrementColumnName, m_sLevel2_DeleteMessage)
                             End If
@@ -278,7 +278,7 @@ Public Class ChildGeneratorButton
 
                 pTableChild = rl.ChildTable
 
-                asChilds = pTableChild.Select(sFieldNameParent & "=" & pRow.Item(sFieldNameParent), "", -1)
+                asChilds = pTableChild.Select(sFieldNameChild & "=" & pRow.Item(sFieldNameParent), "", -1)
                 nChildsCount = asChilds.Length
 
                 If Not (sChildNumber = nChildsCount) Then
@@ -292,7 +292,7 @@ Public Class ChildGeneratorButton
                             Next
                         Else
                             For nIndex = nChildsCount + 1 To sChildNumber
-                                GenerateChildRow(pTableChild, pRow, sRelationName, sFieldNameParent, sFieldNameChild, "", -1)
+                                GenerateChildRow(pTableChild, pRow, sRelationName, sFieldNameParent, sFieldNameChild, sIncrementColumnField, nIndex)
                             Next
                         End If
                     Else
@@ -319,7 +319,7 @@ Public Class ChildGeneratorButton
 
         pRow.Update(False)
 
-        Return pTableChild.Select(sFieldNameParent & "=" & pRow.Item(sFieldNameParent), "", sChildNumber)
+        Return pTableChild.Select(sFieldNameChild & "=" & pRow.Item(sFieldNameParent), "", sChildNumber)
 
     End Function
 
