@@ -204,7 +204,7 @@ Public Class App
 
     End Sub
 
-    Public Shared Sub Trace(ByVal Message As String, Optional ByVal severity As logSeverity = logSeverity.Inform)
+    Public Shared Sub Trace(ByVal Message As String, Optional ByVal severity As logSeverity = logSeverity.Inform, Optional ByVal exc As Exception = Nothing, Optional ByVal pXMLElement As XmlElement = Nothing)
 
         '
         ' Devo registrare solo i messaggi Debug se è attiva l'opzione
@@ -216,19 +216,6 @@ Public Class App
         '
         ' Trace col nuovo metodo
         '
-        Trace(Message, severity, Nothing, Nothing, Nothing)
-
-    End Sub
-
-    Public Shared Sub Trace(ByVal Message As String, ByVal severity As logSeverity, Optional ByVal exc As Exception = Nothing, Optional ByVal pXMLElement As XmlElement = Nothing)
-
-        '
-        ' Devo registrare solo i messaggi Debug se è attiva l'opzione
-        '
-        If LogDebug = False And severity = logSeverity.Debug Then
-            Exit Sub
-        End If
-
         Trace(Message, severity, exc, pXMLElement, Nothing)
 
     End Sub

@@ -73,7 +73,8 @@ Public Class TraceTests
         doc.LoadXml("<root>" & vbLf & "<a/></root>")
         App.Initialize("Run", log)
         App.Trace("first %0", App.logSeverity.Error, , doc.DocumentElement("a"))
-        App.Trace("second", App.logSeverity.Warning)
+        Dim lateBound As Object = "second"
+        App.Trace(lateBound, App.logSeverity.Warning)
         App.Trace("hidden", App.logSeverity.Debug)
         App.Terminate()
         Dim text As String = System.IO.File.ReadAllText(log)
