@@ -27,7 +27,7 @@ Public Module Gdb
     End Function
 
     ''' <summary>PARCELS (polygons, subtype KIND, ZONE on the coded-value domain ZONES), OWNERS
-    ''' (PID -> PARCELS), WELLS (points), ROADS (lines), ZONES_R (ZONE domain of subtype 2), SEQ_GLOBALE (counter), ELEV (raster).</summary>
+    ''' (PID -> PARCELS), WELLS (points), ROADS (network edges between NODES), ZONES_R (ZONE domain of subtype 2), SEQ_GLOBALE (counter), ELEV (raster).</summary>
     Public Function NewFile() As String
         Dim ds As New DataSet("Workspace")
         Dim parcels = Table(ds, "PARCELS", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NAME:String", "ZONE:String", "KIND:Int32", "AREA:Double", "CODE:String", "NO:Int32", "SHAPE:String:esriFieldTypeGeometry")
@@ -54,6 +54,14 @@ Public Module Gdb
         roads.ExtendedProperties("ShapeField") = "SHAPE"
         roads.ExtendedProperties("ShapeType") = "esriGeometryPolyline"
         roads.Rows.Add(1, "R1", "LINESTRING (0 -1, 10 -1, 10 9)")
+        roads.ExtendedProperties("FeatureType") = "SimpleEdge"
+        roads.ExtendedProperties("JunctionClass") = "NODES"
+        Dim nodes = Table(ds, "NODES", "FeatureClass", "OBJECTID:Int32:esriFieldTypeOID", "NODEID:String", "SHAPE:String:esriFieldTypeGeometry")
+        nodes.ExtendedProperties("ShapeField") = "SHAPE"
+        nodes.ExtendedProperties("ShapeType") = "esriGeometryPoint"
+        nodes.ExtendedProperties("FeatureType") = "SimpleJunction"
+        nodes.Rows.Add(1, "NET/J17", "POINT (0 -1)")
+        nodes.Rows.Add(2, "NET/J18", "POINT (10 9)")
         Dim seq = Table(ds, "SEQ_GLOBALE", "Table", "OBJECTID:Int32:esriFieldTypeOID", "NEXTVALUE:Int32")
         seq.Rows.Add(1, 41)
         Dim elev = Table(ds, "ELEV", "Raster", "Pixels:String")
@@ -90,7 +98,7 @@ Public Module Gdb
     ''' <summary>The configuration: connection "gdb" on the file, tables PARCEL (layer table on
     ''' PARCELS, filter KIND = 1 unless given), OWNER (table), WELL, ROAD and the relation PO
     ''' (PARCEL.OBJECTID -> OWNER.PID). extraParcelCols goes into PARCEL's columns, extra into the tables.</summary>
-    Public Function Xml(ByVal file As String, Optional ByVal connection As String = Nothing, Optional ByVal extraParcelCols As String = "", Optional ByVal extra As String = "", Optional ByVal parcelFilter As String = "KIND = 1", Optional ByVal extraOwnerCols As String = "", Optional ByVal extraWellCols As String = "") As String
+    Public Function Xml(ByVal file As String, Optional ByVal connection As String = Nothing, Optional ByVal extraParcelCols As String = "", Optional ByVal extra As String = "", Optional ByVal parcelFilter As String = "KIND = 1", Optional ByVal extraOwnerCols As String = "", Optional ByVal extraWellCols As String = "", Optional ByVal extraRoadCols As String = "") As String
         If connection Is Nothing Then connection = "<gdb name=""gdb"" " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Connection"" " & Factory & "connection_file=""" & file & """ auto_start_edit=""true""/>"
         Return "<root><d>" &
             "<t " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Table"" row_assembly_name=""WelvotoTopoformsEngineESRIData"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" connection_name=""gdb""/>" &
@@ -105,7 +113,7 @@ Public Module Gdb
             "<OWNER name=""OWNER"" source_table_name=""OWNERS"" relation_to_locate=""PO"" columns_node=""columns"" default=""#/root/d/t"">" &
             Cols("OBJECTID:Int32:key=""true""", "PID:Int32", "NAME:String", "SHARE:Double").Replace("</columns>", extraOwnerCols & "</columns>") & "</OWNER>" &
             "<WELL name=""WELL"" source_table_name=""WELLS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String", "PARCEL:String", "ROADID:Int32").Replace("</columns>", extraWellCols & "</columns>") & "</WELL>" &
-            "<ROAD name=""ROAD"" source_table_name=""ROADS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String") & "</ROAD>" &
+            "<ROAD name=""ROAD"" source_table_name=""ROADS"" columns_node=""columns"" default=""#/root/d/t"">" & Cols("OBJECTID:Int32:key=""true""", "NAME:String").Replace("</columns>", extraRoadCols & "</columns>") & "</ROAD>" &
             extra & "</tables><relations>" &
             "<PO name=""PO"" parent_table=""PARCEL"" parent_columns=""OBJECTID"" child_table=""OWNER"" child_columns=""PID"" default=""#/root/d/rel""/>" &
             "<WR name=""WR"" parent_table=""ROAD"" parent_columns=""OBJECTID"" child_table=""WELL"" child_columns=""ROADID"" default=""#/root/d/rel""/>" &

@@ -110,4 +110,12 @@ Public Class GeneratorTests
         well.Update()
         Assert.Equal(90.0, well("ANGLE"))                            ' the eastward first segment, as a bearing
     End Sub
+
+    <Fact>
+    Public Sub ConnectedJunctionJoinsTheEndJunctionsOfAnEdge()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraRoadCols:=Gdb.GenCol("ENDS", "String", "ConnectedJunction", "fromfield_name=""NODEID"" fromlast_part=""/"" tofield_name=""NODEID"" tolast_part=""/"" separator=""-"""))).Dataset()
+        Dim road = ds("ROAD").Select("OBJECTID = 1").Single()
+        Assert.Equal("J17-J18", road("ENDS"))
+    End Sub
 End Class

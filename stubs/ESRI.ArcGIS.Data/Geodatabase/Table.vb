@@ -295,6 +295,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Property
 
         Friend Overrides Function RowFromItems(ByVal items As Object()) As RowClass
+            Select Case Prop(Data.ExtendedProperties, "FeatureType", "")
+                Case "SimpleEdge" : Return New EdgeFeatureRowClass(Me, items)
+                Case "SimpleJunction" : Return New JunctionFeatureRowClass(Me, items)
+            End Select
             Return New FeatureRowClass(Me, items)
         End Function
 
@@ -610,6 +614,43 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public ReadOnly Property FeatureType() As esriFeatureType Implements IFeature.FeatureType
             Get
                 Return esriFeatureType.esriFTSimple
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A junction of a network: a point feature of a class whose FeatureType is SimpleJunction.</summary>
+    Public Class JunctionFeatureRowClass
+        Inherits FeatureRowClass
+        Implements IJunctionFeature
+        Friend Sub New(ByVal fc As FeatureClassClass, ByVal items As Object())
+            MyBase.New(fc, items)
+        End Sub
+    End Class
+
+    ''' <summary>An edge of a network (FeatureType SimpleEdge): its end junctions are the features of
+    ''' the class named by JunctionClass that lie on the line's first and last points.</summary>
+    Public Class EdgeFeatureRowClass
+        Inherits FeatureRowClass
+        Implements IEdgeFeature
+        Friend Sub New(ByVal fc As FeatureClassClass, ByVal items As Object())
+            MyBase.New(fc, items)
+        End Sub
+        Private Function JunctionAt(ByVal pt As IPoint) As IJunctionFeature
+            Dim junctions As TableClass = Owner.Workspace.OpenClass(TableClass.Prop(Owner.Data.ExtendedProperties, "JunctionClass", ""))
+            Dim filter As ISpatialFilter = New SpatialFilterClass()
+            filter.Geometry = pt
+            filter.SpatialRel = esriSpatialRelEnum.esriSpatialRelIntersects
+            Dim found As List(Of Integer) = junctions.Matching(filter)
+            Return If(found.Count = 0, Nothing, TryCast(junctions.GetRow(found(0)), IJunctionFeature))
+        End Function
+        Public ReadOnly Property FromJunctionFeature() As IJunctionFeature Implements IEdgeFeature.FromJunctionFeature
+            Get
+                Return JunctionAt(CType(Shape, ICurve).FromPoint)
+            End Get
+        End Property
+        Public ReadOnly Property ToJunctionFeature() As IJunctionFeature Implements IEdgeFeature.ToJunctionFeature
+            Get
+                Return JunctionAt(CType(Shape, ICurve).ToPoint)
             End Get
         End Property
     End Class

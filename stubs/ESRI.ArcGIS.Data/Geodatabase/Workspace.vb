@@ -3,6 +3,8 @@
 '   - each DataTable is a dataset; its ExtendedProperties name its kind: DatasetType = Table |
 '     FeatureClass | Raster | RouteEventSource, AliasName, ShapeField, ShapeType (an
 '     esriGeometryType name), SpatialReference (a name), SubtypeField, DefaultSubtype;
+'     a network's classes: FeatureType = SimpleJunction | SimpleEdge, an edge class's
+'     JunctionClass names its junctions (found at the edge's first and last points);
 '   - each DataColumn is a field: AllowDBNull = nullability, DefaultValue = default; its
 '     ExtendedProperties: FieldType (an esriFieldType name; the OID field is the table's primary
 '     key), AliasName, Domain (a coded-value domain name), Editable ("false" for read-only);
