@@ -78,6 +78,7 @@ Public Module Fixture
     Public Function NewHost() As HostForm
         App.Initialize("Control.Tests", Path.Combine(Path.GetTempPath(), "control-tests.log"))
         App.CurrentFormStatus = App.enumFormStatus.Other
+        App.InfoMsgBox = New Answers                      ' no user32 message box here
         Dim ws As New Workspace
         App.ShowErrorMessage = False
         Try

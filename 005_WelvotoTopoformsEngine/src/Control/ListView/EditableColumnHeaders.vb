@@ -84,7 +84,7 @@ Public Class EditableColumnHeaders
         ' Add, so the header already carries its text and width when added.
         pObject = xmlAPI.CreateInstance("assembly_name", "class_name", Nothing)
         If Not pObject Is Nothing Then pObject.Create(Me, xmlElement)
-        Me.Add(CType(pObject, System.Windows.Forms.ColumnHeader))
+        CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(pObject, System.Windows.Forms.ColumnHeader))
     End Sub
 End Class
 

@@ -227,7 +227,7 @@ Namespace Control.ListView
             header = CType(pxml.CreateInstance("assembly_name", "class_name", Nothing), IObject)
             If Not header Is Nothing Then header.Create(Me, element)
             ' Columns are added in XML child order, which fixes each column's index.
-            Add(CType(header, System.Windows.Forms.ColumnHeader))
+            CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(header, System.Windows.Forms.ColumnHeader))
         End Sub
 
 #End Region
