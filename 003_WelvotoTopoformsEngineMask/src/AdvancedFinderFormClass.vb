@@ -47,26 +47,26 @@ Public Class AdvancedFinderFormClass
         ' Est-ce lié à un groupsearch?
         xmlProperty.SetAttribute(m_pAttributes, "groupsearch_control_name", String.Empty, "empty")
         If Me.m_pAttributes("groupsearch_control_name") = String.Empty Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_SEARCHPARENTCONTROL_QUERY"), Engine.API.App.logSeverity.Error, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_SEARCHPARENTCONTROL_QUERY"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
 
         xmlProperty.SetAttribute(m_pAttributes, "clear_control_name", String.Empty, "empty")
         If Me.m_pAttributes("clear_control_name") = String.Empty Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_CLEARCONTROL_QUERY"), Engine.API.App.logSeverity.Error, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_CLEARCONTROL_QUERY"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
 
         ' Contrôle associé
         xmlProperty.SetAttribute(m_pAttributes, "search_control_name", String.Empty, "empty")
         If Me.m_pAttributes("search_control_name") = String.Empty Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_SEARCHCONTROL_QUERY"), Engine.API.App.logSeverity.Error, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_SEARCHCONTROL_QUERY"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
         xmlProperty.SetAttribute(m_pAttributes, "list_control_name", String.Empty, "empty")
         If Me.m_pAttributes("list_control_name") = String.Empty Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_LISTCONTROL_QUERY"), Engine.API.App.logSeverity.Error, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_LISTCONTROL_QUERY"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
         xmlProperty.SetAttribute(m_pAttributes, "label_control_name", String.Empty, "empty")
         If Me.m_pAttributes("label_control_name") = String.Empty Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_LABELCONTROL_QUERY"), Engine.API.App.logSeverity.Error, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_LABELCONTROL_QUERY"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
         xmlProperty.SetAttribute(m_pAttributes, "max_row_retrieved", -1, "empty")
     End Sub
@@ -86,6 +86,7 @@ Public Class AdvancedFinderFormClass
             If Not Me.Attribute("title", Nothing) Is Nothing Then MyBase.Text = CStr(Me.Attribute("title", Nothing))
             ' Crée les controles au premier affichage
             CreateControl()
+            SetSearchControls()
             MyBase.Show()
 
             Try
@@ -166,6 +167,63 @@ Public Class AdvancedFinderFormClass
     Private Sub OnFindClicked(ByVal sender As Object, ByVal e As EventArgs)
         Me.Find()
 
+    End Sub
+
+    Private m_sFilter As String = String.Empty
+
+    ''' <summary>
+    ''' A condition the search always adds to the criteria, as "CATEGORIE=318".
+    ''' </summary>
+    Public Overridable Property Filter() As String
+        Get
+            Return m_sFilter
+        End Get
+        Set(ByVal Value As String)
+            m_sFilter = Value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Searches the managed table with the criteria of the search group (text boxes, lists and
+    ''' dates with their operator lists; groups bound to a related table as IN lists) and the
+    ''' Filter. Without any criterion nothing is searched.
+    ''' </summary>
+    Protected Overrides Sub Find()
+        Try
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            Dim queryTable As Engine.Data.ITable = Me.ManagedTable
+            If queryTable.DataAdapter IsNot Nothing Then GetCharactersWorkspace(CType(queryTable, Engine.Data.Table))
+            Dim bFound As Boolean = True
+            Dim pSB As New StringBuilder
+            Dim pSBEsri As New StringBuilder
+            m_bCriteriaDefined = False
+            Me.BuildQuery(bFound, pSB, pSBEsri, CType(IIf(m_pGroupRecherche Is Nothing, Me, m_pGroupRecherche), System.Windows.Forms.Control), queryTable, m_sSearchAddString, m_sUcaseString)
+            If Me.Filter <> String.Empty Then
+                If pSB.Length > 0 Then pSB.Append(" AND ") : pSBEsri.Append(" AND ")
+                pSB.Append("(" & Me.Filter & ")") : pSBEsri.Append("(" & Me.Filter & ")")
+            End If
+            Dim pRows() As Engine.Data.IRow = New Engine.Data.IRow() {}
+            If (m_bCriteriaDefined Or Me.Filter <> String.Empty) And bFound Then
+                pRows = queryTable.SelectOracle(pSB.ToString, pSBEsri.ToString, "", CInt(Me.Attribute("max_row_retrieved", -1)))
+            End If
+            ShowFound(pRows)
+
+        Catch ex As AppException
+            ex.ShowMsg(Me.Text)
+        Catch ex As Exception
+            Dim findException As New AppException(ex, ResMan.GetString("ERR_ON_FIND"))
+            findException.ShowMsg(Me.Text)
+        Finally
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Empties every criterion of the search group, the result list and the count.
+    ''' </summary>
+    Protected Overrides Sub OnClearClicked(ByVal sender As Object, ByVal e As System.EventArgs)
+        Me.ClearControl(CType(IIf(m_pGroupRecherche Is Nothing, Me, m_pGroupRecherche), System.Windows.Forms.Control))
+        ShowFound(New Engine.Data.IRow() {})
     End Sub
 
     Protected Sub BuildQuery(ByRef bFound As Boolean, ByRef pSBFinal As StringBuilder, ByRef pSBEsriFinal As StringBuilder, ByVal parentControl As System.Windows.Forms.Control, ByVal queryTable As Engine.Data.ITable, ByVal sWildcardManyMatch As String, ByVal sUcaseString As String)

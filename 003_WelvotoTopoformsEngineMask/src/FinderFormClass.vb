@@ -44,10 +44,10 @@ Public Class FinderFormClass
     Protected m_plvwItemFound As ListView
     Protected m_pGroupRecherche As GroupBox
 
-    Private m_sSearchAddString As String
-    Private m_sConcatString As String
-    Private m_sUcaseString As String
-    Private m_sSeparatorString As String
+    Protected m_sSearchAddString As String = "%"
+    Protected m_sConcatString As String = "+"
+    Protected m_sUcaseString As String = "UPPER"
+    Protected m_sSeparatorString As String = "'@'"
     Private m_bSqlServer As Boolean = False
 
 #End Region
@@ -65,6 +65,9 @@ Public Class FinderFormClass
         pXmlHelper.SetAttribute(m_pAttributes, "query_tooltip", String.Empty, "empty")
         pXmlHelper.SetAttribute(m_pAttributes, "query_join", String.Empty, "empty")
         pXmlHelper.SetAttribute(m_pAttributes, "start_master_transaction", False, "boolean")
+        For Each sName As String In New String() {"groupsearch_control_name", "clear_control_name", "search_control_name", "list_control_name", "label_control_name"}
+            pXmlHelper.SetAttribute(m_pAttributes, sName, String.Empty, "empty")
+        Next
 
     End Sub
 
@@ -77,6 +80,7 @@ Public Class FinderFormClass
             If [Attribute]("title") IsNot Nothing Then Text = CType([Attribute]("title"), String)
 
             CreateControl()
+            SetSearchControls()
 
             m_bLoaded = True
             MyBase.Show()
@@ -194,6 +198,127 @@ Public Class FinderFormClass
     End Sub
     Private Sub OnFindClicked(ByVal sender As Object, ByVal e As System.EventArgs)
         Find()
+    End Sub
+
+    ''' <summary>
+    ''' Finds the search controls among those the XML created, by the names the configuration
+    ''' gives (the search text box and the selection check box by type), and attaches their
+    ''' handlers. UnbindData detaches them, so the next Show attaches them again.
+    ''' </summary>
+    Protected Sub SetSearchControls()
+        If m_pClickFindEvent IsNot Nothing OrElse m_pClearEvent IsNot Nothing Then Exit Sub
+        m_pGroupRecherche = CType(NamedControl("groupsearch_control_name"), GroupBox)
+        m_pButtonFind = CType(NamedControl("search_control_name"), Button)
+        m_pButtonClear = CType(NamedControl("clear_control_name"), Button)
+        m_plvwItemFound = CType(NamedControl("list_control_name"), ListView)
+        m_pLabelFound = CType(NamedControl("label_control_name"), Label)
+        m_pCheckBoxSearchSelection = CType(GetControlByType(Me, GetType(CheckBox)), CheckBox)
+        If m_pStringToFind Is Nothing Then m_pStringToFind = CType(GetControlByType(Me, GetType(TextBox)), TextBox)
+
+        If m_pButtonFind IsNot Nothing Then m_pClickFindEvent = UpdateEventHandler(m_pButtonFind, "Click", "OnFindClicked")
+        If m_pButtonClear IsNot Nothing Then m_pClearEvent = UpdateEventHandler(m_pButtonClear, "Click", "OnClearClicked")
+        If m_pStringToFind IsNot Nothing AndAlso Not TypeOf Me Is AdvancedFinderFormClass Then
+            m_pSearchTextValidatedEvent = UpdateEventHandler(m_pStringToFind, "Validated", "OnSearchTextValidated")
+            m_pSearchTextKeyUpEvent = UpdateEventHandler(m_pStringToFind, "KeyUp", "OnSearchTextKeyUp")
+            m_pSearchTextMouseEnterEvent = UpdateEventHandler(m_pStringToFind, "MouseEnter", "OnSearchTextMouseEnter")
+            tltFinder.SetToolTip(m_pStringToFind, CStr(Attribute("query_tooltip", String.Empty)))
+        End If
+    End Sub
+
+    Private Function NamedControl(ByVal sAttribute As String) As System.Windows.Forms.Control
+        If CStr(Attribute(sAttribute, String.Empty)) = String.Empty Then Return Nothing
+        Return GetControlByName(Me, CStr(Attribute(sAttribute)))
+    End Function
+
+    ''' <summary>
+    ''' Searches the managed table for rows holding every word and "quoted phrase" of the search
+    ''' text in one of the query columns (all columns when none are configured) or, with
+    ''' query_join "Table.Column", in that column of the related row. At most max_row_retrieved
+    ''' rows are shown in the result list and counted in the label.
+    ''' </summary>
+    Protected Overridable Sub Find()
+        Try
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            Dim queryTable As ITable = ManagedTable
+            If queryTable.DataAdapter IsNot Nothing Then GetCharactersWorkspace(CType(queryTable, Table))
+
+            Dim queryColumns() As String = Nothing
+            If CStr(Attribute("query_columns", String.Empty)) <> String.Empty Then
+                queryColumns = CStr(Attribute("query_columns")).Split(New Char() {","c})
+            ElseIf CStr(Attribute("query_join", String.Empty)) = String.Empty Then
+                Dim pColumns As New ArrayList
+                For Each pColumn As System.Data.DataColumn In CType(queryTable, System.Data.DataTable).Columns
+                    pColumns.Add(pColumn.ColumnName)
+                Next
+                queryColumns = CType(pColumns.ToArray(GetType(String)), String())
+            End If
+
+            Dim pSB As New System.Text.StringBuilder
+            Dim pSBDb As New System.Text.StringBuilder
+            For Each sTerm As String In BuildTextArrayToFind(m_pStringToFind.Text.Replace("'", "''"))
+                If sTerm.StartsWith(Chr(34)) Then sTerm = sTerm.Replace(Chr(34), "@") ' a phrase is a whole column value
+                If pSB.Length > 0 Then pSB.Append(" AND ") : pSBDb.Append(" AND ")
+                pSB.Append("(" & TermCondition(queryTable, queryColumns, sTerm, "ISNULL(CONVERT({0},'System.String'),'')", "+", "'@'", "%", sTerm))
+                pSBDb.Append("(" & TermCondition(queryTable, queryColumns, sTerm, m_sUcaseString & "({0})", m_sConcatString, m_sSeparatorString, m_sSearchAddString, UCase(sTerm)))
+            Next
+            ShowFound(queryTable.SelectOracle(pSB.ToString, pSBDb.ToString, "", CInt(Attribute("max_row_retrieved", -1))))
+
+        Catch ex As AppException
+            ex.ShowMsg(Me.Text)
+        Catch ex As Exception
+            Dim findException As New AppException(ex, ResMan.GetString("ERR_ON_FIND"))
+            findException.ShowMsg(Me.Text)
+        Finally
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' One term: the columns joined between separators match it, or the key of a related row
+    ''' whose join column matches it. Closes the parenthesis opened by the caller.
+    ''' </summary>
+    Private Function TermCondition(ByVal queryTable As ITable, ByVal queryColumns() As String, ByVal sTerm As String, ByVal sColumnFormat As String, ByVal sConcat As String, ByVal sSeparator As String, ByVal sWildcard As String, ByVal sValue As String) As String
+        Dim pConditions As New ArrayList
+        If queryColumns IsNot Nothing Then
+            Dim sConcatColumns As String = sSeparator
+            For Each sColumn As String In queryColumns
+                sConcatColumns &= " " & sConcat & " " & String.Format(sColumnFormat, sColumn.Trim()) & " " & sConcat & " " & sSeparator
+            Next
+            pConditions.Add(sConcatColumns & " LIKE '" & sWildcard & sValue & sWildcard & "'")
+        End If
+        Dim sJoin() As String = CStr(Attribute("query_join", String.Empty)).Split(New Char() {"."c})
+        If sJoin.Length = 2 Then
+            Dim relation As System.Data.DataRelation = queryTable.FindRelation(sJoin(0))
+            Dim bChild As Boolean = relation.ParentTable Is queryTable
+            Dim relatedTable As ITable = CType(IIf(bChild, relation.ChildTable, relation.ParentTable), ITable)
+            Dim sKey As String = CType(IIf(bChild, relation.ParentColumns(0), relation.ChildColumns(0)), System.Data.DataColumn).ColumnName
+            Dim sRelatedKey As String = CType(IIf(bChild, relation.ChildColumns(0), relation.ParentColumns(0)), System.Data.DataColumn).ColumnName
+            Dim sWord As String = sTerm.Trim("@"c)
+            Dim pValues As New ArrayList
+            For Each pRow As IRow In relatedTable.SelectOracle(sJoin(1) & " LIKE '%" & sWord & "%'", m_sUcaseString & "(" & sJoin(1) & ") LIKE '" & m_sSearchAddString & UCase(sWord) & m_sSearchAddString & "'")
+                If TypeOf pRow.Item(sRelatedKey) Is String Then pValues.Add("'" & pRow.Item(sRelatedKey) & "'") Else pValues.Add(pRow.Item(sRelatedKey))
+            Next
+            If pValues.Count > 0 Then pConditions.Add(sKey & " IN (" & String.Join(",", pValues.ToArray()) & ")")
+        End If
+        If pConditions.Count = 0 Then pConditions.Add("1 = 0")
+        Return String.Join(" OR ", pConditions.ToArray()) & ")"
+    End Function
+
+    ''' <summary>
+    ''' Shows the rows found in the result list (a list bound to rows) and their count in the
+    ''' label.
+    ''' </summary>
+    Protected Sub ShowFound(ByVal pRows() As IRow)
+        If TypeOf m_plvwItemFound Is IDataReceiver Then CType(m_plvwItemFound, IDataReceiver).BindData(pRows, "")
+        If m_pLabelFound IsNot Nothing Then m_pLabelFound.Text = "Nombre d'entités trouvées: " & pRows.Length
+    End Sub
+
+    ''' <summary>
+    ''' Empties the search text, the result list and the count.
+    ''' </summary>
+    Protected Overridable Sub OnClearClicked(ByVal sender As Object, ByVal e As System.EventArgs)
+        If m_pStringToFind IsNot Nothing Then m_pStringToFind.Text = String.Empty
+        ShowFound(New IRow() {})
     End Sub
 
     ''' <summary>

@@ -102,14 +102,14 @@ Public Class FormClass
 
         ' A missing identifier or managed table is only traced; creation goes on.
         If (m_pAttributes("identifier") = String.Empty) Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_IDENTIFIER_FORM"), Engine.API.App.logSeverity.LogError, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_IDENTIFIER_FORM"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
 
         pXML.SetAttribute(m_pAttributes, "managed_table_dataset_name", String.Empty, "empty")
         pXML.SetAttribute(m_pAttributes, "managed_table_name", String.Empty, "empty")
 
         If (m_pAttributes("managed_table_name") = String.Empty) Then
-            Engine.API.App.Trace(ResMan.GetString("ERR_NO_MANAGEDTABLE_FORM"), Engine.API.App.logSeverity.LogError, Nothing, XMLElement)
+            Engine.App.Trace(ResMan.GetString("ERR_NO_MANAGEDTABLE_FORM"), Engine.App.logSeverity.Error, Nothing, XMLElement)
         End If
 
         ' The default is the text "Nothing", not a null reference.
@@ -194,7 +194,7 @@ Public Class FormClass
     End Property
 
 
-    Public ReadOnly Property xmlElement() As System.Xml.XmlElement Implements IObject.xmlElement
+    Public ReadOnly Property xmlElement() As System.Xml.XmlElement
         Get
             Return m_pXmlElement
         End Get
@@ -220,7 +220,7 @@ Public Class FormClass
     ''' <summary>
     ''' Only a parent implementing IDataObject provides a workspace.
     ''' </summary>
-    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Engine.IObject.Workspace
+    Public Overridable ReadOnly Property Workspace() As Engine.Data.IWorkspace Implements Engine.Data.IDataObject.Workspace
         Get
 
             If m_pParent Is Nothing OrElse Not (TypeOf (m_pParent) Is Engine.Data.IDataObject) Then
@@ -370,7 +370,7 @@ Public Class FormClass
         End Get
     End Property
 
-    Public Sub Show(ByVal pRows() As Engine.Data.IRow) Implements Engine.Mask.IFormClass.Show
+    Public Overloads Sub Show(ByVal pRows() As Engine.Data.IRow) Implements Engine.Mask.IFormClass.Show
 
         Try
             Me.CreateControl()
@@ -529,13 +529,13 @@ Public Class FormClass
             Else
                 ' Only the single-row path begins a transaction. eTransaction records that it
                 ' began, so a failure rolls back only what this call opened.
-                If Me.FormManageTransaction(Engine.Binding.transactionAction.begin) Then
+                If Me.FormManageTransaction(Engine.Binding.transactionAction.Open) Then
                     eTransaction = True
                     m_pRows = pRows
 
                     Me.CreateControl()
 
-                    App.CurrentFormStatus = App.enumFormStatus.disableUpdate
+                    App.CurrentFormStatus = App.enumFormStatus.IsLoading
 
                     ' La donnée doit être bindée avant d'être affichée
                     If m_pBindingMgr IsNot Nothing Then
@@ -562,7 +562,7 @@ Public Class FormClass
         Finally
             ' Updates are enabled again on every exit, including the navigator path and thrown
             ' errors.
-            App.CurrentFormStatus = App.enumFormStatus.enableUpdate
+            App.CurrentFormStatus = App.enumFormStatus.Other
 
         End Try
 
@@ -598,7 +598,7 @@ Public Class FormClass
                 If Not Visible Then
                     Me.CreateControl()
 
-                    App.CurrentFormStatus = App.enumFormStatus.disableUpdate
+                    App.CurrentFormStatus = App.enumFormStatus.IsLoading
 
                     m_pParentForm = Nothing
 
@@ -628,7 +628,7 @@ Public Class FormClass
             Throw New AppException(ex, ResMan.GetString("ERR_ON_BINDING_FORM"))
 
         Finally
-            App.CurrentFormStatus = App.enumFormStatus.enableUpdate
+            App.CurrentFormStatus = App.enumFormStatus.Other
 
         End Try
 
@@ -665,7 +665,7 @@ Public Class FormClass
     Public Overridable Sub UpdateRow(ByRef cancel As Boolean) Implements Engine.Mask.IFormClass.UpdateRow
 
         Try
-            App.CurrentFormStatus = App.enumFormStatus.disableToolBar Or App.enumFormStatus.disableUpdate
+            App.CurrentFormStatus = App.enumFormStatus.IsSaving
 
             If Not (m_pBindingMgr Is Nothing) Then
                 CType(m_pBindingMgr, Engine.Binding.IDataReceiver).UpdateRow(cancel)
@@ -690,7 +690,7 @@ Public Class FormClass
                 End If
             End If
 
-            App.CurrentFormStatus = App.enumFormStatus.enableToolBar Or App.enumFormStatus.enableUpdate
+            App.CurrentFormStatus = App.enumFormStatus.Other
 
         Catch appException As Engine.API.AppException
             Throw appException
@@ -699,7 +699,7 @@ Public Class FormClass
             Throw New AppException(ex, ResMan.GetString("ERR_ON_UPDATE_FORM"))
 
         Finally
-            App.CurrentFormStatus = App.enumFormStatus.enableToolBar Or App.enumFormStatus.enableUpdate
+            App.CurrentFormStatus = App.enumFormStatus.Other
 
         End Try
 
@@ -934,7 +934,7 @@ Public Class FormClass
     ''' Types are matched by simple name only. Namespaces and subclasses are ignored, and errors
     ''' give Nothing.
     ''' </summary>
-    Public Function GetControlByType(ByVal formParent As System.Windows.Forms.Control, ByVal controlType As Type) As System.Windows.Forms.Control Implements Engine.Mask.IFormClass.GetControlByType
+    Public Function GetControlByType(ByVal formParent As System.Windows.Forms.Control, ByVal controlType As System.Type) As System.Windows.Forms.Control Implements Engine.Mask.IFormClass.GetControlByType
         Try
             Dim childControl As System.Windows.Forms.Control
             For Each childControl In formParent.Controls
@@ -1106,7 +1106,7 @@ Public Class FormClass
     ''' </summary>
     Protected Function FormManageTransaction(ByVal pTransaction As Engine.Binding.transactionAction) As Boolean
         Select Case pTransaction
-            Case Engine.Binding.transactionAction.begin
+            Case Engine.Binding.transactionAction.Open
                 Try
                     ' The parent comes from App.ParentForm, but a finder form never counts as
                     ' a parent. It is recognised either by form_type "Form.Finder" or by its
@@ -1325,7 +1325,7 @@ Public Class FormClass
             Return eventDelegate
 
         Catch ex As Exception
-            Engine.API.App.Trace(ResMan.GetString("ERR_UPDATE_EVENT_HANDLER_"), Engine.API.App.logSeverity.LogError, ex)
+            Engine.App.Trace(ResMan.GetString("ERR_UPDATE_EVENT_HANDLER_"), Engine.App.logSeverity.Error, ex)
             Return Nothing
 
         End Try
@@ -1348,7 +1348,7 @@ Public Class FormClass
             End If
 
         Catch ex As Exception
-            Engine.API.App.Trace(ResMan.GetString("ERR_UPDATE_EVENT_HANDLER_"), Engine.API.App.logSeverity.LogError, ex)
+            Engine.App.Trace(ResMan.GetString("ERR_UPDATE_EVENT_HANDLER_"), Engine.App.logSeverity.Error, ex)
 
         End Try
 

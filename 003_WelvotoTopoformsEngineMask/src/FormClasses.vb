@@ -26,7 +26,7 @@ Public Class FormClasses
 #Region " Create "
 
     'Creazione
-    Public Overridable Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement)
+    Public Overridable Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
 
         'Sets Parent 
         '--------------------
@@ -87,7 +87,7 @@ Public Class FormClasses
     ''' Each form is destroyed before its list and then the table are cleared, which leaves the
     ''' collection empty.
     ''' </summary>
-    Public Sub Destroy()
+    Public Sub Destroy() Implements IObject.Destroy
 
         Dim myFormClass As FormClass
         Dim al As ArrayList
@@ -113,7 +113,7 @@ Public Class FormClasses
     'Accessorie
     '----------
 
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object
+    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
         Get
             ' Returns the default when the name is missing or the lookup throws. A stored
             ' Nothing comes back as Nothing, not as the default.
@@ -131,7 +131,7 @@ Public Class FormClasses
     ''' Lookup order is "identifier", then "name", then the element name. Before Create,
     ''' m_pXmlElement is Nothing and the last step throws.
     ''' </summary>
-    Public ReadOnly Property Identifier() As String
+    Public ReadOnly Property Identifier() As String Implements IObject.Identifier
 
         Get
 

@@ -170,7 +170,7 @@ Public Class FormClassesInDbm
 	''' cancel is ByRef and shared by all forms. Once any form sets it True, no further form is
 	''' updated in any row class. Forms visited earlier keep their update.
 	''' </summary>
-	Sub UpdateRow(ByRef cancel As Boolean)
+	Sub UpdateRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.UpdateRow
 		For Each pEntry As DictionaryEntry In Me
 			' This is checked before each row class and each form, so no form is called after
 			' cancel is set, including when the caller passes it in already True.
@@ -185,7 +185,7 @@ Public Class FormClassesInDbm
 		Next
 	End Sub
 
-	Sub UndoRow()
+	Sub UndoRow() Implements Binding.IDataReceiver.UndoRow
 		For Each pEntry As DictionaryEntry In Me
 			Dim pFormClasses As ArrayList = pEntry.Value
 			For Each pFormClass As FormClass In pFormClasses
@@ -194,7 +194,7 @@ Public Class FormClassesInDbm
 		Next
 	End Sub
 
-	Sub AddRow()
+	Sub AddRow() Implements Binding.IDataReceiver.AddRow
 		For Each pEntry As DictionaryEntry In Me
 			Dim pFormClasses As ArrayList = pEntry.Value
 			For Each pFormClass As FormClass In pFormClasses
@@ -203,7 +203,7 @@ Public Class FormClassesInDbm
 		Next
 	End Sub
 
-	Sub CopyRow(ByVal pRowToCopy As Engine.Data.IRow)
+	Sub CopyRow(ByVal pRowToCopy As Engine.Data.IRow) Implements Binding.IDataReceiver.CopyRow
 		For Each pEntry As DictionaryEntry In Me
 			Dim pFormClasses As ArrayList = pEntry.Value
 			For Each pFormClass As FormClass In pFormClasses
@@ -216,7 +216,7 @@ Public Class FormClassesInDbm
 	''' Same rule as UpdateRow: the first form that sets cancel stops the delete for every form
 	''' still to be visited.
 	''' </summary>
-	Sub DeleteRow(ByRef cancel As Boolean)
+	Sub DeleteRow(ByRef cancel As Boolean) Implements Binding.IDataReceiver.DeleteRow
 		For Each pEntry As DictionaryEntry In Me
 			If cancel Then Exit For
 
@@ -232,7 +232,7 @@ Public Class FormClassesInDbm
 	''' <summary>
 	''' Only forms with Visible True are refreshed.
 	''' </summary>
-	Sub RefreshRow()
+	Sub RefreshRow() Implements Binding.IDataReceiver.RefreshRow
 		For Each pEntry As DictionaryEntry In Me
 			Dim pFormClasses As ArrayList = pEntry.Value
 			For Each pFormClass As FormClass In pFormClasses
@@ -276,7 +276,7 @@ Public Class FormClassesInDbm
 	Function GetBindedRows() As Data.IRow() Implements Binding.IDataReceiver.GetBindedRows
 	End Function
 
-	ReadOnly Property Workspace() As Data.IWorkspace Implements IObject.Workspace
+	ReadOnly Property Workspace() As Data.IWorkspace Implements Data.IDataObject.Workspace
 		Get
 			' A workspace exists only when the parent is an IDataObject, otherwise the result
 			' is Nothing.

@@ -10,6 +10,13 @@ Public Interface IFormClass
 	Inherits IContainer
 	
 	Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
+	ReadOnly Property FormType() As String
+	Property OpenModal() As Boolean
+	Property WasOpenOnCreate() As Boolean
+	Property FormName() As String
+	Property CancelEvents() As Boolean
+	Property ParentFormClass() As System.Windows.Forms.Form
+	ReadOnly Property ManagedTable() As Welvoto.Topoforms.Engine.Data.ITable
 	Sub Activate()
     Sub Close()
     Sub Hide()
