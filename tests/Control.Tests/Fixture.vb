@@ -54,8 +54,9 @@ Public Module Fixture
             "<CHILD name=""CHILD"" columns_node=""columns"" default=""#/root/d/table""><columns>" &
             "<CID type=""System.String"" key=""true"" default=""#/root/d/col"" value_generator_node=""g""><g " & Data & "class_name=""Welvoto.Topoforms.Engine.Data.UniqueIDByGUID"" format=""N""/></CID>" &
             "<PID type=""System.Int32"" default=""#/root/d/col""/>" &
-            "<CODE type=""System.String"" default=""#/root/d/col""/>" &
-            "<FLAG type=""System.String"" default=""#/root/d/col""/></columns></CHILD>" &
+            "<CODE type=""System.String"" unique_in_relation=""PC"" default=""#/root/d/col""/>" &
+            "<FLAG type=""System.String"" default=""#/root/d/col""/>" &
+            "<DAY type=""System.DateTime"" default=""#/root/d/col""/></columns></CHILD>" &
             "</tables><relations><PC name=""PC"" parent_table=""PARENT"" parent_columns=""ID"" child_table=""CHILD"" child_columns=""PID"" default=""#/root/d/rel""/>" &
             "</relations></dataset></workspace></root>"
     End Function

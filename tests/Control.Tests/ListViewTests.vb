@@ -7,8 +7,12 @@ Public Class ListViewTests
             "<i " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" binding_field_name=""" & column & """ property_name=""" & prop & """/></" & tag & ">"
     End Function
 
-    Friend Shared Function ListXml(ByVal listClass As String, Optional ByVal headerClass As String = "ColumnHeader", Optional ByVal headerAttributes As String = "") As String
+    Friend Shared Function ListXml(ByVal listClass As String, Optional ByVal headerClass As String = "ColumnHeader", Optional ByVal headerAttributes As String = "", Optional ByVal subFields As String() = Nothing) As String
         Dim list As String = "assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.ArrayList"""
+        Dim subs As String = ""
+        For Each f As String In If(subFields, {"FLAG"})
+            subs &= "<s" & f & " " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView.SubListItemClass"" sub_item_assembly_name=""WelvotoTopoformsEngineControl"" sub_item_class_name=""Welvoto.Topoforms.Engine.Control.ListView.SubListItem"" binding_classes_node=""bc""><bc " & list & ">" & Field("t", f) & "</bc></s" & f & ">"
+        Next
         Return "<control column_headers_node=""cols"" filler_manager_node=""fm"" list_item_classes_node=""lic"">" &
             "<cols " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView." & listClass & """>" &
             "<c1 " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView." & headerClass & """ text=""Code"" width=""60"" " & headerAttributes & "/>" &
@@ -19,7 +23,7 @@ Public Class ListViewTests
             "<row " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView.ListItemClass"" row_class_name=""Welvoto.Topoforms.Engine.Data.Row"" item_assembly_name=""WelvotoTopoformsEngineControl"" item_class_name=""Welvoto.Topoforms.Engine.Control.ListView.ListItem"" binding_classes_node=""bc"" sub_list_item_classes_node=""subs"" data_sender_node=""ds"">" &
             "<bc " & list & ">" & Field("t", "CODE") & "</bc>" &
             "<subs " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView.SubListItemClasses"">" &
-            "<s " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.ListView.SubListItemClass"" sub_item_assembly_name=""WelvotoTopoformsEngineControl"" sub_item_class_name=""Welvoto.Topoforms.Engine.Control.ListView.SubListItem"" binding_classes_node=""bc""><bc " & list & ">" & Field("t", "FLAG") & "</bc></s></subs>" &
+            subs & "</subs>" &
             Sender("ds", "form") & "</row></lic></control>"
     End Function
 

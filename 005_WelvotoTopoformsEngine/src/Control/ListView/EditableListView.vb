@@ -465,7 +465,7 @@ Namespace Control.ListView
 
         End Sub
 
-        Private Sub ListView_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.SelectedIndexChanged
+        Private Sub ListView_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
             ' A click is passed on only when exactly one ListItem is selected.
             If SelectedItems.Count = 1 AndAlso TypeOf SelectedItems(0) Is ListItem Then
                 Dim pItem As ListItem = SelectedItems(0)
@@ -478,7 +478,7 @@ Namespace Control.ListView
         ''' call.
         ''' </summary>
         Private Sub ListView_ColumnClick(ByVal sender As Object, _
-           ByVal e As System.Windows.Forms.ColumnClickEventArgs) Handles Me.ColumnClick
+           ByVal e As System.Windows.Forms.ColumnClickEventArgs)
 
             ' Determine whether the column is the same as the last column clicked.
             If m_listViewComparer Is Nothing Then
