@@ -6,8 +6,8 @@ Imports System.Runtime.InteropServices
 Imports Welvoto.Topoforms.Engine.API
 Imports Welvoto.Topoforms.Engine.Data
 Imports Welvoto.Topoforms.Engine.Binding
-Imports Welvoto.Topoforms.Engine.ESRI.Mask
 Imports Welvoto.Topoforms.Engine.ESRI.Data
+Imports RowEnum = Welvoto.Topoforms.Engine.Data.RowEnum
 
 Imports ESRI.ArcGIS.SystemUI
 Imports ESRI.ArcGIS.ArcMapUI
@@ -85,6 +85,13 @@ Namespace Control
 #End Region
 
 #Region "Properties"
+
+        ''' <summary>The ESRI forms' string table (xmlESRIMASK), not the controls' one.</summary>
+        Private Shared ReadOnly Property ResMan() As System.Resources.ResourceManager
+            Get
+                Return Global.Welvoto.Topoforms.Engine.ESRI.Mask.modGlobal.ResMan
+            End Get
+        End Property
 
         <Description("Behaviour"), Category("TopoForms")> _
         Public Property Behaviour() As BehaviourType
@@ -298,7 +305,7 @@ Namespace Control
                 ArcMap.CurrentTool = m_pPreviousCommand
                 pMxDocument.UpdateContents()
                 m_bReceiveEvents = False
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try
@@ -349,7 +356,7 @@ Namespace Control
                 pMxDocument.UpdateContents()
 
                 m_bReceiveEventsOnCreate = False
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try
@@ -581,7 +588,7 @@ Namespace Control
             Catch ex As Exception
                 Throw New AppException(ex, ResMan.GetString("ERR_ADD_GRAPHIC").Replace("%0", m_sObjectName))
             Finally
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try
@@ -675,7 +682,7 @@ Namespace Control
                 Throw New AppException(ex, ResMan.GetString("ERR_ADD_GRAPHIC").Replace("%0", m_sObjectName))
             Finally
 
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try
@@ -718,7 +725,7 @@ Namespace Control
             Catch ex As Exception
                 Throw New AppException(ex, ResMan.GetString("ERR_SET_SELECTABLE"))
             Finally
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try
@@ -778,7 +785,7 @@ Namespace Control
             Catch ex As Exception
                 Throw New AppException(ex, ResMan.GetString("ERR_SET_SELECTABLE"))
             Finally
-                If Not pMxDocument Is Nothing Then
+                If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
             End Try

@@ -8,7 +8,7 @@ Imports System.ComponentModel
 Namespace Control
 <System.Drawing.ToolboxBitmap(GetType(System.Windows.Forms.Button))> _
 Partial Public Class ESRIDocumentPDFButton
-    Inherits System.Windows.Forms.Button
+    Inherits Button
 
     ''' <summary>
     ''' None makes a click do nothing.
@@ -25,6 +25,13 @@ Partial Public Class ESRIDocumentPDFButton
     Public Sub New()
         MyBase.new()
     End Sub
+
+    ''' <summary>The ESRI forms' string table (xmlESRIMASK), not the controls' one.</summary>
+    Private Shared ReadOnly Property ResMan() As System.Resources.ResourceManager
+        Get
+            Return Global.Welvoto.Topoforms.Engine.ESRI.Mask.modGlobal.ResMan
+        End Get
+    End Property
 
     <System.ComponentModel.Category("TopoForms"), System.ComponentModel.Description("Behaviour")> Public Property Behaviour() As BehaviourType
         Get

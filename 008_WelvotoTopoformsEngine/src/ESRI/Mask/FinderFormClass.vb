@@ -84,17 +84,31 @@ Public Class FinderFormClass
             .SetAttribute(m_pAttributes, "query_tooltip", String.Empty, "empty")
             .SetAttribute(m_pAttributes, "query_join", String.Empty, "empty")
             .SetAttribute(m_pAttributes, "start_master_transaction", False, "boolean")
+            For Each sName As String In New String() {"groupsearch_control_name", "clear_control_name", "search_control_name", "list_control_name", "label_control_name"}
+                .SetAttribute(m_pAttributes, sName, String.Empty, "empty")
+            Next
         End With
     End Sub
+
+    ''' <summary>
+    ''' A finder has no row of its own: binding binds its controls to no row and shows it.
+    ''' </summary>
+    Public Overrides Function BindData(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow, Optional ByVal Behaviour As String = "") As Object
+        CreateControl()
+        If m_pBindingMgr IsNot Nothing Then CType(m_pBindingMgr, IDataReceiver).BindData(New Welvoto.Topoforms.Engine.Data.IRow() {}, "")
+        Show(pRows)
+        Return Nothing
+    End Function
 
     Public Overrides Sub Destroy()
         MyBase.Destroy()
     End Sub
 
-    Public Overloads Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
+    Public Overloads Overrides Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
         Try
             If Not Attribute("title", Nothing) Is Nothing Then Me.Text = CStr(Attribute("title", Nothing))
             CreateControl()
+            SetSearchControls()
 
             ' The form is marked as loaded before it is shown.
             m_bLoaded = True
@@ -186,6 +200,90 @@ Public Class FinderFormClass
 
     Private Sub OnFindClicked(ByVal sender As Object, ByVal e As System.EventArgs)
         Find()
+    End Sub
+
+    ''' <summary>
+    ''' Finds the search controls by the names the configuration gives (the search text box and
+    ''' the selection check box by type) and attaches their handlers; UnbindData detaches them.
+    ''' </summary>
+    Protected Sub SetSearchControls()
+        If m_pClickFindEvent IsNot Nothing OrElse m_pClearEvent IsNot Nothing Then Exit Sub
+        m_pGroupRecherche = CType(NamedControl("groupsearch_control_name"), System.Windows.Forms.GroupBox)
+        m_pButtonFind = CType(NamedControl("search_control_name"), System.Windows.Forms.Button)
+        m_pButtonClear = CType(NamedControl("clear_control_name"), System.Windows.Forms.Button)
+        m_plvwItemFound = CType(NamedControl("list_control_name"), System.Windows.Forms.ListView)
+        m_pLabelFound = CType(NamedControl("label_control_name"), System.Windows.Forms.Label)
+        m_pCheckBoxSearchSelection = CType(GetControlByType(Me, GetType(System.Windows.Forms.CheckBox)), System.Windows.Forms.CheckBox)
+        If m_pStringToFind Is Nothing Then m_pStringToFind = CType(GetControlByType(Me, GetType(System.Windows.Forms.TextBox)), System.Windows.Forms.TextBox)
+
+        If m_pButtonFind IsNot Nothing Then m_pClickFindEvent = UpdateEventHandler(m_pButtonFind, "Click", "OnFindClicked")
+        If m_pButtonClear IsNot Nothing Then m_pClearEvent = UpdateEventHandler(m_pButtonClear, "Click", "OnClearClicked")
+        If m_pStringToFind IsNot Nothing Then
+            m_pSearchTextValidatedEvent = UpdateEventHandler(m_pStringToFind, "Validated", "OnSearchTextValidated")
+            m_pSearchTextKeyUpEvent = UpdateEventHandler(m_pStringToFind, "KeyUp", "OnSearchTextKeyUp")
+            m_pSearchTextMouseEnterEvent = UpdateEventHandler(m_pStringToFind, "MouseEnter", "OnSearchTextMouseEnter")
+            tltFinder.SetToolTip(m_pStringToFind, CStr(Attribute("query_tooltip", String.Empty)))
+        End If
+    End Sub
+
+    Private Function NamedControl(ByVal sAttribute As String) As System.Windows.Forms.Control
+        If CStr(Attribute(sAttribute, String.Empty)) = String.Empty Then Return Nothing
+        Return GetControlByName(Me, CStr(Attribute(sAttribute)))
+    End Function
+
+    ''' <summary>
+    ''' Searches the managed layer or table for the words and "quoted phrases" typed: within the
+    ''' layer's map selection when the check box is ticked, otherwise by Find (one term) or over
+    ''' the query columns joined (several terms), also matching the codes of domain descriptions
+    ''' and the keys of rows whose query_join column holds a term. Shows at most
+    ''' max_row_retrieved rows in the result list and their count in the label.
+    ''' </summary>
+    Protected Overridable Sub Find()
+        Try
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            Dim queryTable As Welvoto.Topoforms.Engine.Data.ITable = ManagedTable
+            Dim esriTable As Global.ESRI.ArcGIS.Geodatabase.ITable = CType(queryTable, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
+            GetCharactersWorkspace(CType(esriTable, Global.ESRI.ArcGIS.Geodatabase.IDataset).Workspace)
+
+            Dim queryColumns() As String = Nothing
+            If CStr(Attribute("query_columns", String.Empty)) <> String.Empty Then queryColumns = CStr(Attribute("query_columns")).Split(New Char() {","c})
+            Dim maxRow As Integer = CInt(Attribute("max_row_retrieved", -1))
+
+            Dim sStringsToFind As ArrayList = BuildTextArrayToFind(m_pStringToFind.Text.Replace("'", "''"))
+            Dim sAddWhere As String = BuildDomainAddWhereClause(queryTable, queryColumns, sStringsToFind)
+            sAddWhere = (sAddWhere & " " & BuildJoinAddWhereClause(queryTable, sStringsToFind)).TrimEnd()
+
+            Dim pRows() As Welvoto.Topoforms.Engine.Data.IRow = Nothing
+            If sAddWhere = String.Empty Then
+                If sStringsToFind.Count > 0 Then pRows = FindOnFeatureLayer(queryTable, queryColumns, sStringsToFind, maxRow)
+            Else
+                pRows = FindConcat(sStringsToFind, queryTable, esriTable, queryColumns, maxRow, sAddWhere)
+            End If
+            ShowFound(If(pRows, New Welvoto.Topoforms.Engine.Data.IRow() {}))
+        Catch ex As AppException
+            ex.ShowMsg(Me.Text)
+        Catch ex As Exception
+            Dim findException As New AppException(ex, ResMan.GetString("ERR_ON_FIND"))
+            findException.ShowMsg(Me.Text)
+        Finally
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Shows the rows found in the result list (a list bound to rows) and their count in the label.
+    ''' </summary>
+    Protected Sub ShowFound(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
+        If TypeOf m_plvwItemFound Is IDataReceiver Then CType(m_plvwItemFound, IDataReceiver).BindData(pRows, "")
+        If m_pLabelFound IsNot Nothing Then m_pLabelFound.Text = "Nombre d'entités trouvées: " & pRows.Length
+    End Sub
+
+    ''' <summary>
+    ''' Empties the search text, the result list and the count.
+    ''' </summary>
+    Protected Overridable Sub OnClearClicked(ByVal sender As Object, ByVal e As System.EventArgs)
+        If m_pStringToFind IsNot Nothing Then m_pStringToFind.Text = String.Empty
+        ShowFound(New Welvoto.Topoforms.Engine.Data.IRow() {})
     End Sub
 
     Protected Function BuildStringsToFind(ByVal sStringToFind As String, ByVal queryColumns() As String, ByVal sQueryJoin As String) As String()
@@ -875,8 +973,8 @@ Public Class FinderFormClass
 
         Finally
             'Libère la mémoire
-            If Not esriCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriCursor)
-            If Not esriQueryFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriQueryFilter)
+            If Not esriCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(esriCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriCursor)
+            If Not esriQueryFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(esriQueryFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriQueryFilter)
         End Try
     End Function
 
@@ -969,8 +1067,8 @@ Public Class FinderFormClass
             Throw ex
         Finally
             'Libére la mémoire
-            If Not esriCursor Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriCursor)
-            If Not pQueryFilter Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
+            If Not esriCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(esriCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(esriCursor)
+            If Not pQueryFilter Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pQueryFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pQueryFilter)
         End Try
     End Function
 
@@ -1004,7 +1102,7 @@ Public Class FinderFormClass
             Return False
         Finally
             'Libère la mémoire 
-            If Not document Is Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(document)
+            If Not document Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(document) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(document)
         End Try
     End Function
 

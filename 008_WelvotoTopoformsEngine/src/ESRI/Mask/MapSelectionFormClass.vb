@@ -51,7 +51,7 @@ Public Class MapSelectionFormClass : Inherits FormClass
     ''' Shows the form for the given rows. An empty array returns at once and leaves the form
     ''' hidden.
     ''' </summary>
-    Public Overloads Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
+    Public Overloads Overrides Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
         On Error GoTo ERROR_HANDLER
 
         If pRows.Length = 0 Then Exit Sub

@@ -10,6 +10,9 @@ Imports Welvoto.Topoforms.Engine.Mask
 Imports Welvoto.Topoforms.Engine.Binding
 Imports Welvoto.Topoforms.Engine.Control.TreeView
 Imports Welvoto.Topoforms.Engine.Data
+Imports RowEnum = Welvoto.Topoforms.Engine.ESRI.Data.RowEnum
+Imports Row = Welvoto.Topoforms.Engine.Data.Row
+Imports IRow = Welvoto.Topoforms.Engine.Data.IRow
 
 
 Namespace ESRI.Mask
@@ -69,26 +72,26 @@ Namespace ESRI.Mask
             pXML.SetAttribute(m_pAttributes, "form", "Nothing", "empty")
             ' Vérification de l'existence de la propriété "form"
             If m_pAttributes("form") Is Nothing Then
-                App.Trace(ResMan.GetString("ERR_NO_FORM_NAVIGATOR"), App.logSeverity.logCriticalError, Nothing, XMLElement)
+                App.Trace(ResMan.GetString("ERR_NO_FORM_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
 
             pXML.SetAttribute(m_pAttributes, "parent_control", "Nothing", "empty")
             ' Vérification de l'existence de la propriété "parent_control"
             If m_pAttributes("parent_control") Is Nothing Then
-                App.Trace(ResMan.GetString("ERR_NO_PARENTCONTROL_NAVIGATOR"), App.logSeverity.logCriticalError, Nothing, XMLElement)
+                App.Trace(ResMan.GetString("ERR_NO_PARENTCONTROL_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
             pXML.SetAttribute(m_pAttributes, "child_control", "Nothing", "empty")
             ' Vérification de l'existence de la propriété "child_control"
             If m_pAttributes("child_control") Is Nothing Then
-                App.Trace(ResMan.GetString("ERR_NO_CHILDCONTROL_NAVIGATOR"), App.logSeverity.logCriticalError, Nothing, XMLElement)
+                App.Trace(ResMan.GetString("ERR_NO_CHILDCONTROL_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
             pXML.SetAttribute(m_pAttributes, "treeview", "Nothing", "empty")
             ' Vérification de l'existence de la propriété "treeview"
             If m_pAttributes("treeview") Is Nothing Then
-                App.Trace(ResMan.GetString("ERR_NO_TREEVIEW_NAVIGATOR"), App.logSeverity.logCriticalError, Nothing, XMLElement)
+                App.Trace(ResMan.GetString("ERR_NO_TREEVIEW_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
             ' max_row_displayed defaults to 10, and -1 turns the limit off in BindData.
@@ -154,7 +157,7 @@ Namespace ESRI.Mask
 
                     ' If the transaction cannot be started, nothing is shown and no exception is
                     ' raised.
-                    If FormManageTransaction(transactionAction.StartTransaction) Then
+                    If FormManageTransaction(transactionAction.Open) Then
                         ' On the first load the navigator is shown after the tree is built. On
                         ' later loads it is shown first, then the child is reparented and the tree
                         ' refilled.
@@ -184,12 +187,12 @@ Namespace ESRI.Mask
                 ' A failed bind aborts the transaction only when the navigator is already on
                 ' screen. AppException is rethrown unchanged, and other errors are wrapped.
                 If Me.Visible Then
-                    UnbindData(pRows, transactionAction.AbortTransaction)
+                    UnbindData(pRows, transactionAction.Rollback)
                 End If
                 Throw er
             Catch ex As Exception
                 If Me.Visible Then
-                    UnbindData(pRows, transactionAction.AbortTransaction)
+                    UnbindData(pRows, transactionAction.Rollback)
                 End If
                 Throw New Engine.API.AppException(ex, ResMan.GetString("ERR_ON_BINDING_FORM"))
             End Try

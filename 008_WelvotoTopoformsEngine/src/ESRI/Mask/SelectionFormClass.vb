@@ -32,7 +32,7 @@ Partial Public Class SelectionFormClass
         'Add any initialization after the InitializeComponent() call
     End Sub
 
-    Public Overrides Sub Create(ByVal Parent As API.IObject, ByVal XMLElement As System.Xml.XmlElement)
+    Public Overrides Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement)
         ' controlli
         MyBase.Create(Parent, XMLElement)
 
@@ -55,14 +55,15 @@ Partial Public Class SelectionFormClass
         MyBase.Destroy()
     End Sub
 
-    Public Overloads Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
+    Public Overloads Overrides Sub Show(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow)
         Try
             ' titolo
             If _
-            Not get_Attribute("title", Nothing) Is Nothing _
-            Then Text = CType(get_Attribute("title", Nothing), String)
+            Not Attribute("title", Nothing) Is Nothing _
+            Then Text = CType(Attribute("title", Nothing), String)
 
             CreateControl()
+            SetSearchControls()
             Me.KeyPreview = True
 
             ' se non ha padre
