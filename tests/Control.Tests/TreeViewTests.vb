@@ -19,7 +19,10 @@ Public Class TreeViewTests
             "<t " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Class.Class"" binding_type_assembly_name=""WelvotoTopoformsEngineBinding"" binding_type_class_name=""Welvoto.Topoforms.Engine.Binding.Type.Object"" binding_info_node=""i"">" &
             "<i " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" binding_field_name=""name"" property_name=""Text"" property_change_event=""Validated"" on_delete=""true""/></t></bc>" &
             "<cm " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.ContextMenu""><open " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItem"" text=""Ouvrir""/>" &
-            "<del " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItemDelete"" text=""Supprimer""/></cm></folder>"
+            "<del " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItemDelete"" text=""Supprimer""/>" &
+            "<new " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItems"" menu_item_classes_node=""mic""><mic " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItemClasses"">" &
+            "<cls " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItemClass"" row_class_name=""Welvoto.Topoforms.Engine.Data.Hierarchic.ObjectClassRow"" item_assembly_name=""WelvotoTopoformsEngineControl"" item_class_name=""Welvoto.Topoforms.Engine.Control.Menu.MenuItem"" binding_classes_node=""bc"">" &
+            "<bc assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.ArrayList"">" & ListViewTests.Field("t", "class_name") & "</bc></cls></mic></new></cm></folder>"
         Dim xml = "<control filler_manager_node=""fm"" tree_node_classes_node=""nc"" image_list_node=""il"" waiting_text=""..."">" &
             "<fm " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Filler.Manager"" fillers_node=""f""><f assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.Hashtable"">" &
             Request("rc", "c_fk_parent_hierarchy", "c_fk_object_hierarchy") & "</f></fm>" &
@@ -56,11 +59,11 @@ Public Class TreeViewTests
     End Sub
 
     <Fact>
-    Public Sub RightClickShowsTheClassMenuAndDeleteKeyDeletesAfterConfirmation()
+    Public Sub RightClickShowsTheClassMenuWithAnEntryPerChildClassAndDeleteKeyDeletes()
         Node("top").Expand()
         Dim b = Node("top/b")
         Raise(m_tree, "OnMouseDown", New MouseEventArgs(MouseButtons.Right, 1, b.Bounds.X + 2, b.Bounds.Y + 2, 0))
-        Assert.Equal({"Ouvrir", "Supprimer"}, m_tree.ContextMenu.MenuItems.Cast(Of System.Windows.Forms.MenuItem)().Select(Function(m) m.Text).ToArray())
+        Assert.Equal({"Ouvrir", "Supprimer", "Folder"}, m_tree.ContextMenu.MenuItems.Cast(Of System.Windows.Forms.MenuItem)().Select(Function(m) m.Text).ToArray())
 
         m_tree.SelectedNode = b
         Raise(m_tree, "OnKeyUp", New KeyEventArgs(Keys.Delete))

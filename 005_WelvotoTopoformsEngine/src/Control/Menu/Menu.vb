@@ -326,7 +326,7 @@ Namespace Control.Menu
       xml.SetAttribute(m_pAttributes, "row_field_value", , "empty")
 
       ' The request row node is optional. Without it, IsClassName tests the row it is given.
-      CreateRequestRow(xml.LoadReferenceTag("request_row_node"))
+      CreateRequestRow(xml.LoadReferenceTag("request_row_node", False, False, True))
     End Sub
     Public Overrides Sub Destroy()
       MyBase.Destroy()
