@@ -134,7 +134,7 @@ Public Class Label
     End Sub
 
     Public Function GetBindedRows() As Engine.Data.IRow() Implements Binding.IDataReceiver.GetBindedRows
-
+        Return m_pRows
     End Function
 
     Public Property AlwaysDisabled() As Boolean Implements Binding.Type.IObject.AlwaysDisabled
