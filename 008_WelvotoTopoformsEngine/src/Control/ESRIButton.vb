@@ -64,6 +64,11 @@ Namespace Control
         ''' </summary>
         Private WithEvents m_pActiveEventsOnCreate As IActiveViewEvents_Event
         Private m_bCreateRelated As Boolean = False
+        ''' <summary>
+        ''' Kept apart from the base Button's behaviour, whose values mean other actions (3 =
+        ''' Cancel, 5 = OK), so the form never takes this button for its OK or Cancel button.
+        ''' </summary>
+        Private m_esriBehaviour As BehaviourType = BehaviourType.None
 
         Private m_sObjectName As String = String.Empty
         Private m_sCommandName As String = String.Empty
@@ -96,10 +101,10 @@ Namespace Control
         <Description("Behaviour"), Category("TopoForms")> _
         Public Property Behaviour() As BehaviourType
             Get
-                Return m_behaviour
+                Return m_esriBehaviour
             End Get
             Set(ByVal Value As BehaviourType)
-                m_behaviour = Value
+                m_esriBehaviour = Value
             End Set
         End Property
 

@@ -2,7 +2,7 @@
 ' DataTable rows. The workspace's SQL syntax: 'strings' (with '' inside), numbers, dates as
 ' date 'yyyy-mm-dd [hh:mm:ss]', timestamp '...' or #mm/dd/yyyy#; = <> != < > <= >=, AND, OR, NOT,
 ' [NOT] IN (...), [NOT] LIKE with % or * (many) and _ or ? (one), IS [NOT] NULL, [NOT] BETWEEN,
-' + - * /, || and CONCAT(a, b), UPPER/UCASE, LOWER/LCASE, TRIM; fields as NAME, TABLE.NAME,
+' + - * /, || and CONCAT(a, b), & (a NULL side as ''), UPPER/UCASE, LOWER/LCASE, TRIM; fields as NAME, TABLE.NAME,
 ' [NAME] or "NAME" (names without case). String comparison is case sensitive.
 ' ADO.NET's DataTable.Select does not fit: it has no || / CONCAT / UPPER and no wildcard inside a
 ' LIKE pattern, which the finder forms build ('%A%B%').
@@ -18,7 +18,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private ReadOnly m_root As Func(Of DataRow, Object)
 
         Private Shared ReadOnly TokenRx As New Regex(
-            "\s*(?:(?<s>'(?:[^']|'')*')|(?<d>#[^#]*#)|(?<n>\d+(?:\.\d*)?(?:[eE][-+]?\d+)?|\.\d+)|(?<q>\[[^\]]*\]|""[^""]*"")|(?<i>[A-Za-z_\u00C0-\u024F][\w\u00C0-\u024F$#]*(?:\.(?:[A-Za-z_\u00C0-\u024F][\w\u00C0-\u024F$#]*|\[[^\]]*\]|""[^""]*""))*)|(?<o><>|!=|<=|>=|\|\||[=<>(),+\-*/]))",
+            "\s*(?:(?<s>'(?:[^']|'')*')|(?<d>#[^#]*#)|(?<n>\d+(?:\.\d*)?(?:[eE][-+]?\d+)?|\.\d+)|(?<q>\[[^\]]*\]|""[^""]*"")|(?<i>[A-Za-z_\u00C0-\u024F][\w\u00C0-\u024F$#]*(?:\.(?:[A-Za-z_\u00C0-\u024F][\w\u00C0-\u024F$#]*|\[[^\]]*\]|""[^""]*""))*)|(?<o><>|!=|<=|>=|\|\||[=<>(),+\-*/&]))",
             RegexOptions.Compiled)
 
         Public Sub New(ByVal text As String, ByVal table As DataTable)
@@ -143,7 +143,7 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Private Function ParseAdditive() As Func(Of DataRow, Object)
             Dim left As Func(Of DataRow, Object) = ParseMultiplicative()
-            While IsKw("+") OrElse IsKw("-") OrElse IsKw("||")
+            While IsKw("+") OrElse IsKw("-") OrElse IsKw("||") OrElse IsKw("&")
                 Dim op As String = Take()
                 Dim l As Func(Of DataRow, Object) = left, r As Func(Of DataRow, Object) = ParseMultiplicative()
                 left = Function(row) Arith(op, l(row), r(row))
@@ -281,6 +281,7 @@ Namespace ESRI.ArcGIS.Geodatabase
         End Function
 
         Private Shared Function Arith(ByVal op As String, ByVal a As Object, ByVal b As Object) As Object
+            If op = "&" Then Return If(IsNull(a), "", Convert.ToString(a, CultureInfo.InvariantCulture)) & If(IsNull(b), "", Convert.ToString(b, CultureInfo.InvariantCulture))
             If IsNull(a) OrElse IsNull(b) Then Return DBNull.Value
             If op = "||" OrElse (op = "+" AndAlso (TypeOf a Is String OrElse TypeOf b Is String)) Then
                 Return Convert.ToString(a, CultureInfo.InvariantCulture) & Convert.ToString(b, CultureInfo.InvariantCulture)

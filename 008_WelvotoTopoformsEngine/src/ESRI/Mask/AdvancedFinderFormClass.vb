@@ -27,6 +27,40 @@ Partial Public Class AdvancedFinderFormClass
     End Sub
 
 
+    ''' <summary>
+    ''' Searches as the base advanced finder does, with the wildcard and upper-case function of
+    ''' the layer's workspace and this form's criteria, whose dates follow that workspace's syntax.
+    ''' </summary>
+    Protected Overrides Sub Find()
+        Try
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
+            Dim queryTable As ITable = Me.ManagedTable
+            Dim pSQLSyntax As Global.ESRI.ArcGIS.Geodatabase.ISQLSyntax = CType(DirectCast(CType(queryTable, Engine.ESRI.Data.ITable).ESRITable, IDataset).Workspace, Global.ESRI.ArcGIS.Geodatabase.ISQLSyntax)
+            Dim bFound As Boolean = True
+            Dim pSB As New StringBuilder
+            Dim pSBEsri As New StringBuilder
+            m_bCriteriaDefined = False
+            Me.BuildQuery(bFound, pSB, pSBEsri, CType(IIf(m_pGroupRecherche Is Nothing, Me, m_pGroupRecherche), System.Windows.Forms.Control), queryTable, _
+                pSQLSyntax.GetSpecialCharacter(Global.ESRI.ArcGIS.Geodatabase.esriSQLSpecialCharacters.esriSQL_WildcardManyMatch), pSQLSyntax.GetFunctionName(Global.ESRI.ArcGIS.Geodatabase.esriSQLFunctionName.esriSQL_UPPER))
+            If Me.Filter <> String.Empty Then
+                If pSB.Length > 0 Then pSB.Append(" AND ") : pSBEsri.Append(" AND ")
+                pSB.Append("(" & Me.Filter & ")") : pSBEsri.Append("(" & Me.Filter & ")")
+            End If
+            Dim pRows() As IRow = New IRow() {}
+            If (m_bCriteriaDefined Or Me.Filter <> String.Empty) And bFound Then
+                pRows = queryTable.SelectOracle(pSB.ToString, pSBEsri.ToString, "", CInt(Me.Attribute("max_row_retrieved", -1)))
+            End If
+            ShowFound(pRows)
+        Catch ex As AppException
+            ex.ShowMsg(Me.Text)
+        Catch ex As Exception
+            Dim findException As New AppException(ex, ResMan.GetString("ERR_ON_FIND"))
+            findException.ShowMsg(Me.Text)
+        Finally
+            System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default
+        End Try
+    End Sub
+
     Protected Overloads Sub BuildQuery(ByRef bFound As Boolean, ByRef pSBFinal As StringBuilder, ByRef pSBEsriFinal As StringBuilder, ByVal parentControl As System.Windows.Forms.Control, ByVal queryTable As ITable, ByVal sWildcardManyMatch As String, ByVal sUcaseString As String)
         For Each pControl As System.Windows.Forms.Control In parentControl.Controls
             Dim pSB As StringBuilder = New StringBuilder
@@ -297,6 +331,8 @@ Partial Public Class AdvancedFinderFormClass
         Me.m_bCriteriaDefined = True
         Dim dataset As IDataset = DirectCast(CType(queryTable, Engine.ESRI.Data.ITable).ESRITable, IDataset)
         Dim workspace As IWorkspace = dataset.Workspace
+        Dim strOperator As String = "="
+        If Not pControlOperator Is Nothing Then strOperator = CType(pControlOperator.SelectedItem, String)
 
         Dim pAncestorBinder As IDataReceiver = DataReceiverCollection.DataReceiver(Me.Identifier & "." & pControl.Name)
         If Not pAncestorBinder Is Nothing AndAlso TypeOf pAncestorBinder Is Engine.Binding.Control.Binder Then
@@ -316,23 +352,23 @@ Partial Public Class AdvancedFinderFormClass
                             If workspace.PathName.EndsWith(".gdb") Then
                                 pSBEsri.Append(pBindingField.BindingPropertyParameter)
                                 pSBEsri.Append(" ")
-                                pSBEsri.Append(pControlOperator.SelectedItem)
+                                pSBEsri.Append(strOperator)
                                 pSBEsri.Append(" date '" & oDate.Year & "-" & oDate.Month & "-" & oDate.Day & "'")
                             Else
                                 pSBEsri.Append(pBindingField.BindingPropertyParameter)
-                                pSBEsri.Append(pControlOperator.SelectedItem)
+                                pSBEsri.Append(strOperator)
                                 pSBEsri.Append(" #" & dateFirst & "#")
                             End If
                         Case esriWorkspaceType.esriFileSystemWorkspace
 
                         Case esriWorkspaceType.esriRemoteDatabaseWorkspace
                             pSBEsri.Append(pBindingField.BindingPropertyParameter)
-                            pSBEsri.Append(pControlOperator.SelectedItem)
+                            pSBEsri.Append(strOperator)
                             pSBEsri.Append("date'" & oDate.Year & "-" & oDate.Month & "-" & oDate.Day & "'")
                     End Select
 
                     pSB.Append(pBindingField.BindingPropertyParameter)
-                    pSB.Append(pControlOperator.SelectedItem)
+                    pSB.Append(strOperator)
                     pSB.Append(" #" & dateFirst & "#")
                 End If
             End If

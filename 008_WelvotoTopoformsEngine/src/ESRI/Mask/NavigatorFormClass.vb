@@ -69,26 +69,26 @@ Namespace ESRI.Mask
             ' A missing form, parent_control, child_control or treeview value is traced as a
             ' critical error, but Create still completes. The failure surfaces later as an
             ' AppException in BindData or SetParentForm.
-            pXML.SetAttribute(m_pAttributes, "form", "Nothing", "empty")
+            pXML.SetAttribute(m_pAttributes, "form", Nothing, "empty")
             ' Vérification de l'existence de la propriété "form"
             If m_pAttributes("form") Is Nothing Then
                 App.Trace(ResMan.GetString("ERR_NO_FORM_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
 
-            pXML.SetAttribute(m_pAttributes, "parent_control", "Nothing", "empty")
+            pXML.SetAttribute(m_pAttributes, "parent_control", Nothing, "empty")
             ' Vérification de l'existence de la propriété "parent_control"
             If m_pAttributes("parent_control") Is Nothing Then
                 App.Trace(ResMan.GetString("ERR_NO_PARENTCONTROL_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
-            pXML.SetAttribute(m_pAttributes, "child_control", "Nothing", "empty")
+            pXML.SetAttribute(m_pAttributes, "child_control", Nothing, "empty")
             ' Vérification de l'existence de la propriété "child_control"
             If m_pAttributes("child_control") Is Nothing Then
                 App.Trace(ResMan.GetString("ERR_NO_CHILDCONTROL_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
             End If
 
-            pXML.SetAttribute(m_pAttributes, "treeview", "Nothing", "empty")
+            pXML.SetAttribute(m_pAttributes, "treeview", Nothing, "empty")
             ' Vérification de l'existence de la propriété "treeview"
             If m_pAttributes("treeview") Is Nothing Then
                 App.Trace(ResMan.GetString("ERR_NO_TREEVIEW_NAVIGATOR"), App.logSeverity.Error, Nothing, XMLElement)
