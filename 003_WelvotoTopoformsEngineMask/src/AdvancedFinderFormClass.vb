@@ -80,7 +80,7 @@ Public Class AdvancedFinderFormClass
 
 #Region " Overrides IFormActivatable Implementation "
 
-    Public Overloads Sub Show(ByVal pRows() As Engine.Data.IRow)
+    Public Overloads Overrides Sub Show(ByVal pRows() As Engine.Data.IRow)
         Const GWL_HWNDPARENT As Int32 = (-8)
         Try
             If Not Me.Attribute("title", Nothing) Is Nothing Then MyBase.Text = CStr(Me.Attribute("title", Nothing))
@@ -222,7 +222,9 @@ Public Class AdvancedFinderFormClass
     ''' Empties every criterion of the search group, the result list and the count.
     ''' </summary>
     Protected Overrides Sub OnClearClicked(ByVal sender As Object, ByVal e As System.EventArgs)
-        Me.ClearControl(CType(IIf(m_pGroupRecherche Is Nothing, Me, m_pGroupRecherche), System.Windows.Forms.Control))
+        For Each pControl As System.Windows.Forms.Control In CType(IIf(m_pGroupRecherche Is Nothing, Me, m_pGroupRecherche), System.Windows.Forms.Control).Controls
+            Me.ClearControl(pControl)
+        Next
         ShowFound(New Engine.Data.IRow() {})
     End Sub
 

@@ -75,7 +75,18 @@ Public Class FinderFormClass
         MyBase.Destroy()
     End Sub
 
-    Overloads Sub Show(ByVal pRows() As IRow)
+    ''' <summary>
+    ''' A finder has no row of its own: binding binds its controls (operator lists, result list)
+    ''' to no row and shows it.
+    ''' </summary>
+    Public Overrides Function BindData(ByVal pRows() As IRow, Optional ByVal Behaviour As String = "") As Object
+        CreateControl()
+        If m_pBindingMgr IsNot Nothing Then CType(m_pBindingMgr, IDataReceiver).BindData(New IRow() {}, "")
+        Show(pRows)
+        Return Nothing
+    End Function
+
+    Overloads Overrides Sub Show(ByVal pRows() As IRow)
         Try
             If [Attribute]("title") IsNot Nothing Then Text = CType([Attribute]("title"), String)
 

@@ -370,7 +370,7 @@ Public Class FormClass
         End Get
     End Property
 
-    Public Overloads Sub Show(ByVal pRows() As Engine.Data.IRow) Implements Engine.Mask.IFormClass.Show
+    Public Overridable Overloads Sub Show(ByVal pRows() As Engine.Data.IRow) Implements Engine.Mask.IFormClass.Show
 
         Try
             Me.CreateControl()

@@ -545,17 +545,17 @@ Public Class FormClassesDirectory
         ' New Uri needs an absolute path or URI, so an empty DocName together with an empty
         ' BaseURI throws here.
         loadedDocLocalPath = New Uri(docName)
-        sFolder = Welvoto.Topoforms.Engine.API.Assembly.GetPath(loadedDocLocalPath.LocalPath, "")
+        sFolder = System.IO.Path.GetDirectoryName(loadedDocLocalPath.LocalPath)
 
         ' Directory.GetFiles gives no fixed order, so the order in which forms of the same row
         ' class are added can differ between machines.
         Dim myFiles() As String = System.IO.Directory.GetFiles(sFolder, "*_cfg.xml")
         Dim myFile As String
-        Dim xmlDocFiles As XmlDocument
+        Dim xmlDocFiles As Welvoto.Topoforms.Engine.API.XmlLineInfoDocument
         Dim xmlDir As Welvoto.Topoforms.Engine.API.XML
 
         For Each myFile In myFiles
-            xmlDocFiles = New XmlDocument
+            xmlDocFiles = New Welvoto.Topoforms.Engine.API.XmlLineInfoDocument(myFile)
             ' With XmlResolver set to Nothing, the loader does not fetch external DTDs or
             ' entities that a config file refers to.
             xmlDocFiles.XmlResolver = Nothing
