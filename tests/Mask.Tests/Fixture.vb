@@ -123,8 +123,8 @@ Public Module Fixture
     End Function
 
     ''' <summary>A form of the collection: its controls and the binders of its binding manager.</summary>
-    Public Function Form(ByVal identifier As String, ByVal className As String, ByVal attributes As String, ByVal elements As String, ByVal binders As String) As String
-        Return "<" & identifier & " identifier=""" & identifier & """ " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask." & className & """ managed_table_name=""PARENT"" " &
+    Public Function Form(ByVal identifier As String, ByVal className As String, ByVal attributes As String, ByVal elements As String, ByVal binders As String, Optional ByVal table As String = "PARENT") As String
+        Return "<" & identifier & " identifier=""" & identifier & """ " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask." & className & """ managed_table_name=""" & table & """ " &
             "row_class_name=""Welvoto.Topoforms.Engine.Data.Row"" form_ref_node=""form"" binder_ref_node=""binder"" " & attributes & ">" &
             "<form properties_node=""p"" elements_node=""e""><p><Text value=""" & identifier & """/><FormBorderStyle value=""Sizable""/></p><e>" & elements & "</e></form>" &
             "<binder binding_manager_node=""m""><m default=""#/root/d/manager"" control_binders_node=""b""><b default=""#/root/d/hash"">" & binders & "</b></m></binder></" & identifier & ">"
