@@ -102,6 +102,7 @@ Public Module Fixture
             "<rel " & Data & "class_name=""Welvoto.Topoforms.Engine.Data.Relation"" create_constraints=""false""/>" &
             "<hash assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.Hashtable""/>" &
             "<list assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.ArrayList""/>" &
+            "<receivers " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.DataReceiverCollection""/>" &
             "<binder " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Control.Binder""/>" &
             "<cls " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Class.Class"" binding_type_assembly_name=""WelvotoTopoformsEngineBinding"" binding_type_class_name=""Welvoto.Topoforms.Engine.Binding.Type.Object""/>" &
             "<field " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" property_name=""Text"" property_change_event=""TextChanged""/>" &
@@ -123,9 +124,10 @@ Public Module Fixture
             "<relations><PW name=""PW"" parent_table=""PARCEL"" parent_columns=""OBJECTID"" child_table=""WELL"" child_columns=""PID"" default=""#/root/d/rel""/></relations></dataset></workspace>"
     End Function
 
-    ''' <summary>A binder showing a column of the bound row in the control's Text.</summary>
-    Public Function FieldBinder(ByVal control As String, ByVal column As String, Optional ByVal prop As String = "Text") As String
-        Return "<" & control & " name=""" & control & """ default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" &
+    ''' <summary>A binder showing a column of the bound row in a property of the control; registered
+    ''' as "form.control" when the form is given.</summary>
+    Public Function FieldBinder(ByVal control As String, ByVal column As String, Optional ByVal prop As String = "Text", Optional ByVal form As String = Nothing) As String
+        Return "<" & control & " name=""" & control & """" & If(form Is Nothing, "", " identifier=""" & form & "." & control & """") & " default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" &
             "<cls default=""#/root/d/cls"" binding_info_node=""i""><i default=""#/root/d/field"" binding_field_name=""" & column & """ property_name=""" & prop & """/></cls></c></" & control & ">"
     End Function
 
@@ -147,7 +149,7 @@ Public Module Fixture
         Return "<" & identifier & " identifier=""" & identifier & """ " & assembly & "class_name=""" & className & """ managed_table_name=""" & table & """ " &
             "row_class_name=""" & EsriRow & """ form_ref_node=""form"" binder_ref_node=""binder"" " & attributes & ">" &
             "<form properties_node=""p"" elements_node=""e""><p><Text value=""" & identifier & """/><FormBorderStyle value=""Sizable""/><Width value=""420""/><Height value=""420""/></p><e>" & elements & "</e></form>" &
-            "<binder binding_manager_node=""m""><m default=""#/root/d/manager"" control_binders_node=""b""><b default=""#/root/d/hash"">" & binders & "</b></m></binder></" & identifier & ">"
+            "<binder binding_manager_node=""m""><m default=""#/root/d/manager"" control_binders_node=""b""><b default=""#/root/d/receivers"">" & binders & "</b></m></binder></" & identifier & ">"
     End Function
 
     ''' <summary>A list of rows of the managed table showing their name (a list item class on ESRI rows).</summary>
