@@ -228,7 +228,7 @@ Public Class FinderFormClass
 
         If m_pButtonFind IsNot Nothing Then m_pClickFindEvent = UpdateEventHandler(m_pButtonFind, "Click", "OnFindClicked")
         If m_pButtonClear IsNot Nothing Then m_pClearEvent = UpdateEventHandler(m_pButtonClear, "Click", "OnClearClicked")
-        If m_pStringToFind IsNot Nothing AndAlso Not TypeOf Me Is AdvancedFinderFormClass Then
+        If m_pStringToFind IsNot Nothing Then
             m_pSearchTextValidatedEvent = UpdateEventHandler(m_pStringToFind, "Validated", "OnSearchTextValidated")
             m_pSearchTextKeyUpEvent = UpdateEventHandler(m_pStringToFind, "KeyUp", "OnSearchTextKeyUp")
             m_pSearchTextMouseEnterEvent = UpdateEventHandler(m_pStringToFind, "MouseEnter", "OnSearchTextMouseEnter")

@@ -59,10 +59,16 @@ Public Class EditingConnection
     End Sub
 End Class
 
-''' <summary>An in-memory 006 table (no adapter) whose transactions go to the editing connection.</summary>
+''' <summary>An in-memory 006 table (no adapter) whose transactions go to the editing connection;
+''' with RefuseDelete it refuses deletions as a database does for a row other rows refer to.</summary>
 Public Class ConnectedTable
     Inherits Table
     Public Shared Connection As New EditingConnection
+    Public Shared RefuseDelete As Boolean
+    Protected Overrides Function Update(ByVal rows() As IRow) As Integer
+        If RefuseDelete AndAlso CType(rows(0), DataRow).RowState = DataRowState.Deleted Then Throw New InvalidConstraintException("FK_CHILD_PARENT")
+        Return MyBase.Update(rows)
+    End Function
     Public Overrides ReadOnly Property TransactionConnection As IConnection
         Get
             Return Connection

@@ -48,6 +48,18 @@ Public Class FormTests
     End Sub
 
     <Fact>
+    Public Sub ADeleteTheDatabaseRefusesTellsOfTheLinkedRows()
+        Dim form = Open(3)
+        ConnectedTable.RefuseDelete = True
+        Try
+            Dim ex = Assert.Throws(Of Welvoto.Topoforms.Engine.API.AppException)(Sub() form.DeleteRow(False))
+            Assert.Equal("Impossible de supprimer cet enregistrement : d'autres enregistrements y sont liés.", ex.Message)
+        Finally
+            ConnectedTable.RefuseDelete = False
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EnterSavesAndClosesEscapeUndoesAndCloses()
         Dim form = Open(2)
         Assert.Equal("btnOK", CType(form.AcceptButton, System.Windows.Forms.Control).Name)
