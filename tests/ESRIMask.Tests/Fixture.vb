@@ -105,7 +105,7 @@ Public Module Fixture
             "<receivers " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.DataReceiverCollection""/>" &
             "<binder " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Control.Binder""/>" &
             "<cls " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Class.Class"" binding_type_assembly_name=""WelvotoTopoformsEngineBinding"" binding_type_class_name=""Welvoto.Topoforms.Engine.Binding.Type.Object""/>" &
-            "<field " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" property_name=""Text"" property_change_event=""TextChanged""/>" &
+            "<field " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" property_name=""Text"" property_change_event=""TextChanged"" validate=""true""/>" &
             "<manager " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Manager""/>" &
             "<binded " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Binding.Class.BindedControl""/></d>"
     End Function
@@ -116,7 +116,7 @@ Public Module Fixture
             "workspace_factory_class_name=""ESRI.ArcGIS.DataSourcesGDB.FileGDBWorkspaceFactoryClass"" connection_file=""" & file & """ auto_start_edit=""true""/></connections>" &
             "<dataset " & Data & "class_name=""Welvoto.Topoforms.Engine.Data.Dataset"" tables_node=""tables"" relations_node=""relations""><tables>" &
             "<PARCEL name=""PARCEL"" source_table_name=""PARCELS"" columns_node=""columns"" default=""#/root/d/l""><columns>" &
-            "<OBJECTID type=""System.Int32"" key=""true"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/>" &
+            "<OBJECTID type=""System.Int32"" key=""true"" default=""#/root/d/col""/><NAME type=""System.String"" mandatory=""true"" default=""#/root/d/col""/>" &
             "<ZONE type=""System.String"" default=""#/root/d/col""/><DAY type=""System.DateTime"" default=""#/root/d/col""/></columns></PARCEL>" &
             "<WELL name=""WELL"" source_table_name=""WELLS"" columns_node=""columns"" default=""#/root/d/l""><columns>" &
             "<OBJECTID type=""System.Int32"" key=""true"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/>" &
