@@ -51,18 +51,12 @@ Public Class FinderTests
         Dim group As String = Element("txtName", "TextBox", "<Left value=""110""/>") & Element("txtPop", "TextBox", "<Top value=""130""/>") & Element("cboPop", "ComboBoxOperator", "<Top value=""130""/><Left value=""110""/>") &
             Element("pnlChild", "Panel", "<Top value=""160""/><Height value=""30""/>", Element("txtChild", "TextBox"))
         Dim related As String = "<r assembly_name=""WelvotoTopoformsEngineBinding"" class_name=""Welvoto.Topoforms.Engine.Binding.Class.RequestRow"" request_row_node=""rq""><rq assembly_name=""WelvotoTopoformsEngineData"" class_name=""Welvoto.Topoforms.Engine.Tool.RelationInterpretor"" relation_name=""PC"" direction=""child""/></r>"
-        Dim pnl As String = "<pnlChild name=""pnlChild"" default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" & related & "</c></pnlChild>"
+        Dim pnl As String = "<pnlChild name=""pnlChild"" identifier=""adv.pnlChild"" default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" & related & "</c></pnlChild>"
         Collection(Load("<forms " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask.FormClasses"" identifier=""forms"" forms_node=""f""><f>" &
             Form("adv", "AdvancedFinderFormClass", Names, group & ResultControls(),
-                 FieldBinder("txtName", "NAME") & FieldBinder("txtPop", "POP") & ControlBinder("cboPop", op) & FieldBinder("txtChild", "CODE") & pnl & ResultList()) & "</f></forms>"))
+                 FieldBinder("txtName", "NAME", "adv") & FieldBinder("txtPop", "POP", "adv") & ControlBinder("cboPop", op) & FieldBinder("txtChild", "CODE", "adv") & pnl & ResultList(), binderCollection:="receivers") & "</f></forms>"))
         Dim adv = CType(Receiver("adv"), AdvancedFinderFormClass)
         adv.BindData(Nothing)
-        ' The finder reaches each binder as "<form>.<control>"; nothing in 002 registers them yet.
-        Dim manager = GetType(FormClass).GetField("m_pBindingMgr", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(adv)
-        Dim binders = CType(manager.GetType().GetField("m_pControlBinders", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(manager), Hashtable)
-        For Each b As Welvoto.Topoforms.Engine.Binding.IDataReceiver In binders.Values
-            Welvoto.Topoforms.Engine.Binding.DataReceiverCollection.AddDataReceiver("adv." & CType(b, IObject).Identifier, b)
-        Next
         Return adv
     End Function
 

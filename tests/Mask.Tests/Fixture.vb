@@ -90,6 +90,7 @@ Public Module Fixture
             "<rel " & Data & "class_name=""Welvoto.Topoforms.Engine.Data.Relation"" create_constraints=""true""/>" &
             "<hash assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.Hashtable""/>" &
             "<list assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.ArrayList""/>" &
+            "<receivers " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.DataReceiverCollection""/>" &
             "<binder " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Control.Binder""/>" &
             "<cls " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Class.Class"" binding_type_assembly_name=""WelvotoTopoformsEngineBinding"" binding_type_class_name=""Welvoto.Topoforms.Engine.Binding.Type.Object""/>" &
             "<field " & Bind & "class_name=""Welvoto.Topoforms.Engine.Binding.Info.Field"" property_name=""Text"" property_change_event=""TextChanged""/>" &
@@ -109,9 +110,10 @@ Public Module Fixture
             "<relations><PC name=""PC"" parent_table=""PARENT"" parent_columns=""ID"" child_table=""CHILD"" child_columns=""PID"" default=""#/root/d/rel""/></relations></dataset></workspace>"
     End Function
 
-    ''' <summary>A binder showing a column of the bound row in the control's Text.</summary>
-    Public Function FieldBinder(ByVal control As String, ByVal column As String) As String
-        Return "<" & control & " name=""" & control & """ default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" &
+    ''' <summary>A binder showing a column of the bound row in the control's Text; named "form.control"
+    ''' when the form is given (a finder reaches its criteria's binders under that name).</summary>
+    Public Function FieldBinder(ByVal control As String, ByVal column As String, Optional ByVal form As String = Nothing) As String
+        Return "<" & control & " name=""" & control & """" & If(form Is Nothing, "", " identifier=""" & form & "." & control & """") & " default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" &
             "<cls default=""#/root/d/cls"" binding_info_node=""i""><i default=""#/root/d/field"" binding_field_name=""" & column & """/></cls></c></" & control & ">"
     End Function
 
@@ -129,11 +131,11 @@ Public Module Fixture
     End Function
 
     ''' <summary>A form of the collection: its controls and the binders of its binding manager.</summary>
-    Public Function Form(ByVal identifier As String, ByVal className As String, ByVal attributes As String, ByVal elements As String, ByVal binders As String, Optional ByVal table As String = "PARENT") As String
+    Public Function Form(ByVal identifier As String, ByVal className As String, ByVal attributes As String, ByVal elements As String, ByVal binders As String, Optional ByVal table As String = "PARENT", Optional ByVal binderCollection As String = "hash") As String
         Return "<" & identifier & " identifier=""" & identifier & """ " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask." & className & """ managed_table_name=""" & table & """ " &
             "row_class_name=""Welvoto.Topoforms.Engine.Data.Row"" form_ref_node=""form"" binder_ref_node=""binder"" " & attributes & ">" &
             "<form properties_node=""p"" elements_node=""e""><p><Text value=""" & identifier & """/><FormBorderStyle value=""Sizable""/></p><e>" & elements & "</e></form>" &
-            "<binder binding_manager_node=""m""><m default=""#/root/d/manager"" control_binders_node=""b""><b default=""#/root/d/hash"">" & binders & "</b></m></binder></" & identifier & ">"
+            "<binder binding_manager_node=""m""><m default=""#/root/d/manager"" control_binders_node=""b""><b default=""#/root/d/" & binderCollection & """>" & binders & "</b></m></binder></" & identifier & ">"
     End Function
 
     ''' <summary>The record form "city" on PARENT: name and code boxes, OK and Cancel buttons sending to the form.</summary>
