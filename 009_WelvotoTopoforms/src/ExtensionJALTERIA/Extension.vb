@@ -1744,7 +1744,7 @@ Namespace ExtensionJALTERIA
             Dim pDataset As IDataset = pTable
             ' The layer table is found by the created row's dataset name within the selected
             ' form's dataset. Tables it does not hold are ignored.
-            Dim layerTable As Engine.ESRI.Data.LayerTable = CType(SelectedForm.ManagedTable.Dataset.SourceTable(pDataset.Name), Engine.ESRI.Data.LayerTable)
+            Dim layerTable As Engine.ESRI.Data.LayerTable = TryCast(SelectedForm.ManagedTable.Dataset.SourceTable(pDataset.Name), Engine.ESRI.Data.LayerTable)
 
             If Not layerTable Is Nothing Then
                 layerTable.SetLayerTable(CType(obj, IRow).Table)
@@ -1798,7 +1798,7 @@ Namespace ExtensionJALTERIA
             ' Any owner or database prefix is stripped from the dataset name before the table
             ' lookup; for example, "SDE.ARBRE" becomes "ARBRE".
             Dim layerTableName As String = pDataset.Name.Substring(pDataset.Name.LastIndexOf(".") + 1)
-            Dim layerTable As Engine.ESRI.Data.LayerTable = CType(SelectedForm.ManagedTable.Dataset.SourceTable(layerTableName), Engine.ESRI.Data.LayerTable)
+            Dim layerTable As Engine.ESRI.Data.LayerTable = TryCast(SelectedForm.ManagedTable.Dataset.SourceTable(layerTableName), Engine.ESRI.Data.LayerTable)
 
             If Not layerTable Is Nothing Then
                 Dim newRow As Engine.Data.IRow = layerTable.LoadData(pRow, True, False)
