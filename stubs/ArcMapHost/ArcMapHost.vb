@@ -188,7 +188,7 @@ Public Class MapHost
         Dim command As ICommand = item.Command
         Dim control As ToolStripItem
         If TypeOf command Is IToolControl Then
-            control = New ToolStripControlHost(Windows.Forms.Control.FromHandle(New IntPtr(CType(command, IToolControl).hWnd)))
+            control = New ToolWindow(Windows.Forms.Control.FromHandle(New IntPtr(CType(command, IToolControl).hWnd)))
         Else
             control = New ToolStripButton(command.Caption) With {.ToolTipText = command.Tooltip}
             AddHandler control.Click, Sub() ClickItem(item)
@@ -318,6 +318,19 @@ Public Class MapHost
         Implements IItemDef
         Public Property ID() As String Implements IItemDef.ID
         Public Property Group() As Boolean Implements IItemDef.Group
+    End Class
+
+    ''' <summary>A tool control's window on a toolbar keeps its width (at least the one it was made with).</summary>
+    Private Class ToolWindow
+        Inherits ToolStripControlHost
+        Private ReadOnly m_size As Size
+        Public Sub New(ByVal window As Control)
+            MyBase.New(window)
+            m_size = window.Size
+        End Sub
+        Public Overrides Function GetPreferredSize(ByVal constrainingSize As Size) As Size
+            Return New Size(Math.Max(m_size.Width, Control.Width), m_size.Height)
+        End Function
     End Class
 
     Private Class MapPanel
