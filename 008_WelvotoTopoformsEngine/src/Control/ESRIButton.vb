@@ -276,6 +276,9 @@ Namespace Control
             If Not m_bReceiveEvents Then Exit Sub
 
             If m_pDataSender Is Nothing Then Exit Sub
+            ' Cleared before the rebind and the restore, so the selection changes they raise
+            ' return at the gate instead of running this again.
+            m_bReceiveEvents = False
 
             Dim pMxDocument As IMxDocument
 
@@ -309,7 +312,6 @@ Namespace Control
                 ReSetSelectableLayers()
                 ArcMap.CurrentTool = m_pPreviousCommand
                 pMxDocument.UpdateContents()
-                m_bReceiveEvents = False
                 If Not pMxDocument Is Nothing AndAlso Marshal.IsComObject(pMxDocument) Then
                     Call Marshal.ReleaseComObject(pMxDocument)
                 End If
