@@ -211,8 +211,14 @@ Public Class PDFBuild
                 Using xsltReader As New XmlTextReader(xsltName)
                     xsltReader.XmlResolver = Nothing
                     ' The PDF is written as reportName inside reportSavePath, the same path
-                    ' returned below.
-                    pdfReport.GeneratePdf(xmlReader, xsltReader, reportSavePath, reportName)
+                    ' returned below. When the merge adds the template, the report is generated
+                    ' bare, so template and zones are laid once on its pages.
+                    If template.mergePDF AndAlso template.addTemplateToMergePDF Then
+                        Dim pdfReportBare As New Welvoto.Pdf.Report.PdfReport(template.Format, template.MarginLeft, template.MarginRight, template.MarginTop, template.MarginBottom)
+                        pdfReportBare.GeneratePdf(xmlReader, xsltReader, reportSavePath, reportName)
+                    Else
+                        pdfReport.GeneratePdf(xmlReader, xsltReader, reportSavePath, reportName)
+                    End If
                 End Using
             End Using
             If template.mergePDF Then

@@ -85,7 +85,7 @@ Namespace Control
 					Throw New AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), MessageBoxIcon.Information)
 				End If
 
-				Return Process.Start(fileInfo.FullName)
+				Return DocumentButton.StartDocument(fileInfo.FullName)
 			Catch ex As AppException
 				Throw ex
 			Catch ex As System.ComponentModel.Win32Exception

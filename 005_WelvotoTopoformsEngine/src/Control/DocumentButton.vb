@@ -101,7 +101,7 @@ Namespace Control
 					' The base path ends with one separator, so a sibling folder such as
 					' "C:\Docs2" does not pass as inside "C:\Docs". GetFullPath resolves "..", so
 					' "C:\Docs" with "..\x.pdf" becomes "C:\x.pdf" and is refused.
-					Dim sBasePath As String = IO.Path.GetFullPath(App.DocumentPath).TrimEnd("\"c) & "\"
+					Dim sBasePath As String = IO.Path.GetFullPath(App.DocumentPath.TrimEnd("\"c) & "\")
 					sDocPath = App.DocumentPath & "\" & sDocPath
 					Dim sFullDocPath As String = IO.Path.GetFullPath(sDocPath)
 					If Not sFullDocPath.StartsWith(sBasePath, StringComparison.OrdinalIgnoreCase) Then
@@ -112,7 +112,7 @@ Namespace Control
 
 				' Existence is not checked first. A missing file fails in Process.Start and is
 				' reported through ERR_OPEN_DOCUMENT.
-				Process.Start(sDocPath)
+				StartDocument(sDocPath)
 			Catch oException As AppException
 				Throw oException
 			Catch ex As Exception
@@ -121,6 +121,15 @@ Namespace Control
 				Throw New AppException(ex, ResMan.GetString("ERR_OPEN_DOCUMENT").Replace("%0", sDocPath))
 			End Try
 		End Sub
+
+		''' <summary>
+		''' Process.Start of a document. Mono on Linux hands no document to the desktop's opener, so
+		''' xdg-open is started with it there (a backslash read as a separator).
+		''' </summary>
+		Friend Shared Function StartDocument(ByVal sPath As String) As Process
+			If Environment.OSVersion.Platform <> PlatformID.Unix OrElse Not IO.File.Exists(sPath) Then Return Process.Start(sPath)
+			Return Process.Start("xdg-open", """" & sPath.Replace("\"c, "/"c) & """")
+		End Function
 
 		Private Function OpenSystemFile(ByVal fileInfo As IO.FileInfo) As Process
 			Try

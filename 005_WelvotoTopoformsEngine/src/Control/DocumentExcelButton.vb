@@ -289,7 +289,7 @@ Public Property ExcelTemplateName() As String
                 Throw New AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), System.Windows.Forms.MessageBoxIcon.Information)
             End If
             ' Starting a file path opens it with the application registered for its type.
-            Return System.Diagnostics.Process.Start(fileInfo.FullName)
+            Return DocumentButton.StartDocument(fileInfo.FullName)
         Catch ex As AppException
             Throw ex
         Catch w32exc As System.ComponentModel.Win32Exception

@@ -221,7 +221,7 @@ Public Property PDFFileName() As String
             If (Not fileInfo.Exists) Then
                 Throw New AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), System.Windows.Forms.MessageBoxIcon.Information)
             End If
-            Return System.Diagnostics.Process.Start(fileInfo.FullName)
+            Return DocumentButton.StartDocument(fileInfo.FullName)
         Catch ex As AppException
             Throw ex
         Catch w32exc As System.ComponentModel.Win32Exception

@@ -113,7 +113,7 @@ Namespace Control
                 ' <workspace>Thematics\<thematic>\Configuration\Invoice\. The trailing backslash
                 ' lets the template file names be appended directly.
                 Dim _templatePath As String = App.GetTopoFormsWorkspacePath() & "Thematics\" & App.ThematicName & "\Configuration\" & WordTemplatePath & "\"
-                If Not IO.Directory.Exists(_templatePath) Then Throw New API.AppException("Le répertoire " & _templatePath & " contenant les templates pour générer le PDF n'existe pas.")
+                If Not IO.Directory.Exists(_templatePath) Then Throw New API.AppException("Le répertoire " & _templatePath & " contenant les templates pour générer le document Word n'existe pas.")
 
                 ' Vérifier que le nom du répertoire à sauvegarder est défini.
                 If WordSavePath = String.Empty Then Throw New API.AppException("Le répertoire contenant les documents Word générés n'est pas défini.")
@@ -202,7 +202,7 @@ Namespace Control
                 If Not fileInfo.Exists Then Throw New Topoforms.Engine.API.AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), MessageBoxIcon.Information)
 
                 ' Tenter une ouverture par défaut via le gestionnaire du système.
-                Return System.Diagnostics.Process.Start(fileInfo.FullName)
+                Return DocumentButton.StartDocument(fileInfo.FullName)
             Catch ex As API.AppException
                 ' Erreur TopoForms
                 Throw ex

@@ -137,7 +137,7 @@ Public Class GetImage
                 Dim clause As String = UpdateWhereClause(pRow, criteria.clause)
 
                 Dim uriString As String = String.Format("{0}/{1}/query?", template.mainService, criteria.layerId)
-                Dim data As String = String.Format("where={0}&returnGeometry=true&f=json", clause)
+                Dim data As String = String.Format("where={0}&returnGeometry=true&f=json", Uri.EscapeDataString(clause))
 
                 If token <> String.Empty Then
                     data &= "&token=" + token
@@ -238,6 +238,9 @@ Public Class GetImage
 
             'Mettre les deux images ensemble
             result = MergeImage(backgroundImage, layerImage, size)
+            ' The bitmaps have been drawn, so their responses are closed and hand their connections back.
+            Response2.Close()
+            Response3.Close()
 
             ' JPEG has no alpha, so the blend must be complete before this point. The stream
             ' position is left after the written data.
