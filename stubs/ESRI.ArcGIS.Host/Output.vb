@@ -63,7 +63,9 @@ Namespace ESRI.ArcGIS.Output
                 Using g As Graphics = Graphics.FromImage(image)
                     g.Clear(Color.White)
                 End Using
-                image.Save(m_fileName, ImageFormat.Jpeg)
+                Using file As New IO.FileStream(m_fileName, IO.FileMode.Create)   ' a managed path (MONO_IOMAP maps "\")
+                    image.Save(file, ImageFormat.Jpeg)
+                End Using
             End Using
             WriteDensity()
         End Sub

@@ -175,6 +175,8 @@ Partial Public Class ESRIDocumentPDFButton
                 Throw New AppException(ResMan.GetString("ERR_DOCFILE_NOTEXIST").Replace("%0", fileInfo.FullName), MessageBoxIcon.Information)
             End If
 
+            ' Mono on Linux hands no document to the desktop's opener, so xdg-open is started with it.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Return System.Diagnostics.Process.Start("xdg-open", """" & fileInfo.FullName.Replace("\"c, "/"c) & """")
             Return System.Diagnostics.Process.Start(fileInfo.FullName)
 
         Catch ex As AppException
