@@ -17,14 +17,14 @@ Public Class ESRIButtonTests
     End Function
 
     ''' <summary>The parcel form (bound to parcel 3) with its name, the buttons and the list of the wells selected on the map.</summary>
-    Private Shared Function Open() As Form
+    Private Shared Function Open(Optional ByVal addObject As String = "WELL") As Form
         Dim wells = RowList("lvwWells").Replace("<control column_headers_node=""cols""", "<control filler_manager_node=""fm"" column_headers_node=""cols""").Replace("<lic ",
             "<fm " & Ctl & "class_name=""Welvoto.Topoforms.Engine.Control.Filler.Manager"" fillers_node=""f""><f assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.Hashtable"">" &
             "<sel assembly_name=""WelvotoTopoformsEngineESRIData"" class_name=""Welvoto.Topoforms.Engine.Tool.SelectionInterpretor"" selection_table=""WELL""/></f></fm><lic ")
         Load(Form("parcel", Mask, "Welvoto.Topoforms.Engine.Mask.FormClass", "",
             Element("txtName", "TextBox", "<Top value=""10""/>") &
             Button("btnLocate", "<Behaviour value=""Locate""/>") & Button("btnSelect", "<Behaviour value=""SelectOnMap""/>") &
-            Button("btnAdd", "<Behaviour value=""AddGraphic""/><ObjectName value=""WELL""/>") & Button("btnDelete", "<Behaviour value=""DeleteGraphic""/>") &
+            Button("btnAdd", "<Behaviour value=""AddGraphic""/><ObjectName value=""" & addObject & """/>") & Button("btnDelete", "<Behaviour value=""DeleteGraphic""/>") &
             Button("btnPick", "<Behaviour value=""SelectGraphic""/><ObjectName value=""WELL""/>") &
             Element("lvwWells", "ListView.ListView", "<Left value=""150""/><View value=""Details""/><Height value=""150""/><Width value=""200""/>"),
             FieldBinder("txtName", "NAME") & ControlBinder("btnLocate", "<control/>") & ControlBinder("btnSelect", "<control/>") & Sent("btnAdd") & Sent("btnDelete") & Sent("btnPick") & wells))
@@ -89,6 +89,26 @@ Public Class ESRIButtonTests
         Assert.True(Layer(0).Selectable)                         ' the layers are as they were
         Assert.Same(previous, Map.CurrentTool)
         Assert.Empty(User.Shown)
+        parcel.Close()
+    End Sub
+
+    <Fact>
+    Public Sub MapButtonsReportWhatIsMissingAndAPickWithoutSelectionEndsThePick()
+        Dim parcel = Open(addObject:="")
+        Click(parcel, "btnAdd")
+        Assert.StartsWith(Welvoto.Topoforms.Engine.ESRI.Mask.modGlobal.ResMan.GetString("ERR_OBJECTNAME_EMPTY"), User.Shown.Last())
+        Layer(1).Visible = False
+        Click(parcel, "btnPick")
+        Assert.Contains("n'est pas visible", User.Shown.Last())
+        Assert.True(Layer(0).Selectable)                         ' nothing changed
+        Layer(1).Visible = True
+        Click(parcel, "btnPick")
+        CType(Layer(0), IFeatureSelection).SelectionChanged()    ' a change with no well selected
+        Assert.StartsWith("Aucune entité n'est sélectionnée.", User.Shown.Last())
+        Assert.True(Layer(0).Selectable)
+        Dim count = User.Shown.Count
+        CType(Layer(0), IFeatureSelection).SelectionChanged()    ' the pick has ended
+        Assert.Equal(count, User.Shown.Count)
         parcel.Close()
     End Sub
 End Class

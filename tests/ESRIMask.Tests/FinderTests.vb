@@ -4,8 +4,8 @@ Imports EData = Welvoto.Topoforms.Engine.Data
 ''' <summary>The ESRI finder over the parcels layer: words found by the layer's Find, within the
 ''' map selection when asked, several terms over the query columns joined.</summary>
 Public Class FinderTests
-    Private Shared Function FinderForm() As String
-        Return Form("finder", EMask, "Welvoto.Topoforms.Engine.ESRI.Mask.FinderFormClass", Names & "query_columns=""NAME""",
+    Private Shared Function FinderForm(Optional ByVal columns As String = "NAME") As String
+        Return Form("finder", EMask, "Welvoto.Topoforms.Engine.ESRI.Mask.FinderFormClass", Names & "query_columns=""" & columns & """",
             Element("txtSearch", "TextBox", "<Top value=""10""/>") & Element("chkSel", "CheckBox", "<Top value=""10""/><Left value=""150""/>") & SearchControls(),
             RowList("lvwFound"))
     End Function
@@ -34,6 +34,27 @@ Public Class FinderTests
         Assert.Equal("", Listed(Find(finder, "lvwFound")))
         Assert.Equal("", Find(finder, "txtSearch").Text)
         Assert.Empty(User.Shown)
+        finder.Close()
+    End Sub
+
+    <Fact>
+    Public Sub SeveralTermsMustAllAppearInTheirOrderAndAFileGdbTakesAtMostTwoColumns()
+        Load(FinderForm("NAME,ZONE"))
+        Dim finder = CType(Receiver("finder"), Form)
+        CType(finder, IDataReceiver).BindData(New EData.IRow() {}, "")
+        Assert.Equal("Alpha Nord", Search(finder, "alpha nord"))
+        Assert.Equal("", Search(finder, "nord alpha"))
+        Assert.Empty(User.Shown)
+        CType(Find(finder, "chkSel"), CheckBox).Checked = True
+        Search(finder, "nord")
+        Assert.Equal("Aucune sélection active.", User.Shown.Single())
+        finder.Close()
+
+        Load(FinderForm("NAME,ZONE,DAY"))
+        finder = CType(Receiver("finder"), Form)
+        CType(finder, IDataReceiver).BindData(New EData.IRow() {}, "")
+        Assert.Equal("", Search(finder, "alpha nord"))
+        Assert.Contains("au maximum deux colonnes", User.Shown.Single())
         finder.Close()
     End Sub
 End Class

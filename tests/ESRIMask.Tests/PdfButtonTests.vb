@@ -47,9 +47,7 @@ Public Class PdfButtonTests
             "<Font><Directory>/usr/share/fonts/truetype/liberation</Directory><Name>Liberation Sans</Name></Font></Template>")
     End Sub
 
-    <Fact>
-    Public Sub PdfButtonBuildsTheRecordsPdfWithTheLayoutImageAndOpensIt()
-        Dim root As String = Path.Combine(Path.GetTempPath(), "esrimask-pdf-" & Guid.NewGuid().ToString("N"))
+    Private Shared Function Open(ByVal root As String) As Form
         Load(Form("parcel", Mask, "Welvoto.Topoforms.Engine.Mask.FormClass", "",
             Element("txtName", "TextBox", "<Top value=""10""/>") &
             Element("btnPdf", "ESRIDocumentPDFButton", "<Top value=""40""/><Text value=""PDF""/><Behaviour value=""CreateDocument""/><PDFTemplatePath value=""Fiche""/><PDFSavePath value=""" & Path.Combine(root, "pdf") & """/>", assembly:=EMask),
@@ -57,6 +55,13 @@ Public Class PdfButtonTests
         WriteTemplates(root)
         Dim parcel = CType(Receiver("parcel"), Form)
         CType(parcel, IDataReceiver).BindData(Parcels("OBJECTID = 3"), "")
+        Return parcel
+    End Function
+
+    <Fact>
+    Public Sub PdfButtonBuildsTheRecordsPdfWithTheLayoutImageAndOpensIt()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "esrimask-pdf-" & Guid.NewGuid().ToString("N"))
+        Dim parcel = Open(root)
         Dim log As String = Path.Combine(Opener, "opened.txt")
         If File.Exists(log) Then File.Delete(log)
         CType(Find(parcel, "btnPdf"), Button).PerformClick()
@@ -70,6 +75,18 @@ Public Class PdfButtonTests
         Assert.Contains("Fiche Gamma Nord", Run("pdftotext", """" & pdf & """ -"))
         Assert.Contains("jpeg", Run("pdfimages", "-list """ & pdf & """"))      ' the layout exported at 300 dpi
         Assert.Empty(Directory.GetFiles(Path.Combine(root, "pdf"), "*.jpg"))   ' the image was temporary
+        parcel.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AMissingTemplateIsReportedAndNoPdfIsMade()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "esrimask-pdf-" & Guid.NewGuid().ToString("N"))
+        Dim parcel = Open(root)
+        File.Delete(Path.Combine(root, "Thematics/T/Configuration/Fiche/template.xslt"))
+        Directory.CreateDirectory(Path.Combine(root, "pdf"))
+        CType(Find(parcel, "btnPdf"), Button).PerformClick()
+        Assert.Contains("template.xslt n'existe pas", User.Shown.Single())
+        Assert.Empty(Directory.GetFiles(Path.Combine(root, "pdf")))
         parcel.Close()
     End Sub
 End Class
