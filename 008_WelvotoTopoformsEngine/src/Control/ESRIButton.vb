@@ -235,7 +235,7 @@ Namespace Control
                             End If
                         End If
                     Case BehaviourType.AddGraphic
-                        If m_sObjectName Is String.Empty Then
+                        If m_sObjectName = String.Empty Then
                             Throw New AppException(ResMan.GetString("ERR_OBJECTNAME_EMPTY"))
                         Else
                             Call AddGraphic()
@@ -603,7 +603,7 @@ Namespace Control
 
         Private Sub SelectGraphic()
             ' Reported in a message box instead of an exception, and nothing is changed.
-            If m_sObjectName Is String.Empty Then
+            If m_sObjectName = String.Empty Then
                 App.InfoMsgBox.Show(ResMan.GetString("ERR_OBJECTNAME_EMPTY"), ResMan.GetString("INF_OBJECTNAME_CREATE"), MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 Exit Sub
             End If
