@@ -68,6 +68,9 @@ Public Module Fixture
         File.WriteAllText(Path.Combine(Opener, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & Opener & "/opened.txt""" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(Opener, "xdg-open")).WaitForExit()
         Environment.SetEnvironmentVariable("PATH", Opener & ":" & Environment.GetEnvironmentVariable("PATH"))
+        ' A machine registry of its own (Mono's file registry), so that test runs of other assemblies
+        ' at the same time do not move the workspace path.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Opener, "registry"))
     End Sub
 
     ''' <summary>The file xdg-open is asked to open while the action runs (Nothing when none within 10 s).</summary>
