@@ -238,7 +238,7 @@ Public Class Acteur
                         If value = cmbList.Text Then
                             ' The id is stored as a string and read back with CInt in LoadActeur,
                             ' so it must stay numeric.
-                            Key.SetValue("Acteur", enumerator.Key, RegistryValueKind.String)
+                            Key.SetValue("Acteur", CStr(enumerator.Key), RegistryValueKind.String)
 
                             'Stocke la désignation de l'acteur
                             modGlobalJALTERIA.Extension.Intervention.Load(CStr(enumerator.Key))

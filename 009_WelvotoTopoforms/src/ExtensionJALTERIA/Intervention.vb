@@ -294,7 +294,7 @@ Namespace ExtensionJALTERIA
                             ' The registry keeps the ID_PARAM key, not the label or CODE. Labels
                             ' are matched in Hashtable order, so if two categories share a label,
                             ' which id gets stored is not defined.
-                            pRk.SetValue("Intervention", HT.Key, Microsoft.Win32.RegistryValueKind.String)
+                            pRk.SetValue("Intervention", CStr(HT.Key), Microsoft.Win32.RegistryValueKind.String)
                             Exit Do
                         End If
                     Loop
