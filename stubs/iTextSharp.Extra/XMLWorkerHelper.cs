@@ -52,7 +52,9 @@ namespace iTextSharp.tool.xml
             public Image GetImage(string src, INullValueDictionary<string, string> h, ChainedProperties cprops, IDocListener doc)
             {
                 if (h["align"] == null) h["align"] = "left";
-                Image img = Image.GetInstance(src);
+                // a file path written for Windows (..\Rapports\x.jpg) is read from the matching local file
+                string file = src.Replace('\\', Path.DirectorySeparatorChar);
+                Image img = Image.GetInstance(File.Exists(file) ? Path.GetFullPath(file) : src);
                 var document = (Document)doc;
                 float width = document.Right - document.Left, height = document.Top - document.Bottom;
                 if (img.ScaledWidth > width || img.ScaledHeight > height)
