@@ -1,0 +1,112 @@
+Imports Microsoft.Win32
+Imports ArcMapHost
+Imports ESRI.ArcGIS.esriSystem
+Imports Welvoto.Topoforms.ExtensionJALTERIA
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The host started as its command line starts it, on a copy of the shipped thematic.
+''' Message boxes shown meanwhile are read and closed, as a user would.</summary>
+Public Class HostTests
+    Implements IDisposable
+
+    Private Const UserKey As String = "SOFTWARE\Welvoto\TopoForms\Application"
+    ''' <summary>Spelt as App.Delay spells it (Mono's registry caches keys by that text).</summary>
+    Private Const LicenceKey As String = "SYSTEM\\CurrentControlSet\\Hardware Profiles\\Security\TPFRMS"
+    Private ReadOnly m_shown As New List(Of String)
+    Private ReadOnly m_user As New Timer With {.Interval = 200}
+
+    Public Sub New()
+        AddHandler m_user.Tick, Sub()
+                                    For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                        If TypeOf f Is Welvoto.Topoforms.Engine.InfoMsgBox AndAlso f.Visible Then
+                                            m_shown.Add(f.Controls.Find("lblText", True)(0).Text)
+                                            f.Close()
+                                        End If
+                                    Next
+                                End Sub
+        m_user.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        m_user.Dispose()
+        Using key As RegistryKey = Registry.LocalMachine.OpenSubKey(LicenceKey, True)
+            If key IsNot Nothing Then key.DeleteValue("Delay", False) : key.DeleteValue("First", False)
+        End Using
+        Registry.LocalMachine.DeleteSubKeyTree(LicenceKey, False)
+    End Sub
+
+    Private Shared Function StartHost() As MapHost
+        Dim root As String = Path.Combine(Path.GetTempPath(), "host-tests-" & Guid.NewGuid().ToString("N"))
+        My.Computer.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ThematicsJALTERIA"), Path.Combine(root, "ThematicsJALTERIA"))
+        Registry.CurrentUser.DeleteSubKeyTree(UserKey, False)
+        Dim host As MapHost = MapHost.Start({Path.Combine(root, "ThematicsJALTERIA", "Demo", "Data", "JALTERIA.xml"), root, "Demo"})
+        host.Show()
+        Application.DoEvents()
+        Return host
+    End Function
+
+    Private Shared Function Combo(ByVal host As MapHost, ByVal toolbar As Integer, ByVal item As Integer) As ComboBox
+        Dim control As Control = CType(host.Toolbars(toolbar).Items(item + 1), ToolStripControlHost).Control
+        Return control.Controls.OfType(Of ComboBox)().Single()
+    End Function
+
+    Private Shared Function Listed(ByVal node As TreeNode) As String()
+        Return node.Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).OrderBy(Function(s) s).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ExtensionStartsWithItsToolbarsAndLayers()
+        Dim host As MapHost = StartHost()
+        Try
+            Dim ext As Extension = CType(host.Extension, Extension)
+            Assert.Equal(esriExtensionState.esriESEnabled, ext.State)
+            Assert.Equal({"ARBRE", "INTERVENTION", "UG"}, Listed(ext.ConsultationNode))
+            Assert.Equal({3, 6, 3, 3}, host.Toolbars.Select(Function(t) t.Items.Count - 1))
+            Assert.IsAssignableFrom(Of ToolStripControlHost)(host.Toolbars(0).Items(1))
+            host.Editor.StartEditing(host.Workspace)
+            Assert.Equal({"ARBRE", "INTERVENTION", "UG"}, Listed(ext.EditionNode))
+            host.Editor.StopEditing(False)
+            Assert.Empty(m_shown)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ActeurAndGestionnaireCombosListTheirTablesAndStoreTheChoice()
+        Dim host As MapHost = StartHost()
+        Try
+            Assert.Empty(m_shown)
+            Dim acteur As ComboBox = Combo(host, 0, 0)
+            Assert.Equal({"Dupont - Marie", "Favre - Luc"}, acteur.Items.Cast(Of String)())
+            acteur.SelectedItem = "Favre - Luc"
+            Dim gestionnaire As ComboBox = Combo(host, 0, 1)
+            Assert.Equal({"Canton", "Ville"}, gestionnaire.Items.Cast(Of String)())
+            gestionnaire.SelectedItem = "Ville"
+            Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(UserKey)
+                Assert.Equal("2", CStr(key.GetValue("Acteur")))
+                Assert.Equal("VILLE", CStr(key.GetValue("Gestionnaire")))
+            End Using
+            Assert.Empty(m_shown)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ExpiredLicenceRefusesToStart()
+        Using key As RegistryKey = Registry.LocalMachine.CreateSubKey(LicenceKey)
+            key.SetValue("Delay", "1")
+            key.SetValue("First", Date.Today.AddYears(-1).ToString("d"))
+        End Using
+        Dim host As MapHost = StartHost()
+        Try
+            Dim resources As New Resources.ResourceManager("Welvoto.Zenvelin.ExtensionJALTERIA", GetType(Extension).Assembly)
+            Assert.Contains(resources.GetString("ERR_INVALID_LICENCE"), m_shown.Single())
+            Assert.NotEqual(esriExtensionState.esriESEnabled, CType(host.Extension, Extension).State)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class
