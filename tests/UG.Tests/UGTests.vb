@@ -1,0 +1,187 @@
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.SystemUI
+Imports Welvoto.Topoforms
+
+''' <summary>The UG toolbar and the identify tools, run in the host on a copy of the thematic
+''' (trees 1-3 at y 100 in UG 1 "98 98 - 122 102", tree 4 at 100 130, tree 5 of the other manager).</summary>
+Public Class UGTests
+    Private Shared ReadOnly Res As New Resources.ResourceManager("Welvoto.Zenvelin.ExtensionJALTERIA", GetType(ExtensionJALTERIA.Extension).Assembly)
+
+    Private Shared Function Box(ByVal f As IRow) As Double()
+        Dim e As IEnvelope = CType(f, IFeature).Shape.Envelope
+        Return {e.XMin, e.YMin, e.XMax, e.YMax}.Select(Function(v) Math.Round(v)).ToArray()
+    End Function
+
+    Private Shared Function Trees(ByVal s As Session, ByVal ug As Object, Optional ByVal where As String = "") As Integer()
+        Return s.Rows("UG_ARBRE", "ID_UG = " & CStr(ug) & where).Select(Function(r) CInt(Session.Value(r, "ID_ARBRE"))).OrderBy(Function(i) i).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub UGArbreCreerMakesASquareUGPerSelectedTree()
+        Using s As New Session
+            s.SelectFeatures("ARBRE", 4)
+            s.Click("UGArbreCreer")
+            Assert.Equal({Res.GetString("INF_UNE_UG_CREEE")}, s.Shown)
+            Dim ug As IRow = s.Rows("UG", "NOM = 'UG_VILLE_ARBRE_000004'").Single()
+            Assert.Equal({97.0, 127, 103, 133}, Box(ug))
+            Assert.Equal("Acer", Session.Value(ug, "PDEN_GENRE_1"))
+            Assert.Equal(4, Session.Value(ug, "ID_ARBRE"))
+            Assert.Equal({4}, Trees(s, Session.Value(ug, "ID_UG")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGArbreCreerSkipsTreesThatHaveAUG()
+        Using s As New Session
+            s.SelectFeatures("ARBRE", 4)
+            s.Click("UGArbreCreer")
+            s.SelectFeatures("ARBRE", 4)
+            s.Click("UGArbreCreer")
+            Assert.Equal(Res.GetString("INF_AUCUNE_UG_CREEE"), s.Shown.Last())
+            Assert.Single(s.Rows("UG", "ID_ARBRE = 4"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGSelectionCreerMakesOneUGOfTheSelectedTrees()
+        Using s As New Session
+            s.SelectFeatures("ARBRE", 1, 4)
+            s.Click("UGSelectionCreer")
+            Assert.Empty(s.Shown)
+            Dim ug As IRow = s.Rows("UG", "NOM = 'UG_VILLE_ALIGNEMENT_0001'").Single()
+            Assert.Equal(2, CType(CType(ug, IFeature).Shape, IGeometryCollection).GeometryCount)
+            Assert.Equal({98.0, 98, 102, 132}, Box(ug))
+            Assert.Equal({1, 4}, Trees(s, Session.Value(ug, "ID_UG")))
+            Assert.Equal(2, Session.Value(s.Rows("TYPE_UG", "CODE_TY_UG = 'ALIGNEMENT' AND CODE_GESTIONNAIRE = 'VILLE'").Single(), "CODE_DEBUT"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGModifierAttachesAndDetachesTrees()
+        Using s As New Session
+            ' Tree 3 (inside UG 1) loses its link, tree 4 (outside) gets one.
+            Dim edit As IWorkspaceEdit = CType(s.Host.Workspace, IWorkspaceEdit)
+            edit.StartEditOperation()
+            s.Rows("UG_ARBRE", "ID_ARBRE = 3").Single().Delete()
+            Dim link As IRow = CType(s.Host.Workspace, IFeatureWorkspace).OpenTable("UG_ARBRE").CreateRow()
+            link.Value(link.Fields.FindField("ID_UG")) = 1
+            link.Value(link.Fields.FindField("ID_ARBRE")) = 4
+            link.Store()
+            edit.StopEditOperation()
+            Dim lists As String = Nothing
+            Session.OnForm(Of frmModifierUG)(Sub(f)
+                                                 Dim list = Function(n As String) String.Join(",", CType(f.Controls.Find(n, True)(0), ListView).Items.Cast(Of ListViewItem)().Select(Function(i) i.Text))
+                                                 lists = list("lsvAssocies") & "|" & list("lsvPresents")
+                                                 CType(f.Controls.Find("btnPresentsToAssocies", True)(0), Button).PerformClick()
+                                                 CType(f.Controls.Find("btnAssociesToSupprimes", True)(0), Button).PerformClick()
+                                                 CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                             End Sub)
+            s.Host.MxApp.CurrentTool = s.Item("UGModifier")
+            s.ClickMap(110, 100)
+            Assert.Equal("1,2,4|3", lists)
+            Assert.Equal({1, 2, 3}, Trees(s, 1, " AND DT_FIN_ATTACHEMENT IS NULL"))
+            Assert.Equal(Date.Today, Session.Value(s.Rows("UG_ARBRE", "ID_ARBRE = 4").Single(), "DT_FIN_ATTACHEMENT"))
+            Assert.Equal(3, Session.Value(s.Rows("UG", "ID_UG = 1").Single(), "NB_ARBRE_PRESENT"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGFusionnerMergesTheSelectedUGs()
+        Using s As New Session
+            Dim other As IFeature = s.AddUG(98, 128, 102, 132)
+            s.SelectFeatures("UG", 1, other.OID)
+            s.Click("UGFusionner")
+            Assert.Empty(s.Shown)
+            Assert.Equal({301, 301}, s.Rows("UG", "OBJECTID IN (1, " & other.OID & ")").Select(Function(r) CInt(Session.Value(r, "STATUT"))))
+            Dim merged As IRow = s.Rows("UG", "STATUT = 300").Single()
+            Assert.Equal({98.0, 98, 122, 132}, Box(merged))
+            Assert.Equal({1, 2, 3, 4}, Trees(s, Session.Value(merged, "ID_UG")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGFusionnerWantsTwoUGs()
+        Using s As New Session
+            s.SelectFeatures("UG", 1)
+            s.Click("UGFusionner")
+            Assert.Equal({"Vous devez sélectionner au moins 2 UG."}, s.Shown)
+            Assert.Equal(300, Session.Value(s.Rows("UG", "ID_UG = 1").Single(), "STATUT"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGDecouperCutsTheSelectedUGAlongTheSketch()
+        Using s As New Session
+            s.SelectFeatures("UG", 1)
+            s.Click("UGDecouper")
+            s.ClickMap(105, 90)
+            s.ClickMap(105, 110)
+            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            Assert.Empty(s.Shown)
+            Assert.Equal(301, Session.Value(s.Rows("UG", "ID_UG = 1").Single(), "STATUT"))
+            Dim parts = s.Rows("UG", "STATUT = 300").Select(Function(r) Box(r)).OrderBy(Function(b) b(0)).ToArray()
+            Assert.Equal({98.0, 98, 105, 102}, parts(0))
+            Assert.Equal({105.0, 98, 122, 102}, parts(1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGDecouperWantsOneUG()
+        Using s As New Session
+            s.Click("UGDecouper")
+            s.SelectFeatures("UG", 1, s.AddUG(98, 128, 102, 132).OID)
+            s.Click("UGDecouper")
+            Assert.Equal({"Aucune UG n'est sélectionnée.", "Vous devez sélectionner une seule UG."}, s.Shown)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UGConsulterShowsTheTreeUnderTheClick()
+        Using s As New Session
+            s.Host.MxApp.CurrentTool = s.Item("UGConsulter")
+            s.ClickMap(110, 100)
+            Assert.Equal(2, CType(s.Layer("ARBRE"), ESRI.ArcGIS.Carto.IFeatureSelection).SelectionSet.IDs.Next())
+            Dim form As Engine.Mask.FormClass = CType(CType(s.Host.Extension, ExtensionJALTERIA.Extension).FormByGuid("{e1dc6765-6eb6-43b1-856b-eddd6d4ee4d3}"), Engine.Mask.FormClass)
+            Assert.Equal(2, form.GetBindedRows().Single().Item("ID_ARBRE"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IdentifyToolExtendedLetsTheUserChooseAmongTheHits()
+        Using s As New Session
+            Dim listed As String = Nothing
+            Session.OnForm(Of FormIdentifyExtended)(Sub(f)
+                                                        Dim list As ListView = CType(f.Controls.Find("lvwObjects", True)(0), ListView)
+                                                        listed = String.Join(",", list.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).OrderBy(Function(t) t))
+                                                        list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "UG").Selected = True
+                                                        CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                    End Sub)
+            s.Host.MxApp.CurrentTool = s.Item("IdentifyToolExtended")
+            s.ClickMap(110, 100)
+            Assert.Equal("ARBRE,UG", listed)
+            Dim ext As ExtensionJALTERIA.Extension = CType(s.Host.Extension, ExtensionJALTERIA.Extension)
+            Assert.True(CType(ext.SelectedForm, Form).Visible)
+            Assert.Equal(1, ext.SelectedForm.GetBindedRows().Single().Item("ID_UG"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditEventsMarkMovedTreesAndDeleteLinksOfDeletedUGs()
+        Using s As New Session
+            Dim edit As IWorkspaceEdit = CType(s.Host.Workspace, IWorkspaceEdit)
+            edit.StartEditOperation()
+            Dim tree As IFeature = CType(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), IFeature)
+            Dim moved As New PointClass
+            moved.PutCoords(101, 131)
+            tree.Shape = moved
+            tree.Store()
+            edit.StopEditOperation()
+            Assert.Equal(1, Session.Value(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), "CREE"))
+            edit.StartEditOperation()
+            s.Rows("UG", "ID_UG = 1").Single().Delete()
+            edit.StopEditOperation()
+            Assert.Empty(s.Rows("UG_ARBRE", "ID_UG = 1"))
+        End Using
+    End Sub
+End Class
