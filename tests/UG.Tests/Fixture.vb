@@ -38,7 +38,7 @@ Public Class Session
         Host.Editor.StartEditing(Host.Workspace)
     End Sub
 
-    Private Function Combo(ByVal item As Integer) As ComboBox
+    Public Function Combo(ByVal item As Integer) As ComboBox
         Return CType(Host.Toolbars(0).Items(item), ToolStripControlHost).Control.Controls.OfType(Of ComboBox)().Single()
     End Function
 

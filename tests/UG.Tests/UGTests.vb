@@ -87,6 +87,17 @@ Public Class UGTests
     End Sub
 
     <Fact>
+    Public Sub UGModifierRefusesAUGOfAnotherManager()
+        Using s As New Session
+            s.Combo(2).SelectedItem = "Canton"
+            s.Host.MxApp.CurrentTool = s.Item("UGModifier")
+            s.ClickMap(110, 100)
+            Assert.Contains("L'UG sélectionnée doit appartenir au gestionnaire actif.", s.Shown.Single())
+            Assert.Empty(Application.OpenForms.OfType(Of frmModifierUG)())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UGFusionnerMergesTheSelectedUGs()
         Using s As New Session
             Dim other As IFeature = s.AddUG(98, 128, 102, 132)

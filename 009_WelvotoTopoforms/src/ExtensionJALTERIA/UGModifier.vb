@@ -188,8 +188,8 @@ Public NotInheritable Class UGModifier
             With New AppException(ex)
                 .ShowMsg(ResMan.GetString("IDS_MSG_TITLE"))
             End With
-            'clearing the selection:
-            If Not TypeOf ciFeatureLayer Is IFeatureSelection Then Exit Try
+            'clearing the selection (only once it was saved: a refused UG leaves it untouched):
+            If ctblselection Is Nothing Then Exit Try
             pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, ciFeatureLayer, Nothing)
             ctblselection.SelectionSet = selsSel
             pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, ciFeatureLayer, Nothing)
