@@ -162,8 +162,8 @@ Public Class FormIdentifyExtended
         End If
         'On met le status a OK
         m_typFormStatus = FormIdentifyExtended.enmFormStatus.ButtonOK
-        'On masque la form
-        Me.Hide()
+        'On masque la form: DialogResult ends the modal loop (on Mono a modal dialog only hidden leaves the host disabled)
+        Me.DialogResult = DialogResult.OK
     End Sub
 
 

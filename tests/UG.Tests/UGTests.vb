@@ -171,6 +171,7 @@ Public Class UGTests
             s.Host.MxApp.CurrentTool = s.Item("IdentifyToolExtended")
             s.ClickMap(110, 100)
             Assert.Equal("ARBRE,UG", listed)
+            Assert.True(s.Host.Enabled)
             Dim ext As ExtensionJALTERIA.Extension = CType(s.Host.Extension, ExtensionJALTERIA.Extension)
             Assert.True(CType(ext.SelectedForm, Form).Visible)
             Assert.Equal(1, ext.SelectedForm.GetBindedRows().Single().Item("ID_UG"))
