@@ -32,6 +32,16 @@ Public Class UGTests
     End Sub
 
     <Fact>
+    Public Sub UGArbreCreerWithoutSelectionAsksAndTakesAllTreesOfTheManager()
+        Using s As New Session
+            s.Click("UGArbreCreer")
+            Assert.StartsWith("Aucun arbre n'est sélectionné.", s.Shown(0))
+            Assert.Equal(Res.GetString("INF_NB_UG_CREEE_").Replace("%0", "4"), s.Shown(1))
+            Assert.Equal({1, 2, 3, 4}, s.Rows("UG", "CODE_TY_UG = 'ARBRE'").Select(Function(r) CInt(Session.Value(r, "ID_ARBRE"))).OrderBy(Function(i) i))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UGArbreCreerSkipsTreesThatHaveAUG()
         Using s As New Session
             s.SelectFeatures("ARBRE", 4)
