@@ -298,6 +298,8 @@ Public NotInheritable Class FicheArbre
         Try
             If Not fileInfo.Exists Then Throw New AppException("Le fichier " & fileInfo.FullName & " n'existe pas.")
 
+            ' Mono on Linux hands no document to the desktop's opener, so xdg-open is started with it.
+            If Environment.OSVersion.Platform = PlatformID.Unix Then Return Process.Start("xdg-open", """" & fileInfo.FullName.Replace("\"c, "/"c) & """")
             Return Process.Start(fileInfo.FullName)
 
         Catch ae As AppException
@@ -480,17 +482,19 @@ Public NotInheritable Class FicheArbre
                             'Detail de l'intervention
                             InterventionToAdd.nom = GetValue(rowIntervention, pEngTableIntervention.Column("NOM").SourceColumnName, "Non définie")
 
-                            Dim idIntervention As String = GetValue(rowIntervention, pEngTableIntervention.Column("TY_INTERVENTION").SourceColumnName, "Non définie")
+                            Dim idIntervention As String = GetValue(rowIntervention, pEngTableIntervention.Column("TY_INTERVENTION").SourceColumnName, "")
                             ' The intervention type and status are both resolved through
-                            ' PARAMETRE. If no row matches, the field keeps its default value.
-                            Dim foundRows() As Engine.Data.IRow = pEngParametres.Select(pEngParametres.Column("ID_PARAM").SourceColumnName & "=" & idIntervention, "", -1)
+                            ' PARAMETRE. If none is set or no row matches, the field keeps its default value.
+                            Dim foundRows() As Engine.Data.IRow = Nothing
+                            If idIntervention <> String.Empty Then foundRows = pEngParametres.Select(pEngParametres.Column("ID_PARAM").SourceColumnName & "=" & idIntervention, "", -1)
                             If Not foundRows Is Nothing AndAlso foundRows.Length > 0 Then
                                 InterventionToAdd.type = GetValue(foundRows(0), pEngParametres.Column("LIBELLE").SourceColumnName, "Non définie")
                             End If
 
 
-                            Dim idStatutIntervention As String = GetValue(rowIntervention, pEngTableIntervention.Column("STATUT").SourceColumnName, "Non définie")
-                            foundRows = pEngParametres.Select(pEngParametres.Column("ID_PARAM").SourceColumnName & "=" & idStatutIntervention, "", -1)
+                            Dim idStatutIntervention As String = GetValue(rowIntervention, pEngTableIntervention.Column("STATUT").SourceColumnName, "")
+                            foundRows = Nothing
+                            If idStatutIntervention <> String.Empty Then foundRows = pEngParametres.Select(pEngParametres.Column("ID_PARAM").SourceColumnName & "=" & idStatutIntervention, "", -1)
                             If Not foundRows Is Nothing AndAlso foundRows.Length > 0 Then
                                 InterventionToAdd.statut = GetValue(foundRows(0), pEngParametres.Column("LIBELLE").SourceColumnName, "Non définie")
                             End If
@@ -542,7 +546,7 @@ Public NotInheritable Class FicheArbre
                 Next
                 ' Set before the lookup, so an unmatched CONDUITE id leaves "Non défini".
                 .modeGestion = "Non défini"
-                If strDtDeniereEnvironnement <> String.Empty Then
+                If strDtDeniereEnvironnement <> String.Empty AndAlso strDtDeniereEnvironnement <> "Non définie" Then
                     Dim listParm() As Engine.Data.IRow = pEngParametres.Select(pEngParametres.Column("ID_PARAM").SourceColumnName & "=" & strDtDeniereEnvironnement, "", -1)
                     If listParm IsNot Nothing AndAlso listParm.Length > 0 Then
                         .modeGestion = GetValue(listParm(0), pEngParametres.Column("LIBELLE").SourceColumnName, "Non définie")

@@ -1,0 +1,28 @@
+Imports Welvoto.Topoforms
+
+''' <summary>The tree sheet: click a tree with the FicheArbre tool, answer frmFicheArbre, the PDF is built and opened.</summary>
+Public Class FicheArbreTests
+    <Fact>
+    Public Sub TreeSheetPdfHoldsTheTreesDataAndInterventions()
+        Dim host = StartHost()
+        Try
+            ClickReport(host, 0)
+            Opened()
+            Dim shown = WithDialogs(Of frmFicheArbre)(Sub() ClickMap(host, 100, 100),
+                Sub(f)
+                    Dim boxes = f.Controls.OfType(Of TextBox)().ToArray()
+                    boxes(0).Text = "Tilleul à petites feuilles"
+                    boxes(1).Text = "Tronc creux"
+                    CType(f.AcceptButton, Button).PerformClick()
+                End Sub)
+            Dim pdf As String = Opened().Single()
+            Assert.Contains("Rapports", shown.Single())
+            Dim text As String = Run("pdftotext", "-layout """ & pdf & """ -")
+            For Each s In {"A0001", "Tilia cordata", "Tilleul à petites feuilles", "Tronc creux", "UG_VILLE_ALIGNEMENT_000001", "87", "Abattage tilleuls", "Abattage complet", "Taille hiver", "JALTERIA - Fiche arbre"}
+                Assert.Contains(s, text)
+            Next
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class
