@@ -1,6 +1,7 @@
 ''' <summary>
-''' "Afficher un planning": the planned interventions (PLANNING_INTERVENTION) whose planned date
-''' falls between two dates, with their intervention, UG, realisation date and status.
+''' "Afficher un planning": the planned interventions (PLANNING_INTERVENTION) of the chosen category
+''' and manager whose planned date falls between two dates, with their intervention, UG, realisation
+''' date and status.
 ''' </summary>
 Public Class frmRapport
     Inherits System.Windows.Forms.Form
@@ -53,21 +54,25 @@ Public Class frmRapport
             Dim sPlanifie As String = tPlanning.Column("DT_PLANIFIE").SourceColumnName
             Dim sRealise As String = tPlanning.Column("DT_REALISE").SourceColumnName
             Dim sStatut As String = tPlanning.Column("STATUT").SourceColumnName
+            ' The chosen intervention category and manager (toolbar combos) select the interventions.
+            Dim sCategorie As String = modGlobalJALTERIA.Extension.Intervention.GetCode()
+            Dim sGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
+            Me.Text = "Afficher un planning - " & modGlobalJALTERIA.Extension.Intervention.GetText()
             lvwPlanning.BeginUpdate()
             lvwPlanning.Items.Clear()
             For Each pRow As Engine.Data.IRow In tPlanning.Select("", "", -1)
                 If TypeOf pRow(sPlanifie) Is DBNull Then Continue For
                 Dim dPlanifie As Date = CDate(pRow(sPlanifie))
                 If dPlanifie.Date < dtpDebut.Value.Date OrElse dPlanifie.Date > dtpFin.Value.Date Then Continue For
-                Dim sIntervention As String = String.Empty
-                Dim sUg As String = String.Empty
                 Dim pUgInter As Engine.Data.IRow = pRow.GetParentRow("REL_UGINTERVENTION_PLANNING")
-                If pUgInter IsNot Nothing Then
-                    Dim pInter As Engine.Data.IRow = pUgInter.GetParentRow("REL_INTERVENTION_UG")
-                    If pInter IsNot Nothing Then sIntervention = pInter(tIntervention.Column("NOM").SourceColumnName).ToString
-                    Dim pUg As Engine.Data.IRow = pUgInter.GetParentRow("REL_UG_UGINTERVENTION")
-                    If pUg IsNot Nothing Then sUg = pUg(tUg.Column("NOM").SourceColumnName).ToString
-                End If
+                If pUgInter Is Nothing Then Continue For
+                Dim pInter As Engine.Data.IRow = pUgInter.GetParentRow("REL_INTERVENTION_UG")
+                If pInter Is Nothing OrElse pInter(tIntervention.Column("CATEGORIE").SourceColumnName).ToString <> sCategorie Then Continue For
+                If sGestionnaire <> String.Empty AndAlso pInter(tIntervention.Column("CODE_GESTIONNAIRE").SourceColumnName).ToString <> sGestionnaire Then Continue For
+                Dim sIntervention As String = pInter(tIntervention.Column("NOM").SourceColumnName).ToString
+                Dim sUg As String = String.Empty
+                Dim pUg As Engine.Data.IRow = pUgInter.GetParentRow("REL_UG_UGINTERVENTION")
+                If pUg IsNot Nothing Then sUg = pUg(tUg.Column("NOM").SourceColumnName).ToString
                 Dim sDtRealise As String = String.Empty
                 If Not TypeOf pRow(sRealise) Is DBNull Then sDtRealise = CDate(pRow(sRealise)).ToShortDateString
                 lvwPlanning.Items.Add(New ListViewItem(New String() {dPlanifie.ToShortDateString, sDtRealise, sIntervention, sUg, pRow(sStatut).ToString}))

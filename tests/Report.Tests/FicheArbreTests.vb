@@ -26,3 +26,25 @@ Public Class FicheArbreTests
         End Try
     End Sub
 End Class
+
+Public Class FicheArbreCancelTests
+    <Fact>
+    Public Sub CancelMakesNothingAndAPointWithoutTreeAsksNothing()
+        Dim host = StartHost()
+        Try
+            ClickReport(host, 0)
+            Opened()
+            Dim asked As Integer = 0
+            WithDialogs(Of frmFicheArbre)(Sub() ClickMap(host, 100, 100), Sub(f)
+                                                                             asked += 1
+                                                                             CType(f.CancelButton, Button).PerformClick()
+                                                                         End Sub)
+            WithDialogs(Of frmFicheArbre)(Sub() ClickMap(host, 160, 160), Sub(f) asked += 1)
+            Assert.Equal(1, asked)
+            Assert.Empty(Opened())
+            Assert.False(Directory.Exists(Path.Combine(Root, "ThematicsJALTERIA", "Demo", "Rapports")))
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class

@@ -105,3 +105,27 @@ Public Module Fixture
         End Using
     End Function
 End Module
+
+Public Module Toolbars
+    ''' <summary>Chooses the actor, manager and intervention category in the toolbar combos.</summary>
+    Public Sub Choose(ByVal host As MapHost, ByVal acteur As String, ByVal gestionnaire As String, ByVal categorie As String)
+        Combo(host, 0, 0).SelectedItem = acteur
+        Combo(host, 0, 1).SelectedItem = gestionnaire
+        Combo(host, 3, 0).SelectedItem = categorie
+        Application.DoEvents()
+    End Sub
+
+    Private Function Combo(ByVal host As MapHost, ByVal toolbar As Integer, ByVal item As Integer) As ComboBox
+        Dim control As Control = CType(host.Toolbars(toolbar).Items(item + 1), ToolStripControlHost).Control
+        Return control.Controls.OfType(Of ComboBox)().Single()
+    End Function
+
+    ''' <summary>The single open form of type T.</summary>
+    Public Function OpenForm(Of T As Form)() As T
+        Return Application.OpenForms.OfType(Of T)().Single()
+    End Function
+
+    Public Function Lines(ByVal list As ListView) As String()
+        Return list.Items.Cast(Of ListViewItem)().Select(Function(i) String.Join("|", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text))).ToArray()
+    End Function
+End Module

@@ -1,0 +1,44 @@
+Imports Welvoto.Topoforms
+
+''' <summary>Rapport and BilanPlantation: modeless single-instance report windows.</summary>
+Public Class PlanningTests
+    <Fact>
+    Public Sub PlanningReportListsPlannedAndDoneInterventionsOfTheCategory()
+        Dim host = StartHost()
+        Try
+            Choose(host, "Dupont - Marie", "Ville", "Abattage")
+            ClickReport(host, 1)
+            Dim f = OpenForm(Of frmRapport)()
+            Dim dates = f.Controls.OfType(Of DateTimePicker)().ToArray()
+            dates(0).Value = New Date(2024, 1, 1)
+            dates(1).Value = New Date(2024, 12, 31)
+            f.Controls.OfType(Of Button)().Single().PerformClick()
+            Dim d = Function(y As Integer, m As Integer, day As Integer) New Date(y, m, day).ToShortDateString
+            Assert.Equal({d(2024, 3, 4) & "|" & d(2024, 3, 6) & "|Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|425",
+                          d(2024, 9, 2) & "||Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|424"}, Lines(f.Controls.OfType(Of ListView)().Single()))
+            ClickReport(host, 1)
+            Assert.Same(f, OpenForm(Of frmRapport)())            ' single instance
+            f.Close()
+        Finally
+            host.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PlantationSummaryListsTheTreesPlantedInTheYear()
+        Dim host = StartHost()
+        Try
+            ClickReport(host, 2)
+            Dim f = OpenForm(Of frmPlantation)()
+            f.Controls.OfType(Of NumericUpDown)().Single().Value = 2015
+            f.Controls.OfType(Of Button)().Single().PerformClick()
+            Dim rows = Lines(f.Controls.OfType(Of ListView)().Single())
+            Assert.Equal(5, rows.Length)
+            Assert.Equal("1|A0001|" & New Date(2015, 4, 1).ToShortDateString & "|Tilia cordata", rows(0))
+            Assert.Contains("5 arbre(s)", f.Controls.OfType(Of Label)().Last().Text)
+            f.Close()
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class
