@@ -1,5 +1,6 @@
 ''' <summary>
-''' Planting report: the trees (ARBRE) planted in a chosen year, with their taxon, and their count.
+''' Planting report: the trees (ARBRE) of the chosen manager planted (or estimated planted) in a chosen
+''' year, with their taxon, and their count.
 ''' </summary>
 Public Class frmPlantation
     Inherits System.Windows.Forms.Form
@@ -47,17 +48,23 @@ Public Class frmPlantation
             Dim tArbre As Engine.Data.ITable = pDataset.Tables("ARBRE")
             Dim tTaxon As Engine.Data.ITable = pDataset.Tables("TAXONOMIE")
             Dim sPlantation As String = tArbre.Column("DT_PLANTATION").SourceColumnName
+            Dim sEstimee As String = tArbre.Column("DT_PLANT_ESTIMEE").SourceColumnName
+            ' The trees of the manager chosen in the toolbar (all when none is chosen).
+            Dim sGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
             lvwArbres.BeginUpdate()
             lvwArbres.Items.Clear()
             For Each pRow As Engine.Data.IRow In tArbre.Select("", "", -1)
-                If TypeOf pRow(sPlantation) Is DBNull Then Continue For
-                Dim dPlantation As Date = CDate(pRow(sPlantation))
+                If sGestionnaire <> String.Empty AndAlso pRow(tArbre.Column("CODE_GESTIONNAIRE").SourceColumnName).ToString <> sGestionnaire Then Continue For
+                ' Without a plantation date, the estimated one counts.
+                Dim sDate As String = If(TypeOf pRow(sPlantation) Is DBNull, sEstimee, sPlantation)
+                If TypeOf pRow(sDate) Is DBNull Then Continue For
+                Dim dPlantation As Date = CDate(pRow(sDate))
                 If dPlantation.Year <> CInt(nudAnnee.Value) Then Continue For
                 Dim sTaxon As String = String.Empty
                 Dim pTaxon As Engine.Data.IRow = pRow.GetParentRow("REL_TAXONOMIE_ARBRE")
                 If pTaxon IsNot Nothing Then sTaxon = pTaxon(tTaxon.Column("NOM_COMPLET").SourceColumnName).ToString
                 lvwArbres.Items.Add(New ListViewItem(New String() {pRow(tArbre.Column("ID_ARBRE").SourceColumnName).ToString, _
-                    pRow(tArbre.Column("NO_INVENTAIRE").SourceColumnName).ToString, dPlantation.ToShortDateString, sTaxon}))
+                    pRow(tArbre.Column("NO_INVENTAIRE").SourceColumnName).ToString, dPlantation.ToShortDateString & If(sDate = sEstimee, " (estimée)", ""), sTaxon}))
             Next
             lblTotal.Text = lvwArbres.Items.Count & " arbre(s) planté(s) en " & nudAnnee.Value
         Catch ex As Exception

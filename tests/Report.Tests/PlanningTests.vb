@@ -25,17 +25,16 @@ Public Class PlanningTests
     End Sub
 
     <Fact>
-    Public Sub PlantationSummaryListsTheTreesPlantedInTheYear()
+    Public Sub PlantationSummaryListsTheManagersTreesPlantedInTheYear()
         Dim host = StartHost()
         Try
+            Choose(host, "Dupont - Marie", "Canton", "Abattage")
             ClickReport(host, 2)
             Dim f = OpenForm(Of frmPlantation)()
             f.Controls.OfType(Of NumericUpDown)().Single().Value = 2015
             f.Controls.OfType(Of Button)().Single().PerformClick()
-            Dim rows = Lines(f.Controls.OfType(Of ListView)().Single())
-            Assert.Equal(5, rows.Length)
-            Assert.Equal("1|A0001|" & New Date(2015, 4, 1).ToShortDateString & "|Tilia cordata", rows(0))
-            Assert.Contains("5 arbre(s)", f.Controls.OfType(Of Label)().Last().Text)
+            Assert.Equal({"5|A0005|" & New Date(2015, 4, 1).ToShortDateString & "|Acer platanoides 'Crimson King'"}, Lines(f.Controls.OfType(Of ListView)().Single()))
+            Assert.Contains("1 arbre(s)", f.Controls.OfType(Of Label)().Last().Text)
             f.Close()
         Finally
             host.Close()
