@@ -26,6 +26,9 @@ Public Class ComboBoxTree
             m_pDropDown.Items.Clear()
             If value Is Nothing Then Return
             value.Visible = False
+            ' The tree's window is made now, so a node chosen in code (SelectedNode) raises
+            ' AfterSelect before the tree is first dropped down.
+            Dim hTree As IntPtr = value.Handle
             Dim pHost As New ToolStripControlHost(value)
             pHost.AutoSize = False
             pHost.Margin = Padding.Empty
