@@ -176,7 +176,7 @@ Public Class AdvancedFinderFormClass
 
 #Region " Properties "
 
-    Public Property Filter() As String
+    Public Overrides Property Filter() As String
         Get
             Return m_sFilter
         End Get

@@ -484,11 +484,11 @@ Public NotInheritable Class InterventionPlanifier
             pRow = oRow(0)
             ' The lookup key is built from the category, e.g. category 318 gives colonne =
             ' 'INTERVENTION_TY_INTERVENTION_318', sorted by ORDRE. The first row's ID_PARAM
-            ' becomes the initial type. If no row matches, indexing pResult(0) throws, and the
-            ' handler aborts any operation this call opened.
+            ' becomes the initial type. If no row matches, the type stays empty for the user to
+            ' fill in the form.
             pResult = pTblParam.Select("colonne = 'INTERVENTION_TY_INTERVENTION_" & oRow(0).Item("CATEGORIE") & "'", "ORDRE", -1)
 
-            oRow(0).Item("TY_INTERVENTION") = pResult(0).Item("ID_PARAM")
+            If pResult.Length > 0 Then oRow(0).Item("TY_INTERVENTION") = pResult(0).Item("ID_PARAM")
 
             pForm = CType(modGlobalJALTERIA.Extension.FormByGuid("{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}"), Engine.Mask.FormClass)
 
