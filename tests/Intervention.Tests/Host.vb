@@ -4,18 +4,22 @@ Imports ESRI.ArcGIS.Carto
 Imports ESRI.ArcGIS.Geodatabase
 Imports ESRI.ArcGIS.ArcMapUI
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>The host started as its command line starts it (Host.Tests' start path), on a copy of
 ''' the shipped thematic; helpers to answer the forms the commands open.</summary>
 Public Module Host
     Public Const UserKey As String = "SOFTWARE\Welvoto\TopoForms\Application"
 
+    ''' <summary>A registry of its own (Mono's file registry), so that other test runs at the same
+    ''' time do not move the thematics path, set a licence or see this run's values.</summary>
+    Public Sub OwnRegistry()
+        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then
+            Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "intervention-tests-" & Guid.NewGuid().ToString("N"), "registry"))
+        End If
+    End Sub
+
     Public Function StartHost() As MapHost
         Dim root As String = Path.Combine(Path.GetTempPath(), "intervention-tests-" & Guid.NewGuid().ToString("N"))
-        ' A registry of its own (Mono's file registry), so that other test runs at the same time
-        ' do not move the thematics path or set a licence.
-        If Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH") Is Nothing Then Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(root, "registry"))
+        OwnRegistry()
         My.Computer.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ThematicsJALTERIA"), Path.Combine(root, "ThematicsJALTERIA"))
         Registry.CurrentUser.DeleteSubKeyTree(UserKey, False)
         Dim h As MapHost = Nothing
