@@ -1,0 +1,85 @@
+Imports System.Data
+Imports ArcMapHost
+Imports Welvoto.Topoforms
+
+''' <summary>The taxonomy selection form's filtering once the TAXONOMIE cache holds rows (the
+''' cache is read through OLE DB, which does not run here: it is filled from the workspace's rows).</summary>
+Public Class TaxonomieTests
+    Private Shared ReadOnly GlobalModule As Type = GetType(frmSelectTaxonomie).Assembly.GetType("Welvoto.Topoforms.modGlobalJALTERIA")
+
+    Private Shared Sub SetGlobal(ByVal name As String, ByVal value As Object)
+        GlobalModule.GetProperty(name).SetValue(Nothing, value, Nothing)
+    End Sub
+
+    ''' <summary>The cache as the OLE DB query fills it, from the workspace's TAXONOMIE rows, plus
+    ''' Tilia cordata in the broad sense (214) beside its strict sense (215).</summary>
+    Private Shared Sub FillCache(ByVal h As MapHost)
+        Dim t As New DataTable("TAXONOMIE")
+        For Each c As String In {"ID_TAXON", "NOM_COMPLET", "NOM_FAMILLE", "NOM_GENRE", "NOM_ESPECE", "NOM_INFRA_SP", "NOM_CULTIVAR", "SENS", "ID_NOM", "ID_CULTIVAR"}
+            t.Columns.Add(c, If(c.StartsWith("NOM_"), GetType(String), GetType(Integer)))
+        Next
+        For Each r In Rows(h, "TAXONOMIE")
+            Dim row As DataRow = t.NewRow()
+            For Each c As DataColumn In t.Columns
+                row(c) = r.Value(r.Fields.FindField(c.ColumnName))
+            Next
+            t.Rows.Add(row)
+        Next
+        t.Rows.Add(9, "Tilia cordata", "Malvaceae", "Tilia", "cordata", DBNull.Value, DBNull.Value, 214, 1, DBNull.Value)
+        SetGlobal("TaxonomieDataTable", t)
+    End Sub
+
+    Private Shared Function Items(ByVal f As Form, ByVal name As String) As String()
+        Return CType(Find(f, name), ComboBox).Items.Cast(Of Object)().Select(Function(o) CStr(o)).ToArray()
+    End Function
+
+    Private Shared Function Open(ByVal h As MapHost) As frmSelectTaxonomie
+        FillCache(h)
+        Dim arbres As Welvoto.Topoforms.Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+        Dim arbre = arbres.Select("ID_ARBRE=1", "", -1)(0)
+        arbre("ID_TAXON") = DBNull.Value
+        Dim f As New frmSelectTaxonomie
+        f.FormLoad(arbre, Nothing)
+        f.Show()
+        Return f
+    End Function
+
+    ''' <summary>Choosing a family narrows the genus and species lists; the cultivar names the taxon.</summary>
+    <Fact>
+    Public Sub ListsCascadeAndTheNameGivesTheTaxon()
+        Dim h As MapHost = StartHost()
+        Try
+            Dim f = Open(h)
+            Assert.Equal({"Acer", "Platanus", "Tilia"}, Items(f, "cmbGenre").Where(Function(s) s <> "").OrderBy(Function(s) s))
+            CType(Find(f, "cmbFamille"), ComboBox).SelectedItem = "Sapindaceae"
+            Assert.Equal({"Acer"}, Items(f, "cmbGenre").Where(Function(s) s <> ""))
+            Assert.Equal({"platanoides"}, Items(f, "cmbEspece").Where(Function(s) s <> ""))
+            CType(Find(f, "cmbCultivar"), ComboBox).SelectedItem = "Crimson King"
+            Assert.Equal(4, f.IDTaxon)
+            Assert.Equal("Acer platanoides 'Crimson King'", f.NomComplet)
+            f.Close()
+        Finally
+            h.Close()
+        End Try
+    End Sub
+
+    ''' <summary>A name in both senses: the strict one (215) by default, the broad one (214) when
+    ''' the preference asks for it.</summary>
+    <Theory>
+    <InlineData("", 1)>
+    <InlineData("SensLarge", 9)>
+    Public Sub SensPreferenceChoosesBetweenTwoTaxa(ByVal preference As String, ByVal expected As Integer)
+        Dim h As MapHost = StartHost()
+        Try
+            SetGlobal("SensStrict", preference)
+            Dim f = Open(h)
+            CType(Find(f, "cmbGenre"), ComboBox).SelectedItem = "Tilia"
+            CType(Find(f, "cmbEspece"), ComboBox).SelectedItem = "cordata"
+            Assert.Equal(expected, f.IDTaxon)
+            f.Close()
+        Finally
+            SetGlobal("SensStrict", "")
+            h.Close()
+        End Try
+    End Sub
+End Class
