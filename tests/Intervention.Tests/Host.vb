@@ -79,7 +79,6 @@ Public Module Host
                                        If Not f.Visible OrElse done.Contains(f) Then Continue For
                                        If TypeOf f Is Welvoto.Topoforms.Engine.InfoMsgBox Then
                                            messages.Add(String.Join(vbLf, f.Controls.Cast(Of Control)().Select(Function(c) c.Text)) & f.Controls.Find("lblText", True)(0).Text)
-                                           done.Add(f)
                                            f.Close()
                                        ElseIf f.Text = title AndAlso action IsNot Nothing Then
                                            done.Add(f)
