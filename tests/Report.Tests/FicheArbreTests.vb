@@ -1,4 +1,5 @@
 Imports Welvoto.Topoforms
+Imports Path = System.IO.Path
 
 ''' <summary>The tree sheet: click a tree with the FicheArbre tool, answer frmFicheArbre, the PDF is built and opened.</summary>
 Public Class FicheArbreTests
@@ -43,6 +44,27 @@ Public Class FicheArbreCancelTests
             Assert.Equal(1, asked)
             Assert.Empty(Opened())
             Assert.False(Directory.Exists(Path.Combine(Root, "ThematicsJALTERIA", "Demo", "Rapports")))
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class
+
+Public Class FicheArbreNameTests
+    <Fact>
+    Public Sub SheetOfATreeWithoutInventoryNumberIsNamedByItsId()
+        Dim host = StartHost()
+        Try
+            host.Editor.StartEditing(host.Workspace)
+            Dim tree = CType(host.Workspace, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).OpenFeatureClass("ARBRE").GetFeature(2)
+            tree.Value(tree.Fields.FindField("NO_INVENTAIRE")) = DBNull.Value
+            tree.Store()
+            ClickReport(host, 0)
+            Opened()
+            WithDialogs(Of frmFicheArbre)(Sub() ClickMap(host, 110, 100), Sub(f) CType(f.AcceptButton, Button).PerformClick())
+            Dim pdf As String = Opened().Single()
+            Assert.StartsWith("2_", Path.GetFileName(pdf))
+            Assert.Contains("Plan de situation de Tilia cordata n° 2", Run("pdftotext", """" & pdf & """ -"))
         Finally
             host.Close()
         End Try
