@@ -1,0 +1,30 @@
+Imports System.Xml
+Imports ArcMapHost
+Imports Welvoto.Topoforms
+
+''' <summary>Generators that query the map's layers, on the shipped thematic's UG and trees.</summary>
+Public Class SpatialTests
+
+    ''' <summary>SpatialQueryCount, on loading a UG, counts the manager's current trees inside it.</summary>
+    <Fact>
+    Public Sub SpatialQueryCountCountsTheCurrentTreesOfTheUg()
+        Dim h As MapHost = StartHost()
+        Dim status = Engine.App.CurrentFormStatus
+        Try
+            Combo(h, 0, 1).SelectedItem = "Ville"
+            Dim ugs As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("UG")
+            Dim ug = ugs.Select("ID_UG=1", "", -1)(0)
+            Dim doc As New XmlDocument
+            doc.LoadXml("<g table_name=""ARBRE""/>")
+            Dim count As New Data.SpatialQueryCount
+            count.Create(Nothing, doc.DocumentElement)
+            ug("NB_CALCULE") = 0
+            Engine.App.CurrentFormStatus = Engine.App.enumFormStatus.IsLoading
+            count.SetValue(ugs.Column("NB_CALCULE"), ug)
+            Assert.Equal(3, ug("NB_CALCULE"))
+        Finally
+            Engine.App.CurrentFormStatus = status
+            h.Close()
+        End Try
+    End Sub
+End Class
