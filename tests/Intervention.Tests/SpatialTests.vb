@@ -27,4 +27,27 @@ Public Class SpatialTests
             h.Close()
         End Try
     End Sub
+
+    ''' <summary>SpatialqueryCentroid names a UG after the tree at its centroid (the expression's
+    ''' [field]); with unique set and no tree there, the invalid value.</summary>
+    <Theory>
+    <InlineData("", "Arbre A0002")>
+    <InlineData("ID_ARBRE = 1", "-99999")>
+    Public Sub SpatialqueryCentroidTakesTheTreeAtTheCentroid(ByVal filter As String, ByVal expected As String)
+        Dim h As MapHost = StartHost()
+        Try
+            Dim ugs As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("UG")
+            Dim ug = ugs.Select("ID_UG=1", "", -1)(0)
+            Dim doc As New XmlDocument
+            doc.LoadXml("<g table_name=""ARBRE"" column_name=""Arbre [NO_INVENTAIRE]"" unique=""true""/>")
+            doc.DocumentElement.SetAttribute("filter", filter)
+            Dim centroid As New Data.SpatialqueryCentroid
+            centroid.Create(Nothing, doc.DocumentElement)
+            ug("ADRESSE") = DBNull.Value
+            centroid.SetValue(ugs.Column("ADRESSE"), ug)
+            Assert.Equal(expected, ug("ADRESSE"))
+        Finally
+            h.Close()
+        End Try
+    End Sub
 End Class
