@@ -50,4 +50,24 @@ Public Class SpatialTests
             h.Close()
         End Try
     End Sub
+
+    ''' <summary>MaxFromTable takes, among the rows its where clause finds for the row ([field]),
+    ''' the value of the one with the highest sort column.</summary>
+    <Fact>
+    Public Sub MaxFromTableTakesTheLatestLinkedRow()
+        Dim h As MapHost = StartHost()
+        Try
+            Dim ugs As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("UG")
+            Dim ug = ugs.Select("ID_UG=1", "", -1)(0)
+            Dim doc As New XmlDocument
+            doc.LoadXml("<g table_name=""UG_ARBRE"" column_name=""ID_ARBRE"" max_column_name=""OBJECTID"" where_clause=""ID_UG = [ID_UG]""/>")
+            Dim max As New Data.MaxFromTable
+            max.Create(Nothing, doc.DocumentElement)
+            ug("ID_ARBRE") = DBNull.Value
+            max.SetValue(ugs.Column("ID_ARBRE"), ug)
+            Assert.Equal(3, ug("ID_ARBRE"))
+        Finally
+            h.Close()
+        End Try
+    End Sub
 End Class
