@@ -74,7 +74,6 @@ Public Module Fixture
                                            answer(CType(f, T))
                                        ElseIf TypeOf f Is Welvoto.Topoforms.Engine.InfoMsgBox Then
                                            shown.Add(f.Controls.Find("lblText", True)(0).Text)
-                                           Console.WriteLine("MSG: " & shown.Last())
                                            f.Close()
                                        End If
                                    Next
