@@ -70,4 +70,39 @@ Public Class SpatialTests
             h.Close()
         End Try
     End Sub
+
+    Private Shared Sub Store(ByVal h As MapHost, ByVal table As String, ByVal ParamArray values() As Object)
+        Dim t As ESRI.ArcGIS.Geodatabase.ITable = CType(h.Workspace, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).OpenTable(table)
+        Dim r As ESRI.ArcGIS.Geodatabase.IRow = t.CreateRow()
+        For i As Integer = 0 To values.Length - 1 Step 2
+            r.Value(r.Fields.FindField(CStr(values(i)))) = values(i + 1)
+        Next
+        r.Store()
+    End Sub
+
+    ''' <summary>UpdateCirconference takes the latest measure: the circumference table's, or the
+    ''' state of a later diagnostic.</summary>
+    <Theory>
+    <InlineData(2021, 95.0)>
+    <InlineData(2019, 80.0)>
+    Public Sub UpdateCirconferenceTakesTheLatestMeasure(ByVal diagnosticYear As Integer, ByVal expected As Double)
+        Dim h As MapHost = StartHost()
+        Try
+            h.Editor.StartEditing(h.Workspace)
+            Store(h, "CIRCONFERENCE", "ID_ARBRE", 1, "DT_OBSERVATION", #6/1/2020#, "CIRC_1M", 80.0)
+            Store(h, "DIAGNOSTIC", "ID_DIAGNOSTIC", 1, "ID_ARBRE", 1, "DT_OBSERVATION", New Date(diagnosticYear, 6, 1))
+            Store(h, "ETAT", "ID_DIAGNOSTIC", 1, "CIRC_1M", 95.0)
+            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+            Dim arbre = arbres.Select("ID_ARBRE=1", "", -1)(0)
+            Dim doc As New XmlDocument
+            doc.LoadXml("<g/>")
+            Dim circ As New Data.UpdateCirconference
+            circ.Create(Nothing, doc.DocumentElement)
+            circ.SetValue(arbres.Column("PARCELLE"), arbre)
+            Assert.Equal(expected, CDbl(arbre("PARCELLE")))
+        Finally
+            h.Editor.StopEditing(False)
+            h.Close()
+        End Try
+    End Sub
 End Class
