@@ -105,4 +105,32 @@ Public Class SpatialTests
             h.Close()
         End Try
     End Sub
+
+    ''' <summary>CreerNomUG names a UG UG_manager_type_counter from the manager's TYPE_UG row and
+    ''' advances the counter; a name holding the type already is kept.</summary>
+    <Fact>
+    Public Sub CreerNomUGCountsPerManagerAndType()
+        Dim h As MapHost = StartHost()
+        Try
+            Combo(h, 0, 1).SelectedItem = "Canton"
+            Dim ugs As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("UG")
+            Dim ug = ugs.Select("ID_UG=1", "", -1)(0)
+            Dim doc As New XmlDocument
+            doc.LoadXml("<g ug_codetype_column_name=""CODE_TY_UG"" ug_codegest_column_name=""CODE_GESTIONNAIRE"" typeug_table_name=""TYPE_UG"" typeug_code_column_name=""CODE_DEBUT"" typeug_codetype_column_name=""CODE_TY_UG""/>")
+            Dim nom As New Data.CreerNomUG
+            nom.Create(Nothing, doc.DocumentElement)
+            ug("CODE_TY_UG") = "ARBRE"
+            Dim names As New List(Of String)
+            For i As Integer = 1 To 2
+                ug("NOM") = DBNull.Value
+                nom.SetValue(ugs.Column("NOM"), ug)
+                names.Add(CStr(ug("NOM")))
+            Next
+            nom.SetValue(ugs.Column("NOM"), ug)
+            names.Add(CStr(ug("NOM")))
+            Assert.Equal({"UG_CANTON_ARBRE_0001", "UG_CANTON_ARBRE_0002", "UG_CANTON_ARBRE_0002"}, names)
+        Finally
+            h.Close()
+        End Try
+    End Sub
 End Class
