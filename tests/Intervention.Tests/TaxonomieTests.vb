@@ -82,4 +82,31 @@ Public Class TaxonomieTests
             h.Close()
         End Try
     End Sub
+
+    ''' <summary>The autocomplete combo gives the tree the ID_TAXON of the name typed, the broad
+    ''' sense (214) when the name stands in both; an unknown name clears it.</summary>
+    <Theory>
+    <InlineData("Tilia cordata", 9)>
+    <InlineData("Platanus x hispanica", 2)>
+    <InlineData("Quercus", Nothing)>
+    Public Sub AutoCompleteNameGivesTheTaxon(ByVal name As String, ByVal expected As Object)
+        Dim h As MapHost = StartHost()
+        Try
+            FillCache(h)
+            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
+            Dim f As New Form
+            f.Controls.Add(combo)
+            f.Show()
+            Dim type As Type = GetType(Control.ComboBox.AutoCompleteComboTaxonomie)
+            type.GetField("m_pRows", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(combo, New Engine.Data.IRow() {arbre})
+            combo.Text = name
+            type.GetMethod("OnLeave", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(combo, {EventArgs.Empty})
+            Assert.Equal(If(expected, DBNull.Value), arbre("ID_TAXON"))
+            f.Close()
+        Finally
+            h.Close()
+        End Try
+    End Sub
 End Class

@@ -58,7 +58,7 @@ Namespace Control.ComboBox
         Private m_pListBox As ListBox
         Private m_sOldText As String
 
-        Private m_pPanel As Panel
+        Private m_pPanel As System.Windows.Forms.Panel
 
         ' --- The list of items allowed in the list, combo, or tab control
         Private m_pAutoCompleteList As List(Of String)
