@@ -126,4 +126,25 @@ Public Class TableTests
         Assert.True(CType(shape, ESRI.ArcGIS.Geometry.IRelationalOperator).Equals(original))
         Assert.Equal("A", copy("NAME"))
     End Sub
+
+    <Fact>
+    Public Sub SavedRowsAreWrittenToTheGeodatabase()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()
+        Dim a = ds("PARCEL").Select("NAME = 'A'").Single()
+        Dim added = ds("OWNER").AddNewRow()
+        added("PID") = a("OBJECTID") : added("NAME") = "Dan"
+        added.Update()
+        Dim oid = CInt(added("OBJECTID"))
+        Assert.Equal(oid, CType(added, EEsri.IRow).ESRIRow.OID)
+        Assert.Equal("Dan", FileValue(file, "OWNERS", oid, "NAME"))
+
+        Dim bob = a.GetChildRows("PO").First(Function(o) CStr(o("NAME")) = "Bob")
+        bob("SHARE") = 0.25
+        bob.Update()
+        Assert.Equal(0.25, FileValue(file, "OWNERS", 2, "SHARE"))
+
+        added.Delete()
+        Assert.Null(FileValue(file, "OWNERS", oid, "NAME"))
+    End Sub
 End Class

@@ -436,7 +436,7 @@ Namespace ESRI.Data
         ''' rows that fail it are ignored. Filters of any other form are not checked. Example:
         ''' STATUS='A' compares field STATUS with A.
         ''' </summary>
-        Protected Overridable Sub OnChangeRow(ByVal obj As Global.ESRI.ArcGIS.Geodatabase.IObject)
+        Protected Overridable Sub OnChangeRow(ByVal obj As Global.ESRI.ArcGIS.Geodatabase.IObject) Handles m_objectClassEvents.OnChange
             If obj Is Nothing Then Exit Sub
             If Not TypeOf obj Is Global.ESRI.ArcGIS.Geodatabase.IRow Then Exit Sub
             Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = obj
@@ -461,7 +461,7 @@ Namespace ESRI.Data
         ''' Mirrors an ESRI delete in memory. Rows that are unknown, already Deleted or Detached are
         ''' skipped.
         ''' </summary>
-        Protected Overridable Sub OnDeleteRow(ByVal obj As Global.ESRI.ArcGIS.Geodatabase.IObject)
+        Protected Overridable Sub OnDeleteRow(ByVal obj As Global.ESRI.ArcGIS.Geodatabase.IObject) Handles m_objectClassEvents.OnDelete
             If obj Is Nothing Then Exit Sub
             If Not TypeOf obj Is Global.ESRI.ArcGIS.Geodatabase.IRow Then Exit Sub
             Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = obj
@@ -885,6 +885,31 @@ Namespace ESRI.Data
                 Next
             End If
         End Sub
+
+        ''' <summary>
+        ''' Writes the rows back to the geodatabase before they are accepted: an added or modified
+        ''' row is synchronised into its ESRI row (a new buffer when it has none) and stored, which
+        ''' gives a new row its OID; a deleted row is deleted by OID.
+        ''' </summary>
+        Protected Overrides Function Update(ByVal rows() As Engine.Data.IRow) As Integer
+            If rows Is Nothing OrElse rows.Length = 0 Then Return 0
+            OpenTable()
+            For Each pRow As Row In rows
+                Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = pRow.ESRIRow
+                Select Case CType(pRow, DataRow).RowState
+                    Case DataRowState.Deleted
+                        If esriRow IsNot Nothing AndAlso esriRow.OID <> -1 Then DeleteRow(esriRow)
+                    Case DataRowState.Added, DataRowState.Modified
+                        If esriRow Is Nothing Then esriRow = m_esriTable.CreateRowBuffer
+                        SynchroniseRow(esriRow, pRow)
+                        esriRow.Store()
+                        If Not m_loadedRows.Contains(esriRow.OID) Then m_loadedRows.Add(esriRow.OID)
+                        ReLoadData(pRow, esriRow, False)
+                        pRow.SetESRIRow(esriRow)
+                End Select
+            Next
+            Return MyBase.Update(rows)
+        End Function
 
         'Populate the dataset with the selected data
         Friend Sub Fill(ByVal queryFilter As IQueryFilter, Optional ByVal acceptChanges As Boolean = True)
