@@ -4,67 +4,10 @@ Imports Welvoto.Topoforms.Engine.API
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>The form a Manager binds: a Windows Forms form that hands on its workspace.</summary>
-Public Class TestForm
-    Inherits Form
-    Implements Welvoto.Topoforms.Engine.Data.IDataObject
-    Public Ws As IWorkspace
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String = "form" Implements IObject.Identifier
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-        Get
-            Return Ws
-        End Get
-    End Property
-End Class
-
-''' <summary>Counts the transactions the dataset opens for the table.</summary>
-Public Class CountingConnection
-    Implements IConnection
-    Public Log As String = ""
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String Implements IObject.Identifier
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-    Public ReadOnly Property Name As String = "default" Implements IConnection.Name
-    Public ReadOnly Property IsEditing As Boolean Implements IConnection.IsEditing
-    Public ReadOnly Property IsOpen As Boolean = True Implements IConnection.IsOpen
-    Public Property ConnectionString As String Implements IConnection.ConnectionString
-    Public Sub Open() Implements IConnection.Open
-    End Sub
-    Public Function IsEqual(ByVal connection As IConnection) As Boolean Implements IConnection.IsEqual
-        Return connection Is Me
-    End Function
-    Public Sub BeginTransaction() Implements IConnection.BeginTransaction
-        Log &= "B"
-    End Sub
-    Public Sub CommitTransaction() Implements IConnection.CommitTransaction
-        Log &= "C"
-    End Sub
-    Public Sub RollbackTransaction() Implements IConnection.RollbackTransaction
-        Log &= "R"
-    End Sub
-End Class
-
 ''' <summary>An in-memory table whose changes go through the counting connection.</summary>
 Public Class ConnectedTable
     Inherits Table
-    Public Shared Connection As New CountingConnection
+    Public Shared Connection As New LoggingConnection
     Public Overrides ReadOnly Property TransactionConnection As IConnection
         Get
             Return Connection
@@ -76,7 +19,7 @@ End Class
 ''' bind its columns to the form's controls txtName, chkActive and txtFounded.</summary>
 Public Class Fixture
     Public Const B As String = "assembly_name=""WelvotoTopoformsEngineBinding"" "
-    Public Form As New TestForm
+    Public Form As New HostForm With {.Name = "form"}
     Public Table As ITable
     Public Manager As IManager
     Public Doc As XmlLineInfoDocument
@@ -129,7 +72,7 @@ Public Class Fixture
         Finally
             App.ShowErrorMessage = True
         End Try
-        ConnectedTable.Connection = New CountingConnection
+        ConnectedTable.Connection = New LoggingConnection
         Table = ws.Dataset()("CITY")
         Form.Ws = ws
         Form.Controls.AddRange(New Control() {TxtName, ChkActive, TxtFounded})

@@ -78,26 +78,3 @@ Public Class Probe
     End Function
 End Class
 
-''' <summary>The user at the message boxes: records each text and gives the set answer.</summary>
-Public Class Answers
-    Implements IInfoMsgBox
-
-    Public Shown As New List(Of String)
-    Public Answer As DialogResult = DialogResult.OK
-
-    Public Property Caption As String Implements IInfoMsgBox.Caption
-    Public Property Owner As IntPtr Implements IInfoMsgBox.Owner
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Shown.Add(text)
-        Return Answer
-    End Function
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(hWnd, text, "", buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, caption, buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, "", buttons, icon, defaultButton)
-    End Function
-End Class

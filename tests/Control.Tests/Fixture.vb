@@ -4,34 +4,6 @@ Imports Welvoto.Topoforms.Engine.API
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>The form that hosts the controls: it hands its workspace to what it creates.</summary>
-Public Class HostForm
-    Inherits Form
-    Implements Welvoto.Topoforms.Engine.Data.IDataObject
-
-    Public Ws As IWorkspace
-
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String Implements IObject.Identifier
-        Get
-            Return Name
-        End Get
-    End Property
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-        Get
-            Return Ws
-        End Get
-    End Property
-End Class
-
 ''' <summary>In-memory workspace (006 tables without adapter), a host form, and controls bound to rows
 ''' through a 002 Binder whose binding classes come from XML, as the form engine does.</summary>
 Public Module Fixture

@@ -3,57 +3,6 @@ Imports Welvoto.Topoforms.Engine.API
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>The form that hosts the buttons: it hands its workspace to what it creates.</summary>
-Public Class HostForm
-    Inherits Form
-    Implements Welvoto.Topoforms.Engine.Data.IDataObject
-
-    Public Ws As IWorkspace
-
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String Implements IObject.Identifier
-        Get
-            Return Name
-        End Get
-    End Property
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-        Get
-            Return Ws
-        End Get
-    End Property
-End Class
-
-''' <summary>The user at the message boxes: records each text and answers OK.</summary>
-Public Class Answers
-    Implements IInfoMsgBox
-
-    Public Shown As New List(Of String)
-
-    Public Property Caption As String Implements IInfoMsgBox.Caption
-    Public Property Owner As IntPtr Implements IInfoMsgBox.Owner
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Shown.Add(text)
-        Return DialogResult.OK
-    End Function
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(hWnd, text, "", buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, caption, buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, "", buttons, icon, defaultButton)
-    End Function
-End Class
-
 ''' <summary>A TopoForms workspace folder (thematic T) in a fresh temporary root named by the registry,
 ''' an in-memory table DOC (006, no adapter) with rows 1 "Bern" (file a.txt) and 2 "Neuchâtel" (no file),
 ''' buttons bound to rows through a 002 Binder, and xdg-open replaced on PATH by a script that notes

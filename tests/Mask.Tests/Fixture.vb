@@ -3,67 +3,11 @@ Imports Welvoto.Topoforms.Engine.API
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>What creates the form collections (the extension in the program): hands on its workspace.</summary>
-Public Class Host
-    Implements Welvoto.Topoforms.Engine.Data.IDataObject
-    Public Ws As IWorkspace
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String = "host" Implements IObject.Identifier
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-        Get
-            Return Ws
-        End Get
-    End Property
-End Class
-
-''' <summary>A connection in edit mode that logs its transactions (B, C, R).</summary>
-Public Class EditingConnection
-    Implements IConnection
-    Public Log As String = ""
-    Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
-    End Sub
-    Public Sub Destroy() Implements IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String Implements IObject.Identifier
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
-    Public ReadOnly Property Name As String = "default" Implements IConnection.Name
-    Public ReadOnly Property IsEditing As Boolean = True Implements IConnection.IsEditing
-    Public ReadOnly Property IsOpen As Boolean = True Implements IConnection.IsOpen
-    Public Property ConnectionString As String Implements IConnection.ConnectionString
-    Public Sub Open() Implements IConnection.Open
-    End Sub
-    Public Function IsEqual(ByVal connection As IConnection) As Boolean Implements IConnection.IsEqual
-        Return connection Is Me
-    End Function
-    Public Sub BeginTransaction() Implements IConnection.BeginTransaction
-        Log &= "B"
-    End Sub
-    Public Sub CommitTransaction() Implements IConnection.CommitTransaction
-        Log &= "C"
-    End Sub
-    Public Sub RollbackTransaction() Implements IConnection.RollbackTransaction
-        Log &= "R"
-    End Sub
-End Class
-
 ''' <summary>An in-memory 006 table (no adapter) whose transactions go to the editing connection;
 ''' with RefuseDelete it refuses deletions as a database does for a row other rows refer to.</summary>
 Public Class ConnectedTable
     Inherits Table
-    Public Shared Connection As New EditingConnection
+    Public Shared Connection As New LoggingConnection With {.IsEditing = True}
     Public Shared RefuseDelete As Boolean
     Protected Overrides Function Update(ByVal rows() As IRow) As Integer
         If RefuseDelete AndAlso CType(rows(0), DataRow).RowState = DataRowState.Deleted Then Throw New InvalidConstraintException("FK_CHILD_PARENT")
@@ -176,7 +120,7 @@ Public Module Fixture
         App.CurrentFormStatus = App.enumFormStatus.Other
         App.CurrentDataChangedState = False
         App.ParentForm = Nothing
-        ConnectedTable.Connection = New EditingConnection
+        ConnectedTable.Connection = New LoggingConnection With {.IsEditing = True}
         Folder = Path.Combine(Path.GetTempPath(), "mask-tests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
         For i As Integer = 0 To files.Length - 1 Step 2
@@ -223,7 +167,7 @@ Public Module Fixture
     ''' <summary>Creates the collection the element names (assembly_name/class_name), as the extension does.</summary>
     Public Function Collection(ByVal element As XmlElement) As Welvoto.Topoforms.Engine.Binding.IDataReceiver
         Dim c = CType(New XML(element).CreateInstance(), Welvoto.Topoforms.Engine.Binding.IDataReceiver)
-        c.Create(New Host With {.Ws = Ws}, element)
+        c.Create(New HostForm With {.Ws = Ws, .Name = "host"}, element)
         Return c
     End Function
 

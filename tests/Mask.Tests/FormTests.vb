@@ -114,7 +114,7 @@ Public Class FormTests
         Dim model As String = "<model forms_node=""m""><m dataset_node=""ds""><ds tables_node=""t"" subdatasets_node=""s""><s><on active=""true"" tables_node=""t""><t><X forms_node=""f""><f>" & CityForm("sub") & "</f></X></t></on>" &
             "<off active=""false"" tables_node=""t""><t><X forms_node=""f""><f>" & CityForm("off") & "</f></X></t></off></s><t><PARENT forms_node=""f""><f>" & CityForm("model") & "</f></PARENT></t></ds></m></model>"
         element = Load(model)
-        dbm.Create(New Host With {.Ws = Ws}, element)
+        dbm.Create(New HostForm With {.Ws = Ws, .Name = "host"}, element)
         forms = CType(dbm("Welvoto.Topoforms.Engine.Data.Row"), ArrayList)
         Assert.Equal({"sub", "model"}, forms.Cast(Of FormClass)().Select(Function(f) f.Identifier).ToArray())
         dbm.BindData({City(3)})
