@@ -101,7 +101,7 @@ Public Module Gdb
     Public Function Xml(ByVal file As String, Optional ByVal connection As String = Nothing, Optional ByVal extraParcelCols As String = "", Optional ByVal extra As String = "", Optional ByVal parcelFilter As String = "KIND = 1", Optional ByVal extraOwnerCols As String = "", Optional ByVal extraWellCols As String = "", Optional ByVal extraRoadCols As String = "") As String
         If connection Is Nothing Then connection = "<gdb name=""gdb"" " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Connection"" " & Factory & "connection_file=""" & file & """ auto_start_edit=""true""/>"
         Return "<root><d>" &
-            "<t " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Table"" row_assembly_name=""WelvotoTopoformsEngineESRIData"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" connection_name=""gdb""/>" &
+            "<t " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Table"" row_assembly_name=""WelvotoTopoformsEngineESRIData"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" connection_name=""gdb"" adapter_node=""adapter""><adapter commands_node=""commands""><commands/></adapter></t>" &
             "<l " & EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.LayerTable"" row_assembly_name=""WelvotoTopoformsEngineESRIData"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" connection_name=""gdb""/>" &
             "<col " & Dat & "class_name=""Welvoto.Topoforms.Engine.Data.Column""/>" &
             "<rel " & Dat & "class_name=""Welvoto.Topoforms.Engine.Data.Relation"" create_constraints=""true""/></d>" &

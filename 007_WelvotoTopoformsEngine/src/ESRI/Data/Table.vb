@@ -889,7 +889,8 @@ Namespace ESRI.Data
         ''' <summary>
         ''' Writes the rows back to the geodatabase before they are accepted: an added or modified
         ''' row is synchronised into its ESRI row (a new buffer when it has none) and stored, which
-        ''' gives a new row its OID; a deleted row is deleted by OID.
+        ''' gives a new row its OID; a deleted row is deleted by OID. The rows are then accepted: they
+        ''' never go through the table's data adapter.
         ''' </summary>
         Protected Overrides Function Update(ByVal rows() As Engine.Data.IRow) As Integer
             If rows Is Nothing OrElse rows.Length = 0 Then Return 0
@@ -907,8 +908,9 @@ Namespace ESRI.Data
                         ReLoadData(pRow, esriRow, False)
                         pRow.SetESRIRow(esriRow)
                 End Select
+                CType(pRow, DataRow).AcceptChanges()
             Next
-            Return MyBase.Update(rows)
+            Return rows.Length
         End Function
 
         'Populate the dataset with the selected data
