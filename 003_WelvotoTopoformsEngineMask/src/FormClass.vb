@@ -849,7 +849,12 @@ Public Class FormClass
 
 
     Public Overridable Sub Locate() Implements Engine.Mask.IFormClass.Locate
-
+        ' As AddToSelection: the bound rows, in a row enum of their table, are located on the map.
+        Dim pT As Engine.Data.ITable = m_pRows(0).Table
+        Dim pRwEnum As Engine.Data.RowEnum = _
+            CType(Engine.API.Assembly.CreateInstance(CType(pT.Attribute("row_assembly_name"), String), CType(pT.Attribute("rowenum_class_name"), String), Nothing), Engine.Data.RowEnum)
+        pRwEnum.SetRows(m_pRows)
+        pRwEnum.Locate()
     End Sub
     Public Overridable Sub AddToSelection() Implements Engine.Mask.IFormClass.AddToSelection
         Try

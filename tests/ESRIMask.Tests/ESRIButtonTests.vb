@@ -9,7 +9,7 @@ Imports EData = Welvoto.Topoforms.Engine.Data
 ''' new well linked to the parcel, delete, pick a well on the map.</summary>
 Public Class ESRIButtonTests
     Private Shared Function Button(ByVal name As String, ByVal props As String) As String
-        Return Element(name, "ESRIButton", "<Top value=""" & 40 + 30 * "LSADP".IndexOf(name(3)) & """/><Text value=""" & name & """/>" & props, assembly:=EMask)
+        Return Element(name, "ESRIButton", "<Top value=""" & 40 + 30 * "LSADPF".IndexOf(name(3)) & """/><Text value=""" & name & """/>" & props, assembly:=EMask)
     End Function
 
     Private Shared Function Sent(ByVal control As String) As String
@@ -23,11 +23,11 @@ Public Class ESRIButtonTests
             "<sel assembly_name=""WelvotoTopoformsEngineESRIData"" class_name=""Welvoto.Topoforms.Engine.Tool.SelectionInterpretor"" selection_table=""WELL""/></f></fm><lic ")
         Load(Form("parcel", Mask, "Welvoto.Topoforms.Engine.Mask.FormClass", "",
             Element("txtName", "TextBox", "<Top value=""10""/>") &
-            Button("btnLocate", "<Behaviour value=""Locate""/>") & Button("btnSelect", "<Behaviour value=""SelectOnMap""/>") &
+            Button("btnLocate", "<Behaviour value=""Locate""/>") & Button("btnFormLocate", "<Behaviour value=""Locate""/>") & Button("btnSelect", "<Behaviour value=""SelectOnMap""/>") &
             Button("btnAdd", "<Behaviour value=""AddGraphic""/><ObjectName value=""" & addObject & """/>") & Button("btnDelete", "<Behaviour value=""DeleteGraphic""/>") &
             Button("btnPick", "<Behaviour value=""SelectGraphic""/><ObjectName value=""WELL""/>") &
             Element("lvwWells", "ListView.ListView", "<Left value=""150""/><View value=""Details""/><Height value=""150""/><Width value=""200""/>"),
-            FieldBinder("txtName", "NAME") & ControlBinder("btnLocate", "<control/>") & ControlBinder("btnSelect", "<control/>") & Sent("btnAdd") & Sent("btnDelete") & Sent("btnPick") & wells))
+            FieldBinder("txtName", "NAME") & ControlBinder("btnLocate", "<control/>") & Sent("btnFormLocate") & ControlBinder("btnSelect", "<control/>") & Sent("btnAdd") & Sent("btnDelete") & Sent("btnPick") & wells))
         Dim parcel = CType(Receiver("parcel"), Form)
         CType(parcel, IDataReceiver).BindData(Parcels("OBJECTID = 3"), "")
         Return parcel
@@ -38,12 +38,15 @@ Public Class ESRIButtonTests
     End Sub
 
     <Fact>
-    Public Sub LocateZoomsToTheRecordAndSelectOnMapSelectsIt()
+    Public Sub LocateZoomsToTheRecordAlsoThroughItsFormAndSelectOnMapSelectsIt()
         Dim parcel = Open()
-        Click(parcel, "btnLocate")
-        Dim extent = CType(Map.Document, IMxDocument).ActiveView.Extent
-        Assert.InRange(extent.XMin, 36, 40)
-        Assert.InRange(extent.XMax, 50, 54)
+        For Each name In {"btnLocate", "btnFormLocate"}
+            CType(Map.Document, IMxDocument).ActiveView.Extent = New ESRI.ArcGIS.Geometry.EnvelopeClass() With {.XMin = 0, .YMin = 0, .XMax = 10, .YMax = 10}
+            Click(parcel, name)
+            Dim extent = CType(Map.Document, IMxDocument).ActiveView.Extent
+            Assert.InRange(extent.XMin, 36, 40)
+            Assert.InRange(extent.XMax, 50, 54)
+        Next
         Click(parcel, "btnSelect")
         Assert.Equal("3", Selected(0))
         Assert.Empty(User.Shown)
