@@ -1111,10 +1111,11 @@ Public Class FormClass
                     ' The parent comes from App.ParentForm, but a finder form never counts as
                     ' a parent. It is recognised either by form_type "Form.Finder" or by its
                     ' full type name. An ordinary Form with no IFormClass is always taken as
-                    ' the parent.
+                    ' the parent. A form rebinding itself (a list of its own set App.ParentForm)
+                    ' is not its own parent.
                     Dim pParentForm As Windows.Forms.Form = Nothing
                     pParentForm = Nothing
-                    If Not App.ParentForm Is Nothing Then
+                    If Not App.ParentForm Is Nothing AndAlso App.ParentForm IsNot Me Then
                         If TypeOf (App.ParentForm) Is Engine.Mask.IFormClass Then
                             Dim pFormClass As Engine.Mask.IFormClass = CType(App.ParentForm, Engine.Mask.IFormClass)
                             If (pFormClass.Attribute("form_type", Nothing) <> "Form.Finder") _
