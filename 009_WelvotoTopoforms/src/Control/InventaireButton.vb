@@ -252,6 +252,7 @@ Public Class InventaireButton
                     ' When several features are picked, only the first row is used.
                     Dim row As Welvoto.Topoforms.Engine.Data.IRow = rows(0)
                     m_pRows(0).Item(m_sColumn_ToUpdate) = UpdateExpression(m_sExpression, row)
+                    m_pRows(0).ValueUpdated()
 
                 Case BehaviourType.AttachArbre
                     FinishAttachArbre(pFeatureSelection)
@@ -277,11 +278,12 @@ Public Class InventaireButton
             exApp.ShowMsg(ResMan.GetString("IDS_MSG_TITLE"))
         Finally
             ' Runs on success and on error alike, so one selection ends the pick. A failed pick
-            ' needs a new click.
+            ' needs a new click. The flag is cleared first, as in Reset, so the SelectionChanged
+            ' raised by the restore exits at its check.
+            m_bReceiveEvents = False
             ReSetSelectableLayers()
             ArcMap.CurrentTool = m_pPreviousCommand
             pMxDoc.UpdateContents()
-            m_bReceiveEvents = False
             If pMxDoc IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(pMxDoc) Then Runtime.InteropServices.Marshal.ReleaseComObject(pMxDoc)
         End Try
     End Sub
@@ -1457,6 +1459,7 @@ Public Class InventaireButton
                             ugRow.Item(tblUG.Column("DT_DESACTIVATION").SourceColumnName) = DateTime.Now
                             ugRow.Item(tblUG.Column("STATUT").SourceColumnName) = 301
                         End If
+                        ugRow.Update(False)
 
                     End If
                 Next
