@@ -889,7 +889,7 @@ Namespace ESRI.Data
         ''' <summary>
         ''' Writes the rows back to the geodatabase before they are accepted: an added or modified
         ''' row is synchronised into its ESRI row (a new buffer when it has none) and stored, which
-        ''' gives a new row its OID; a deleted row is deleted by OID. The rows are then accepted: they
+        ''' gives a new row its OID; a deleted row is deleted by OID. The rows still in the table are then accepted: they
         ''' never go through the table's data adapter.
         ''' </summary>
         Protected Overrides Function Update(ByVal rows() As Engine.Data.IRow) As Integer
@@ -908,7 +908,7 @@ Namespace ESRI.Data
                         ReLoadData(pRow, esriRow, False)
                         pRow.SetESRIRow(esriRow)
                 End Select
-                CType(pRow, DataRow).AcceptChanges()
+                If CType(pRow, DataRow).RowState <> DataRowState.Detached Then CType(pRow, DataRow).AcceptChanges()
             Next
             Return rows.Length
         End Function

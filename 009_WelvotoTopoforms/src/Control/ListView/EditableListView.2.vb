@@ -100,7 +100,7 @@ Public Class EditableColumnHeaders
         ' The class of each column is taken from the child's assembly_name and class_name tags.
         pColumnHeader = pInstantiator.CreateInstance("assembly_name", "class_name", Nothing)
         If Not pColumnHeader Is Nothing Then pColumnHeader.Create(Me, xmlElement)
-        MyBase.Add(CType(pColumnHeader, ColumnHeader))
+        CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(pColumnHeader, ColumnHeader))
     End Sub
 
 End Class
