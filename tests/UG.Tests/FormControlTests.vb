@@ -17,6 +17,38 @@ Public Class FormControlTests
         Return Form(s, Arbre)
     End Function
 
+    ''' <summary>UG 1 opened in its form (IdentifyToolExtended, the UG chosen among the hits).</summary>
+    Private Shared Function OpenUG(ByVal s As Session) As Form
+        Session.OnForm(Of FormIdentifyExtended)(Sub(f)
+                                                    CType(f.Controls.Find("lvwObjects", True)(0), ListView).Items.Cast(Of ListViewItem)().First(Function(i) i.Text = "UG").Selected = True
+                                                    CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick()
+                                                End Sub)
+        s.Host.MxApp.CurrentTool = s.Item("IdentifyToolExtended")
+        s.ClickMap(110, 100)
+        Return CType(CType(s.Host.Extension, ExtensionJALTERIA.Extension).SelectedForm, Form)
+    End Function
+
+    ''' <summary>Runs the action on the next modal dialog (file or folder dialog) once it shows.</summary>
+    Private Shared Sub AtDialog(ByVal action As Action(Of Form))
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   Dim f As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.Visible AndAlso x.Modal)
+                                   If f Is Nothing Then Return
+                                   timer.Dispose()
+                                   action(f)
+                               End Sub
+        timer.Start()
+    End Sub
+
+    Private Shared Iterator Function Descendants(ByVal c As System.Windows.Forms.Control) As IEnumerable(Of System.Windows.Forms.Control)
+        For Each child As System.Windows.Forms.Control In c.Controls
+            Yield child
+            For Each d In Descendants(child)
+                Yield d
+            Next
+        Next
+    End Function
+
     Private Shared Sub Click(ByVal f As Form, ByVal name As String)
         CType(f.Controls.Find(name, True)(0), Button).PerformClick()
         Application.DoEvents()
@@ -60,5 +92,48 @@ Public Class FormControlTests
             Assert.Equal({"Cette espèce est déjà dans la liste des espèces favorites.", "Cette espèce n'est pas présente dans la liste des espèces favorites."}, s.Shown)
         End Using
         cache.SetValue(Nothing, Nothing, Nothing)
+    End Sub
+
+    ''' <summary>The UG's document (REL_UG_DOCUMENT): a file picked in the dialog goes into CHEMIN and its
+    ''' name into REFERENCE, Ouvrir hands it to the desktop's opener (xdg-open, replaced by a script that
+    ''' notes it), a folder picked replaces it; the list saves the row with the form.</summary>
+    <Fact>
+    Public Sub DocumentButtonsPickAFileOrAFolderForTheUGAndOpenIt()
+        Dim opener As String = Path.Combine(Path.GetTempPath(), "ug-tests-opener-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(opener)
+        File.WriteAllText(Path.Combine(opener, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> """ & opener & "/opened.txt""" & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(opener, "xdg-open")).WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", opener & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim picked As String = Path.Combine(opener, "plan.txt")
+        File.WriteAllText(picked, "plan")
+        Using s As New Session
+            Dim ug As Form = OpenUG(s)
+            Dim list = CType(ug.Controls.Find("lsvDocuments", True)(0), ListView)
+            Assert.Equal("Plan de plantation", list.Items(0).Text)
+            AtDialog(Sub(f)
+                         Dim box = Descendants(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown)
+                         box.Text = picked
+                         f.AcceptButton.PerformClick()
+                     End Sub)
+            Click(ug, "btnChoisirDocument")
+            Assert.Equal({"plan.txt", picked}, {list.Items(0).Text, list.Items(0).SubItems(1).Text})
+            Click(ug, "btnOuvrirDocument")
+            Dim opened As String = Path.Combine(opener, "opened.txt")
+            For i As Integer = 1 To 100
+                If File.Exists(opened) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Equal(picked, File.ReadAllText(opened).Trim())
+
+            Welvoto.Topoforms.Engine.App.DocumentPath = opener           ' where the folder dialog starts
+            AtDialog(Sub(f) f.AcceptButton.PerformClick())
+            Click(ug, "btnChoisirDossier")
+            Welvoto.Topoforms.Engine.App.DocumentPath = ""
+            Click(ug, "btnOK")
+            Dim doc = s.Rows("DOCUMENT", "ID_UG = 1").Single()
+            Assert.Equal("", Session.Value(doc, "REFERENCE"))
+            Assert.Equal(opener, Session.Value(doc, "CHEMIN"))
+            Assert.Empty(s.Shown)
+        End Using
     End Sub
 End Class

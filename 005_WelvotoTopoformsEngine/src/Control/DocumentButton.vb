@@ -123,11 +123,11 @@ Namespace Control
 		End Sub
 
 		''' <summary>
-		''' Process.Start of a document. Mono on Linux hands no document to the desktop's opener, so
+		''' Process.Start of a document or folder. Mono on Linux hands neither to the desktop's opener, so
 		''' xdg-open is started with it there (a backslash read as a separator).
 		''' </summary>
-		Friend Shared Function StartDocument(ByVal sPath As String) As Process
-			If Environment.OSVersion.Platform <> PlatformID.Unix OrElse Not IO.File.Exists(sPath) Then Return Process.Start(sPath)
+		Protected Friend Shared Function StartDocument(ByVal sPath As String) As Process
+			If Environment.OSVersion.Platform <> PlatformID.Unix OrElse Not (IO.File.Exists(sPath) OrElse IO.Directory.Exists(sPath)) Then Return Process.Start(sPath)
 			Return Process.Start("xdg-open", """" & sPath.Replace("\"c, "/"c) & """")
 		End Function
 

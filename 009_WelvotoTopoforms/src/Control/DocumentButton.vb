@@ -45,6 +45,7 @@ Partial Public Class DocumentButton
         End Get
         Set(ByVal Value As String)
             Me.m_sDocumentNameColumn = Value
+            MyBase.DocumentNameColumn = Value
         End Set
     End Property
 
@@ -56,6 +57,7 @@ Partial Public Class DocumentButton
         End Get
         Set(ByVal Value As String)
             Me.m_sDocumentPathColumn = Value
+            MyBase.DocumentPathColumn = Value
         End Set
     End Property
 
@@ -120,17 +122,17 @@ Partial Public Class DocumentButton
                     ' first.
                     If File.Exists(Engine.App.DocumentPath & "\" & sDocPath) Or Directory.Exists(Engine.App.DocumentPath & "\" & sDocPath) Then
                         sDocPath = Engine.App.DocumentPath & "\" & sDocPath
-                        ' Process.Start on a file or folder path opens it with the shell's default
-                        ' handler.
-                        System.Diagnostics.Process.Start(sDocPath)
+                        ' StartDocument (Process.Start; xdg-open under Mono) opens a file or folder with the
+                        ' desktop's default handler.
+                        StartDocument(sDocPath)
                     ElseIf File.Exists(sDocPath) Or Directory.Exists(sDocPath) Then
-                        System.Diagnostics.Process.Start(sDocPath)
+                        StartDocument(sDocPath)
                     Else
                         Throw New AppException("Le fichier/répertoire " + sDocPath + " est introuvable.")
                     End If
                 Else
                     If File.Exists(sDocPath) Or Directory.Exists(sDocPath) Then
-                        Process.Start(sDocPath)
+                        StartDocument(sDocPath)
                     Else
                         Throw New AppException("Le fichier/répertoire " + sDocPath + " est introuvable.")
                     End If
