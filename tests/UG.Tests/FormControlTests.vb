@@ -136,4 +136,63 @@ Public Class FormControlTests
             Assert.Empty(s.Shown)
         End Using
     End Sub
+
+    ''' <summary>An editable list (009) with the given column headers over the given rows, on the form f
+    ''' (bound as the thematic's lists are, item double-click sending to the intervention form).</summary>
+    Private Shared Function EditableList(ByVal f As Form, ByVal columns As String, ByVal field As String, ByVal rows As Welvoto.Topoforms.Engine.Data.IRow()) As Welvoto.Topoforms.Control.ListView.EditableListView
+        Dim list As New Welvoto.Topoforms.Control.ListView.EditableListView With {.Name = "lsvRules", .View = View.Details, .Width = 400, .Height = 120}
+        f.Controls.Add(list)
+        list.BringToFront()
+        Const C As String = "assembly_name=""WelvotoTopoformsEngineControl"" class_name=""Welvoto.Topoforms.Engine."
+        Const B As String = "assembly_name=""WelvotoTopoformsEngineBinding"" class_name=""Welvoto.Topoforms.Engine.Binding."
+        Const L As String = "assembly_name=""WelvotoTopoformsEngine"" class_name=""Welvoto.Topoforms.Engine.Collection.ArrayList"""
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<binder name=""lsvRules"" binding_classes_node=""classes""><classes " & L & "><ctl " & C & "Binding.Class.BindedControl"" binded_control_node=""list"">" &
+            "<list column_headers_node=""cols"" list_item_classes_node=""lic""><cols assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeaders"">" & columns & "</cols>" &
+            "<lic " & C & "Control.ListView.ListItemClasses""><row " & C & "Control.ListView.ListItemClass"" row_class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Row"" item_assembly_name=""WelvotoTopoformsEngineControl"" item_class_name=""Welvoto.Topoforms.Engine.Control.ListView.ListItem"" binding_classes_node=""bc"" sub_list_item_classes_node=""subs"" data_sender_node=""ds"">" &
+            "<bc " & L & "><field " & B & "Class.Class"" binding_type_assembly_name=""WelvotoTopoformsEngineBinding"" binding_type_class_name=""Welvoto.Topoforms.Engine.Binding.Type.Object"" binding_info_node=""i""><i " & B & "Info.Field"" binding_field_name=""" & field & """ property_name=""Text""/></field></bc>" &
+            "<subs " & C & "Control.ListView.SubListItemClasses""/><ds " & B & "DataSender""><r receiver_identifier=""{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}""/></ds></row></lic></list></ctl></classes></binder>")
+        Dim binder As New Welvoto.Topoforms.Engine.Binding.Control.Binder
+        binder.Create(CType(f, Welvoto.Topoforms.Engine.IObject), doc.DocumentElement)
+        binder.BindData(rows)
+        Return list
+    End Function
+
+    ''' <summary>A double-click on the first cell of the list's first item; the editor it shows, if any.</summary>
+    Private Shared Function DoubleClick(ByVal list As ListView) As System.Windows.Forms.Control
+        Dim cell = list.Items(0).Bounds
+        Dim e As New MouseEventArgs(MouseButtons.Left, 2, cell.X + 2, cell.Y + 2, 0)
+        For Each m As String In {"OnMouseDown", "OnMouseUp"}
+            list.GetType().GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {e})
+        Next
+        Return list.Controls.Cast(Of System.Windows.Forms.Control)().FirstOrDefault(Function(c) c.Visible)
+    End Function
+
+    ''' <summary>The JALTERIA rules of the editable list: a UG's type is offered for edit only while the UG
+    ''' is new (CREE = 1), among the chosen manager's types (%CODE_GESTIONNAIRE% in the filter); an
+    ''' intervention opens only when the actor has its category.</summary>
+    <Fact>
+    Public Sub EditableListViewKeepsJalteriaRules()
+        Using s As New Session
+            Dim tree As Form = OpenTree(s, 100, 100)
+            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim ug = dataset.Table("UG").Select("ID_UG = 1", "", -1)
+            Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Type"" width=""150"" display_combo=""List"" field_name=""CODE_TY_UG"" table_name=""TYPE_UG"" where_clause=""CODE_GESTIONNAIRE = '%CODE_GESTIONNAIRE%'"" description_field_name=""CODE_TY_UG"" code_field_name=""CODE_TY_UG"" sort_order=""CODE_TY_UG""/>", "CODE_TY_UG", ug)
+            Assert.Null(DoubleClick(list))
+            ug(0)("CREE") = 1
+            Dim combo = CType(DoubleClick(list), ComboBox)
+            Assert.Equal({"ALIGNEMENT", "ARBRE"}, combo.Items.Cast(Of Object)().Select(Function(i) CStr(i)))
+            combo.SelectedIndex = -1                                    ' left without a choice
+
+            s.Combo(1).SelectedItem = "Favre - Luc"                      ' taille and dessouchage only
+            Dim intervention = dataset.Table("INTERVENTION").AddNewRow()
+            intervention("CATEGORIE") = 318
+            list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoformsEngineControl"" class_name=""Welvoto.Topoforms.Engine.Control.ListView.ColumnHeader"" text=""Catégorie"" width=""150""/>", "CATEGORIE", {intervention})
+            DoubleClick(list)
+            Assert.Equal({"Impossible de modifier cette intervention, vous n'avez pas les droits pour modifier cette catégorie d'intervention."}, s.Shown)
+            intervention("CATEGORIE") = 320
+            DoubleClick(list)
+            Assert.True(Form(s, "{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}").Visible)
+        End Using
+    End Sub
 End Class
