@@ -61,11 +61,11 @@ Public Class FormControlTests
             Dim env As Form = Form(s, Environnement)
             s.Answer = DialogResult.Yes
             Click(env, "btnCopier")
-            Assert.Equal("2", env.Controls.Find("txtCONDUITE", True)(0).Text)
+            Assert.Equal("Forme libre", env.Controls.Find("cboCONDUITE", True)(0).Text)
             Assert.Equal(2, CType(env.Controls.Find("lsvContraintes", True)(0), ListView).Items.Count)
             Click(env, "btnOK")
             Dim saved = s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single()
-            Assert.Equal(2, CInt(Session.Value(saved, "CONDUITE")))
+            Assert.Equal(380, CInt(Session.Value(saved, "CONDUITE")))
             Dim constraints = s.Rows("CONTRAINTE", "ID_ENVIRONNEMENT = " & CStr(Session.Value(saved, "ID_ENVIRONNEMENT")))
             Assert.Equal({370, 371}, constraints.Select(Function(r) CInt(Session.Value(r, "TY_CONTRAINTE"))).OrderBy(Function(v) v))
             Assert.Equal({"Voulez-vous copier les contraintes ?"}, s.Shown)
@@ -193,6 +193,27 @@ Public Class FormControlTests
             intervention("CATEGORIE") = 320
             DoubleClick(list)
             Assert.True(Form(s, "{fcf2b0a9-43e2-4d69-8bf1-a94482b19e0c}").Visible)
+        End Using
+    End Sub
+
+    ''' <summary>The environment form's management mode (AutoCompleteComboBox on PARAMETRE): typed letters
+    ''' show the matching modes below the box, Enter takes the one shown and the choice is saved.</summary>
+    <Fact>
+    Public Sub AutoCompleteComboBoxSuggestsAndTakesTheTypedMode()
+        Using s As New Session
+            Click(OpenTree(s, 100, 100), "btnEnvironnement")
+            Dim env As Form = Form(s, Environnement)
+            Dim combo = CType(env.Controls.Find("cboCONDUITE", True)(0), ComboBox)
+            Dim suggestions = env.Controls.OfType(Of ListBox)().Single()
+            combo.Focus()
+            combo.Text = "archi"
+            Assert.True(suggestions.Visible)
+            Assert.Equal({"Forme architecturée"}, suggestions.Items.Cast(Of String)())
+            suggestions.SelectedIndex = 0
+            combo.GetType().GetMethod("OnPreviewKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(combo, {New PreviewKeyDownEventArgs(Keys.Enter)})
+            Assert.False(suggestions.Visible)
+            Click(env, "btnOK")
+            Assert.Equal(381, CInt(Session.Value(s.Rows("ENVIRONNEMENT", "ID_ENVIRONNEMENT <> 1").Single(), "CONDUITE")))
         End Using
     End Sub
 End Class

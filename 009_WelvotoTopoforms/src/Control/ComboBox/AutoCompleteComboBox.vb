@@ -286,11 +286,13 @@ Public Class AutoCompleteComboBox
     End Sub
 
     Protected Sub OnParentChanged1(ByVal sender As Object, ByVal e As System.EventArgs)
-        If Parent Is Nothing OrElse Parent.Parent Is Nothing Then Return
-        ' Added to the grandparent at z-index 0 so the list can draw over sibling controls. It
-        ' overlaps the box by 3 pixels and is never narrower than it.
-        Parent.Parent.Controls.Add(_suggLb)
-        Parent.Parent.Controls.SetChildIndex(_suggLb, 0)
+        If Parent Is Nothing Then Return
+        ' Added to the grandparent (the parent when that is the form itself) at z-index 0 so the
+        ' list can draw over sibling controls. It overlaps the box by 3 pixels and is never
+        ' narrower than it.
+        Dim pHost As System.Windows.Forms.Control = If(Parent.Parent, Parent)
+        pHost.Controls.Add(_suggLb)
+        pHost.Controls.SetChildIndex(_suggLb, 0)
         _suggLb.Top = Top + Height - 3
         _suggLb.Left = Left
         _suggLb.Width = IIf(DropDownWidth > Width, DropDownWidth, Width)
