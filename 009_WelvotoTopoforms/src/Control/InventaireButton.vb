@@ -186,7 +186,9 @@ Public Class InventaireButton
 
         System.Windows.Forms.Cursor.Current = Cursors.WaitCursor
         ' Every error from the behaviours ends here as a message box, with unexpected ones wrapped
-        ' in ERR_UNEXPECTED_ERROR. Nothing reaches the caller.
+        ' in ERR_UNEXPECTED_ERROR. Nothing reaches the caller. As in the base Button, the editor
+        ' events are off while the behaviour stores its rows; a map pick keeps them off until it ends.
+        App.CancelEvents = True
         Try
             Select Case Behaviour
                 Case BehaviourType.SetValueFromMap : SetValueFromMap()
@@ -211,6 +213,7 @@ Public Class InventaireButton
                 .ShowMsg(ResMan.GetString("IDS_MSG_TITLE"))
             End With
         Finally
+            App.CancelEvents = m_bReceiveEvents
             Cursor.Current = Cursors.Default
         End Try
     End Sub
@@ -279,8 +282,9 @@ Public Class InventaireButton
         Finally
             ' Runs on success and on error alike, so one selection ends the pick. A failed pick
             ' needs a new click. The flag is cleared first, as in Reset, so the SelectionChanged
-            ' raised by the restore exits at its check.
+            ' raised by the restore exits at its check; the editor events come back on, as in Reset.
             m_bReceiveEvents = False
+            App.CancelEvents = False
             ReSetSelectableLayers()
             ArcMap.CurrentTool = m_pPreviousCommand
             pMxDoc.UpdateContents()
