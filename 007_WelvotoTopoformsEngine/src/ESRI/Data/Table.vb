@@ -908,7 +908,10 @@ Namespace ESRI.Data
                         pRow.SetESRIRow(esriRow)
                 End Select
             Next
-            Return MyBase.Update(rows)
+            ' The geodatabase is the store: the rows are accepted here rather than handed to the
+            ' base table's OLE DB adapter, which has no commands for an ESRI table.
+            For Each pRow As DataRow In rows : pRow.AcceptChanges() : Next
+            Return rows.Length
         End Function
 
         'Populate the dataset with the selected data
