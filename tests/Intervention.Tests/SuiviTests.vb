@@ -100,4 +100,48 @@ Public Class SuiviTests
             Finish(h)
         End Try
     End Sub
+
+    ''' <summary>A felling (318) realised in full, reopened through the finder: ValiderSuivi gives it
+    ''' STATUT 422, marks the trees of its UG gone and deactivates the UG, which carries a tree.</summary>
+    <Fact>
+    Public Sub ValiderSuiviOfACompleteFellingMarksTheTreesGone()
+        Dim h As MapHost = Start("Abattage")
+        Try
+            Dim ug = Rows(h, "UG", "ID_UG = 1")(0)
+            ug.Value(ug.Fields.FindField("ID_ARBRE")) = 1
+            ug.Store()
+            Answering("Intervention", Sub(f) Press(f, "btnOK"), Sub() Click(h, Toolbar, 1))
+            Dim done As Boolean = False
+            Dim messages = Answering("Recherche d'interventions",
+                Sub(finder)
+                    Press(finder, "btnFind")
+                    Dim list As ListView = CType(Find(finder, "lvwFound"), ListView)
+                    list.Items(0).Selected = True
+                    GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
+                    Dim f As Form = Application.OpenForms.Cast(Of Form)().Single(Function(o) o.Visible AndAlso o.Text = "Intervention")
+                    Dim s As Form = OpenSuivi(f, "")
+                    Press(s, "btnRealiserTout")
+                    Press(s, "btnValiderSuivi")
+                    Press(f, "btnOK")
+                    finder.Close()
+                    done = True
+                End Sub, Sub() Click(h, Toolbar, 2), Function() done)
+            Assert.Empty(messages)
+            Dim felling = Rows(h, "INTERVENTION", "CATEGORIE = 318").Single()
+            Assert.Equal(422, CInt(felling.Value(felling.Fields.FindField("STATUT"))))
+            Dim trees = Rows(h, "ARBRE", "ID_ARBRE <= 3")
+            Assert.Equal(3, trees.Count)
+            Assert.All(trees, Sub(t)
+                                  Assert.Equal(1, CInt(t.Value(t.Fields.FindField("SOUCHE"))))
+                                  Assert.IsType(Of Date)(t.Value(t.Fields.FindField("DT_DISPARITION")))
+                                  Assert.Equal("Abattage - Intervention Abattage", t.Value(t.Fields.FindField("CAUSE_DISPARITION")))
+                              End Sub)
+            Dim other = Rows(h, "ARBRE", "ID_ARBRE = 4").Single()
+            Assert.Equal(0, CInt(other.Value(other.Fields.FindField("SOUCHE"))))
+            ug = Rows(h, "UG", "ID_UG = 1")(0)
+            Assert.Equal(301, CInt(ug.Value(ug.Fields.FindField("STATUT"))))
+        Finally
+            Finish(h)
+        End Try
+    End Sub
 End Class

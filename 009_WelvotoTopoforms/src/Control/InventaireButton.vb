@@ -1359,6 +1359,7 @@ Public Class InventaireButton
                             If Not TypeOf (rowUg.Item("ID_ARBRE")) Is DBNull Then
                                 rowUg.Item(tblUG.Column("DT_DESACTIVATION").SourceColumnName) = DateTime.Now
                                 rowUg.Item(tblUG.Column("STATUT").SourceColumnName) = 301
+                                rowUg.Update(False)
                             End If
                             ' Every UG_ARBRE child is followed, including links already closed by
                             ' DetachArbre.
