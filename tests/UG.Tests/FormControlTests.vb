@@ -71,6 +71,18 @@ Public Class FormControlTests
             Assert.Equal({"Voulez-vous copier les contraintes ?"}, s.Shown)
         End Using
     End Sub
+    ''' <summary>A tree without an earlier environment has nothing to copy: the user is told, the row stays empty.</summary>
+    <Fact>
+    Public Sub CopyButtonTellsWhenTheTreeHasNoEarlierRecord()
+        Using s As New Session
+            Click(OpenTree(s, 110, 100), "btnEnvironnement")
+            Dim env As Form = Form(s, Environnement)
+            Click(env, "btnCopier")
+            Assert.Equal({"Impossible de récupérer le dernier enregistrement créé."}, s.Shown)
+            Assert.Equal("", env.Controls.Find("cboCONDUITE", True)(0).Text)
+        End Using
+    End Sub
+
     ''' <summary>The tree's taxon added to ESPECE_FAVORITE (its name from the taxonomy cache, which OLE DB
     ''' fills in ArcMap: filled here by hand), refused twice, then cleared, refused when absent.</summary>
     <Fact>
