@@ -50,21 +50,26 @@ Public Class SuiviTests
     End Sub
 
     ''' <summary>Every 14 days (361) from DT_DEBUT to DT_FIN: three planning rows for the UG link,
-    ''' stored with the planned intervenant and listed on the follow-up form.</summary>
+    ''' stored with the planned intervenant and listed on the follow-up form, which validates with
+    ''' none of them realised yet.</summary>
     <Fact>
     Public Sub SuiviPlansTheLinksByFrequency()
         Dim h As MapHost = Start("Taille")
         Try
             Dim listed As String = Nothing
             Dim stored As List(Of ESRI.ArcGIS.Geodatabase.IRow) = Nothing
+            Dim validated As Boolean = False
             Dim messages = Answering("Intervention", Sub(f)
                                                          Dim s As Form = OpenSuivi(f, "361")
                                                          listed = Planning(s, 0)
                                                          stored = Rows(h, "PLANNING_INTERVENTION")
-                                                         Press(s, "btnCancel")
+                                                         Press(s, "btnValiderSuivi")
+                                                         validated = Not s.Visible
+                                                         If s.Visible Then Press(s, "btnCancel")
                                                          Press(f, "btnOK")
                                                      End Sub, Sub() Click(h, Toolbar, 1))
             Assert.Empty(messages)
+            Assert.True(validated)
             Assert.Equal("02.03.2026,16.03.2026,30.03.2026", listed)
             Assert.Equal({New Date(2026, 3, 2), New Date(2026, 3, 16), New Date(2026, 3, 30)}, stored.Select(Function(r) CDate(r.Value(r.Fields.FindField("DT_PLANIFIE")))).OrderBy(Function(d) d))
             Assert.All(stored, Sub(r) Assert.Equal(2, CInt(r.Value(r.Fields.FindField("ID_INTERVENANT_PLANIFIE")))))
@@ -95,7 +100,7 @@ Public Class SuiviTests
                                           Press(s, "btnCancel")
                                           Press(f, "btnCancel")
                                       End Sub, Sub() Click(h, Toolbar, 1))
-            Assert.Equal({"425,,/02.03.2026,,/2,,", "425,426,", "425,425,425/02.03.2026,16.03.2026,30.03.2026", "426,426,426/,,"}, seen)
+            Assert.Equal({"425,420,420/02.03.2026,,/2,,", "425,426,420", "425,425,425/02.03.2026,16.03.2026,30.03.2026", "426,426,426/,,"}, seen)
         Finally
             Finish(h)
         End Try
