@@ -7,49 +7,6 @@ Imports EData = Welvoto.Topoforms.Engine.Data
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>What creates the form collections (the extension in the program): hands on its workspace.</summary>
-Public Class Host
-    Implements EData.IDataObject
-    Public Ws As EData.IWorkspace
-    Public Sub Create(ByVal Parent As Welvoto.Topoforms.Engine.IObject, ByVal XMLElement As XmlElement) Implements Welvoto.Topoforms.Engine.IObject.Create
-    End Sub
-    Public Sub Destroy() Implements Welvoto.Topoforms.Engine.IObject.Destroy
-    End Sub
-    Public ReadOnly Property Identifier As String = "host" Implements Welvoto.Topoforms.Engine.IObject.Identifier
-    Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.IObject.Attribute
-        Get
-            Return [default]
-        End Get
-    End Property
-    Public ReadOnly Property Workspace As EData.IWorkspace Implements EData.IDataObject.Workspace
-        Get
-            Return Ws
-        End Get
-    End Property
-End Class
-
-''' <summary>The user's answers to message boxes; keeps what was shown.</summary>
-Public Class Answers
-    Implements IInfoMsgBox
-    Public Shown As New List(Of String)
-    Public Answer As DialogResult = DialogResult.OK
-    Public Property Caption As String Implements IInfoMsgBox.Caption
-    Public Property Owner As IntPtr Implements IInfoMsgBox.Owner
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Shown.Add(text)
-        Return Answer
-    End Function
-    Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(hWnd, text, "", buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, caption, buttons, icon, defaultButton)
-    End Function
-    Public Function Show(ByVal text As String, ByVal buttons As MessageBoxButtons, ByVal icon As MessageBoxIcon, Optional ByVal defaultButton As MessageBoxDefaultButton = MessageBoxDefaultButton.Button1) As DialogResult Implements IInfoMsgBox.Show
-        Return Show(IntPtr.Zero, text, "", buttons, icon, defaultButton)
-    End Function
-End Class
-
 ''' <summary>A workspace file in the ArcObjects stand-in's format (parcels and their wells), the
 ''' configuration (shared defaults, the ESRI workspace, the form collection the test gives),
 ''' ArcMap showing both layers, and the forms created as the extension creates them.</summary>
@@ -210,7 +167,7 @@ Public Module Fixture
 
         Dim element As XmlElement = doc.DocumentElement("forms")
         Dim c = CType(New XML(element).CreateInstance(), Welvoto.Topoforms.Engine.Binding.IDataReceiver)
-        c.Create(New Host With {.Ws = Ws}, element)
+        c.Create(New HostForm With {.Ws = Ws, .Name = "host"}, element)
         Return c
     End Function
 

@@ -8,7 +8,7 @@ Public Class HostForm
     Inherits Form
     Implements Welvoto.Topoforms.Engine.Data.IDataObject
 
-    Public Ws As IWorkspace
+    Public Ws As Welvoto.Topoforms.Engine.Data.IWorkspace
 
     Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As XmlElement) Implements IObject.Create
     End Sub
@@ -24,7 +24,7 @@ Public Class HostForm
             Return [default]
         End Get
     End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
+    Public ReadOnly Property Workspace As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
         Get
             Return Ws
         End Get
@@ -69,7 +69,7 @@ Public Class LoggingConnection
             Return [default]
         End Get
     End Property
-    Public ReadOnly Property Workspace As IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
+    Public ReadOnly Property Workspace As Welvoto.Topoforms.Engine.Data.IWorkspace Implements Welvoto.Topoforms.Engine.Data.IDataObject.Workspace
     Public ReadOnly Property Name As String = "default" Implements Welvoto.Topoforms.Engine.Data.IConnection.Name
     Public Property IsEditing As Boolean Implements Welvoto.Topoforms.Engine.Data.IConnection.IsEditing
     Public ReadOnly Property IsOpen As Boolean = True Implements Welvoto.Topoforms.Engine.Data.IConnection.IsOpen
