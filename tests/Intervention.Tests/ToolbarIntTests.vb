@@ -36,8 +36,8 @@ Public Class ToolbarIntTests
         h.Editor.StartEditing(h.Workspace)
     End Sub
 
-    ''' <summary>Felling (318) of type 354 on the active UG: the intervention, its link, and the
-    ''' stump removal (319) made with it.</summary>
+    ''' <summary>Felling (318) of type 354 on the active UG: the intervention with the name typed in
+    ''' its form, its link, and the stump removal (319) made with it.</summary>
     <Fact>
     Public Sub PlanifierCreatesTheInterventionItsLinkAndTheStumpRemoval()
         Dim h As MapHost = StartHost()
@@ -46,13 +46,14 @@ Public Class ToolbarIntTests
             SelectFeatures(h, "UG", "ID_UG = 1")
             Dim shown As New List(Of String)
             Dim messages = Answering("Intervention", Sub(f)
+                                                         If Find(f, "txtCATEGORIE").Text = "318" Then Find(f, "txtNOM").Text = "Lot A"
                                                          shown.Add(Find(f, "txtCATEGORIE").Text & "/" & Find(f, "txtTY_INTERVENTION").Text)
                                                          CType(Find(f, "btnOK"), Button).PerformClick()
                                                      End Sub, Sub() Click(h, Toolbar, 1))
             Assert.True(messages.Count = 0, String.Join(vbLf, messages))
             Assert.Equal({"318/354", "319/357"}, shown)
             Dim interventions = Rows(h, "INTERVENTION")
-            Assert.Equal({"318/Abattage", "319/Abattage-Dessouchage"},
+            Assert.Equal({"318/Lot A", "319/Lot A-Dessouchage"},
                 interventions.Select(Function(r) r.Value(r.Fields.FindField("CATEGORIE")) & "/" & r.Value(r.Fields.FindField("NOM"))).OrderBy(Function(s) s))
             Dim links = Rows(h, "UG_INTERVENTION")
             Assert.Equal(2, links.Count)

@@ -19,7 +19,9 @@
 '     table's rows, located along the routes by measure (distance along the route).
 ' Editing: outside an edit session Store/Delete write the file at once. Inside one
 ' (IWorkspaceEdit.StartEditing) changes are kept per edit operation (undo/redo, abort) and
-' StopEditing(True) writes the file, StopEditing(False) restores the data.
+' StopEditing(True) writes the file, StopEditing(False) restores the data. An operation started
+' while one is open joins it (its Stop keeps its edits in the open operation, its Abort undoes
+' them alone), as the engine's form save does inside a command's operation.
 ' HOOK for the host's editor (stand-in only): inside an edit session the workspace raises,
 ' synchronously, IWorkspaceEditHook.RowCreated(obj) on the first Store of a new row,
 ' RowChanged(obj) on later Stores, RowDeleted(obj) on Delete (before the row goes), and
@@ -48,6 +50,10 @@ Namespace ESRI.ArcGIS.Geodatabase
         Private m_editing As Boolean
         Private m_undoRedo As Boolean
         Private m_op As Dictionary(Of Tuple(Of String, Integer), Object())
+        ' Operations started while one is open (a form saved inside a command's operation): each
+        ' notes the rows it touches, so that it can be aborted alone; stopping it leaves its edits
+        ' to the operation that encloses it.
+        Private ReadOnly m_inner As New List(Of Dictionary(Of Tuple(Of String, Integer), Object()))
         Private m_session As New Dictionary(Of Tuple(Of String, Integer), Object())
         Private ReadOnly m_undo As New List(Of EditOperation)
         Private ReadOnly m_redo As New List(Of EditOperation)
@@ -223,12 +229,13 @@ Namespace ESRI.ArcGIS.Geodatabase
         Public Sub StartEditing(ByVal withUndoRedo As Boolean) Implements IWorkspaceEdit.StartEditing
             If m_editing Then Throw New COMException("The workspace is already being edited.")
             m_editing = True : m_undoRedo = withUndoRedo
-            m_session.Clear() : m_undo.Clear() : m_redo.Clear() : m_op = Nothing
+            m_session.Clear() : m_undo.Clear() : m_redo.Clear() : m_op = Nothing : m_inner.Clear()
             RaiseEvent OnStartEditing(withUndoRedo)
         End Sub
 
         Public Sub StopEditing(ByVal saveEdits As Boolean) Implements IWorkspaceEdit.StopEditing
             If Not m_editing Then Throw New COMException("The workspace is not being edited.")
+            m_inner.Clear()
             If m_op IsNot Nothing Then AbortEditOperation()
             If saveEdits Then
                 Save()
@@ -246,13 +253,14 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public Sub StartEditOperation() Implements IWorkspaceEdit.StartEditOperation
             If Not m_editing Then Throw New COMException("An edit operation needs an edit session.")
-            If m_op IsNot Nothing Then Throw New COMException("An edit operation is already started.")
+            If m_op IsNot Nothing Then m_inner.Add(New Dictionary(Of Tuple(Of String, Integer), Object())) : Return
             m_op = New Dictionary(Of Tuple(Of String, Integer), Object())
             RaiseEvent OnStartEditOperation()
         End Sub
 
         Public Sub StopEditOperation() Implements IWorkspaceEdit.StopEditOperation
             If m_op Is Nothing Then Throw New COMException("No edit operation is started.")
+            If m_inner.Count > 0 Then m_inner.RemoveAt(m_inner.Count - 1) : Return
             RaiseEvent BeforeStopEditOperation()
             Dim op As New EditOperation With {.Before = m_op}
             For Each k As Tuple(Of String, Integer) In m_op.Keys
@@ -265,6 +273,11 @@ Namespace ESRI.ArcGIS.Geodatabase
 
         Public Sub AbortEditOperation() Implements IWorkspaceEdit.AbortEditOperation
             If m_op Is Nothing Then Throw New COMException("No edit operation is started.")
+            If m_inner.Count > 0 Then
+                ApplyStates(m_inner(m_inner.Count - 1))
+                m_inner.RemoveAt(m_inner.Count - 1)
+                Return
+            End If
             ApplyStates(m_op)
             m_op = Nothing
             RaiseEvent OnAbortEditOperation()
@@ -333,6 +346,9 @@ Namespace ESRI.ArcGIS.Geodatabase
         Friend Sub RecordBefore(ByVal table As String, ByVal oid As Integer, ByVal before As Object())
             Dim k As Tuple(Of String, Integer) = Tuple.Create(table, oid)
             If m_op IsNot Nothing AndAlso Not m_op.ContainsKey(k) Then m_op(k) = before
+            For Each inner As Dictionary(Of Tuple(Of String, Integer), Object()) In m_inner
+                If Not inner.ContainsKey(k) Then inner(k) = before
+            Next
             If m_editing AndAlso Not m_session.ContainsKey(k) Then m_session(k) = before
         End Sub
 
