@@ -228,4 +228,23 @@ Public Class FormControlTests
             Assert.Equal(381, CInt(Session.Value(s.Rows("ENVIRONNEMENT", "ID_ENVIRONNEMENT <> 1").Single(), "CONDUITE")))
         End Using
     End Sub
+    ''' <summary>A constraint chosen in the list's combo is saved at once, with the new environment it
+    ''' belongs to; the saved rows are not loaded a second time as if the user had drawn them.</summary>
+    <Fact>
+    Public Sub EditableListViewSavesTheConstraintChosenInACopiedEnvironment()
+        Using s As New Session
+            Click(OpenTree(s, 100, 100), "btnEnvironnement")
+            Dim env As Form = Form(s, Environnement)
+            s.Answer = DialogResult.Yes
+            Click(env, "btnCopier")
+            Dim list = CType(env.Controls.Find("lsvContraintes", True)(0), ListView)
+            Dim combo = CType(DoubleClick(list), ComboBox)
+            combo.SelectedIndex = combo.Items.Count - 1
+            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            Click(env, "btnOK")
+            Dim saved = s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single()
+            Dim constraints = s.Rows("CONTRAINTE", "ID_ENVIRONNEMENT = " & CStr(Session.Value(saved, "ID_ENVIRONNEMENT")))
+            Assert.Equal({371, 371}, constraints.Select(Function(r) CInt(Session.Value(r, "TY_CONTRAINTE"))))
+        End Using
+    End Sub
 End Class

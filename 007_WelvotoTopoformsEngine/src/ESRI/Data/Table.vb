@@ -890,26 +890,33 @@ Namespace ESRI.Data
         ''' Writes the rows back to the geodatabase before they are accepted: an added or modified
         ''' row is synchronised into its ESRI row (a new buffer when it has none) and stored, which
         ''' gives a new row its OID; a deleted row is deleted by OID. The rows still in the table are then accepted: they
-        ''' never go through the table's data adapter.
+        ''' never go through the table's data adapter. Like a write through that adapter, these writes raise no
+        ''' editor events to the application (CancelEvents is on while they run).
         ''' </summary>
         Protected Overrides Function Update(ByVal rows() As Engine.Data.IRow) As Integer
             If rows Is Nothing OrElse rows.Length = 0 Then Return 0
             OpenTable()
-            For Each pRow As Row In rows
-                Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = pRow.ESRIRow
-                Select Case CType(pRow, DataRow).RowState
-                    Case DataRowState.Deleted
-                        If esriRow IsNot Nothing AndAlso esriRow.OID <> -1 Then DeleteRow(esriRow)
-                    Case DataRowState.Added, DataRowState.Modified
-                        If esriRow Is Nothing Then esriRow = m_esriTable.CreateRowBuffer
-                        SynchroniseRow(esriRow, pRow)
-                        esriRow.Store()
-                        If Not m_loadedRows.Contains(esriRow.OID) Then m_loadedRows.Add(esriRow.OID)
-                        ReLoadData(pRow, esriRow, False)
-                        pRow.SetESRIRow(esriRow)
-                End Select
-                If CType(pRow, DataRow).RowState <> DataRowState.Detached Then CType(pRow, DataRow).AcceptChanges()
-            Next
+            Dim cancelEvents As Boolean = App.CancelEvents
+            App.CancelEvents = True
+            Try
+                For Each pRow As Row In rows
+                    Dim esriRow As Global.ESRI.ArcGIS.Geodatabase.IRow = pRow.ESRIRow
+                    Select Case CType(pRow, DataRow).RowState
+                        Case DataRowState.Deleted
+                            If esriRow IsNot Nothing AndAlso esriRow.OID <> -1 Then DeleteRow(esriRow)
+                        Case DataRowState.Added, DataRowState.Modified
+                            If esriRow Is Nothing Then esriRow = m_esriTable.CreateRowBuffer
+                            SynchroniseRow(esriRow, pRow)
+                            esriRow.Store()
+                            If Not m_loadedRows.Contains(esriRow.OID) Then m_loadedRows.Add(esriRow.OID)
+                            ReLoadData(pRow, esriRow, False)
+                            pRow.SetESRIRow(esriRow)
+                    End Select
+                    If CType(pRow, DataRow).RowState <> DataRowState.Detached Then CType(pRow, DataRow).AcceptChanges()
+                Next
+            Finally
+                App.CancelEvents = cancelEvents
+            End Try
             Return rows.Length
         End Function
 
