@@ -227,6 +227,7 @@ Public Class MapHost
     Private Declare Function XFree Lib "libX11" (ByVal data As IntPtr) As Integer
     Private Declare Function XReparentWindow Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr, ByVal parent As IntPtr, ByVal x As Integer, ByVal y As Integer) As Integer
     Private Declare Function XFlush Lib "libX11" (ByVal display As IntPtr) As Integer
+    Private Declare Function XRaiseWindow Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr) As Integer
     Private m_display As IntPtr
 
     Private Shared Function XParent(ByVal display As IntPtr, ByVal w As IntPtr) As IntPtr
@@ -254,9 +255,22 @@ Public Class MapHost
                     XReparentWindow(m_display, frame, root, f.Left, f.Top)
                     XFlush(m_display)
                 End If
+                RaiseListEditors(f)
             Next
         Catch ex As DllNotFoundException
         End Try
+    End Sub
+
+    ''' <summary>Mono keeps a list view's own item area above the controls placed in the list, so
+    ''' an editor the list shows over a cell (combo, date picker) is raised above it.</summary>
+    Private Sub RaiseListEditors(ByVal parent As Control)
+        For Each c As Control In parent.Controls
+            If TypeOf parent Is ListView AndAlso c.Visible AndAlso c.IsHandleCreated Then
+                XRaiseWindow(m_display, XParent(m_display, c.Handle))
+                XFlush(m_display)
+            End If
+            RaiseListEditors(c)
+        Next
     End Sub
 
     Private Function CurrentTool() As ITool
