@@ -237,7 +237,9 @@ Namespace ESRI.ArcGIS.Editor
                 Return m_currentTemplate
             End Get
             Set(ByVal value As IEditTemplate)
+                ' As in ArcMap, choosing a template makes its layer the editor's current layer.
                 m_currentTemplate = value
+                If value IsNot Nothing AndAlso TypeOf value.Layer Is IFeatureLayer Then SetCurrentLayer(CType(value.Layer, IFeatureLayer), 0)
             End Set
         End Property
 
