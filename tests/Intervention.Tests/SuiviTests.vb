@@ -149,4 +149,37 @@ Public Class SuiviTests
             Finish(h)
         End Try
     End Sub
+
+    ''' <summary>A one-off intervention (no FREQUENCE), validated, then reopened through Modifier
+    ''' and made weekly: Valider replaces its single planning row by the weekly series.</summary>
+    <Fact>
+    Public Sub ValiderReplansAOneOffInterventionMadeWeekly()
+        Dim h As MapHost = Start("Taille")
+        Try
+            Dim messages = Answering("Intervention", Sub(f)
+                                                         Find(f, "txtDT_DEBUT").Text = "02.03.2026"
+                                                         Find(f, "txtDT_FIN").Text = "30.03.2026"
+                                                         Find(f, "txtID_INTERVENANT_PREVU").Text = "2"
+                                                         Press(f, "btnValider")
+                                                     End Sub, Sub() Click(h, Toolbar, 1))
+            Assert.Single(Rows(h, "PLANNING_INTERVENTION"))
+            Dim done As Boolean = False
+            messages.AddRange(Answering("Recherche d'interventions",
+                Sub(f)
+                    Press(f, "btnFind")
+                    Dim list As ListView = CType(Find(f, "lvwFound"), ListView)
+                    list.Items(0).Selected = True
+                    GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
+                    Dim o As Form = Application.OpenForms.Cast(Of Form)().First(Function(x) x.Visible AndAlso x.Text = "Intervention")
+                    Find(o, "txtFREQUENCE").Text = "360"
+                    Press(o, "btnValider")
+                    done = True
+                    f.Close()
+                End Sub, Sub() Click(h, Toolbar, 2), Function() done))
+            Assert.Empty(messages)
+            Assert.Equal({2, 9, 16, 23, 30}, Rows(h, "PLANNING_INTERVENTION").Select(Function(r) CDate(r.Value(r.Fields.FindField("DT_PLANIFIE"))).Day).OrderBy(Function(d) d))
+        Finally
+            Finish(h)
+        End Try
+    End Sub
 End Class

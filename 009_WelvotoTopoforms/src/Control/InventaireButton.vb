@@ -1050,10 +1050,11 @@ Public Class InventaireButton
             ' returns, so its own flag is not taken for an edit.
             If rowInt.Dirty Then
                 ' If the stored start or end date is empty, isNewDate stays False and existing
-                ' planning rows are kept, whatever the new frequency or dates.
+                ' planning rows are kept, whatever the new frequency or dates. A one-off
+                ' intervention stored without a frequency that becomes recurring is replanned.
                 If TypeOf (rowInt.ESRIRow.Value(fld_dt_prev)) Is DBNull Or TypeOf (rowInt.ESRIRow.Value(fld_dt_real)) Is DBNull Then
                     isNewDate = False
-                ElseIf rowInt.Item(pTblIntervention.Column("FREQUENCE").SourceColumnName) <> rowInt.ESRIRow.Value(fld_freq) _
+                ElseIf TypeOf (rowInt.ESRIRow.Value(fld_freq)) Is DBNull OrElse rowInt.Item(pTblIntervention.Column("FREQUENCE").SourceColumnName) <> rowInt.ESRIRow.Value(fld_freq) _
                     Or rowInt.Item(pTblIntervention.Column("DT_DEBUT").SourceColumnName) <> rowInt.ESRIRow.Value(fld_dt_prev) _
                     Or rowInt.Item(pTblIntervention.Column("DT_FIN").SourceColumnName) <> rowInt.ESRIRow.Value(fld_dt_real) Then
                     isNewDate = True
