@@ -53,6 +53,8 @@ Public Class ListViewTests
         Assert.Equal("B", probe.LastRows.Single()("CODE"))
     End Sub
 
+    ''' <summary>On a form without an Add button a double-click on empty space does nothing; with
+    ''' one, it clicks it.</summary>
     <Fact>
     Public Sub DoubleClickOnEmptySpaceClicksTheAddButton()
         Dim host = NewHost()
@@ -60,9 +62,11 @@ Public Class ListViewTests
         Welvoto.Topoforms.Engine.Binding.DataReceiverCollection.AddDataReceiver("form", probe)
         Dim list As New C.ListView.ListView With {.Name = "lstChildren", .View = View.Details, .Height = 200}
         BindControl(host, list, ListXml("ColumnHeaders")).BindData(Rows(host, "PARENT", "ID = 2"))
+        host.Show()
+        Raise(list, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 150, 0))
+        Raise(list, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 2, 5, 150, 0))
         Dim add As New C.Button With {.Name = "btnAdd", .Behaviour = C.Button.BehaviourType.Add}
         BindControl(host, add, "<control data_sender_node=""ds"">" & Sender("ds", "form") & "</control>")
-        host.Show()
         Raise(list, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 150, 0))
         Raise(list, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 2, 5, 150, 0))
         host.Close()

@@ -306,7 +306,7 @@ Namespace Control.ListView
           ' disabled.
           If (m_pListViewItem Is Nothing) Then
             Dim btnAdd As Welvoto.Topoforms.Engine.Control.Button = GetControlAdd(Me.Parent)
-            If btnAdd Is Nothing Then
+            If btnAdd Is Nothing AndAlso Me.Parent.Parent IsNot Nothing Then
               btnAdd = GetControlAdd(Me.Parent.Parent)
             End If
             If btnAdd Is Nothing OrElse Not btnAdd.Enabled Then Exit Sub

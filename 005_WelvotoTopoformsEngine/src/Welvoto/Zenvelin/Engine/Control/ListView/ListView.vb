@@ -561,7 +561,7 @@ Public Class ListView
             ' release does not click it again.
             If m_bDoubleClick And item Is Nothing Then
                 Dim cmd As Button = modGlobal.GetControlAdd(Me.Parent)
-                If cmd Is Nothing Then cmd = modGlobal.GetControlAdd(Me.Parent.Parent)
+                If cmd Is Nothing AndAlso Me.Parent.Parent IsNot Nothing Then cmd = modGlobal.GetControlAdd(Me.Parent.Parent)
 
                 If cmd IsNot Nothing AndAlso cmd.Enabled Then
                     m_bDoubleClick = False
