@@ -106,4 +106,31 @@ Public Module Host
     Public Function Find(ByVal f As Form, ByVal name As String) As Control
         Return f.Controls.Find(name, True)(0)
     End Function
+
+    ''' <summary>Actor Dupont, manager Ville, the intervention category (interventions toolbar), editing started.</summary>
+    Public Sub Prepare(ByVal h As MapHost, ByVal category As String)
+        Combo(h, 0, 0).SelectedItem = "Dupont - Marie"
+        Combo(h, 0, 1).SelectedItem = "Ville"
+        Combo(h, 3, 0).SelectedItem = category
+        h.Editor.StartEditing(h.Workspace)
+    End Sub
+
+    ''' <summary>Modifier intervention: finds the category's interventions, opens the first listed and
+    ''' runs <paramref name="job"/> on its form, then closes the form (if still open) and the finder;
+    ''' returns the messages shown.</summary>
+    Public Function Modify(ByVal h As MapHost, ByVal job As Action(Of Form)) As List(Of String)
+        Dim done As Boolean = False
+        Return Answering("Recherche d'interventions",
+            Sub(finder)
+                CType(Find(finder, "btnFind"), Button).PerformClick()
+                Dim list As ListView = CType(Find(finder, "lvwFound"), ListView)
+                list.Items(0).Selected = True
+                GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
+                Dim intervention As Form = finder.OwnedForms.Single(Function(o) o.Text = "Intervention")
+                job(intervention)
+                If intervention.Visible Then intervention.Hide()
+                finder.Hide()
+                done = True
+            End Sub, Sub() Click(h, 3, 2), Function() done)
+    End Function
 End Module

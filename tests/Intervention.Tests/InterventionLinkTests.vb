@@ -34,29 +34,14 @@ Public Class InterventionLinkTests
         Try
             AddUG(h, 2, "VILLE")
             AddUG(h, 3, "CANTON")
-            Combo(h, 0, 0).SelectedItem = "Dupont - Marie"
-            Combo(h, 0, 1).SelectedItem = "Ville"
-            Combo(h, Toolbar, 0).SelectedItem = "Taille"
-            h.Editor.StartEditing(h.Workspace)
+            Prepare(h, "Taille")
             SelectFeatures(h, "UG", "ID_UG = 1")
             Answering("Intervention", Sub(f)
                                           Find(f, "txtDT_DEBUT").Text = "01.03.2026"
                                           Find(f, "txtID_INTERVENANT_PREVU").Text = "1"
                                           CType(Find(f, "btnOK"), Button).PerformClick()
                                       End Sub, Sub() Click(h, Toolbar, 1))
-            Dim done As Boolean
-            Dim messages = Answering("Recherche d'interventions",
-                Sub(finder)
-                    CType(Find(finder, "btnFind"), Button).PerformClick()
-                    Dim list As ListView = CType(Find(finder, "lvwFound"), ListView)
-                    list.Items(0).Selected = True
-                    GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
-                    Dim intervention As Form = finder.OwnedForms.Single(Function(o) o.Text = "Intervention")
-                    job(h, intervention)
-                    intervention.Hide()
-                    finder.Hide()
-                    done = True
-                End Sub, Sub() Click(h, Toolbar, 2), Function() done)
+            Dim messages = Modify(h, Sub(intervention) job(h, intervention))
             check(h, messages)
         Finally
             h.Editor.StopEditing(False)

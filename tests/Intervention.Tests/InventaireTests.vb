@@ -5,10 +5,7 @@ Public Class InventaireTests
     Private Const Toolbar As Integer = 3
 
     Private Shared Sub Prepare(ByVal h As MapHost, ByVal category As String)
-        Combo(h, 0, 0).SelectedItem = "Dupont - Marie"
-        Combo(h, 0, 1).SelectedItem = "Ville"
-        Combo(h, Toolbar, 0).SelectedItem = category
-        h.Editor.StartEditing(h.Workspace)
+        Host.Prepare(h, category)
         SelectFeatures(h, "UG", "ID_UG = 1")
     End Sub
 

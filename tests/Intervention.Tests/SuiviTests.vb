@@ -9,10 +9,7 @@ Public Class SuiviTests
     Private Shared Function Start(ByVal category As String) As MapHost
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-CH")
         Dim h As MapHost = StartHost()
-        Combo(h, 0, 0).SelectedItem = "Dupont - Marie"
-        Combo(h, 0, 1).SelectedItem = "Ville"
-        Combo(h, Toolbar, 0).SelectedItem = category
-        h.Editor.StartEditing(h.Workspace)
+        Prepare(h, category)
         SelectFeatures(h, "UG", "ID_UG = 1")
         Return h
     End Function
@@ -116,21 +113,12 @@ Public Class SuiviTests
             ug.Value(ug.Fields.FindField("ID_ARBRE")) = 1
             ug.Store()
             Answering("Intervention", Sub(f) Press(f, "btnOK"), Sub() Click(h, Toolbar, 1))
-            Dim done As Boolean = False
-            Dim messages = Answering("Recherche d'interventions",
-                Sub(finder)
-                    Press(finder, "btnFind")
-                    Dim list As ListView = CType(Find(finder, "lvwFound"), ListView)
-                    list.Items(0).Selected = True
-                    GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
-                    Dim f As Form = Application.OpenForms.Cast(Of Form)().Single(Function(o) o.Visible AndAlso o.Text = "Intervention")
-                    Dim s As Form = OpenSuivi(f, "")
-                    Press(s, "btnRealiserTout")
-                    Press(s, "btnValiderSuivi")
-                    Press(f, "btnOK")
-                    finder.Close()
-                    done = True
-                End Sub, Sub() Click(h, Toolbar, 2), Function() done)
+            Dim messages = Modify(h, Sub(f)
+                                         Dim s As Form = OpenSuivi(f, "")
+                                         Press(s, "btnRealiserTout")
+                                         Press(s, "btnValiderSuivi")
+                                         Press(f, "btnOK")
+                                     End Sub)
             Assert.Empty(messages)
             Dim felling = Rows(h, "INTERVENTION", "CATEGORIE = 318").Single()
             Assert.Equal(422, CInt(felling.Value(felling.Fields.FindField("STATUT"))))
@@ -163,19 +151,10 @@ Public Class SuiviTests
                                                          Press(f, "btnValider")
                                                      End Sub, Sub() Click(h, Toolbar, 1))
             Assert.Single(Rows(h, "PLANNING_INTERVENTION"))
-            Dim done As Boolean = False
-            messages.AddRange(Answering("Recherche d'interventions",
-                Sub(f)
-                    Press(f, "btnFind")
-                    Dim list As ListView = CType(Find(f, "lvwFound"), ListView)
-                    list.Items(0).Selected = True
-                    GetType(Control).GetMethod("OnDoubleClick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(list, {EventArgs.Empty})
-                    Dim o As Form = Application.OpenForms.Cast(Of Form)().First(Function(x) x.Visible AndAlso x.Text = "Intervention")
-                    Find(o, "txtFREQUENCE").Text = "360"
-                    Press(o, "btnValider")
-                    done = True
-                    f.Close()
-                End Sub, Sub() Click(h, Toolbar, 2), Function() done))
+            messages.AddRange(Modify(h, Sub(f)
+                                            Find(f, "txtFREQUENCE").Text = "360"
+                                            Press(f, "btnValider")
+                                        End Sub))
             Assert.Empty(messages)
             Assert.Equal({2, 9, 16, 23, 30}, Rows(h, "PLANNING_INTERVENTION").Select(Function(r) CDate(r.Value(r.Fields.FindField("DT_PLANIFIE"))).Day).OrderBy(Function(d) d))
         Finally

@@ -29,13 +29,6 @@ Public Class ToolbarIntTests
         End Try
     End Sub
 
-    Private Shared Sub Prepare(ByVal h As MapHost, ByVal category As String)
-        Combo(h, 0, 0).SelectedItem = "Dupont - Marie"
-        Combo(h, 0, 1).SelectedItem = "Ville"
-        Combo(h, Toolbar, 0).SelectedItem = category
-        h.Editor.StartEditing(h.Workspace)
-    End Sub
-
     ''' <summary>Felling (318) of type 354 on the active UG: the intervention with the name typed in
     ''' its form, its link, and the stump removal (319) made with it.</summary>
     <Fact>

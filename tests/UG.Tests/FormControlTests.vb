@@ -54,20 +54,30 @@ Public Class FormControlTests
         Application.DoEvents()
     End Sub
 
+    ''' <summary>Tree 1's environment form with its last environment copied, constraints included.</summary>
+    Private Shared Function CopyLastEnvironment(ByVal s As Session) As Form
+        Click(OpenTree(s, 100, 100), "btnEnvironnement")
+        Dim env As Form = Form(s, Environnement)
+        s.Answer = DialogResult.Yes
+        Click(env, "btnCopier")
+        Return env
+    End Function
+
+    ''' <summary>The constraint types stored for tree 1's new environment, in order.</summary>
+    Private Shared Function SavedConstraints(ByVal s As Session) As IEnumerable(Of Integer)
+        Dim saved = s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single()
+        Return s.Rows("CONTRAINTE", "ID_ENVIRONNEMENT = " & CStr(Session.Value(saved, "ID_ENVIRONNEMENT"))).Select(Function(r) CInt(Session.Value(r, "TY_CONTRAINTE"))).OrderBy(Function(v) v)
+    End Function
+
     <Fact>
     Public Sub CopyButtonCopiesTheTreesLastEnvironmentAndItsConstraints()
         Using s As New Session
-            Click(OpenTree(s, 100, 100), "btnEnvironnement")
-            Dim env As Form = Form(s, Environnement)
-            s.Answer = DialogResult.Yes
-            Click(env, "btnCopier")
+            Dim env As Form = CopyLastEnvironment(s)
             Assert.Equal("Forme libre", env.Controls.Find("cboCONDUITE", True)(0).Text)
             Assert.Equal(2, CType(env.Controls.Find("lsvContraintes", True)(0), ListView).Items.Count)
             Click(env, "btnOK")
-            Dim saved = s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single()
-            Assert.Equal(380, CInt(Session.Value(saved, "CONDUITE")))
-            Dim constraints = s.Rows("CONTRAINTE", "ID_ENVIRONNEMENT = " & CStr(Session.Value(saved, "ID_ENVIRONNEMENT")))
-            Assert.Equal({370, 371}, constraints.Select(Function(r) CInt(Session.Value(r, "TY_CONTRAINTE"))).OrderBy(Function(v) v))
+            Assert.Equal(380, CInt(Session.Value(s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single(), "CONDUITE")))
+            Assert.Equal({370, 371}, SavedConstraints(s))
             Assert.Equal({"Voulez-vous copier les contraintes ?"}, s.Shown)
         End Using
     End Sub
@@ -233,18 +243,13 @@ Public Class FormControlTests
     <Fact>
     Public Sub EditableListViewSavesTheConstraintChosenInACopiedEnvironment()
         Using s As New Session
-            Click(OpenTree(s, 100, 100), "btnEnvironnement")
-            Dim env As Form = Form(s, Environnement)
-            s.Answer = DialogResult.Yes
-            Click(env, "btnCopier")
+            Dim env As Form = CopyLastEnvironment(s)
             Dim list = CType(env.Controls.Find("lsvContraintes", True)(0), ListView)
             Dim combo = CType(DoubleClick(list), ComboBox)
             combo.SelectedIndex = combo.Items.Count - 1
             list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
             Click(env, "btnOK")
-            Dim saved = s.Rows("ENVIRONNEMENT", "ID_ARBRE = 1 AND ID_ENVIRONNEMENT <> 1").Single()
-            Dim constraints = s.Rows("CONTRAINTE", "ID_ENVIRONNEMENT = " & CStr(Session.Value(saved, "ID_ENVIRONNEMENT")))
-            Assert.Equal({371, 371}, constraints.Select(Function(r) CInt(Session.Value(r, "TY_CONTRAINTE"))))
+            Assert.Equal({371, 371}, SavedConstraints(s))
         End Using
     End Sub
 End Class
