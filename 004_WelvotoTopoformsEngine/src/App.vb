@@ -544,7 +544,7 @@ Public Class App
             End If
         End Try
 
-        Return System.Text.Encoding.UTF8.GetString(baDecrypted, 0, iSize)
+        Return System.Text.Encoding.UTF8.GetString(baDecrypted, 0, iSize - 1)
 
     End Function
 #End Region

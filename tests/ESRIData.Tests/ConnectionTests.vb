@@ -32,7 +32,7 @@ End Class
 Public Class ConnectionTests
     Private Const Server As String = "workspace_factory_assembly_name=""ESRIData.Tests"" workspace_factory_class_name=""ESRIData.Tests.ServerFactory"" "
 
-    ''' <summary>The password encrypted with the key and IV the registry holds for TopoForms.</summary>
+    ''' <summary>The password and its closing NUL encrypted with the key and IV the registry holds for TopoForms.</summary>
     Private Shared Function Encrypted(ByVal password As String) As String
         Dim key As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
         Dim iv As Byte() = Enumerable.Range(100, 16).Select(Function(i) CByte(i)).ToArray()
@@ -40,7 +40,7 @@ Public Class ConnectionTests
             k.SetValue("AesKey", BitConverter.ToString(key).Replace("-", ""))
             k.SetValue("AesIV", BitConverter.ToString(iv).Replace("-", ""))
         End Using
-        Dim plain As Byte() = System.Text.Encoding.UTF8.GetBytes(password)
+        Dim plain As Byte() = System.Text.Encoding.UTF8.GetBytes(password & vbNullChar)
         Using aes As New RijndaelManaged With {.Mode = CipherMode.CFB, .Padding = PaddingMode.Zeros, .KeySize = 128, .BlockSize = 128, .Key = key, .IV = iv}
             Return Convert.ToBase64String(aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length).Take(plain.Length).ToArray())
         End Using

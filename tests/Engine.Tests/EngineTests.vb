@@ -102,11 +102,13 @@ Public Class RegistryTests
         Assert.Contains(dir, ex.Message)
     End Sub
 
+    ''' <summary>The encrypted text holds the password and its closing NUL (one byte more than
+    ''' the password), the last byte the decryptor leaves out.</summary>
     <Fact>
     Public Sub AesDecryptPassUsesRegistryKeyAndIV()
         Dim key As Byte() = Enumerable.Range(1, 16).Select(Function(i) CByte(i)).ToArray()
         Dim iv As Byte() = Enumerable.Range(100, 16).Select(Function(i) CByte(i)).ToArray()
-        Dim plain As Byte() = System.Text.Encoding.UTF8.GetBytes("s3cret-pass")
+        Dim plain As Byte() = System.Text.Encoding.UTF8.GetBytes("s3cret-pass" & vbNullChar)
         Dim cipher As Byte()
         Using aes As New RijndaelManaged With {.Mode = CipherMode.CFB, .Padding = PaddingMode.Zeros, .KeySize = 128, .BlockSize = 128, .Key = key, .IV = iv}
             cipher = aes.CreateEncryptor().TransformFinalBlock(plain, 0, plain.Length).Take(plain.Length).ToArray()
