@@ -85,10 +85,15 @@ Public Class TraceTests
     End Sub
 End Class
 
-''' <summary>Registry values of the engine (Mono's file-backed registry); run one at a time.</summary>
+''' <summary>Registry values of the engine, in a machine registry of the tests' own (Mono's file
+''' registry), so that the machine's values, the licence's among them, are left alone.</summary>
 Public Class RegistryTests
     Private Shared ReadOnly AppKey As String = "Software\Welvoto\TopoForms\Version " & App.GetTopoFormsVersion() & "\Application"
     Private Const LicenceKey As String = "SYSTEM\\CurrentControlSet\\Hardware Profiles\\Security\TPFRMS"
+
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "engine-tests-" & Guid.NewGuid().ToString("N"), "registry"))
+    End Sub
 
     <Fact>
     Public Sub WorkspacePathComesFromRegistryAndMustExist()

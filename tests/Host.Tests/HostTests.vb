@@ -16,6 +16,11 @@ Public Class HostTests
     Private ReadOnly m_shown As New List(Of String)
     Private ReadOnly m_user As New Timer With {.Interval = 200}
 
+    Shared Sub New()
+        ' A machine registry of its own (Mono's file registry): the machine's values, the licence's among them, are left alone.
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Path.GetTempPath(), "host-tests-" & Guid.NewGuid().ToString("N"), "registry"))
+    End Sub
+
     Public Sub New()
         AddHandler m_user.Tick, Sub()
                                     For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
