@@ -159,11 +159,6 @@ Namespace ESRI.ArcGIS.ArcMapUI
         Public Sub RaiseOpenDocument()
             RaiseEvent OpenDocument()
         End Sub
-
-        ''' <summary>Called by the host when it starts a new, empty document.</summary>
-        Public Sub RaiseNewDocument()
-            RaiseEvent NewDocument()
-        End Sub
     End Class
 
     ''' <summary>ArcMap's application object: document, status bar, current tool, and the

@@ -738,48 +738,6 @@ Namespace ESRI.ArcGIS.Carto
         End Property
     End Class
 
-    Public Class RasterLayer
-        Implements IRasterLayer
-
-        Private m_name As String
-        Private m_visible As Boolean = True
-        Private m_raster As IRaster
-
-        Public Sub CreateFromRaster(ByVal raster As IRaster)
-            m_raster = raster
-        End Sub
-
-        Public ReadOnly Property Raster() As IRaster Implements IRasterLayer.Raster
-            Get
-                Return m_raster
-            End Get
-        End Property
-
-        Public Property Name() As String Implements ILayer.Name
-            Get
-                Return m_name
-            End Get
-            Set(ByVal value As String)
-                m_name = value
-            End Set
-        End Property
-
-        Public Property Visible() As Boolean Implements ILayer.Visible
-            Get
-                Return m_visible
-            End Get
-            Set(ByVal value As Boolean)
-                m_visible = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Valid() As Boolean Implements ILayer.Valid
-            Get
-                Return m_raster IsNot Nothing
-            End Get
-        End Property
-    End Class
-
     ' ---- edit templates ----
 
     Public Interface IEditTemplate

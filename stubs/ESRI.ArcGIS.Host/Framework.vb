@@ -232,7 +232,6 @@ Namespace ESRI.ArcGIS.Framework
         Implements IStatusBar, IAnimationProgressor
 
         Private ReadOnly m_messages As New Dictionary(Of Integer, String)
-        Private m_animating As Boolean
 
         Public Property Message(ByVal pane As Integer) As String Implements IStatusBar.Message
             Get
@@ -251,19 +250,10 @@ Namespace ESRI.ArcGIS.Framework
             End Get
         End Property
 
-        ''' <summary>True between Show and Hide of the progress animation.</summary>
-        Public ReadOnly Property Animating() As Boolean
-            Get
-                Return m_animating
-            End Get
-        End Property
-
         Public Sub Show() Implements IAnimationProgressor.Show
-            m_animating = True
         End Sub
 
         Public Sub Hide() Implements IAnimationProgressor.Hide
-            m_animating = False
         End Sub
     End Class
 

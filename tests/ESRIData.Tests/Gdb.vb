@@ -156,10 +156,17 @@ Public Module Gdb
             layer.FeatureClass = fws.OpenFeatureClass(fc)
             doc.FocusMap.AddLayer(layer)
         Next
-        Dim raster As New RasterLayer() With {.Name = "ELEV"}
-        raster.CreateFromRaster(CType(fws, ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2).OpenRasterDataset("ELEV").CreateDefaultRaster())
-        doc.FocusMap.AddLayer(raster)
+        doc.FocusMap.AddLayer(New ElevLayer With {.Raster = CType(fws, ESRI.ArcGIS.DataSourcesRaster.IRasterWorkspace2).OpenRasterDataset("ELEV").CreateDefaultRaster()})
         Welvoto.Topoforms.Engine.ESRI.Data.modGlobal.ArcMap = app
         Return app
     End Function
+
+    ''' <summary>The raster layer ELEV as a user adds it to ArcMap's map.</summary>
+    Private Class ElevLayer
+        Implements IRasterLayer
+        Public Property Raster As IRaster Implements IRasterLayer.Raster
+        Public Property Name As String = "ELEV" Implements ILayer.Name
+        Public Property Visible As Boolean = True Implements ILayer.Visible
+        Public ReadOnly Property Valid As Boolean = True Implements ILayer.Valid
+    End Class
 End Module

@@ -148,12 +148,6 @@ Namespace ESRI.ArcGIS.Geometry
             End Get
         End Property
 
-        Public Sub Simplify() Implements ITopologicalOperator.Simplify
-            Dim g As NG.Geometry = ToNts()
-            If Not g.IsValid Then g = NetTopologySuite.Geometries.Utilities.GeometryFixer.Fix(g)
-            SetFromNts(g)
-        End Sub
-
         Public Function Buffer(ByVal distance As Double) As IGeometry Implements ITopologicalOperator.Buffer
             Return Result(ToNts().Buffer(distance), esriGeometryType.esriGeometryPolygon)
         End Function
@@ -173,23 +167,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public Function Union(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Union
             Return Result(ToNts().Union(Nts(other)), GeometryType)
         End Function
-
-        Public Function Intersect(ByVal other As IGeometry, ByVal resultDimension As esriGeometryDimension) As IGeometry Implements ITopologicalOperator.Intersect
-            Dim hint As esriGeometryType = esriGeometryType.esriGeometryPoint
-            If resultDimension = esriGeometryDimension.esriGeometry1Dimension Then hint = esriGeometryType.esriGeometryPolyline
-            If resultDimension = esriGeometryDimension.esriGeometry2Dimension Then hint = esriGeometryType.esriGeometryPolygon
-            Return Result(ToNts().Intersection(Nts(other)), hint)
-        End Function
-
-        Public Function Difference(ByVal other As IGeometry) As IGeometry Implements ITopologicalOperator.Difference
-            Return Result(ToNts().Difference(Nts(other)), GeometryType)
-        End Function
-
-        Public ReadOnly Property Boundary() As IGeometry Implements ITopologicalOperator.Boundary
-            Get
-                Return Result(ToNts().Boundary, esriGeometryType.esriGeometryPolyline)
-            End Get
-        End Property
 
         ''' <summary>
         ''' Cuts a polygon by a polyline: the polygon's boundary and the cutter are noded and
@@ -235,32 +212,17 @@ Namespace ESRI.ArcGIS.Geometry
         Public Function Contains(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Contains
             Return ToNts().Contains(Nts(other))
         End Function
-        Public Function Crosses(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Crosses
-            Return ToNts().Crosses(Nts(other))
-        End Function
-        Public Function Disjoint(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Disjoint
-            Return ToNts().Disjoint(Nts(other))
-        End Function
         Public Function RelEquals(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Equals
             If other Is Nothing Then Return False
             Dim a As NG.Geometry = ToNts(), b As NG.Geometry = Nts(other)
             If a.IsEmpty OrElse b.IsEmpty Then Return a.IsEmpty AndAlso b.IsEmpty
             Return a.EqualsTopologically(b)
         End Function
-        Public Function Overlaps(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Overlaps
-            Return ToNts().Overlaps(Nts(other))
-        End Function
-        Public Function Touches(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Touches
-            Return ToNts().Touches(Nts(other))
-        End Function
         Public Function Within(ByVal other As IGeometry) As Boolean Implements IRelationalOperator.Within
             Return ToNts().Within(Nts(other))
         End Function
 
         ' ---- IProximityOperator ----
-        Public Function ReturnDistance(ByVal other As IGeometry) As Double Implements IProximityOperator.ReturnDistance
-            Return ToNts().Distance(Nts(other))
-        End Function
         Public Function ReturnNearestPoint(ByVal p As IPoint, ByVal extension As esriSegmentExtension) As IPoint Implements IProximityOperator.ReturnNearestPoint
             Dim c As NG.Coordinate = NetTopologySuite.Operation.Distance.DistanceOp.NearestPoints(ToNts(), Nts(p))(0)
             Dim r As New PointClass()
@@ -463,11 +425,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public ReadOnly Property Centroid() As IPoint Implements IArea.Centroid
             Get
                 Return MakePoint((m_xmin + m_xmax) / 2, (m_ymin + m_ymax) / 2)
-            End Get
-        End Property
-        Public ReadOnly Property LabelPoint() As IPoint Implements IArea.LabelPoint
-            Get
-                Return Centroid
             End Get
         End Property
     End Class
@@ -745,11 +702,6 @@ Namespace ESRI.ArcGIS.Geometry
                 Return CType(Result(ToNts().Centroid), IPoint)
             End Get
         End Property
-        Public ReadOnly Property LabelPoint() As IPoint Implements IArea.LabelPoint
-            Get
-                Return CType(Result(ToNts().InteriorPoint), IPoint)
-            End Get
-        End Property
     End Class
 
     Public Class RingClass
@@ -783,11 +735,6 @@ Namespace ESRI.ArcGIS.Geometry
         Public ReadOnly Property Centroid() As IPoint Implements IArea.Centroid
             Get
                 Return CType(Result(Factory.CreatePolygon(CType(ToNts(), NG.LinearRing)).Centroid), IPoint)
-            End Get
-        End Property
-        Public ReadOnly Property LabelPoint() As IPoint Implements IArea.LabelPoint
-            Get
-                Return CType(Result(Factory.CreatePolygon(CType(ToNts(), NG.LinearRing)).InteriorPoint), IPoint)
             End Get
         End Property
     End Class

@@ -27,13 +27,6 @@ Namespace ESRI.ArcGIS.Geometry
         esriNoExtension = 0
     End Enum
 
-    Public Enum esriGeometryDimension
-        esriGeometryNoDimension = -1
-        esriGeometry0Dimension = 1
-        esriGeometry1Dimension = 2
-        esriGeometry2Dimension = 4
-    End Enum
-
     Public Interface ISpatialReference
         ReadOnly Property Name() As String
         ReadOnly Property FactoryCode() As Integer
@@ -113,7 +106,6 @@ Namespace ESRI.ArcGIS.Geometry
     Public Interface IArea
         ReadOnly Property Area() As Double
         ReadOnly Property Centroid() As IPoint
-        ReadOnly Property LabelPoint() As IPoint
     End Interface
 
     Public Interface IPointCollection
@@ -147,13 +139,9 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface ITopologicalOperator
         ReadOnly Property IsSimple() As Boolean
-        Sub Simplify()
         Function Buffer(ByVal distance As Double) As IGeometry
         Sub ConstructUnion(ByVal geometries As IEnumGeometry)
         Function Union(ByVal other As IGeometry) As IGeometry
-        Function Intersect(ByVal other As IGeometry, ByVal resultDimension As esriGeometryDimension) As IGeometry
-        Function Difference(ByVal other As IGeometry) As IGeometry
-        ReadOnly Property Boundary() As IGeometry
         ''' <summary>Splits the geometry by a polyline into the parts left and right of it.</summary>
         Sub Cut(ByVal cutter As IPolyline, ByRef leftGeom As IGeometry, ByRef rightGeom As IGeometry)
     End Interface
@@ -172,16 +160,11 @@ Namespace ESRI.ArcGIS.Geometry
 
     Public Interface IRelationalOperator
         Function Contains(ByVal other As IGeometry) As Boolean
-        Function Crosses(ByVal other As IGeometry) As Boolean
-        Function Disjoint(ByVal other As IGeometry) As Boolean
         Function Equals(ByVal other As IGeometry) As Boolean
-        Function Overlaps(ByVal other As IGeometry) As Boolean
-        Function Touches(ByVal other As IGeometry) As Boolean
         Function Within(ByVal other As IGeometry) As Boolean
     End Interface
 
     Public Interface IProximityOperator
-        Function ReturnDistance(ByVal other As IGeometry) As Double
         Function ReturnNearestPoint(ByVal p As IPoint, ByVal extension As esriSegmentExtension) As IPoint
     End Interface
 
