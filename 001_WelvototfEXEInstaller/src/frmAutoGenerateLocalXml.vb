@@ -230,8 +230,9 @@ Public Class frmAutoGenerateLocalXml
             sTopoTableDoc = m_sSourceDir & m_sThematicName & "\Autogenerate.pdf"
             Dim pProcess As New Process()
             ' Starting a file path opens the document with the program Windows associates with
-            ' .pdf.
-            Process.Start(sTopoTableDoc)
+            ' .pdf. Mono on Linux hands no document to the desktop's opener, so xdg-open is started
+            ' with it there (a backslash read as a separator).
+            If Environment.OSVersion.Platform <> PlatformID.Unix OrElse Not File.Exists(sTopoTableDoc) Then Process.Start(sTopoTableDoc) Else Process.Start("xdg-open", """" & sTopoTableDoc.Replace("\"c, "/"c) & """")
         Catch oEx As Exception
             'on affiche l'erreur
             Dim oError As New clsError(oEx, "Le document suivant n'a pas pu être ouvert:" & vbCrLf & "'" & _

@@ -88,6 +88,33 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
+    Public Sub AideOpensTheThematicsAutogeneratePdfWithXdgOpen()
+        Dim root As String = NewSource()
+        File.WriteAllText(root & "src/Arbres/Autogenerate.pdf", "%PDF-1.4")
+        ' xdg-open replaced on PATH by a script that notes the file it is asked to open
+        Dim opened As String = root & "opened.txt"
+        File.WriteAllText(root & "xdg-open", "#!/bin/sh" & vbLf & "echo ""$1"" > """ & opened & """" & vbLf)
+        Process.Start("chmod", "+x " & root & "xdg-open").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", root & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim inst As clsInstaller = NewInstaller(root, Mode.Autogenerate, Action.Install)
+        Dim boxes As New List(Of String), ticks As Integer
+        inst.RunCopyFiles()
+        WithForms(Sub(f)
+                      If TypeOf f IsNot frmAutoGenerateLocalXml Then
+                          boxes.Add(f.Text)
+                          f.Close()
+                      ElseIf ticks = 0 OrElse File.Exists(opened) OrElse ticks = 20 Then
+                          ' Aide first, then Annuler once xdg-open was started (or after 6 s)
+                          Dim btn As Button = CType(f.Controls.Find(If(ticks = 0, "btnHelp", "btnCancel"), True)(0), Button)
+                          f.BeginInvoke(New MethodInvoker(AddressOf btn.PerformClick))
+                      End If
+                      ticks += 1
+                  End Sub, Sub() Assert.Throws(Of Configuration.Install.InstallException)(Function() inst.RunAutogenerate()))
+        Assert.Empty(boxes)
+        Assert.Equal(root & "src/Arbres/Autogenerate.pdf", File.ReadAllText(opened).Trim())
+    End Sub
+
+    <Fact>
     Public Sub WrongArgumentCountShowsTheUsageMessage()
         ' The test host's command line holds no "|", so Main sees a single field.
         Dim caption As String = Nothing
