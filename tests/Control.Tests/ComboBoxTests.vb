@@ -42,4 +42,20 @@ Public Class ComboBoxTests
         binder.UnbindData(Nothing, Welvoto.Topoforms.Engine.Binding.transactionAction.None)
         Assert.Equal("Aarau", Items(combo))
     End Sub
+
+    <Fact>
+    Public Sub SaveAndUnbindLeaveTheBoundFieldAsTheRowHasIt()
+        Dim host = NewHost()
+        Dim combo As New C.ComboBox.ComboBox With {.Name = "cboKeep"}
+        Dim child = Rows(host, "CHILD", "CID = '10'")(0)
+        child("PID") = 2                                 ' Aarau, the second item
+        child.Update()
+        Dim binder = BindControl(host, combo, ComboXml(""), "PID", "SelectedCode", "SelectedIndexChanged")
+        binder.BindData({child})
+        Dim cancel As Boolean
+        binder.UpdateRow(cancel)                         ' the form saves: the combo refills itself
+        Assert.Equal(2, child("PID"))
+        binder.UnbindData(Nothing, Welvoto.Topoforms.Engine.Binding.transactionAction.None)   ' as Undo and Annuler do
+        Assert.Equal({2, DataRowState.Unchanged}, {child("PID"), CType(child, DataRow).RowState})
+    End Sub
 End Class

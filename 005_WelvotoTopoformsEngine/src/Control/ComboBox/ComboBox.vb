@@ -716,10 +716,14 @@ Namespace Control.ComboBox
         Private Sub Clear()
             If Me.Items.Count = 0 Then Exit Sub
 
+            ' Mono raises SelectedIndexChanged when the selected item is removed: the flag keeps
+            ' it from the receivers, which would write the next item into the bound row.
+            Me.m_bSelectedChanging = True
             Do While Me.Items.Count > 0
                 Dim comboItem As IComboItem = CType(Me.Items(0), IComboItem)
                 CType(comboItem, IObject).Destroy()
             Loop
+            Me.m_bSelectedChanging = False
 
             Me.m_pItemCodes.Clear()
             Me.m_pCustomSource.Clear()
