@@ -536,15 +536,17 @@ Public Class Table
         If rows Is Nothing OrElse rows.Length = 0 Then Return 0
 
         If m_dataAdapter Is Nothing Then
+            ' A row already out of the table (an added row that Delete detached, a deleted row
+            ' an earlier save removed) has nothing left to accept.
             For Each row In rows
                 App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug)
-                row.AcceptChanges()
+                If row.RowState <> DataRowState.Detached Then row.AcceptChanges()
             Next
         ElseIf m_dataAdapter.UpdateCommand Is Nothing Then
             App.Trace("tfDLLXmlData-Table-Update: No update adapter", App.logSeverity.Debug)
             For Each row In rows
                 App.Trace("tfDLLXmlDATA-Table-Update: " & row.Table.TableName, App.logSeverity.Debug)
-                row.AcceptChanges()
+                If row.RowState <> DataRowState.Detached Then row.AcceptChanges()
             Next
         Else
             Dim drRows(rows.Length - 1) As DataRow

@@ -18,11 +18,14 @@ Public Class CheckBoxTests
     End Sub
 
     <Fact>
-    Public Sub AddDeleteBoxCreatesAChildOnTickAndDeletesThemOnUntick()
+    Public Sub AddDeleteBoxCreatesAChildOnTickAndDeletesItOnUntickSavedOrNot()
         Dim host = NewHost()
         Dim box As New C.CheckBoxAddDelete With {.Name = "chkChild"}
         Dim parent = Rows(host, "PARENT", "ID = 2")(0)
         BindControl(host, box, "<control create_row_node=""cr""><cr " & Children & "/></control>").BindData({parent})
+        box.Checked = True
+        box.Checked = False                                     ' unticked before saving
+        Assert.Empty(parent.GetChildRows("PC"))
         box.Checked = True
         parent.GetChildRows("PC").Single().Update()            ' the form saves it
         box.Checked = False
