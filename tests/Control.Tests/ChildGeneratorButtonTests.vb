@@ -14,7 +14,7 @@ Public Class ChildGeneratorButtonTests
     End Function
 
     <Fact>
-    Public Sub GeneratesTheMissingChildrenNumberedAndDeletesExtraOnesAfterAsking()
+    Public Sub GeneratesTheMissingChildrenNumberedAndDeletesExtraOnesWhenTheUserAgrees()
         Dim host = NewHost()
         Dim user As New Answers With {.Answer = DialogResult.Yes}
         App.InfoMsgBox = user
@@ -31,6 +31,10 @@ Public Class ChildGeneratorButtonTests
         user.Answer = DialogResult.No
         Generator(host, p1).Click()
         Assert.Equal(3, p1.GetChildRows("PC").Length)
+        Assert.StartsWith("Supprimer ?", user.Shown.Last())
+        user.Answer = DialogResult.Yes                   ' Oui deletes the last ones
+        Generator(host, p1).Click()
+        Assert.Equal("A", Codes(p1))
         Assert.StartsWith("Supprimer ?", user.Shown.Last())
     End Sub
 End Class
