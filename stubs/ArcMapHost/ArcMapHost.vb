@@ -155,7 +155,9 @@ Public Class MapHost
         AddHandler template.SelectedIndexChanged, Sub() Editor.CurrentTemplate = Editor.Template(template.SelectedIndex)
         If Editor.TemplateCount > 0 Then template.SelectedIndex = Editor.TemplateCount - 1
         strip.Items.Add(template)
-        strip.Items.Add("Start Editing", Nothing, Sub() Editor.StartEditing(Workspace))
+        ' As in ArcMap, Start Editing is offered only while no edit session is open.
+        Dim start As ToolStripItem = strip.Items.Add("Start Editing", Nothing, Sub() If Editor.EditState <> esriEditState.esriStateEditing Then Editor.StartEditing(Workspace))
+        AddHandler m_timer.Tick, Sub() start.Enabled = Editor.EditState <> esriEditState.esriStateEditing
         strip.Items.Add("Stop Editing", Nothing, AddressOf StopEditing)
         Return strip
     End Function
