@@ -153,6 +153,8 @@ Public Class MapHost
             template.Items.Add(Editor.Template(i).Layer.Name)
         Next
         AddHandler template.SelectedIndexChanged, Sub() Editor.CurrentTemplate = Editor.Template(template.SelectedIndex)
+        ' Choosing the template shown again chooses it again (it gives the create task back).
+        AddHandler template.DropDownClosed, Sub() If template.SelectedIndex >= 0 Then Editor.CurrentTemplate = Editor.Template(template.SelectedIndex)
         If Editor.TemplateCount > 0 Then template.SelectedIndex = Editor.TemplateCount - 1
         strip.Items.Add(template)
         ' As in ArcMap, Start Editing is offered only while no edit session is open.

@@ -163,6 +163,8 @@ Namespace ESRI.ArcGIS.Editor
             AddHandler events.OnUndoEditOperation, AddressOf UndoEditOperation
             AddHandler events.OnRedoEditOperation, AddressOf RedoEditOperation
             RaiseEvent OnStartEditing()
+            ' As in ArcMap, the session starts on the chosen template: its layer is the current layer.
+            CurrentTemplate = m_currentTemplate
         End Sub
 
         ''' <summary>Ends the session, saving the workspace's edits or not.</summary>
@@ -237,8 +239,10 @@ Namespace ESRI.ArcGIS.Editor
                 Return m_currentTemplate
             End Get
             Set(ByVal value As IEditTemplate)
-                ' As in ArcMap, choosing a template makes its layer the editor's current layer.
+                ' As in ArcMap, choosing a template makes its layer the editor's current layer
+                ' and gives back the create task (a command may have set the task to Nothing).
                 m_currentTemplate = value
+                If value IsNot Nothing Then m_currentTask = New CreateNewFeatureTask
                 If value IsNot Nothing AndAlso TypeOf value.Layer Is IFeatureLayer Then SetCurrentLayer(CType(value.Layer, IFeatureLayer), 0)
             End Set
         End Property
