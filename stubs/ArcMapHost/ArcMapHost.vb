@@ -5,7 +5,7 @@
 ' folder, puts its feature classes in the map as layers and its tables as standalone tables, makes
 ' the editor and a feature template per layer, creates the extension and enables it, shows the
 ' extension's toolbars with their commands, tools and controls, forwards clicks and map mouse
-' events to the commands and the current tool, offers start/stop editing and draws the features
+' events to the commands and the current tool, offers start/stop editing and full extent, draws the features
 ' plainly (selection highlighted). Messages go through the engine's InfoMsgBox form.
 ' Command line: ArcMapHost <workspace file> [<thematics root> <thematic name>]
 Imports System.Data
@@ -143,7 +143,7 @@ Public Class MapHost
         Next
     End Sub
 
-    ''' <summary>ArcMap's own tools: select, sketch, the current template, start and stop editing.</summary>
+    ''' <summary>ArcMap's own tools: select, sketch, the current template, start and stop editing, full extent.</summary>
     Private Function EditorToolbar() As ToolStrip
         Dim strip As New ToolStrip With {.Dock = DockStyle.None, .GripStyle = ToolStripGripStyle.Hidden, .Text = "ArcMap"}
         AddItem(strip, MxApp.Document.CommandBars.Find(Uid("esriCore.SelectFeaturesTool")))
@@ -161,6 +161,10 @@ Public Class MapHost
         Dim start As ToolStripItem = strip.Items.Add("Start Editing", Nothing, Sub() If Editor.EditState <> esriEditState.esriStateEditing Then Editor.StartEditing(Workspace))
         AddHandler m_timer.Tick, Sub() start.Enabled = Editor.EditState <> esriEditState.esriStateEditing
         strip.Items.Add("Stop Editing", Nothing, AddressOf StopEditing)
+        strip.Items.Add("Full Extent", Nothing, Sub()
+                                                   Map.Extent = FullExtent()
+                                                   Map.Refresh()
+                                               End Sub)
         Return strip
     End Function
 
