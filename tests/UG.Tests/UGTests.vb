@@ -68,6 +68,19 @@ Public Class UGTests
     End Sub
 
     <Fact>
+    Public Sub ADrawnUGStoresTheAdvancedNameCounter()
+        Using s As New Session
+            s.Host.ClickItem(s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"}))
+            s.ClickMap(130, 90)
+            s.ClickMap(140, 90)
+            s.ClickMap(140, 95)
+            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            Assert.Single(s.Rows("UG", "NOM = 'UG_VILLE_ALIGNEMENT_0001'"))
+            Assert.Equal(2, Session.Value(s.Rows("TYPE_UG", "CODE_TY_UG = 'ALIGNEMENT' AND CODE_GESTIONNAIRE = 'VILLE'").Single(), "CODE_DEBUT"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UGModifierAttachesAndDetachesTrees()
         Using s As New Session
             ' Tree 3 (inside UG 1) loses its link, tree 4 (outside) gets one.

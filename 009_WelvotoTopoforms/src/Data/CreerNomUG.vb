@@ -175,9 +175,10 @@ Public Class CreerNomUG
                         ' The counter is read first and stored back already advanced, so the value
                         ' written to the row is the one before the increment.
                         rows(0).Item(codeValue) = counter + 1
-                        ' The type row is marked dirty so the advanced counter is saved with the
-                        ' edit. Otherwise the next unit would get the same number.
+                        ' The type row is marked dirty and stored, so the advanced counter is saved
+                        ' with the edit. Otherwise the next unit would get the same number.
                         rows(0).Dirty = True
+                        rows(0).Update()
                         'Déclarer le code pour de l'entité
                         row.Item(column.ColumnName) = "UG_" & codeGest & "_" & rows(0).Item(codeTypeType) & "_" & Format(counter, "0000")
                         row.Dirty = True
