@@ -219,4 +219,27 @@ Public Class UGTests
             Assert.Empty(s.Rows("UG_ARBRE", "ID_UG = 1"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AnOperationChangingSeveralFieldsMarksTreesCreatedAndUGsReshaped()
+        Using s As New Session
+            Dim edit As IWorkspaceEdit = CType(s.Host.Workspace, IWorkspaceEdit)
+            edit.StartEditOperation()
+            Dim tree As IRow = s.Rows("ARBRE", "ID_ARBRE = 4").Single()
+            tree.Value(tree.Fields.FindField("NO_INVENTAIRE")) = "A0044"
+            tree.Value(tree.Fields.FindField("PARCELLE")) = "104"
+            tree.Store()
+            Dim ug As IFeature = CType(s.Rows("UG", "ID_UG = 1").Single(), IFeature)
+            Dim box As New EnvelopeClass
+            box.PutCoords(98, 98, 122, 103)
+            Dim shape As New PolygonClass
+            CType(shape, ISegmentCollection).SetRectangle(box)
+            ug.Shape = shape
+            ug.Value(ug.Fields.FindField("NB_ARBRE_PRESENT")) = 2
+            ug.Store()
+            edit.StopEditOperation()
+            Assert.Equal(1, Session.Value(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), "CREE"))
+            Assert.Equal({1, 1}, {"CREE", "GEOMETRIE_MODIFIEE"}.Select(Function(f) CInt(Session.Value(s.Rows("UG", "ID_UG = 1").Single(), f))))
+        End Using
+    End Sub
 End Class

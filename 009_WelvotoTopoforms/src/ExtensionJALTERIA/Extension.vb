@@ -1467,6 +1467,7 @@ Namespace ExtensionJALTERIA
                                 If nPosition <> -1 Then
                                     pNewUGFeature2.Value(nPosition) = 1
                                 End If
+                                pNewUGFeature2.Store()
                             ElseIf sNomFClass = "ARBRE" And Not pArbreFCls Is Nothing Then
                                 'ajout extension
                                 'il faut maj le champ cree pour les arbre modifies
@@ -1475,6 +1476,7 @@ Namespace ExtensionJALTERIA
                                 If nPosition <> -1 Then
                                     pNewArbreFeature2.Value(nPosition) = 1
                                 End If
+                                pNewArbreFeature2.Store()
                             End If
                         End If
                         pDifferenceCursor.Next(nID, ptmpDRow, pDRow, longarr)
