@@ -70,3 +70,27 @@ Public Class FicheArbreNameTests
         End Try
     End Sub
 End Class
+
+Public Class FicheArbreDateTests
+    <Fact>
+    Public Sub TheOldestPlannedDateIsToDo()
+        Dim host = StartHost()
+        Try
+            host.Editor.StartEditing(host.Workspace)
+            Dim planning = CType(host.Workspace, ESRI.ArcGIS.Geodatabase.IFeatureWorkspace).OpenTable("PLANNING_INTERVENTION")
+            For Each p In {New With {.Oid = 1, .Day = #1/3/2027#}, New With {.Oid = 2, .Day = #12/20/2026#}}
+                Dim row = planning.GetRow(p.Oid)
+                row.Value(row.Fields.FindField("DT_PLANIFIE")) = p.Day
+                row.Store()
+            Next
+            ClickReport(host, 0)
+            Opened()
+            WithDialogs(Of frmFicheArbre)(Sub() ClickMap(host, 100, 100), Sub(f) CType(f.AcceptButton, Button).PerformClick())
+            Dim text As String = Run("pdftotext", "-layout """ & Opened().Single() & """ -")
+            Assert.Contains(#12/20/2026#.ToShortDateString(), text)
+            Assert.DoesNotContain(#1/3/2027#.ToShortDateString(), text)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+End Class

@@ -461,13 +461,12 @@ Public NotInheritable Class FicheArbre
                             For Each rowPlan In arrIRowPlan
                                 ' recuperation de la date au plus tot parmi toutes les interventions
                                 Dim dateToCompare As String = GetValueDateShort(rowPlan, pEngTablePlanning.Column("DT_PLANIFIE").SourceColumnName, "")
-                                ' The planned dates are compared as short-date strings, not as
-                                ' dates, so "oldest" follows the character order of the current
-                                ' culture's date format. If a planning row has no DT_PLANIFIE,
+                                ' The short-date strings are compared as dates, so the oldest
+                                ' planned date is kept. If a planning row has no DT_PLANIFIE,
                                 ' dtAFaire stays empty and the next row is treated as the first
                                 ' one.
                                 If InterventionToAdd.dtAFaire <> String.Empty Then
-                                    If Not dateToCompare = "" AndAlso InterventionToAdd.dtAFaire > dateToCompare Then
+                                    If Not dateToCompare = "" AndAlso CDate(InterventionToAdd.dtAFaire) > CDate(dateToCompare) Then
                                         'la date de l'intervention planifiée ancienne est retenue
                                         InterventionToAdd.dtAFaire = GetValueDateShort(rowPlan, pEngTablePlanning.Column("DT_PLANIFIE").SourceColumnName, "")
                                         InterventionToAdd.dtEffectuee = GetValueDateShort(rowPlan, pEngTablePlanning.Column("DT_REALISE").SourceColumnName, "")
