@@ -5,7 +5,7 @@
 ' folder, puts its feature classes in the map as layers and its tables as standalone tables, makes
 ' the editor and a feature template per layer, creates the extension and enables it, shows the
 ' extension's toolbars with their commands, tools and controls, forwards clicks and map mouse
-' events to the commands and the current tool, offers start/stop editing and draws the features
+' events to the commands and the current tool, offers start/stop editing and full extent, draws the features
 ' plainly (selection highlighted). Messages go through the engine's InfoMsgBox form.
 ' Command line: ArcMapHost <workspace file> [<thematics root> <thematic name>]
 Imports System.Data
@@ -143,7 +143,7 @@ Public Class MapHost
         Next
     End Sub
 
-    ''' <summary>ArcMap's own tools: select, sketch, the current template, start and stop editing.</summary>
+    ''' <summary>ArcMap's own tools: select, sketch, the current template, start and stop editing, full extent.</summary>
     Private Function EditorToolbar() As ToolStrip
         Dim strip As New ToolStrip With {.Dock = DockStyle.None, .GripStyle = ToolStripGripStyle.Hidden, .Text = "ArcMap"}
         AddItem(strip, MxApp.Document.CommandBars.Find(Uid("esriCore.SelectFeaturesTool")))
@@ -153,10 +153,18 @@ Public Class MapHost
             template.Items.Add(Editor.Template(i).Layer.Name)
         Next
         AddHandler template.SelectedIndexChanged, Sub() Editor.CurrentTemplate = Editor.Template(template.SelectedIndex)
+        ' Choosing the template shown again chooses it again (it gives the create task back).
+        AddHandler template.DropDownClosed, Sub() If template.SelectedIndex >= 0 Then Editor.CurrentTemplate = Editor.Template(template.SelectedIndex)
         If Editor.TemplateCount > 0 Then template.SelectedIndex = Editor.TemplateCount - 1
         strip.Items.Add(template)
-        strip.Items.Add("Start Editing", Nothing, Sub() Editor.StartEditing(Workspace))
+        ' As in ArcMap, Start Editing is offered only while no edit session is open.
+        Dim start As ToolStripItem = strip.Items.Add("Start Editing", Nothing, Sub() If Editor.EditState <> esriEditState.esriStateEditing Then Editor.StartEditing(Workspace))
+        AddHandler m_timer.Tick, Sub() start.Enabled = Editor.EditState <> esriEditState.esriStateEditing
         strip.Items.Add("Stop Editing", Nothing, AddressOf StopEditing)
+        strip.Items.Add("Full Extent", Nothing, Sub()
+                                                   Map.Extent = FullExtent()
+                                                   Map.Refresh()
+                                               End Sub)
         Return strip
     End Function
 

@@ -68,6 +68,19 @@ Public Class UGTests
     End Sub
 
     <Fact>
+    Public Sub ADrawnUGStoresTheAdvancedNameCounter()
+        Using s As New Session
+            s.Host.ClickItem(s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"}))
+            s.ClickMap(130, 90)
+            s.ClickMap(140, 90)
+            s.ClickMap(140, 95)
+            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            Assert.Single(s.Rows("UG", "NOM = 'UG_VILLE_ALIGNEMENT_0001'"))
+            Assert.Equal(2, Session.Value(s.Rows("TYPE_UG", "CODE_TY_UG = 'ALIGNEMENT' AND CODE_GESTIONNAIRE = 'VILLE'").Single(), "CODE_DEBUT"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UGModifierAttachesAndDetachesTrees()
         Using s As New Session
             ' Tree 3 (inside UG 1) loses its link, tree 4 (outside) gets one.
@@ -204,6 +217,29 @@ Public Class UGTests
             s.Rows("UG", "ID_UG = 1").Single().Delete()
             edit.StopEditOperation()
             Assert.Empty(s.Rows("UG_ARBRE", "ID_UG = 1"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnOperationChangingSeveralFieldsMarksTreesCreatedAndUGsReshaped()
+        Using s As New Session
+            Dim edit As IWorkspaceEdit = CType(s.Host.Workspace, IWorkspaceEdit)
+            edit.StartEditOperation()
+            Dim tree As IRow = s.Rows("ARBRE", "ID_ARBRE = 4").Single()
+            tree.Value(tree.Fields.FindField("NO_INVENTAIRE")) = "A0044"
+            tree.Value(tree.Fields.FindField("PARCELLE")) = "104"
+            tree.Store()
+            Dim ug As IFeature = CType(s.Rows("UG", "ID_UG = 1").Single(), IFeature)
+            Dim box As New EnvelopeClass
+            box.PutCoords(98, 98, 122, 103)
+            Dim shape As New PolygonClass
+            CType(shape, ISegmentCollection).SetRectangle(box)
+            ug.Shape = shape
+            ug.Value(ug.Fields.FindField("NB_ARBRE_PRESENT")) = 2
+            ug.Store()
+            edit.StopEditOperation()
+            Assert.Equal(1, Session.Value(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), "CREE"))
+            Assert.Equal({1, 1}, {"CREE", "GEOMETRIE_MODIFIEE"}.Select(Function(f) CInt(Session.Value(s.Rows("UG", "ID_UG = 1").Single(), f))))
         End Using
     End Sub
 End Class
