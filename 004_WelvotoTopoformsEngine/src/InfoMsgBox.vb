@@ -128,30 +128,23 @@ Public Class InfoMsgBox
     End Sub
 
     ''' <summary>
-    ''' The line count is the preferred width divided by the usable width, plus one. A single line
-    ''' keeps the label at its preferred width, and more lines use the full MaxWidth. With the
-    ''' defaults the divisor is 648 - 48 - 16 = 584. A 300-pixel text gives 1 line, a form width of
-    ''' 364 and a 300x15 label. A 1000-pixel text gives 2 lines, width 712, a 648x30 label and
-    ''' height 104.
+    ''' The label takes the text's preferred width, at most MaxWidth, and the height its wrapped
+    ''' lines need in its font (at least the icon's). The box fits around the label and the three
+    ''' button places, and the buttons are placed, centred at its foot, for each message: the one
+    ''' box serves every message, and Mono moves no hidden button by its anchor, so a button shown
+    ''' again would keep a stale place.
     ''' </summary>
     Private Sub AutoSizeDialog()
         ' Redimensionne automatiquement le message suivant son contenu
-        Dim textHeight As Byte = lblText.PreferredWidth \ (m_maxWidth - lblText.Left - 16)
-        ' textHeight is a Byte, so the count must stay below 255 lines or the assignment
-        ' overflows.
-        textHeight += 1
+        Dim textWidth As Integer = Math.Min(lblText.PreferredWidth, m_maxWidth)
+        Dim textHeight As Integer = Math.Max(TextRenderer.MeasureText(lblText.Text, lblText.Font, New Size(textWidth, 0), TextFormatFlags.WordBreak).Height, pctIcon.Height)
 
-        ' Fixe les dimensions et la police de caractères des objets
-        Me.Width = IIf(textHeight = 1, lblText.PreferredWidth(), m_maxWidth) + lblText.Left() + 16
-        lblText.Size = New Size(IIf(textHeight = 1, lblText.PreferredWidth(), m_maxWidth), textHeight * 15)
-
-        ' Fixe les dimensions de la boîte de message
-        If textHeight > 2 Then
-            ' Each line past the second adds 15 pixels, so five lines give 104 + 3 x 15 = 149.
-            Me.Height = 104 + (textHeight - 2) * 15
-        Else
-            Me.Height = 104
-        End If
+        ' Fixe les dimensions de la boîte de message, puis des objets
+        Me.ClientSize = New Size(Math.Max(lblText.Left + textWidth + 16, 3 * btnButton2.Width + 26), lblText.Top + textHeight + btnButton2.Height + 16)
+        lblText.Size = New Size(Me.ClientSize.Width - lblText.Left - 16, textHeight)
+        btnButton2.Location = New Point((Me.ClientSize.Width - btnButton2.Width) \ 2, Me.ClientSize.Height - btnButton2.Height - 8)
+        btnButton1.Location = New Point(btnButton2.Left - btnButton1.Width - 4, btnButton2.Top)
+        btnButton3.Location = New Point(btnButton2.Right + 4, btnButton2.Top)
     End Sub
 
     '*******************************************************************************

@@ -133,3 +133,28 @@ Public Class RegistryTests
         End Try
     End Sub
 End Class
+
+Public Class InfoMsgBoxTests
+    ''' <summary>The one box shows a long message, then a short question: each time the label is as
+    ''' tall as its wrapped text and the visible buttons lie inside the box.</summary>
+    <Fact>
+    Public Sub EachMessageFitsItsTextAndButtons()
+        Dim box As New InfoMsgBox
+        Dim faults As New List(Of String)
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   timer.Stop()
+                                   Dim text As Control = box.Controls("lblText")
+                                   If text.Height < TextRenderer.MeasureText(text.Text, text.Font, New Drawing.Size(text.Width, 0), TextFormatFlags.WordBreak).Height Then faults.Add("text cut")
+                                   For Each b In box.Controls.OfType(Of Button)().Where(Function(c) c.Visible AndAlso Not box.ClientRectangle.Contains(c.Bounds))
+                                       faults.Add(b.Text & " outside")
+                                   Next
+                                   box.Close()
+                               End Sub
+        timer.Start()
+        box.Show(String.Join(" ", Enumerable.Repeat("Une phrase assez longue pour remplir la boîte.", 12)), "Topoforms", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        timer.Start()
+        Assert.Equal(DialogResult.No, box.Show("Supprimer cette ville ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question))
+        Assert.Empty(faults)
+    End Sub
+End Class
