@@ -72,6 +72,8 @@ Public Class FormClassMng
 
 			sValue = GetFormAttribute("left")
 			If sValue IsNot Nothing Then
+				' Only a manual start position keeps a restored place (Mono centres it on the owner)
+				m_pForm.StartPosition = Windows.Forms.FormStartPosition.Manual
 				m_pForm.Left = sValue
 			End If
 

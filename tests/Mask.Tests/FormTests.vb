@@ -6,8 +6,9 @@ Public Class FormTests
 
     Private m_forms As Welvoto.Topoforms.Engine.Binding.IDataReceiver
 
-    Private Function Open(ByVal id As Integer) As FormClass
+    Private Function Open(ByVal id As Integer, Optional ByVal parent As Form = Nothing) As FormClass
         m_forms = Collection(Load("<forms " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask.FormClasses"" identifier=""forms"" forms_node=""f""><f>" & CityForm() & "</f></forms>"))
+        App.ParentForm = parent
         m_forms.BindData({City(id)})
         Return CType(Receiver("city"), FormClass)
     End Function
@@ -82,12 +83,10 @@ Public Class FormTests
         Dim form = Open(1)
         form.Location = New Drawing.Point(123, 77)
         form.Hide()
-        Dim other As New FormClass With {.Name = form.Name}
-        other.Create(Nothing, CType(form.xmlElement, XmlElement))
-        Dim manager As New FormClassMng(other, "TopoForms")
-        manager.InitializePosition()
-        Assert.Equal(123, other.Left)
-        Assert.Equal(77, other.Top)
+        Using owner As New Form With {.StartPosition = FormStartPosition.Manual, .Bounds = New Drawing.Rectangle(400, 300, 400, 300)}
+            owner.Show()
+            Assert.Equal(New Drawing.Point(123, 77), Open(2, owner).Location)   ' the next opening, a new form, as a child form
+        End Using
     End Sub
 
     <Fact>
