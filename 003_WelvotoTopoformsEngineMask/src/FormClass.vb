@@ -1102,6 +1102,12 @@ Public Class FormClass
         formManager.InitializePosition()
     End Sub
 
+    Private Sub FormClass_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
+        ' Mono's ShowDialog disables every open form, this one too when a modeless use kept its
+        ' window, so the dialog it shows is enabled again.
+        If Me.Visible AndAlso Me.Modal Then Me.Enabled = True
+    End Sub
+
     ''' <summary>
     ''' Opens, commits or rolls back the master transaction for this form and returns True on
     ''' success. Every path either returns True or throws, so callers never see False. A master

@@ -89,6 +89,24 @@ Public Class FormTests
         End Using
     End Sub
 
+    ''' <summary>The form used modelessly, then shown modally (as a caller reusing it does) answers.</summary>
+    <Fact>
+    Public Sub AFormShownModallyAfterAModelessUseIsEnabled()
+        Dim form = Open(1)
+        form.CancelButton.PerformClick()
+        Dim enabled As Boolean
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   timer.Stop()
+                                   enabled = form.Enabled
+                                   form.Hide()
+                               End Sub
+        timer.Start()
+        form.OpenModal = True
+        m_forms.BindData({City(2)})
+        Assert.True(enabled)
+    End Sub
+
     <Fact>
     Public Sub SeveralRowsWithoutNavigatorAreRefused()
         Open(1)
