@@ -300,7 +300,8 @@ Public Class FormClass
                 Me.WindowState = System.Windows.Forms.FormWindowState.Normal
             End If
 
-            If Not (Me.Owner Is Nothing) Then
+            Dim bOwned As Boolean = Not (Me.Owner Is Nothing)
+            If bOwned Then
                 Me.Owner.RemoveOwnedForm(Me)
             ElseIf (App.ParentHwnd > 0) Then
                 Dim hParentWin As IntPtr
@@ -315,6 +316,11 @@ Public Class FormClass
             formManager.SavePosition()
 
             MyBase.Hide()
+
+            ' Mono's RemoveOwnedForm also moved the window under a hidden parent, where a later
+            ' Show would leave it unseen: the hidden child form's window goes, and the next Show
+            ' makes a new one on the desktop.
+            If bOwned AndAlso Not Me.Modal Then Me.DestroyHandle()
 
             m_bWasOpenOnCreate = False
 
