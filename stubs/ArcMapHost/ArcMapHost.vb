@@ -207,7 +207,7 @@ Public Class MapHost
         ' Mono leaves the other windows disabled when a modal form ends by Hide rather than Close;
         ' this window comes back once no modal form is shown.
         If Not Enabled AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Visible AndAlso f.Modal) Then Enabled = True
-        ShowOnDesktop()
+        RaiseShownListEditors()
         m_status.Items(0).Text = MxApp.StatusBar.Message(0)
         For Each entry In m_items
             Try
@@ -222,10 +222,8 @@ Public Class MapHost
     End Sub
 
     Private Declare Function XOpenDisplay Lib "libX11" (ByVal name As IntPtr) As IntPtr
-    Private Declare Function XDefaultRootWindow Lib "libX11" (ByVal display As IntPtr) As IntPtr
     Private Declare Function XQueryTree Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef count As Integer) As Integer
     Private Declare Function XFree Lib "libX11" (ByVal data As IntPtr) As Integer
-    Private Declare Function XReparentWindow Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr, ByVal parent As IntPtr, ByVal x As Integer, ByVal y As Integer) As Integer
     Private Declare Function XFlush Lib "libX11" (ByVal display As IntPtr) As Integer
     Private Declare Function XRaiseWindow Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr) As Integer
     Private m_display As IntPtr
@@ -238,24 +236,14 @@ Public Class MapHost
         Return parent
     End Function
 
-    ''' <summary>Mono's Form.RemoveOwnedForm (the engine's Hide of a child form) moves the form's
-    ''' frame window under a hidden parent, so the form cannot be seen when shown again; a shown
-    ''' form whose frame is not on the desktop is put back there.</summary>
-    Private Sub ShowOnDesktop()
+    ''' <summary>Raises the list editors of the shown forms (see RaiseListEditors).</summary>
+    Private Sub RaiseShownListEditors()
         If Environment.OSVersion.Platform <> PlatformID.Unix Then Return
         Try
             If m_display = IntPtr.Zero Then m_display = XOpenDisplay(IntPtr.Zero)
             If m_display = IntPtr.Zero Then Return
-            Dim root As IntPtr = XDefaultRootWindow(m_display)
             For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                If Not f.Visible OrElse Not f.IsHandleCreated Then Continue For
-                Dim frame As IntPtr = XParent(m_display, f.Handle)
-                If frame = IntPtr.Zero OrElse frame = root Then Continue For
-                If XParent(m_display, frame) <> root Then
-                    XReparentWindow(m_display, frame, root, f.Left, f.Top)
-                    XFlush(m_display)
-                End If
-                RaiseListEditors(f)
+                If f.Visible AndAlso f.IsHandleCreated Then RaiseListEditors(f)
             Next
         Catch ex As DllNotFoundException
         End Try
