@@ -411,7 +411,14 @@ Public Class FormClass
                         End If
                     Catch ex As Exception
                     End Try
+                    ' Mono's ShowDialog disables the open forms and enables them again only when the
+                    ' dialog closes, not when it hides as this one does: they are enabled here.
+                    Dim pEnabledForms As New List(Of Windows.Forms.Form)
+                    For Each pForm As Windows.Forms.Form In Application.OpenForms
+                        If pForm.Enabled Then pEnabledForms.Add(pForm)
+                    Next
                     Me.ShowDialog()
+                    pEnabledForms.ForEach(Sub(pForm) pForm.Enabled = True)
                 Else
                     MyBase.Show()
                     Try

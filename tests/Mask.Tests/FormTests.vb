@@ -89,11 +89,14 @@ Public Class FormTests
         End Using
     End Sub
 
-    ''' <summary>The form used modelessly, then shown modally (as a caller reusing it does) answers.</summary>
+    ''' <summary>The form used modelessly, then shown modally (as a caller reusing it does) answers,
+    ''' and the forms open beside it answer again once it hides.</summary>
     <Fact>
-    Public Sub AFormShownModallyAfterAModelessUseIsEnabled()
+    Public Sub AFormShownModallyAfterAModelessUseIsEnabledAndLeavesTheOthersEnabled()
         Dim form = Open(1)
         form.CancelButton.PerformClick()
+        Dim other As New Form
+        other.Show()
         Dim enabled As Boolean
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
@@ -105,6 +108,8 @@ Public Class FormTests
         form.OpenModal = True
         m_forms.BindData({City(2)})
         Assert.True(enabled)
+        Assert.True(other.Enabled)
+        other.Close()
     End Sub
 
     <Fact>
