@@ -83,7 +83,6 @@ Partial Class InfoMsgBox
         '
         'InfoMsgBox
         '
-        Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(242, 79)
         Me.Controls.Add(Me.lblText)
         Me.Controls.Add(Me.btnButton1)
