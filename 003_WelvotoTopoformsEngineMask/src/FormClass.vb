@@ -300,7 +300,8 @@ Public Class FormClass
                 Me.WindowState = System.Windows.Forms.FormWindowState.Normal
             End If
 
-            If Not (Me.Owner Is Nothing) Then
+            Dim bOwned As Boolean = Not (Me.Owner Is Nothing)
+            If bOwned Then
                 Me.Owner.RemoveOwnedForm(Me)
             ElseIf (App.ParentHwnd > 0) Then
                 Dim hParentWin As IntPtr
@@ -315,6 +316,11 @@ Public Class FormClass
             formManager.SavePosition()
 
             MyBase.Hide()
+
+            ' Mono's RemoveOwnedForm also moved the window under a hidden parent, where a later
+            ' Show would leave it unseen: the hidden child form's window goes, and the next Show
+            ' makes a new one on the desktop.
+            If bOwned AndAlso Not Me.Modal Then Me.DestroyHandle()
 
             m_bWasOpenOnCreate = False
 
@@ -405,7 +411,14 @@ Public Class FormClass
                         End If
                     Catch ex As Exception
                     End Try
+                    ' Mono's ShowDialog disables the open forms and enables them again only when the
+                    ' dialog closes, not when it hides as this one does: they are enabled here.
+                    Dim pEnabledForms As New List(Of Windows.Forms.Form)
+                    For Each pForm As Windows.Forms.Form In Application.OpenForms
+                        If pForm.Enabled Then pEnabledForms.Add(pForm)
+                    Next
                     Me.ShowDialog()
+                    pEnabledForms.ForEach(Sub(pForm) pForm.Enabled = True)
                 Else
                     MyBase.Show()
                     Try
@@ -1100,6 +1113,12 @@ Public Class FormClass
         Dim formManager As New FormClassMng(Me, ResMan.GetString("IDS_APPLICATION_NAME"))
         ' Restores the position saved by Hide and Closed.
         formManager.InitializePosition()
+    End Sub
+
+    Private Sub FormClass_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
+        ' Mono's ShowDialog disables every open form, this one too when a modeless use kept its
+        ' window, so the dialog it shows is enabled again.
+        If Me.Visible AndAlso Me.Modal Then Me.Enabled = True
     End Sub
 
     ''' <summary>
