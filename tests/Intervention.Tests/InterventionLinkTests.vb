@@ -142,6 +142,24 @@ Public Class InterventionLinkTests
             End Sub)
     End Sub
 
+    ''' <summary>Nom and the intervenant emptied: Valider asks for the required fields, keeps the form open
+    ''' and stores nothing.</summary>
+    <Fact>
+    Public Sub ValiderRefusesEmptiedRequiredFields()
+        Dim open As Boolean = False
+        Run(Sub(h, f)
+                Find(f, "txtNOM").Text = ""
+                Find(f, "txtID_INTERVENANT_PREVU").Text = ""
+                CType(Find(f, "btnValider"), Button).PerformClick()
+                open = f.Visible
+            End Sub,
+            Sub(h, messages)
+                Assert.Contains(messages, Function(m) m.Contains("Les paramètres obligatoires doivent être saisis"))
+                Assert.True(open)
+                Assert.IsNotType(Of DBNull)(Value(Rows(h, "INTERVENTION").Single(), "NOM"))
+            End Sub)
+    End Sub
+
     ''' <summary>Valider with the required fields: the link's planning row on DT_DEBUT, CREE = 1, the
     ''' intervention saved and the form closed.</summary>
     <Fact>

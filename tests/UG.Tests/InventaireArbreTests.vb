@@ -86,6 +86,29 @@ Public Class InventaireArbreTests
         End Using
     End Sub
 
+    ''' <summary>The date of disappearance of a gone tree cleared: Valider stores no date and reactivates its UG.</summary>
+    <Fact>
+    Public Sub ValiderArbreReactivatesTheUGOfATreeNoLongerGone()
+        Using s As New Session
+            s.SelectFeatures("ARBRE", 4)
+            s.Click("UGArbreCreer")
+            Dim edit As IWorkspaceEdit = CType(s.Host.Workspace, IWorkspaceEdit)
+            edit.StartEditOperation()
+            For Each r In {(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), "DT_DISPARITION", CObj(New Date(2026, 3, 1))), (s.Rows("UG", "ID_ARBRE = 4").Single(), "STATUT", CObj(301))}
+                r.Item1.Value(r.Item1.Fields.FindField(r.Item2)) = r.Item3
+                r.Item1.Store()
+            Next
+            edit.StopEditOperation()
+            s.Host.MxApp.CurrentTool = s.Item("UGConsulter")
+            s.ClickMap(100, 130)
+            Dim f As Form = CType(CType(s.Host.Extension, ExtensionJALTERIA.Extension).FormByGuid("{e1dc6765-6eb6-43b1-856b-eddd6d4ee4d3}"), Form)
+            f.Controls.Find("txtDT_DISPARITION", True)(0).Text = ""
+            Press(f, "btnValiderArbre")
+            Assert.IsType(Of DBNull)(Session.Value(s.Rows("ARBRE", "ID_ARBRE = 4").Single(), "DT_DISPARITION"))
+            Assert.Equal(300, Session.Value(s.Rows("UG", "ID_ARBRE = 4").Single(), "STATUT"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ValiderArbreRetiresTheUGOfAGoneTree()
         Using s As New Session

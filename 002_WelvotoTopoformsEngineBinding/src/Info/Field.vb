@@ -325,14 +325,14 @@ Public Class Field
 
 	''' <summary>
 	''' A property value equal to property_null_value is stored as DBNull. Equals also compares
-	''' type, so Integer 0 does not match the string "0". propertyValue must not be Nothing when
-	''' property_null_value is set.
+	''' type, so Integer 0 does not match the string "0"; Nothing (a combo without selection) matches
+	''' no property_null_value.
 	''' </summary>
 	Protected Function FormatProperty(ByVal propertyValue As Object) As Object
 		If Me.Attribute("property_null_value") Is Nothing Then
 			Return FormatSpecificValue(propertyValue)
 		Else
-			If propertyValue.Equals(Me.Attribute("property_null_value")) Then
+			If Object.Equals(propertyValue, Me.Attribute("property_null_value")) Then
 				Return DBNull.Value
 			Else
 				Return FormatSpecificValue(propertyValue)
