@@ -35,7 +35,7 @@ Public Class ToolTests
             Dim colonnes As New Tool.QueryTable
             doc.DocumentElement.SetAttribute("query_node", "")
             colonnes.Create(CType(h.Extension, Engine.IObject), doc.DocumentElement)
-            Assert.Equal(6, colonnes.GetRows(Nothing).Length)
+            Assert.Equal(9, colonnes.GetRows(Nothing).Length)
         Finally
             h.Close()
         End Try

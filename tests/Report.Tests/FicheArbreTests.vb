@@ -19,7 +19,7 @@ Public Class FicheArbreTests
             Dim pdf As String = Opened().Single()
             Assert.Contains("Rapports", shown.Single())
             Dim text As String = Run("pdftotext", "-layout """ & pdf & """ -")
-            For Each s In {"A0001", "Tilia cordata", "Tilleul à petites feuilles", "Tronc creux", "UG_VILLE_ALIGNEMENT_000001", "87", "6.5", "14", "Taille d'entretien", "Abattage tilleuls", "Abattage complet", "Taille hiver", "JALTERIA - Fiche arbre"}
+            For Each s In {"A0001", "Tilia cordata", "Tilleul à petites feuilles", "Tronc creux", "UG_VILLE_ALIGNEMENT_000001", "87", "6.5", "14", "Taille d'entretien", "Abattage tilleuls", "Abattage complet", "En cours", "Taille hiver", "JALTERIA - Fiche arbre"}
                 Assert.Contains(s, text)
             Next
         Finally
