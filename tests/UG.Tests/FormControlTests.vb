@@ -159,6 +159,31 @@ Public Class FormControlTests
         End Using
     End Sub
 
+    ''' <summary>A UG without a document: Ajouter lists a new document row, which the file picked with
+    ''' Choisir un fichier fills and the form saves for the UG.</summary>
+    <Fact>
+    Public Sub AjouterGivesAUGWithoutDocumentOne()
+        Dim picked As String = Path.Combine(Path.GetTempPath(), "ug-tests-plan-" & Guid.NewGuid().ToString("N") & ".txt")
+        File.WriteAllText(picked, "plan")
+        Using s As New Session
+            Dim edit = CType(s.Host.Workspace, ESRI.ArcGIS.Geodatabase.IWorkspaceEdit)
+            edit.StartEditOperation()
+            s.Rows("DOCUMENT", "ID_UG = 1").Single().Delete()
+            edit.StopEditOperation()
+            Dim ug As Form = OpenUG(s)
+            Click(ug, "btnAjouterDocument")
+            Assert.Equal(1, CType(ug.Controls.Find("lsvDocuments", True)(0), ListView).Items.Count)
+            AtDialog(Sub(f)
+                         Descendants(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = picked
+                         f.AcceptButton.PerformClick()
+                     End Sub)
+            Click(ug, "btnChoisirDocument")
+            Click(ug, "btnOK")
+            Assert.Equal(picked, Session.Value(s.Rows("DOCUMENT", "ID_UG = 1").Single(), "CHEMIN"))
+            Assert.Empty(s.Shown)
+        End Using
+    End Sub
+
     ''' <summary>An editable list (009) with the given column headers over the given rows, on the form f
     ''' (bound as the thematic's lists are, item double-click sending to the intervention form).</summary>
     Private Shared Function EditableList(ByVal f As Form, ByVal columns As String, ByVal field As String, ByVal rows As Welvoto.Topoforms.Engine.Data.IRow()) As Welvoto.Topoforms.Control.ListView.EditableListView
