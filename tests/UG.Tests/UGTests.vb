@@ -67,6 +67,21 @@ Public Class UGTests
         End Using
     End Sub
 
+    ''' <summary>A UG drawn with the sketch tool (UG template) takes the chosen manager and actor.</summary>
+    <Fact>
+    Public Sub ADrawnUGTakesTheChosenManagerAndActor()
+        Using s As New Session
+            s.Host.Editor.CurrentTemplate = s.Host.Editor.Template(s.Host.Editor.TemplateCount - 1)
+            s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
+            For Each p In {(140.0, 140.0), (150.0, 140.0), (150.0, 150.0)}
+                s.ClickMap(p.Item1, p.Item2)
+            Next
+            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            Dim ug As IRow = s.Rows("UG", "ID_UG <> 1").Single()
+            Assert.Equal({"VILLE", "1"}, {"CODE_GESTIONNAIRE", "ID_ACTEUR"}.Select(Function(f) Session.Value(ug, f).ToString()))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub UGModifierAttachesAndDetachesTrees()
         Using s As New Session
