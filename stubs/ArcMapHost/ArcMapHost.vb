@@ -215,7 +215,6 @@ Public Class MapHost
         ' Mono leaves the other windows disabled when a modal form ends by Hide rather than Close;
         ' this window comes back once no modal form is shown.
         If Not Enabled AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Visible AndAlso f.Modal) Then Enabled = True
-        RaiseShownListEditors()
         m_status.Items(0).Text = MxApp.StatusBar.Message(0)
         For Each entry In m_items
             Try
@@ -226,46 +225,6 @@ Public Class MapHost
             Catch
                 entry.Key.Enabled = False
             End Try
-        Next
-    End Sub
-
-    Private Declare Function XOpenDisplay Lib "libX11" (ByVal name As IntPtr) As IntPtr
-    Private Declare Function XQueryTree Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef count As Integer) As Integer
-    Private Declare Function XFree Lib "libX11" (ByVal data As IntPtr) As Integer
-    Private Declare Function XFlush Lib "libX11" (ByVal display As IntPtr) As Integer
-    Private Declare Function XRaiseWindow Lib "libX11" (ByVal display As IntPtr, ByVal w As IntPtr) As Integer
-    Private m_display As IntPtr
-
-    Private Shared Function XParent(ByVal display As IntPtr, ByVal w As IntPtr) As IntPtr
-        Dim root, parent, children As IntPtr
-        Dim count As Integer
-        If XQueryTree(display, w, root, parent, children, count) = 0 Then Return IntPtr.Zero
-        If children <> IntPtr.Zero Then XFree(children)
-        Return parent
-    End Function
-
-    ''' <summary>Raises the list editors of the shown forms (see RaiseListEditors).</summary>
-    Private Sub RaiseShownListEditors()
-        If Environment.OSVersion.Platform <> PlatformID.Unix Then Return
-        Try
-            If m_display = IntPtr.Zero Then m_display = XOpenDisplay(IntPtr.Zero)
-            If m_display = IntPtr.Zero Then Return
-            For Each f As Form In Application.OpenForms.Cast(Of Form)().ToArray()
-                If f.Visible AndAlso f.IsHandleCreated Then RaiseListEditors(f)
-            Next
-        Catch ex As DllNotFoundException
-        End Try
-    End Sub
-
-    ''' <summary>Mono keeps a list view's own item area above the controls placed in the list, so
-    ''' an editor the list shows over a cell (combo, date picker) is raised above it.</summary>
-    Private Sub RaiseListEditors(ByVal parent As Control)
-        For Each c As Control In parent.Controls
-            If TypeOf parent Is ListView AndAlso c.Visible AndAlso c.IsHandleCreated Then
-                XRaiseWindow(m_display, XParent(m_display, c.Handle))
-                XFlush(m_display)
-            End If
-            RaiseListEditors(c)
         Next
     End Sub
 

@@ -368,10 +368,10 @@ Namespace Control.ListView
     End Sub
 
     Private Sub EditableListView_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
-      For Each pControl As Windows.Forms.Control In Me.Controls
+      For Each pControl As Windows.Forms.Control In Me.Parent.Controls
         ' Combos left visible, for example after a scroll moved the focus back here, are hidden.
         ' Date pickers hide through their own LostFocus.
-        If TypeOf pControl Is System.Windows.Forms.ComboBox AndAlso pControl.Visible Then
+        If TypeOf pControl Is System.Windows.Forms.ComboBox AndAlso pControl.Visible AndAlso pControl.Name.StartsWith(Me.Name & "Cbo") Then
           pControl.Hide()
         End If
       Next
@@ -432,11 +432,12 @@ Namespace Control.ListView
             If currentRow.Table.Column("CREE") Is Nothing OrElse currentRow.Status("columnValue|CREE|1") Then
               Dim dtp As System.Windows.Forms.DateTimePicker = Nothing
 
-              For Each pControl As Windows.Forms.Control In Me.Controls
+              For Each pControl As Windows.Forms.Control In Me.Parent.Controls
 
-                ' Editors are kept as child controls named "Dtp" or "Cbo" plus the column index
-                ' and are reused, so a column has at most one picker and one combo.
-                If pControl.Name.EndsWith("Dtp" & m_iSubItemSelected) Then
+                ' Editors are kept on the list's parent (see CellLocation), named after the list
+                ' with "Dtp" or "Cbo" plus the column index, and are reused, so a column has at
+                ' most one picker and one combo.
+                If pControl.Name.EndsWith(Me.Name & "Dtp" & m_iSubItemSelected) Then
                   dtp = CType(pControl, System.Windows.Forms.DateTimePicker)
                   Exit For
                 End If
@@ -454,9 +455,9 @@ Namespace Control.ListView
                 dtp.Format = DateTimePickerFormat.Short
                 dtp.ShowCheckBox = True
                 dtp.Checked = False
-                dtp.Name = "Dtp" & m_iSubItemSelected
+                dtp.Name = Me.Name & "Dtp" & m_iSubItemSelected
 
-                Me.Controls.Add(dtp)
+                Me.Parent.Controls.Add(dtp)
 
                 AddHandler dtp.Validated, AddressOf ValidatedDatePicker
                 AddHandler dtp.LostFocus, AddressOf ExitDatePicker
@@ -483,7 +484,7 @@ Namespace Control.ListView
               End If
               ' Location is set on every show since the same editor serves every row of its
               ' column.
-              dtp.Location = New Point(iStartPos, Me.m_pListViewItem.Bounds.Y)
+              dtp.Location = CellLocation(iStartPos, Me.m_pListViewItem.Bounds.Y)
               dtp.Visible = True
               dtp.BringToFront()
               dtp.Focus()
@@ -517,9 +518,9 @@ Namespace Control.ListView
               Dim pRows() As Engine.Data.IRow = pTable.Select(sWhere, sSort, -1)
               Dim cbo As System.Windows.Forms.ComboBox = Nothing
 
-              For Each pControl As Windows.Forms.Control In Me.Controls
+              For Each pControl As Windows.Forms.Control In Me.Parent.Controls
 
-                If pControl.Name.EndsWith("Cbo" & m_iSubItemSelected) Then
+                If pControl.Name.EndsWith(Me.Name & "Cbo" & m_iSubItemSelected) Then
                   cbo = CType(pControl, System.Windows.Forms.ComboBox)
                   Exit For
                 End If
@@ -535,8 +536,8 @@ Namespace Control.ListView
                 cbo.Size = New Size(iEndPos - iStartPos, Me.m_pListViewItem.Bounds.Bottom - Me.m_pListViewItem.Bounds.Top)
 
                 cbo.Visible = False
-                cbo.Name = "Cbo" & m_iSubItemSelected
-                Me.Controls.Add(cbo)
+                cbo.Name = Me.Name & "Cbo" & m_iSubItemSelected
+                Me.Parent.Controls.Add(cbo)
                 AddHandler cbo.SelectedValueChanged, AddressOf SelectedChangedCombobox
                 AddHandler cbo.LostFocus, AddressOf ExitCombobox
 
@@ -596,7 +597,7 @@ Namespace Control.ListView
                 cbo.SelectedItem = Me.m_pListViewItem.SubItems(m_iSubItemSelected).Text
               End If
 
-              cbo.Location = New Point(iStartPos, Me.m_pListViewItem.Bounds.Y)
+              cbo.Location = CellLocation(iStartPos, Me.m_pListViewItem.Bounds.Y)
               ' The selection is set before the combo is made visible because
               ' SelectedChangedCombobox hides it on every selection change. Showing it last keeps
               ' those programmatic changes from closing the editor at once.
@@ -622,6 +623,15 @@ Namespace Control.ListView
       End Try
     End Sub
 
+
+    ''' <summary>
+    ''' A point of the list in its parent's coordinates. The editors lie on the parent, over their
+    ''' cell and brought in front of the list, since Mono keeps a list view's own item area above
+    ''' the controls placed in the list.
+    ''' </summary>
+    Private Function CellLocation(ByVal x As Integer, ByVal y As Integer) As Point
+      Return Me.Parent.PointToClient(Me.PointToScreen(New Point(x, y)))
+    End Function
 
     ''' <summary>
     ''' Depth-first: each control is tested before its children, and the first Add-behaviour button
