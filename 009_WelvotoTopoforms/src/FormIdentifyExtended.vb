@@ -169,9 +169,9 @@ Public Class FormIdentifyExtended
 
     Private Sub btnCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         ' The status is reset so that a dialog reused after an earlier OK does not report OK
-        ' again.
+        ' again. DialogResult ends the modal loop, as OK does.
         m_typFormStatus = FormIdentifyExtended.enmFormStatus.Unknown
-        Me.Hide()
+        Me.DialogResult = DialogResult.Cancel
     End Sub
 
 

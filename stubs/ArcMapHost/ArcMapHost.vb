@@ -212,9 +212,6 @@ Public Class MapHost
     End Sub
 
     Private Sub UpdateItems(ByVal sender As Object, ByVal e As EventArgs)
-        ' Mono leaves the other windows disabled when a modal form ends by Hide rather than Close;
-        ' this window comes back once no modal form is shown.
-        If Not Enabled AndAlso Not Application.OpenForms.Cast(Of Form)().Any(Function(f) f.Visible AndAlso f.Modal) Then Enabled = True
         m_status.Items(0).Text = MxApp.StatusBar.Message(0)
         For Each entry In m_items
             Try
