@@ -453,8 +453,8 @@ Namespace Control.ListView
         Private Sub EditableListView_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.GotFocus
 
             Dim pControl As System.Windows.Forms.Control
-            For Each pControl In Me.Controls
-                If TypeOf pControl Is System.Windows.Forms.ComboBox Then
+            For Each pControl In Me.Parent.Controls
+                If TypeOf pControl Is System.Windows.Forms.ComboBox AndAlso pControl.Name.StartsWith(Me.Name & "Cbo") Then
                     ' Only combo boxes are hidden here; text boxes and date pickers close through
                     ' their own LostFocus.
                     If pControl.Visible = True Then
@@ -509,6 +509,15 @@ Namespace Control.ListView
         End Sub
 
         ''' <summary>
+        ''' A point of the list in its parent's coordinates. The editors lie on the parent, over their
+        ''' cell and brought in front of the list, since Mono keeps a list view's own item area above
+        ''' the controls placed in the list.
+        ''' </summary>
+        Private Function CellLocation(ByVal x As Integer, ByVal y As Integer) As Drawing.Point
+            Return Me.Parent.PointToClient(Me.PointToScreen(New Drawing.Point(x, y)))
+        End Function
+
+        ''' <summary>
         ''' The arguments are the left and right x of the cell, and the editor width is their
         ''' difference. For example, bounds X=120 and Width=80 give ShowCombo(120, 200) and a width
         ''' of 80. Short limits both to 32767.
@@ -527,11 +536,12 @@ Namespace Control.ListView
                 If sDate.ToUpper = "DATE" Then
                     Dim pDateTimePicker As DateTimePicker = Nothing
                     Dim pControl As System.Windows.Forms.Control
-                    For Each pControl In Controls
-                        ' Editors are cached per column by a name ending in the column index, such
-                        ' as "Dtp2". Handlers are attached only when an editor is first created,
-                        ' so each editor has them once.
-                        If pControl.Name.EndsWith("Dtp" & CStr(m_iSubItemSelected)) Then
+                    For Each pControl In Me.Parent.Controls
+                        ' Editors are cached per column on the list's parent (see CellLocation) by
+                        ' the list's name and the column index, such as "lstDtp2". Handlers are
+                        ' attached only when an editor is first created, so each editor has them
+                        ' once.
+                        If pControl.Name.EndsWith(Me.Name & "Dtp" & CStr(m_iSubItemSelected)) Then
                             pDateTimePicker = pControl
                             Exit For
                         End If
@@ -545,8 +555,8 @@ Namespace Control.ListView
                         pDateTimePicker.Format = DateTimePickerFormat.Short
                         pDateTimePicker.ShowCheckBox = True
                         pDateTimePicker.Checked = False
-                        pDateTimePicker.Name = "Dtp" & CStr(m_iSubItemSelected)
-                        Me.Controls.Add(pDateTimePicker)
+                        pDateTimePicker.Name = Me.Name & "Dtp" & CStr(m_iSubItemSelected)
+                        Me.Parent.Controls.Add(pDateTimePicker)
                         AddHandler pDateTimePicker.Validated, AddressOf ValidatedDatePicker
                         AddHandler pDateTimePicker.LostFocus, AddressOf ExitDatePicker
                     End If
@@ -567,15 +577,15 @@ Namespace Control.ListView
                         pDateTimePicker.Checked = False
                     End If
 
-                    pDateTimePicker.Location = New Drawing.Point(iStartPos, m_pListViewItem.Bounds.Y)
+                    pDateTimePicker.Location = CellLocation(iStartPos, m_pListViewItem.Bounds.Y)
                     pDateTimePicker.Visible = True
                     pDateTimePicker.BringToFront()
                     pDateTimePicker.Focus()
                 ElseIf sDate.ToUpper = "TEXT" Then
                     Dim pTextbox As TextBox = Nothing
                     Dim pControl As System.Windows.Forms.Control
-                    For Each pControl In Controls
-                        If pControl.Name.EndsWith("Txt" & CStr(m_iSubItemSelected)) Then
+                    For Each pControl In Me.Parent.Controls
+                        If pControl.Name.EndsWith(Me.Name & "Txt" & CStr(m_iSubItemSelected)) Then
                             pTextbox = pControl
                             Exit For
                         End If
@@ -586,8 +596,8 @@ Namespace Control.ListView
                         Dim pRectangle As New Rectangle(iStartPos, m_pListViewItem.Bounds.Y, iEndPos, m_pListViewItem.Bounds.Bottom)
                         pTextbox.Size = New Drawing.Size(iEndPos - iStartPos, m_pListViewItem.Bounds.Bottom - m_pListViewItem.Bounds.Top)
                         pTextbox.Visible = False
-                        pTextbox.Name = "Txt" & CStr(m_iSubItemSelected)
-                        Me.Controls.Add(pTextbox)
+                        pTextbox.Name = Me.Name & "Txt" & CStr(m_iSubItemSelected)
+                        Me.Parent.Controls.Add(pTextbox)
                         AddHandler pTextbox.Validated, AddressOf ValidatedTextBox
                         AddHandler pTextbox.LostFocus, AddressOf ExitTextBox
                     End If
@@ -600,7 +610,7 @@ Namespace Control.ListView
                         pTextbox.Text = pRow(pEditableColumn.Attribute("default_value", ""))
                     End If
 
-                    pTextbox.Location = New Drawing.Point(iStartPos, m_pListViewItem.Bounds.Y)
+                    pTextbox.Location = CellLocation(iStartPos, m_pListViewItem.Bounds.Y)
                     pTextbox.Visible = True
                     pTextbox.BringToFront()
                     pTextbox.Focus()
@@ -624,8 +634,8 @@ Namespace Control.ListView
 
                     Dim pComboBox As System.Windows.Forms.ComboBox = Nothing
                     Dim pControl As System.Windows.Forms.Control
-                    For Each pControl In Controls
-                        If pControl.Name.EndsWith("Cbo" & CStr(m_iSubItemSelected)) Then
+                    For Each pControl In Me.Parent.Controls
+                        If pControl.Name.EndsWith(Me.Name & "Cbo" & CStr(m_iSubItemSelected)) Then
                             pComboBox = pControl
                             Exit For
                         End If
@@ -636,8 +646,8 @@ Namespace Control.ListView
                         Dim pRectangle As New Rectangle(iStartPos, m_pListViewItem.Bounds.Y, iEndPos, m_pListViewItem.Bounds.Bottom)
                         pComboBox.Size = New Drawing.Size(iEndPos - iStartPos, m_pListViewItem.Bounds.Bottom - m_pListViewItem.Bounds.Top)
                         pComboBox.Visible = False
-                        pComboBox.Name = "Cbo" & CStr(m_iSubItemSelected)
-                        Me.Controls.Add(pComboBox)
+                        pComboBox.Name = Me.Name & "Cbo" & CStr(m_iSubItemSelected)
+                        Me.Parent.Controls.Add(pComboBox)
                         AddHandler pComboBox.SelectedValueChanged, AddressOf SelectedChangedCombobox
                         AddHandler pComboBox.LostFocus, AddressOf ExitCombobox
 
@@ -706,7 +716,7 @@ Namespace Control.ListView
                     Else
                         pComboBox.SelectedItem = m_pListViewItem.SubItems(m_iSubItemSelected).Text
                     End If
-                    pComboBox.Location = New Drawing.Point(iStartPos, m_pListViewItem.Bounds.Y)
+                    pComboBox.Location = CellLocation(iStartPos, m_pListViewItem.Bounds.Y)
                     pComboBox.Visible = True
                     pComboBox.BringToFront()
                     pComboBox.Focus()
