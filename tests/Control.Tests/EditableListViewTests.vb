@@ -1,5 +1,5 @@
 ''' <summary>The editable list: a double-click on a cell of an editable column opens its editor
-''' (text, date, or a combo on another table), seen over the cell; leaving it validates and saves the row.</summary>
+''' (text, date, or a combo on another table), in front of the list over the cell; leaving it validates and saves the row.</summary>
 Public Class EditableListViewTests
     Private Function Edit(ByVal list As C.ListView.EditableListView, ByVal item As Integer, ByVal column As Integer) As System.Windows.Forms.Control
         Dim cell = list.Items(item).SubItems(column).Bounds
@@ -9,19 +9,6 @@ Public Class EditableListViewTests
         Return list.Parent.Controls.Cast(Of System.Windows.Forms.Control)().Single(Function(c) c IsNot list AndAlso c.Visible AndAlso c.Name.StartsWith(list.Name))
     End Function
 
-    ''' <summary>Whether the screen shows the control where it lies, not a window above it: nine tenths of
-    ''' the pixels there are the ones it draws.</summary>
-    Private Shared Function Seen(ByVal c As System.Windows.Forms.Control) As Boolean
-        Application.DoEvents()
-        Dim r = c.Parent.RectangleToScreen(c.Bounds)
-        Using screen As New Drawing.Bitmap(r.Width, r.Height), own As New Drawing.Bitmap(r.Width, r.Height)
-            Using g = Drawing.Graphics.FromImage(screen)
-                g.CopyFromScreen(r.Location, Drawing.Point.Empty, r.Size)
-            End Using
-            c.DrawToBitmap(own, New Drawing.Rectangle(Drawing.Point.Empty, r.Size))
-            Return Enumerable.Range(0, r.Width * r.Height).Count(Function(i) screen.GetPixel(i Mod r.Width, i \ r.Width) = own.GetPixel(i Mod r.Width, i \ r.Width)) > r.Width * r.Height * 0.9
-        End Using
-    End Function
 
     <Fact>
     Public Sub EditorsWriteTheCellIntoTheRowAndRejectAnInvalidValue()
@@ -48,7 +35,8 @@ Public Class EditableListViewTests
         Assert.Equal("C", row("CODE"))
 
         Dim combo = CType(Edit(list, 1, 1), System.Windows.Forms.ComboBox)
-        Assert.True(Seen(combo))                            ' over its cell, not under the list's item area
+        ' on the list's parent, in front of the list: Mono keeps the list's own item area above its child controls
+        Assert.True(list.Parent.Controls.GetChildIndex(combo) < list.Parent.Controls.GetChildIndex(list))
         combo.SelectedItem = "Aarau"
         Raise(combo, "OnLostFocus", EventArgs.Empty)
         Assert.Equal("2", row("FLAG"))

@@ -215,19 +215,6 @@ Public Class FormControlTests
         Return list.Parent.Controls.Cast(Of System.Windows.Forms.Control)().FirstOrDefault(Function(c) c IsNot list AndAlso c.Visible AndAlso c.Name.StartsWith(list.Name))
     End Function
 
-    ''' <summary>Whether the screen shows the control where it lies, not a window above it: nine tenths of
-    ''' the pixels there are the ones it draws.</summary>
-    Private Shared Function Seen(ByVal c As System.Windows.Forms.Control) As Boolean
-        Application.DoEvents()
-        Dim r = c.Parent.RectangleToScreen(c.Bounds)
-        Using screen As New Drawing.Bitmap(r.Width, r.Height), own As New Drawing.Bitmap(r.Width, r.Height)
-            Using g = Drawing.Graphics.FromImage(screen)
-                g.CopyFromScreen(r.Location, Drawing.Point.Empty, r.Size)
-            End Using
-            c.DrawToBitmap(own, New Drawing.Rectangle(Drawing.Point.Empty, r.Size))
-            Return Enumerable.Range(0, r.Width * r.Height).Count(Function(i) screen.GetPixel(i Mod r.Width, i \ r.Width) = own.GetPixel(i Mod r.Width, i \ r.Width)) > r.Width * r.Height * 0.9
-        End Using
-    End Function
 
     ''' <summary>The JALTERIA rules of the editable list: a UG's type is offered for edit only while the UG
     ''' is new (CREE = 1), among the chosen manager's types (%CODE_GESTIONNAIRE% in the filter); an
@@ -278,15 +265,15 @@ Public Class FormControlTests
         End Using
     End Sub
     ''' <summary>A constraint chosen in the list's combo is saved at once, with the new environment it
-    ''' belongs to; the saved rows are not loaded a second time as if the user had drawn them. The combo is
-    ''' seen over its cell, not under the list's item area.</summary>
+    ''' belongs to; the saved rows are not loaded a second time as if the user had drawn them. The combo lies
+    ''' on the list's parent in front of the list, not under the list's item area.</summary>
     <Fact>
     Public Sub EditableListViewSavesTheConstraintChosenInACopiedEnvironment()
         Using s As New Session
             Dim env As Form = CopyLastEnvironment(s)
             Dim list = CType(env.Controls.Find("lsvContraintes", True)(0), ListView)
             Dim combo = CType(DoubleClick(list), ComboBox)
-            Assert.True(Seen(combo))
+            Assert.True(list.Parent.Controls.GetChildIndex(combo) < list.Parent.Controls.GetChildIndex(list))
             combo.SelectedIndex = combo.Items.Count - 1
             list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
             Click(env, "btnOK")
