@@ -29,6 +29,22 @@ Public Class SimpleControlTests
     End Sub
 
     <Fact>
+    Public Sub DatePickerOpenedOnARecordLeavesItsDateAsStored()
+        Dim host = NewHost()
+        Dim picker As New C.DateTimePicker With {.Name = "dtpDay", .ShowCheckBox = True}
+        Dim binder = BindControl(host, picker, "<control/>", "DAY", "DateValue", "ValueChanged")
+        Dim records = {Rows(host, "PARENT", "ID = 1")(0), Rows(host, "PARENT", "ID = 2")(0)}
+        records(1)("DAY") = New Date(2020, 5, 17)
+        records(1).Update()
+        For Each row In records                         ' each record opened, then saved
+            binder.BindData({row})
+            row.Update()
+        Next
+        Assert.IsType(Of DBNull)(records(0)("DAY"))
+        Assert.Equal(New Date(2020, 5, 17), CDate(records(1)("DAY")))
+    End Sub
+
+    <Fact>
     Public Sub RadioButtonWithoutSenderNodesShowsAndWritesItsField()
         Dim host = NewHost()
         Dim radio As New C.RadioButton With {.Name = "optFlag"}

@@ -162,16 +162,17 @@ Namespace Control
 			End Get
 			Set(ByVal Value As Object)
 				' The date shown is only a placeholder. Unchecking is what marks the value as
-				' empty.
+				' empty. Checked is set before Value, so the change Value notifies reads the
+				' new state and the binding does not write the previous one into the row.
 				If TypeOf Value Is DBNull Then
-					Me.Value = Now
 					Me.Checked = False
+					Me.Value = Now
 				ElseIf TypeOf Value Is Date Then
-					Me.Value = CType(Value, Date)
 					Me.Checked = True
+					Me.Value = CType(Value, Date)
 				ElseIf Value = String.Empty Then
-					Me.Value = Now
 					Me.Checked = False
+					Me.Value = Now
 				Else
 					Try
 						' Checked is set first so that a failed conversion, such as the text
