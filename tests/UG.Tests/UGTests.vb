@@ -82,6 +82,23 @@ Public Class UGTests
         End Using
     End Sub
 
+    ''' <summary>A tree drawn with the sketch tool (ARBRE template), its form confirmed with OK, takes the
+    ''' chosen manager, so that Créer UG Arbre makes it a UG.</summary>
+    <Fact>
+    Public Sub ADrawnTreeTakesTheChosenManager()
+        Using s As New Session
+            s.Host.Editor.CurrentTemplate = Enumerable.Range(0, s.Host.Editor.TemplateCount).Select(Function(i) s.Host.Editor.Template(i)).First(Function(t) t.Layer.Name = "ARBRE")
+            s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
+            Session.OnForm(Of Welvoto.Topoforms.Engine.Mask.FormClass)(Sub(f) CType(f.Controls.Find("btnOK", True)(0), Button).PerformClick())
+            s.ClickMap(160, 160)                                        ' the tree form opens modally
+            Dim tree As IRow = s.Rows("ARBRE").OrderBy(Function(r) r.OID).Last()
+            Assert.Equal("VILLE", Session.Value(tree, "CODE_GESTIONNAIRE"))
+            s.SelectFeatures("ARBRE", tree.OID)
+            s.Click("UGArbreCreer")
+            Assert.Single(s.Rows("UG", "ID_ARBRE = " & CStr(Session.Value(tree, "ID_ARBRE"))))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ADrawnUGStoresTheAdvancedNameCounter()
         Using s As New Session
