@@ -54,6 +54,7 @@ Public Class frmRapport
             Dim sPlanifie As String = tPlanning.Column("DT_PLANIFIE").SourceColumnName
             Dim sRealise As String = tPlanning.Column("DT_REALISE").SourceColumnName
             Dim sStatut As String = tPlanning.Column("STATUT").SourceColumnName
+            Dim tParametre As Engine.Data.ITable = pDataset.Tables("PARAMETRE")
             ' The chosen intervention category and manager (toolbar combos) select the interventions.
             Dim sCategorie As String = modGlobalJALTERIA.Extension.Intervention.GetCode()
             Dim sGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
@@ -75,7 +76,12 @@ Public Class frmRapport
                 If pUg IsNot Nothing Then sUg = pUg(tUg.Column("NOM").SourceColumnName).ToString
                 Dim sDtRealise As String = String.Empty
                 If Not TypeOf pRow(sRealise) Is DBNull Then sDtRealise = CDate(pRow(sRealise)).ToShortDateString
-                lvwPlanning.Items.Add(New ListViewItem(New String() {dPlanifie.ToShortDateString, sDtRealise, sIntervention, sUg, pRow(sStatut).ToString}))
+                ' The status is shown by its PARAMETRE label, as the tree sheet does; a code without one stays as it is.
+                Dim sStatutLibelle As String = pRow(sStatut).ToString
+                Dim pParams() As Engine.Data.IRow = Nothing
+                If sStatutLibelle <> String.Empty Then pParams = tParametre.Select(tParametre.Column("ID_PARAM").SourceColumnName & " = " & CInt(pRow(sStatut)), "", -1)
+                If pParams IsNot Nothing AndAlso pParams.Length > 0 Then sStatutLibelle = pParams(0)(tParametre.Column("LIBELLE").SourceColumnName).ToString
+                lvwPlanning.Items.Add(New ListViewItem(New String() {dPlanifie.ToShortDateString, sDtRealise, sIntervention, sUg, sStatutLibelle}))
             Next
         Catch ex As Exception
             Dim ae As New Engine.API.AppException(ex)

@@ -15,8 +15,8 @@ Public Class PlanningTests
             dates(1).Value = New Date(2024, 12, 31)
             f.Controls.OfType(Of Button)().Single().PerformClick()
             Dim d = Function(y As Integer, m As Integer, day As Integer) New Date(y, m, day).ToShortDateString
-            Assert.Equal({d(2024, 3, 4) & "|" & d(2024, 3, 6) & "|Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|425",
-                          d(2024, 9, 2) & "||Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|424"}, Lines(f.Controls.OfType(Of ListView)().Single()))
+            Assert.Equal({d(2024, 3, 4) & "|" & d(2024, 3, 6) & "|Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|Réalisé",
+                          d(2024, 9, 2) & "||Abattage tilleuls|UG_VILLE_ALIGNEMENT_000001|Planifié"}, Lines(f.Controls.OfType(Of ListView)().Single()))
             ClickReport(host, 1)
             Assert.Same(f, OpenForm(Of frmRapport)())            ' single instance
             f.Close()
