@@ -264,7 +264,8 @@ Public Class FormControlTests
             Assert.Equal(381, CInt(Session.Value(s.Rows("ENVIRONNEMENT", "ID_ENVIRONNEMENT <> 1").Single(), "CONDUITE")))
         End Using
     End Sub
-    ''' <summary>A constraint chosen in the list's combo is saved at once, with the new environment it
+    ''' <summary>The constraints are listed by their labels, and the combo opens on the cell's. A constraint
+    ''' chosen in the list's combo is saved at once, with the new environment it
     ''' belongs to; the saved rows are not loaded a second time as if the user had drawn them. The combo lies
     ''' on the list's parent in front of the list, not under the list's item area.</summary>
     <Fact>
@@ -272,12 +273,16 @@ Public Class FormControlTests
         Using s As New Session
             Dim env As Form = CopyLastEnvironment(s)
             Dim list = CType(env.Controls.Find("lsvContraintes", True)(0), ListView)
+            Dim labels = Function() list.Items.Cast(Of ListViewItem)().Select(Function(i) i.Text).OrderBy(Function(l) l)
+            Assert.Equal({"Ligne aérienne", "Réseau souterrain"}, labels())   ' the constraints by their labels
             Dim combo = CType(DoubleClick(list), ComboBox)
             Assert.True(list.Parent.Controls.GetChildIndex(combo) < list.Parent.Controls.GetChildIndex(list))
-            combo.SelectedIndex = combo.Items.Count - 1
+            Assert.Equal(list.Items(0).Text, combo.SelectedItem)           ' the cell's constraint preselected
+            combo.SelectedIndex = 0                                     ' Réseau souterrain in the place of Ligne aérienne
             list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            Assert.Equal({"Réseau souterrain", "Réseau souterrain"}, labels())
             Click(env, "btnOK")
-            Assert.Equal({371, 371}, SavedConstraints(s))
+            Assert.Equal({370, 370}, SavedConstraints(s))
         End Using
     End Sub
 End Class
