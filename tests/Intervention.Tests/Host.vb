@@ -115,6 +115,13 @@ Public Module Host
         h.Editor.StartEditing(h.Workspace)
     End Sub
 
+    ''' <summary>Types the intervention form's required start date (1.3.2026) and intervenant (1), then OK.</summary>
+    Public Sub PlanAndOK(ByVal f As Form)
+        Find(f, "txtDT_DEBUT").Text = "01.03.2026"
+        Find(f, "txtID_INTERVENANT_PREVU").Text = "1"
+        CType(Find(f, "btnOK"), Button).PerformClick()
+    End Sub
+
     ''' <summary>Modifier intervention: finds the category's interventions, opens the first listed and
     ''' runs <paramref name="job"/> on its form, then closes the form (if still open) and the finder;
     ''' returns the messages shown.</summary>

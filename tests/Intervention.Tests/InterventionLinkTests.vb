@@ -36,11 +36,7 @@ Public Class InterventionLinkTests
             AddUG(h, 3, "CANTON")
             Prepare(h, "Taille")
             SelectFeatures(h, "UG", "ID_UG = 1")
-            Answering("Intervention", Sub(f)
-                                          Find(f, "txtDT_DEBUT").Text = "01.03.2026"
-                                          Find(f, "txtID_INTERVENANT_PREVU").Text = "1"
-                                          CType(Find(f, "btnOK"), Button).PerformClick()
-                                      End Sub, Sub() Click(h, Toolbar, 1))
+            Answering("Intervention", AddressOf PlanAndOK, Sub() Click(h, Toolbar, 1))
             Dim messages = Modify(h, Sub(intervention) job(h, intervention))
             check(h, messages)
         Finally
@@ -142,19 +138,21 @@ Public Class InterventionLinkTests
             End Sub)
     End Sub
 
-    ''' <summary>Nom and the intervenant emptied: Valider asks for the required fields, keeps the form open
-    ''' and stores nothing.</summary>
+    ''' <summary>Nom and the intervenant emptied: Valider asks for the required fields, and OK refuses them
+    ''' as well (mandatory columns); the form stays open and nothing is stored.</summary>
     <Fact>
-    Public Sub ValiderRefusesEmptiedRequiredFields()
+    Public Sub ValiderAndOKRefuseEmptiedRequiredFields()
         Dim open As Boolean = False
         Run(Sub(h, f)
                 Find(f, "txtNOM").Text = ""
                 Find(f, "txtID_INTERVENANT_PREVU").Text = ""
                 CType(Find(f, "btnValider"), Button).PerformClick()
+                CType(Find(f, "btnOK"), Button).PerformClick()
                 open = f.Visible
             End Sub,
             Sub(h, messages)
                 Assert.Contains(messages, Function(m) m.Contains("Les paramètres obligatoires doivent être saisis"))
+                Assert.Contains(messages, Function(m) m.Contains("valeur nulle"))
                 Assert.True(open)
                 Assert.IsNotType(Of DBNull)(Value(Rows(h, "INTERVENTION").Single(), "NOM"))
             End Sub)

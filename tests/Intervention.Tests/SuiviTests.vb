@@ -112,7 +112,7 @@ Public Class SuiviTests
             Dim ug = Rows(h, "UG", "ID_UG = 1")(0)
             ug.Value(ug.Fields.FindField("ID_ARBRE")) = 1
             ug.Store()
-            Answering("Intervention", Sub(f) Press(f, "btnOK"), Sub() Click(h, Toolbar, 1))
+            Answering("Intervention", AddressOf PlanAndOK, Sub() Click(h, Toolbar, 1))
             Dim messages = Modify(h, Sub(f)
                                          Dim s As Form = OpenSuivi(f, "")
                                          Press(s, "btnRealiserTout")

@@ -41,7 +41,7 @@ Public Class ToolbarIntTests
             Dim messages = Answering("Intervention", Sub(f)
                                                          If Find(f, "txtCATEGORIE").Text = "318" Then Find(f, "txtNOM").Text = "Lot A"
                                                          shown.Add(Find(f, "txtCATEGORIE").Text & "/" & Find(f, "txtTY_INTERVENTION").Text)
-                                                         CType(Find(f, "btnOK"), Button).PerformClick()
+                                                         PlanAndOK(f)
                                                      End Sub, Sub() Click(h, Toolbar, 1))
             Assert.True(messages.Count = 0, String.Join(vbLf, messages))
             Assert.Equal({"318/354", "319/357"}, shown)
@@ -95,7 +95,7 @@ Public Class ToolbarIntTests
         Try
             Prepare(h, "Abattage")
             SelectFeatures(h, "UG", "ID_UG = 1")
-            Answering("Intervention", Sub(f) CType(Find(f, "btnOK"), Button).PerformClick(), Sub() Click(h, Toolbar, 1))
+            Answering("Intervention", AddressOf PlanAndOK, Sub() Click(h, Toolbar, 1))
             Dim found As String() = Nothing
             Dim opened As String = Nothing
             Answering("Recherche d'interventions",
