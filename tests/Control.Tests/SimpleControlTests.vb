@@ -42,6 +42,10 @@ Public Class SimpleControlTests
         Next
         Assert.IsType(Of DBNull)(records(0)("DAY"))
         Assert.Equal(New Date(2020, 5, 17), CDate(records(1)("DAY")))
+        binder.BindData({records(0)})                   ' the user ticks the empty record's box
+        Raise(picker, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 4, picker.Height \ 2, 0))
+        Assert.True(picker.Checked)
+        Assert.Equal(picker.Value, CDate(records(0)("DAY")))
     End Sub
 
     <Fact>

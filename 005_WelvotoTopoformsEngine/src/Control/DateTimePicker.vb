@@ -212,6 +212,14 @@ Namespace Control
 			End Set
 		End Property
 
+		Protected Overrides Sub OnMouseDown(ByVal e As System.Windows.Forms.MouseEventArgs)
+			' A click on the check box changes Checked, which Mono's picker does not notify as a
+			' change of value (the native control does), so the binding would not store it.
+			Dim bChecked As Boolean = Me.Checked
+			MyBase.OnMouseDown(e)
+			If Me.Checked <> bChecked Then OnValueChanged(EventArgs.Empty)
+		End Sub
+
 		Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 			' Only called while UserPaint is on. The base drawing is then covered by the
 			' disabled-colour fill.
