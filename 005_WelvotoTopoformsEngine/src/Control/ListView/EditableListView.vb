@@ -509,15 +509,6 @@ Namespace Control.ListView
         End Sub
 
         ''' <summary>
-        ''' A point of the list in its parent's coordinates. The editors lie on the parent, over their
-        ''' cell and brought in front of the list, since Mono keeps a list view's own item area above
-        ''' the controls placed in the list.
-        ''' </summary>
-        Private Function CellLocation(ByVal x As Integer, ByVal y As Integer) As Drawing.Point
-            Return Me.Parent.PointToClient(Me.PointToScreen(New Drawing.Point(x, y)))
-        End Function
-
-        ''' <summary>
         ''' The arguments are the left and right x of the cell, and the editor width is their
         ''' difference. For example, bounds X=120 and Width=80 give ShowCombo(120, 200) and a width
         ''' of 80. Short limits both to 32767.

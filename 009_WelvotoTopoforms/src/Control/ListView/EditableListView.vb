@@ -625,15 +625,6 @@ Namespace Control.ListView
 
 
     ''' <summary>
-    ''' A point of the list in its parent's coordinates. The editors lie on the parent, over their
-    ''' cell and brought in front of the list, since Mono keeps a list view's own item area above
-    ''' the controls placed in the list.
-    ''' </summary>
-    Private Function CellLocation(ByVal x As Integer, ByVal y As Integer) As Point
-      Return Me.Parent.PointToClient(Me.PointToScreen(New Point(x, y)))
-    End Function
-
-    ''' <summary>
     ''' Depth-first: each control is tested before its children, and the first Add-behaviour button
     ''' in Controls order wins.
     ''' </summary>

@@ -626,6 +626,15 @@ Public Class ListView
 
     'renvoie si le sous-item du listview est visible ou non
     '   true si il est visible, false sinon
+    ''' <summary>
+    ''' A point of the list in its parent's coordinates. The editable lists' editors lie on the
+    ''' parent, over their cell and brought in front of the list, since Mono keeps a list view's
+    ''' own item area above the controls placed in the list.
+    ''' </summary>
+    Protected Function CellLocation(ByVal x As Integer, ByVal y As Integer) As System.Drawing.Point
+        Return Me.Parent.PointToClient(Me.PointToScreen(New System.Drawing.Point(x, y)))
+    End Function
+
     Protected Overridable Function IsFiltered(ByVal row As IRow) As Boolean
         ' Accepts every row here. An override returning False keeps the row out of the list
         ' without error.
