@@ -55,6 +55,8 @@ Public Class frmRapport
             Dim sRealise As String = tPlanning.Column("DT_REALISE").SourceColumnName
             Dim sStatut As String = tPlanning.Column("STATUT").SourceColumnName
             Dim tParametre As Engine.Data.ITable = pDataset.Tables("PARAMETRE")
+            Dim sIdParam As String = tParametre.Column("ID_PARAM").SourceColumnName
+            Dim sLibelle As String = tParametre.Column("LIBELLE").SourceColumnName
             ' The chosen intervention category and manager (toolbar combos) select the interventions.
             Dim sCategorie As String = modGlobalJALTERIA.Extension.Intervention.GetCode()
             Dim sGestionnaire As String = modGlobalJALTERIA.Extension.Gestionnaire.GetCode()
@@ -78,9 +80,10 @@ Public Class frmRapport
                 If Not TypeOf pRow(sRealise) Is DBNull Then sDtRealise = CDate(pRow(sRealise)).ToShortDateString
                 ' The status is shown by its PARAMETRE label, as the tree sheet does; a code without one stays as it is.
                 Dim sStatutLibelle As String = pRow(sStatut).ToString
-                Dim pParams() As Engine.Data.IRow = Nothing
-                If sStatutLibelle <> String.Empty Then pParams = tParametre.Select(tParametre.Column("ID_PARAM").SourceColumnName & " = " & CInt(pRow(sStatut)), "", -1)
-                If pParams IsNot Nothing AndAlso pParams.Length > 0 Then sStatutLibelle = pParams(0)(tParametre.Column("LIBELLE").SourceColumnName).ToString
+                If sStatutLibelle <> String.Empty Then
+                    Dim pParams() As Engine.Data.IRow = tParametre.Select(sIdParam & " = " & sStatutLibelle, "", -1)
+                    If pParams.Length > 0 Then sStatutLibelle = pParams(0)(sLibelle).ToString
+                End If
                 lvwPlanning.Items.Add(New ListViewItem(New String() {dPlanifie.ToShortDateString, sDtRealise, sIntervention, sUg, sStatutLibelle}))
             Next
         Catch ex As Exception
