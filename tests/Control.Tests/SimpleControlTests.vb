@@ -46,6 +46,12 @@ Public Class SimpleControlTests
         Raise(picker, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 4, picker.Height \ 2, 0))
         Assert.True(picker.Checked)
         Assert.Equal(picker.Value, CDate(records(0)("DAY")))
+        binder.BindData({records(1)})                   ' Space unticks the dated record, then ticks it again
+        Raise(picker, "OnGotFocus", EventArgs.Empty)
+        Raise(picker, "OnKeyPress", New KeyPressEventArgs(" "c))
+        Assert.IsType(Of DBNull)(records(1)("DAY"))
+        Raise(picker, "OnKeyPress", New KeyPressEventArgs(" "c))
+        Assert.Equal(New Date(2020, 5, 17), CDate(records(1)("DAY")))
     End Sub
 
     <Fact>

@@ -220,6 +220,13 @@ Namespace Control
 			If Me.Checked <> bChecked Then OnValueChanged(EventArgs.Empty)
 		End Sub
 
+		Protected Overrides Sub OnKeyPress(ByVal e As System.Windows.Forms.KeyPressEventArgs)
+			' Space on the focused check box changes Checked too, and is notified as the click is.
+			Dim bChecked As Boolean = Me.Checked
+			MyBase.OnKeyPress(e)
+			If Me.Checked <> bChecked Then OnValueChanged(EventArgs.Empty)
+		End Sub
+
 		Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
 			' Only called while UserPaint is on. The base drawing is then covered by the
 			' disabled-colour fill.

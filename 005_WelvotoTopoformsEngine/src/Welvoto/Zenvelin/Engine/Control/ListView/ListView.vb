@@ -624,8 +624,6 @@ Public Class ListView
         listItemSelected.OnClick(Me.FindForm)
     End Sub
 
-    'renvoie si le sous-item du listview est visible ou non
-    '   true si il est visible, false sinon
     ''' <summary>
     ''' A point of the list in its parent's coordinates. The editable lists' editors lie on the
     ''' parent, over their cell and brought in front of the list, since Mono keeps a list view's
@@ -635,6 +633,8 @@ Public Class ListView
         Return Me.Parent.PointToClient(Me.PointToScreen(New System.Drawing.Point(x, y)))
     End Function
 
+    'renvoie si le sous-item du listview est visible ou non
+    '   true si il est visible, false sinon
     Protected Overridable Function IsFiltered(ByVal row As IRow) As Boolean
         ' Accepts every row here. An override returning False keeps the row out of the list
         ' without error.
