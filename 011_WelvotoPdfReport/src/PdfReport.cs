@@ -129,6 +129,8 @@ namespace Welvoto.Pdf.Report
             }
 
             // on ajoute la page template
+            try
+            {
             using (PdfReader reader = new PdfReader(tmpFilePath))
             {
                 if (useTemplate)
@@ -145,7 +147,11 @@ namespace Welvoto.Pdf.Report
                     ProcessTemplate(reader, null, Path.Combine(workingDirectory, outputFileName));
                 }
             }
-            File.Delete(tmpFilePath);
+            }
+            finally
+            {
+                File.Delete(tmpFilePath);
+            }
         }
 
         /// <summary>
@@ -181,6 +187,8 @@ namespace Welvoto.Pdf.Report
             }
 
             // on ajoute la page template
+            try
+            {
             using (PdfReader reader = new PdfReader(tmpFilePath))
             {
                 if (useTemplate)
@@ -195,7 +203,11 @@ namespace Welvoto.Pdf.Report
                     ProcessTemplate(reader, null, Path.Combine(workingDirectory, outputFileName));
                 }
             }
-            File.Delete(tmpFilePath);
+            }
+            finally
+            {
+                File.Delete(tmpFilePath);
+            }
         }
 
         public void GenerateHtml(XmlReader xmlReader, XmlReader xsltReader, string outputFileName)
