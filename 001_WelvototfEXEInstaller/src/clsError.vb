@@ -131,8 +131,7 @@ Public Class clsError
             sInnerExceptionDescription = _
                 CType(InnerException, System.Runtime.InteropServices.COMException).Message & _
                 " (" & CType(CType(InnerException, System.Runtime.InteropServices.COMException).ErrorCode, String) & ")"
-            sInnerExceptionStackTrace = _
-                CType(InnerException, System.Runtime.InteropServices.COMException).StackTrace
+            sInnerExceptionStackTrace = String.Empty
             ' An inner exception that was never thrown has no stack trace. It compares equal to
             ' String.Empty here, so no stack-trace section is appended.
             If Not InnerException.StackTrace = String.Empty Then
