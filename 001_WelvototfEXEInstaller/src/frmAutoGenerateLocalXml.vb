@@ -271,11 +271,19 @@ Public Class frmAutoGenerateLocalXml
             xmlBrowser.SetXmlDocProperty("AutoGenerate[@type='LocalXml']/User", txtPart2.Text)
             'puis toutes les clés relatives aux génrateurs d'IDs:
             Dim lIX As Integer
-            ' XPath positions start at 1 and list rows at 0, so Generator[n] receives the text of
-            ' row n-1. This relies on the rows keeping the order in which the Load handler read
-            ' them.
+            ' XPath positions start at 1 and list rows at 0. Generators that the Load handler
+            ' skipped (Table or Column empty) have no row, so each remaining Generator receives
+            ' the text of the next row. This relies on the rows keeping the order in which the
+            ' Load handler read them.
+            Dim lRow As Integer = 0
+            Dim xmlGen As XmlNode
             For lIX = 1 To CInt(xmlBrowser.XmlDocument.SelectNodes("AutoGenerate[@type='LocalXml']/Generator").Count)
-                xmlBrowser.SetXmlDocProperty("AutoGenerate[@type='LocalXml']/Generator[" & lIX & "]", Me.lvwIDs.Items(lIX - 1).Text)
+                xmlGen = xmlBrowser.XmlDocument.SelectSingleNode("AutoGenerate[@type='LocalXml']/Generator[" & lIX & "]")
+                If (xmlGen.Attributes("Table") Is Nothing) OrElse (xmlGen.Attributes("Column") Is Nothing) _
+                    OrElse ((Not (xmlGen.Attributes("Table").Value = String.Empty)) And (Not (xmlGen.Attributes("Column").Value = String.Empty))) Then
+                    xmlBrowser.SetXmlDocProperty("AutoGenerate[@type='LocalXml']/Generator[" & lIX & "]", Me.lvwIDs.Items(lRow).Text)
+                    lRow += 1
+                End If
             Next lIX
             Return True
         Catch oE As clsError
