@@ -60,6 +60,7 @@ Public Class frmLocalPath
             ' If the key is missing, OpenSubKey returns Nothing and GetValue throws. The empty
             ' catch then leaves the box blank. A missing value falls back to "".
             txtTarget.Text = oPathSubKey.GetValue("Path", "")
+            oPathSubKey.Close()
         Catch ex As Exception
 
         End Try
@@ -121,7 +122,7 @@ Public Class frmLocalPath
             With Me.dlgDialog
                 .Description = "ATTENTION: Le répertoire doit permettre la modification de" & _
                                 "s fichiers copiés pour l'ensemble des utilisateurs de l'application."
-                If .ShowDialog() Then
+                If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                     If .SelectedPath.Length > 0 Then
                         If .SelectedPath.EndsWith("\") Then
                             Me.txtTarget.Text = .SelectedPath
@@ -158,7 +159,7 @@ Public Class frmLocalPath
             With Me.dlgDialog
                 .Description = "ATTENTION: Le répertoire doit permettre la modification de" & _
                                 "s fichiers copiés pour l'ensemble des utilisateurs de l'application."
-                If .ShowDialog() Then
+                If .ShowDialog() = Windows.Forms.DialogResult.OK Then
                     If .SelectedPath.Length > 0 Then
                         If .SelectedPath.EndsWith("\") Then
                             Me.txtTarget.Text = .SelectedPath
@@ -195,10 +196,10 @@ Public Class frmLocalPath
     End Function
 
     Private Function UpdateRegistry() As Boolean
+        Dim oPathSubKey As RegistryKey = Nothing
         Try
 
             Dim oRegKey As RegistryKey
-            Dim oPathSubKey As RegistryKey
 
             oRegKey = Registry.LocalMachine
 
@@ -225,6 +226,10 @@ Public Class frmLocalPath
             'Lever une erreur
             Throw New clsError(ex, "La clé suivante n'a pas pu être mise à jour dans la base de registre:" & vbNewLine _
                                     & "'LOCALMACHINE\SOFTWARE\WELVOTO\TOPOFORMS\LOCAL\' -> 'Path'")
+        Finally
+            If Not oPathSubKey Is Nothing Then
+                oPathSubKey.Close()
+            End If
         End Try
     End Function
 #End Region
