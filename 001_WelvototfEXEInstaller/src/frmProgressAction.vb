@@ -115,9 +115,13 @@ Public Class frmProgressAction
                     DirectoryRemove(m_sTargetDir)
             End Select
 
+            m_typFormStatus = enmFormStatus.ProcessOK
+            Return True
+
 
         Catch ioe As Configuration.Install.InstallException
             ' The Finally block restores the cursor on success and on any exception.
+            m_typFormStatus = enmFormStatus.ProcessFailed
             Throw ioe
 
         Finally
