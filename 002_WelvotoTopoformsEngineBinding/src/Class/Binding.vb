@@ -413,7 +413,7 @@ Namespace Control
             If Not Me.m_pBinderTypes Is Nothing Then
                 Dim pType As Engine.Binding.Type.IObject
                 For Each pType In Me.m_pBinderTypes
-                    pType.Destroy()
+                    If Not pType Is Nothing Then pType.Destroy()
                 Next
                 ' The list is cleared but not set to Nothing, so a later CreateBindingType will
                 ' not rebuild it.
@@ -497,6 +497,8 @@ Namespace Control
             ' after the unbinding above has already run.
             If pBindingObject Is Nothing Then Return Nothing
 
+            If Me.m_pBinderTypes Is Nothing Then Me.CreateBindingType()
+
             ' The Behaviour argument is not passed on; each type always receives an empty string.
             For Each pBinderType In Me.m_pBinderTypes
                 If Not pBinderType Is Nothing Then pBinderType.BindData(pRows, "")
@@ -520,6 +522,8 @@ Namespace Control
             Dim pBinderType As Engine.Binding.Type.IObject
             pBindingObject = GetBindingObject()
             If pBindingObject Is Nothing Then Return Nothing
+
+            If Me.m_pBinderTypes Is Nothing Then Me.CreateBindingType()
 
             For Each pBinderType In Me.m_pBinderTypes
                 If Not pBinderType Is Nothing Then pBinderType.BindNewData(pRows)
@@ -821,8 +825,8 @@ Namespace Control
         Protected Overridable Sub CreateBindingType()
             Dim pObject As Object = GetBindingObject()
 
-            ' When the control is not found, m_pBinderTypes stays Nothing and this binder gets no
-            ' binding types.
+            ' When the control is not found, m_pBinderTypes stays Nothing until a later BindData or
+            ' BindNewData finds the control and builds the binding types.
             If pObject Is Nothing Then
                 ' The warning names the configured control so an unmatched name can be traced back
                 ' to its XML element.
