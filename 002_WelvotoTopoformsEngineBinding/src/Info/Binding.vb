@@ -304,7 +304,7 @@ Namespace Info
                 ' This passes Nothing as the object, so a bracketed reference resolves to Nothing
                 ' here.
                 Dim parameters() As Object = BindingPropertyParameters(Nothing)
-                If parameters.Length > 0 Then Return parameters(0).ToString
+                If parameters.Length > 0 AndAlso Not (parameters(0) Is Nothing) Then Return parameters(0).ToString
                 Return String.Empty
             End Get
         End Property
