@@ -62,7 +62,7 @@ Partial Public Class Manager : Inherits Binding.Manager : Implements IObject
         ElseIf pRows.Length = 1 Then
             pRows = Me.BindingClass.GetRows(pRows(0))
         End If
-        Return MyBase.BindData(pRows)
+        Return MyBase.BindData(pRows, Behaviour)
     End Function
 
     ''' <summary>
