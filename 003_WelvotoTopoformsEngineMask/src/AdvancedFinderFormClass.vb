@@ -689,7 +689,7 @@ Public Class AdvancedFinderFormClass
                                             pSB2.Append(",")
                                         Else
                                             pSB2.Append("'")
-                                            pSB2.Append(pRow.Item(sChildColumn))
+                                            pSB2.Append(Convert.ToString(pRow.Item(sChildColumn)).Replace("'", "''"))
                                             pSB2.Append("',")
                                         End If
                                     Next
@@ -699,7 +699,9 @@ Public Class AdvancedFinderFormClass
                                     pSBEsri.Append(pSB2)
                                     bFound = True
                                 Else
-                                    ' Aucunes lignes trouvé, on ne fait pas le filtre
+                                    ' Aucunes lignes trouvé, filtre sans résultat
+                                    pSB.Append(sParentColumn & " is null and " & sParentColumn & " is not null")
+                                    pSBEsri.Append(sParentColumn & " is null and " & sParentColumn & " is not null")
                                     bFound = False
                                 End If
                             End If

@@ -658,8 +658,8 @@ Public Class AdvancedFinderFormClass
 
                                 ' The child controls become a filter on the related table, which
                                 ' runs at once. The matching rows' key values become an IN list on
-                                ' the current table. When nothing matches, no clause is added
-                                ' here.
+                                ' the current table. When nothing matches, a clause that no row
+                                ' meets is added.
                                 Dim pRows() As Engine.Data.IRow = pWantedTable.SelectOracle(pSBContainerQuery.ToString, pSBContainerEsriQuery.ToString, "", -1)
 
                                 If Not pRows Is Nothing AndAlso pRows.Length > 0 Then
@@ -684,6 +684,9 @@ Public Class AdvancedFinderFormClass
                                     ' The same IN list goes to both syntaxes because it holds only
                                     ' a column name and key values.
                                     pSBEsri.Append(pSBClauseIn)
+                                Else
+                                    pSB.Append(sCurrentTableColumn & " is null and " & sCurrentTableColumn & " is not null")
+                                    pSBEsri.Append(sCurrentTableColumn & " is null and " & sCurrentTableColumn & " is not null")
                                 End If
                             End If
 
