@@ -149,6 +149,10 @@ Public Class FormClass
             m_classRowRequest.Destroy()
         End If
 
+        If Not m_pBindingMgr Is Nothing Then
+            m_pBindingMgr.Destroy()
+        End If
+
         m_pAttributes = Nothing
 
         MyBase.Dispose()
@@ -1391,6 +1395,7 @@ Public Class FormClass
             Dim pNode As System.Xml.XmlElement
 
             For i = 0 To pXmlElement.ChildNodes.Count - 1
+                If Not TypeOf (pXmlElement.ChildNodes.Item(i)) Is System.Xml.XmlElement Then Continue For
                 pNode = CType(pXmlElement.ChildNodes.Item(i), Global.System.Xml.XmlElement)
                 pProperties.XMLElement = pNode
                 ' A ToolTip child sets the tooltip text. Every other child element names a
