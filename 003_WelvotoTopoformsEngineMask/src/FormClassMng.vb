@@ -35,11 +35,13 @@ Public Class FormClassMng
 	''' <summary>
 	''' The key joins Identifier and Name. For example, identifier "orders" and name "frmMain"
 	''' give "orders.frmMain", so instances with different identifiers keep separate entries.
-	''' pForm must not be Nothing.
+	''' pForm may be Nothing; the form can then be assigned through the Form property.
 	''' </summary>
 	Public Sub New(ByVal pForm As Mask.FormClass, ByVal sApplicationName As String, ByVal bErrorEnabled As Boolean)
 		m_pForm = pForm
-		m_sFormName = pForm.Identifier & "." & pForm.Name
+		If pForm IsNot Nothing Then
+			m_sFormName = pForm.Identifier & "." & pForm.Name
+		End If
 		m_sApplicationName = sApplicationName
 		m_bErrorEnabled = bErrorEnabled
 	End Sub
@@ -50,6 +52,9 @@ Public Class FormClassMng
 		End Get
 		Set(ByVal pForm As FormClass)
 			m_pForm = pForm
+			If pForm IsNot Nothing Then
+				m_sFormName = pForm.Identifier & "." & pForm.Name
+			End If
 		End Set
 	End Property
 
