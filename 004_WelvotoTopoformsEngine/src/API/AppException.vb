@@ -120,7 +120,7 @@ Public Class AppException
 
                 ce = InnerException
                 sMsgInner = ce.Message & " (" & ce.ErrorCode & ")"
-                sTraceInner = ce.StackTrace
+                sTraceInner = String.Empty
 
                 If InnerException.StackTrace <> String.Empty Then
                     sTraceInner += vbCrLf + vbCrLf + ResMan.GetString("IDS_GENERIC_MSG_STACKTRACE") + vbCrLf + c_sStartSpace + InnerException.StackTrace + c_sEndSpace
