@@ -6,6 +6,7 @@ Imports System.IO
 Namespace API
 	Public Class XML
 		Private m_pXMLElement As XmlElement
+		Private m_pResolvingDefault As New System.Collections.Generic.List(Of XmlElement)
 		Public Sub New(Optional ByVal pXMLElement As XmlElement = Nothing)
 			m_pXMLElement = pXMLElement
 		End Sub
@@ -103,7 +104,7 @@ Namespace API
 		Public Sub GetTagTypeAndValue( _
 			ByVal tagName As String, _
 			ByRef TagType As System.Type, _
-			ByVal TagValue As String _
+			ByRef TagValue As String _
 			)
 			Try
 				' A value like "System.Int32:5" yields Type Int32 and "5". Only the first two
@@ -193,7 +194,13 @@ Namespace API
 			Try
 				Dim pReferencedChild As XmlElement
 				If pXMLElement.HasAttribute("default") Then
-					pReferencedChild = load_reference_tag(pXMLElement, "default")
+					If m_pResolvingDefault.Contains(pXMLElement) Then Return Nothing
+					m_pResolvingDefault.Add(pXMLElement)
+					Try
+						pReferencedChild = load_reference_tag(pXMLElement, "default")
+					Finally
+						m_pResolvingDefault.Remove(pXMLElement)
+					End Try
 					If pReferencedChild Is Nothing Then
 						Throw New AppException( _
 							ResMan.GetString("ERR_INVALID_DEFAULT").Replace("%0", pXMLElement.Attributes("default").Value), pXMLElement)
