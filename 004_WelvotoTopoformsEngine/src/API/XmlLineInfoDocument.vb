@@ -39,7 +39,11 @@ Public Class XmlLineInfoDocument
 
     Public Overrides Sub Load(ByVal reader As XmlReader)
         Me.reader = reader
-        MyBase.Load(Me.reader)
+        Try
+            MyBase.Load(Me.reader)
+        Finally
+            Me.reader = Nothing
+        End Try
     End Sub
 
     ''' <summary>
