@@ -321,6 +321,7 @@ Public Class App
             End If
 
             Dim sPath As String = CType(registry.GetValue("Path", ""), String)
+            registry.Close()
             If sPath = String.Empty Then
                 Throw New AppException(ResMan.GetString("ERR_WORKSPACE_EMPTY_PATH"))
             End If
@@ -477,6 +478,7 @@ Public Class App
             End If
 
             Dim sPath As String = CType(registry.GetValue(regKey, ""), String)
+            registry.Close()
 
             Return sPath
 
