@@ -44,11 +44,23 @@ Public Class InfoMsgBox
     End Property
 
     Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal caption As String, ByVal buttons As System.Windows.Forms.MessageBoxButtons, ByVal icon As System.Windows.Forms.MessageBoxIcon, Optional ByVal defaultButton As System.Windows.Forms.MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button1) As System.Windows.Forms.DialogResult Implements IInfoMsgBox.Show
-        Return Show(text, caption, buttons, icon, defaultButton)
+        Dim previousHandle As IntPtr = m_parentHandle
+        m_parentHandle = hWnd
+        Try
+            Return Show(text, caption, buttons, icon, defaultButton)
+        Finally
+            m_parentHandle = previousHandle
+        End Try
     End Function
 
     Public Function Show(ByVal hWnd As IntPtr, ByVal text As String, ByVal buttons As System.Windows.Forms.MessageBoxButtons, ByVal icon As System.Windows.Forms.MessageBoxIcon, Optional ByVal defaultButton As System.Windows.Forms.MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button1) As System.Windows.Forms.DialogResult Implements IInfoMsgBox.Show
-        Return Show(text, buttons, icon, defaultButton)
+        Dim previousHandle As IntPtr = m_parentHandle
+        m_parentHandle = hWnd
+        Try
+            Return Show(text, buttons, icon, defaultButton)
+        Finally
+            m_parentHandle = previousHandle
+        End Try
     End Function
 
     Public Function Show(ByVal text As String, ByVal caption As String, ByVal buttons As System.Windows.Forms.MessageBoxButtons, ByVal icon As System.Windows.Forms.MessageBoxIcon, Optional ByVal defaultButton As System.Windows.Forms.MessageBoxDefaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button1) As System.Windows.Forms.DialogResult Implements IInfoMsgBox.Show
@@ -64,7 +76,11 @@ Public Class InfoMsgBox
         ' Réinitialise la valeur de retour
         m_buttonClicked = 0
         ' Gestion de la modalité
-        Me.ShowDialog(MyBase.Owner)
+        If IntPtr.Zero.Equals(m_parentHandle) Then
+            Me.ShowDialog(MyBase.Owner)
+        Else
+            Me.ShowDialog(New OwnerWindow(m_parentHandle))
+        End If
 
         ' ShowDialog blocks until the form closes, so the button number set by the click handlers
         ' is final here.
@@ -158,6 +174,7 @@ Public Class InfoMsgBox
         ' Information also covers Asterisk, Error covers Hand and Stop, and Warning covers
         ' Exclamation, since each pair shares one enum value. Any other value leaves pctIcon as it
         ' was.
+        Dim previousImage As System.Drawing.Image = pctIcon.Image
         Select Case inputIcon
             Case System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxIcon.Information
                 ' Icons are read from embedded resources by full manifest name. If a name no
@@ -182,6 +199,9 @@ Public Class InfoMsgBox
                     "Welvoto.Topoforms.Engine.Question.ico"))
                 pctIcon.Visible = True
         End Select
+        If Not previousImage Is Nothing AndAlso Not previousImage Is pctIcon.Image Then
+            previousImage.Dispose()
+        End If
     End Sub
 
     '*******************************************************************************
@@ -236,15 +256,29 @@ Public Class InfoMsgBox
         End Select
 
         If defaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button1 Then
-            btnButton1.Focus()
+            If inputButtons = System.Windows.Forms.MessageBoxButtons.OK Then
+                Me.ActiveControl = btnButton2
+            Else
+                Me.ActiveControl = btnButton1
+            End If
         End If
 
         If defaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button2 Then
-            btnButton2.Focus()
+            Select Case inputButtons
+                Case System.Windows.Forms.MessageBoxButtons.OKCancel, System.Windows.Forms.MessageBoxButtons.RetryCancel, _
+                        System.Windows.Forms.MessageBoxButtons.YesNo
+                    Me.ActiveControl = btnButton3
+                Case Else
+                    Me.ActiveControl = btnButton2
+            End Select
         End If
 
         If defaultButton = System.Windows.Forms.MessageBoxDefaultButton.Button3 Then
-            btnButton3.Focus()
+            If inputButtons = System.Windows.Forms.MessageBoxButtons.OK Then
+                Me.ActiveControl = btnButton2
+            Else
+                Me.ActiveControl = btnButton3
+            End If
         End If
     End Sub
 
@@ -328,5 +362,24 @@ Public Class InfoMsgBox
                 End Select
         End Select
     End Function
+
+    ' Window handle given to the hWnd overloads, used as the dialog owner while it is shown.
+    Private m_parentHandle As IntPtr = IntPtr.Zero
+
+    Private Class OwnerWindow
+        Implements IWin32Window
+
+        Private ReadOnly m_handle As IntPtr
+
+        Public Sub New(ByVal handle As IntPtr)
+            m_handle = handle
+        End Sub
+
+        Public ReadOnly Property Handle() As IntPtr Implements IWin32Window.Handle
+            Get
+                Return m_handle
+            End Get
+        End Property
+    End Class
 
 End Class
