@@ -14,7 +14,7 @@ Public Class WinMsgBox
     ''' <summary>
     ''' Declare without Unicode or Auto marshals strings as ANSI and binds to MessageBoxA.
     ''' </summary>
-    Declare Function MessageBox Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal lpText As String, ByVal lpCaption As String, ByVal uType As Integer) As Integer
+    Declare Unicode Function MessageBox Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal lpText As String, ByVal lpCaption As String, ByVal uType As Integer) As Integer
 
     ' Constantes de type d'icone
     Enum mbTypeIcon
@@ -192,7 +192,7 @@ Public Class WinMsgBox
             Case System.Windows.Forms.MessageBoxIcon.Warning
                 retval = retval + 48
             Case System.Windows.Forms.MessageBoxIcon.None
-                retval = retval + 128
+                retval = retval + 0
             Case System.Windows.Forms.MessageBoxIcon.Question
                 retval = retval + 32
         End Select
