@@ -1026,8 +1026,8 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                             If pNewRow Is Nothing Then Throw New AppException(ResMan.GetString("ERR_CREATE_ROW"), m_pXmlElement, MessageBoxIcon.Asterisk)
 
-                            ' Reads the first bound row, so m_pRows must not be empty here.
-                            pNewRow.CopyParentItemValue(m_pRows(0), False)
+                            ' Copies from the first bound row when there is one.
+                            If m_pRows.Length > 0 Then pNewRow.CopyParentItemValue(m_pRows(0), False)
                             pNewRow.Update(False)
 
                             m_pDataSender.BindNewData(New IRow() {pNewRow})
