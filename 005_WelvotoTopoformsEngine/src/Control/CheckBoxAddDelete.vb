@@ -308,8 +308,9 @@ Namespace Control
                                                              m_pXmlElement, MessageBoxIcon.Information)
 
             Else
-              ' Unchecking reads the first bound row, so it assumes at least one row is bound.
-              Dim rows As IRow() = m_pRowCreate.GetRows(m_pRows(0))
+              ' Unchecking reads the first bound row; with no bound rows it deletes nothing.
+              Dim rows As IRow() = Nothing
+              If m_pRows.Length > 0 Then rows = m_pRowCreate.GetRows(m_pRows(0))
               ' A Nothing or empty result deletes nothing.
               If Not rows Is Nothing Then
                 If rows.Length > 0 Then
