@@ -203,9 +203,12 @@ Namespace Control.ComboBox
 
                 'if not found : try based on the value
                 If item Is Nothing Then
-                    For Each item In Me.Items
+                    For Each candidate As IComboItem In Me.Items
                         'know wich value 
-                        If item.Text = Me.m_lastSelectedItem.Text Then Exit For
+                        If candidate.Text = Me.m_lastSelectedItem.Text Then
+                            item = candidate
+                            Exit For
+                        End If
                     Next
                 End If
 
@@ -321,7 +324,7 @@ Namespace Control.ComboBox
         Public Sub SetRelated(ByVal relatedRow As IRow) Implements ISynchronizable.SetRelated
 
             ' With no bound rows there is nothing to link the related row to, so nothing is done.
-            If Me.m_pRows.Length = 0 Then Return
+            If Me.m_pRows Is Nothing OrElse Me.m_pRows.Length = 0 Then Return
 
             Dim table As System.Data.DataTable = CType(Me.m_pRows(0).Table, System.Data.DataTable)
             Dim bRelationCreated As Boolean = False
@@ -395,6 +398,7 @@ Namespace Control.ComboBox
                                 Exit For
                             End If
                         Next
+                        If bRelationCreated Then Exit For
                     Next
                 End If
 
@@ -669,8 +673,10 @@ Namespace Control.ComboBox
             If Me.m_pAttributes("filled_from_subtype") = True And Me.Items.Count = 0 Then 'si la colonne du item va chercher son domaine sur un soustype et que le soustype nes sera bientot la -> humeur sombre 
                 Dim brush As New System.Drawing.SolidBrush(App.BackDisabledColor)
                 e.Graphics.FillRectangle(brush, e.Graphics.VisibleClipBounds)
+                brush.Dispose()
                 brush = New System.Drawing.SolidBrush(App.ForeDisabledColor)
                 e.Graphics.DrawString(Text, e.Font, brush, 0, 0)
+                brush.Dispose()
 
             Else
                 Dim brush As System.Drawing.SolidBrush
@@ -693,6 +699,7 @@ Namespace Control.ComboBox
                 End If
 
                 e.DrawFocusRectangle()
+                brush.Dispose()
             End If
         End Sub
 
