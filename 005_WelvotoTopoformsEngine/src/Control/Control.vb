@@ -323,6 +323,7 @@ Namespace Control
                 Return m_bVisible
             End Get
             Set(ByVal value As Boolean)
+                If value = m_bVisible Then Exit Property
                 ' Hiding removes the page from its tab control instead of using the base Visible
                 ' flag, because a page left in TabPages keeps its tab header. The control and
                 ' index are saved here for use when the page is shown again.
@@ -382,9 +383,9 @@ Namespace Control
 
         Public Property TabSelected() As Boolean
             Get
-                ' Parent is read again on every call, so the getter only works while the page is
-                ' in a tab control.
-                m_ParentTabControl = Me.Parent
+                ' Parent is read again on every call while the page is shown. A hidden page uses
+                ' the tab control saved when it was hidden.
+                If m_bVisible Then m_ParentTabControl = Me.Parent
 
                 If m_ParentTabControl.SelectedTab Is Me Then
                     Return True
@@ -393,7 +394,7 @@ Namespace Control
                 End If
             End Get
             Set(ByVal value As Boolean)
-                m_ParentTabControl = Me.Parent
+                If m_bVisible Then m_ParentTabControl = Me.Parent
                 Dim i As Integer = 0
                 ' This is a linear search by reference. If the page is not in the collection, the
                 ' selection stays as it was.
