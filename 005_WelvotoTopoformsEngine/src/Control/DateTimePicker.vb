@@ -234,6 +234,7 @@ Namespace Control
 
 			Dim pBrush As New SolidBrush(App.BackDisabledColor)
 			e.Graphics.FillRectangle(pBrush, e.Graphics.VisibleClipBounds)
+			pBrush.Dispose()
 
 			pBrush = New SolidBrush(App.ForeDisabledColor)
 			' An unchecked picker draws no text, so the placeholder date is not shown.
@@ -242,6 +243,7 @@ Namespace Control
 			Else
 				e.Graphics.DrawString(Me.Text, Me.Font, pBrush, 0, 0)
 			End If
+			pBrush.Dispose()
 		End Sub
 
 		Protected Sub CreateDataSender(ByVal pXMLElement As XmlElement)
