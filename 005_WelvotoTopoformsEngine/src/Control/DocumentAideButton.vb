@@ -91,13 +91,15 @@ Namespace Control
 			Catch ex As System.ComponentModel.Win32Exception
 				'--- No application is associated, you can use the "open as" dialog
 				Try
-					' Any other Win32 error, or a failed Open With launch, ends with Nothing and
-					' no message.
+					' Any other Win32 error, or a failed Open With launch, is passed on to the
+					' caller.
 					If ex.NativeErrorCode = 1155 Then
 						Return Process.Start(Environment.SystemDirectory & "\rundll32.exe", Environment.SystemDirectory & "\shell32.dll,OpenAs_RunDLL " & fileInfo.FullName)
 					End If
 				Catch
+					Throw
 				End Try
+				Throw
 			End Try
 
 			Return Nothing
