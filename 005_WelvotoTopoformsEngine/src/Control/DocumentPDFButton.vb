@@ -180,9 +180,9 @@ Public Property PDFFileName() As String
                 ' path.
                 If Not pStream Is Nothing Then
                     ' FileMode.Create overwrites an image left over from an earlier build.
-                    Dim pFS As New System.IO.FileStream(sFilePathMapImage, System.IO.FileMode.Create)
-                    pStream.WriteTo(pFS)
-                    pFS.Close()
+                    Using pFS As New System.IO.FileStream(sFilePathMapImage, System.IO.FileMode.Create)
+                        pStream.WriteTo(pFS)
+                    End Using
                     pStream.Close()
                 End If
 
@@ -226,8 +226,8 @@ Public Property PDFFileName() As String
             Throw ex
         Catch w32exc As System.ComponentModel.Win32Exception
             Try
-                ' Only native error 1155 falls back to the Windows "Open with" dialog. Other Win32
-                ' errors, or a failing fallback, return Nothing without a message.
+                ' Only native error 1155 falls back to the Windows "Open with" dialog. A failing
+                ' fallback returns Nothing without a message; other Win32 errors are rethrown.
                 If w32exc.NativeErrorCode = 1155 Then
                     Return System.Diagnostics.Process.Start(System.Environment.SystemDirectory & "\rundll32.exe", System.Environment.SystemDirectory & "\shell32.dll,OpenAs_RunDLL " & fileInfo.FullName)
 
@@ -235,6 +235,7 @@ Public Property PDFFileName() As String
             Catch
                 Return Nothing
             End Try
+            Throw
         End Try
         Return Nothing
     End Function
