@@ -193,8 +193,8 @@ Namespace Control
 
         ''' <summary>
         ''' Returns the started process, or Nothing. Nothing comes back when Start reuses an
-        ''' existing process, when "Open with" fails or is cancelled, or on any other Win32 error,
-        ''' which is swallowed.
+        ''' existing process, or when "Open with" fails or is cancelled. Any other Win32 error
+        ''' is rethrown.
         ''' </summary>
         Private Function OpenSystemFile(ByVal fileInfo As System.IO.FileInfo) As System.Diagnostics.Process
             Try
@@ -218,6 +218,7 @@ Namespace Control
                     ' L'utilisateur a annulé la 2ème tentative
                     Return Nothing
                 End Try
+                Throw
             End Try
             Return Nothing
         End Function
