@@ -18,6 +18,7 @@ Namespace Control
 		Protected m_pAttributes As New Hashtable
 		Protected m_pImageNames As StringCollection
 		Protected m_pImages As Windows.Forms.ImageList
+		Private m_pLoadedImages As New System.Collections.Generic.List(Of System.Drawing.Image)
 
 		Public ReadOnly Property Identifier() As String Implements IObject.Identifier
 			Get
@@ -75,7 +76,9 @@ Namespace Control
 				' Vérifier que le fichier existe.
 				If IO.File.Exists(sPath) Then
 					m_pImageNames.Add(pXMLElement.Name)
-					m_pImages.Images.Add(Drawing.Image.FromFile(sPath))
+					Dim pImage As Drawing.Image = Drawing.Image.FromFile(sPath)
+					m_pLoadedImages.Add(pImage)
+					m_pImages.Images.Add(pImage)
 				Else
 					App.Trace("Le chemin d'accès '" & sPath & "' à l'image '" & pXMLElement.Name & "' n'est pas valide", App.logSeverity.Warning)
 				End If
@@ -83,6 +86,11 @@ Namespace Control
 		End Sub
 
 		Public Sub Destroy() Implements IObject.Destroy
+			If m_pImages IsNot Nothing Then m_pImages.Dispose()
+			For Each pImage As Drawing.Image In m_pLoadedImages
+				pImage.Dispose()
+			Next
+			m_pLoadedImages.Clear()
 		End Sub
 
 		Public ReadOnly Property ImageList() As System.Windows.Forms.ImageList Implements IImageList.ImageList
