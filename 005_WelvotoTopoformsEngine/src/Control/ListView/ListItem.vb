@@ -57,7 +57,11 @@ Public Class ListItem
     Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.IObject.Attribute
         Get
             Try
-                Attribute = m_pAttributes(Name)
+                If m_pAttributes.Contains(Name) Then
+                    Attribute = m_pAttributes(Name)
+                Else
+                    Attribute = [default]
+                End If
             Catch
                 Attribute = [default]
             End Try
@@ -177,13 +181,17 @@ Public Class ListItem
     Public Overridable Sub OnDoubleClick(ByVal pParent As System.Windows.Forms.Form) Implements IListItem.OnDoubleClick
         'Envoi de la données associées à l'item cliqué
         If Not Me.DataSender Is Nothing Then
-            ' The parent form is set before binding so the receiver can refer to it. Any binding
-            ' failure is swallowed, and Finally restores the cursor.
+            ' The parent form is set before binding so the receiver can refer to it. A binding
+            ' failure is shown, and Finally restores the cursor.
             Try
                 Cursor.Current = Cursors.WaitCursor
                 App.ParentForm = pParent
                 Me.DataSender.BindData(GetRows(Me.Data), "")
-            Catch
+            Catch ex As API.AppException
+                ex.ShowMsg()
+            Catch ex As Exception
+                Dim pAppEx As New API.AppException(ex)
+                pAppEx.ShowMsg()
             Finally
                 Cursor.Current = Cursors.Default
             End Try
@@ -196,7 +204,11 @@ Public Class ListItem
             Try
                 Cursor.Current = Cursors.WaitCursor
                 Me.DataSenderClick.BindData(GetRows(Me.Data), "")
-            Catch
+            Catch ex As API.AppException
+                ex.ShowMsg()
+            Catch ex As Exception
+                Dim pAppEx As New API.AppException(ex)
+                pAppEx.ShowMsg()
             Finally
                 Cursor.Current = Cursors.Default
             End Try
