@@ -48,10 +48,10 @@ Namespace Control.ListView
                 If IsDate(textX) And IsDate(textY) Then
                     returnVal = DateTime.Compare(DateTime.Parse(textX), DateTime.Parse(textY))
                 ElseIf IsNumeric(textX) And IsNumeric(textY) Then
-                    ' Val reads a period as the decimal separator and stops at the first character
-                    ' it cannot use. "12.5" against "3" compares 12.5 with 3 and sorts after it,
+                    ' CDec reads the text with the current culture's separators, as IsNumeric does.
+                    ' "12.5" against "3" compares 12.5 with 3 and sorts after it,
                     ' whereas ordinal comparison would put "12.5" first.
-                    returnVal = Decimal.Compare(CDec(Val(textX)), CDec(Val(textY)))
+                    returnVal = Decimal.Compare(CDec(textX), CDec(textY))
                 Else
                     ' Ordinal comparison uses UTF-16 code values, so case matters and "B" sorts
                     ' before "a".
@@ -59,7 +59,7 @@ Namespace Control.ListView
                 End If
             Catch ex As Exception
                 'Just compare as ordinal strings
-                returnVal = [String].CompareOrdinal(CType(x, ListViewItem).SubItems(m_sortColumn).Text, CType(y, ListViewItem).SubItems(m_sortColumn).Text)
+                returnVal = [String].CompareOrdinal(SortText(x), SortText(y))
             End Try
 
             'Determine whether the sort order is descending	
@@ -72,6 +72,12 @@ Namespace Control.ListView
             End If
 
             Return returnVal
+        End Function
+
+        Private Function SortText(ByVal item As Object) As String
+            Dim subItems As ListViewItem.ListViewSubItemCollection = CType(item, ListViewItem).SubItems
+            If m_sortColumn >= 0 AndAlso m_sortColumn < subItems.Count Then Return subItems(m_sortColumn).Text
+            Return String.Empty
         End Function
 
         Public Property sortOrder() As SortOrder
@@ -178,9 +184,10 @@ Namespace Control.ListView
         '---------------------------------------------------------------
         Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
             Get
-                ' An absent key gives Nothing from the Hashtable, not [default]. [default] is
-                ' returned only when the lookup itself throws, such as for a null Name.
+                ' An absent key, or a lookup that throws such as for a null Name, gives
+                ' [default].
                 Try
+                    If Not m_pAttributes.Contains(Name) Then Return [default]
                     Return m_pAttributes(Name)
                 Catch
                     Return [default]
@@ -225,7 +232,8 @@ Namespace Control.ListView
             ' The class comes from the element's assembly_name and class_name tags. It must derive
             ' from System.Windows.Forms.ColumnHeader for the cast in Add below.
             header = CType(pxml.CreateInstance("assembly_name", "class_name", Nothing), IObject)
-            If Not header Is Nothing Then header.Create(Me, element)
+            If header Is Nothing Then Exit Sub
+            header.Create(Me, element)
             ' Columns are added in XML child order, which fixes each column's index.
             CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(header, System.Windows.Forms.ColumnHeader))
         End Sub
@@ -308,9 +316,10 @@ Namespace Control.ListView
         '---------------------------------------------------------------
         Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
             Get
-                ' An absent key gives Nothing, not [default]. Only a lookup that throws, such as
-                ' one with a null Name, falls back to [default].
+                ' An absent key, or a lookup that throws such as one with a null Name, falls back
+                ' to [default].
                 Try
+                    If Not m_pAttributes.Contains(Name) Then Return [default]
                     Return m_pAttributes(Name)
                 Catch
                     Return [default]

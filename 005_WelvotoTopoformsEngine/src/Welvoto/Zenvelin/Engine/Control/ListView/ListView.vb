@@ -122,30 +122,33 @@ Public Class ListView
         ' Clears the items and passes a null row set to the item classes before refilling.
         UnbindData(Nothing, 0)
         BeginUpdate()
+        Try
 
-        ' Exactly one row with a filler manager means that row is the parent whose children the
-        ' filler supplies. Any other count lists the rows themselves.
-        If m_fillerManager IsNot Nothing AndAlso pRows IsNot Nothing AndAlso pRows.Length = 1 Then
-            'Remplissage automatique
-            Populate(pRows(0))
-        Else
-            ' An empty or missing array still goes through Populate, which clears the stored
-            ' parent row when a filler manager exists. AddRow then falls back to the form's query
-            ' table.
-            If pRows Is Nothing OrElse pRows.Length = 0 Then
-                'Empty
-                Populate(Nothing)
+            ' Exactly one row with a filler manager means that row is the parent whose children the
+            ' filler supplies. Any other count lists the rows themselves.
+            If m_fillerManager IsNot Nothing AndAlso pRows IsNot Nothing AndAlso pRows.Length = 1 Then
+                'Remplissage automatique
+                Populate(pRows(0))
             Else
-                'Filling manuel
-                For Each pRow As IRow In pRows
-                    'pour simuler MDBVIEW
-                    If Not pRow.DeletedInTransaction Then AddItem(pRow, False)
-                Next
+                ' An empty or missing array still goes through Populate, which clears the stored
+                ' parent row when a filler manager exists. AddRow then falls back to the form's query
+                ' table.
+                If pRows Is Nothing OrElse pRows.Length = 0 Then
+                    'Empty
+                    Populate(Nothing)
+                Else
+                    'Filling manuel
+                    For Each pRow As IRow In pRows
+                        'pour simuler MDBVIEW
+                        If Not pRow.DeletedInTransaction Then AddItem(pRow, False)
+                    Next
+                End If
             End If
-        End If
 
-        ' Sorting after EndUpdate puts the rows in comparer order on every rebind.
-        EndUpdate()
+            ' Sorting after EndUpdate puts the rows in comparer order on every rebind.
+        Finally
+            EndUpdate()
+        End Try
 
         'Ajout d'un sort automatique après chaque sélection d'une nouvelle relation
         Sort()
