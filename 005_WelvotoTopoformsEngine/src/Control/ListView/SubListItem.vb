@@ -54,9 +54,13 @@ Public Class SubListItem
     Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.IObject.Attribute
         Get
             Try
-                ' A missing key yields Nothing from the Hashtable, so the default only comes back
-                ' when the lookup throws.
-                Attribute = m_pAttributes(Name)
+                ' A missing key yields Nothing from the Hashtable, so presence is checked before
+                ' the lookup and the default comes back when the key is absent.
+                If m_pAttributes.Contains(Name) Then
+                    Attribute = m_pAttributes(Name)
+                Else
+                    Attribute = [default]
+                End If
             Catch
                 Attribute = [default]
             End Try
