@@ -30,8 +30,9 @@ Namespace Control.Menu
         Dim classItem As IObject
         Do While .MoveNext
           item = .Current
-          classItem = item.Value
-          classItem.Destroy()
+          For Each classItem In CType(item.Value, ArrayList)
+            classItem.Destroy()
+          Next
         Loop
       End With
       Me.Clear()
@@ -447,12 +448,12 @@ Namespace Control.Menu
       End Get
     End Property
     ''' <summary>
-    ''' Hashtable returns Nothing for a missing key, so [default] comes back only when the lookup
-    ''' throws.
+    ''' A missing key gives [default], as does a lookup that throws.
     ''' </summary>
     Public ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Engine.IObject.Attribute
       Get
         Try
+          If Not m_pAttributes.Contains(Name) Then Return [default]
           Return m_pAttributes.Item(Name)
         Catch ex As Exception
           Return [default]
@@ -474,7 +475,7 @@ Namespace Control.Menu
     ''' with B unmatched give items for A and C.
     ''' </summary>
     Public Function GetMenuItems(ByVal linkedControl As IControlItem) As MenuItem() Implements IMenuItems.GetMenuItems
-      If linkedControl Is Nothing Then Return New MenuItem() {}
+      If linkedControl Is Nothing OrElse m_menuItemClasses Is Nothing Then Return New MenuItem() {}
 
       Dim childClass() As Data.IRow = linkedControl.ChildClasses
 
