@@ -238,6 +238,8 @@ Namespace Control
 
             End If
 
+            MyBase.OnTextChanged(e)
+
             ' Nothing is sent when no data sender was configured.
             If m_pRows Is Nothing Or m_pDataSender Is Nothing Then Exit Sub
             '   send new data to the linked component
