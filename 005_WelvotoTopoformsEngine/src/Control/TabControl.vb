@@ -273,8 +273,8 @@ Namespace Control
                     Dim item As Welvoto.Topoforms.Engine.Control.ListView.ListItem = pListView.Items(i)
 
                     ' The text is converted to a number for this comparison, so "1" and "1.0" both
-                    ' match. Non-numeric text throws InvalidCastException out of the handler.
-                    If item.Text = 1 Then BClicAdd = False
+                    ' match. Non-numeric text never matches.
+                    If IsNumeric(item.Text) AndAlso item.Text = 1 Then BClicAdd = False
                 Next
 
                 If BClicAdd Then pButtonAdd.PerformClick()
@@ -336,11 +336,15 @@ Namespace Control
                 If SpTab.Items.Count = 0 Then
                     ' An empty list turns the title red; a list with any item keeps the page
                     ' colour.
+                    b.Dispose()
                     b = New SolidBrush(Color.Red)
                 End If
             End If
 
             g.DrawString(Me.TabPages(e.Index).Text, Me.Font, b, CType(Me.GetTabRect(e.Index), RectangleF), sf)
+
+            b.Dispose()
+            sf.Dispose()
 
         End Sub
 
