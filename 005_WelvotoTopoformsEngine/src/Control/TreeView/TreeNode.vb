@@ -83,7 +83,11 @@ Namespace Control.TreeView
         Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
             Get
                 Try
-                    Attribute = m_pAttributes.Item(Name)
+                    If m_pAttributes.Contains(Name) Then
+                        Attribute = m_pAttributes.Item(Name)
+                    Else
+                        Attribute = [default]
+                    End If
                 Catch
                     Attribute = [default]
                 End Try
@@ -358,7 +362,7 @@ Namespace Control.TreeView
                 Dim parentNode As TreeNode = CType(Parent, TreeNode)
 
                 'If parent node have no row ( not populate ? )
-                If parentNode.Data Is Nothing Then
+                If parentNode Is Nothing OrElse parentNode.Data Is Nothing Then
 
                     'Delete node data row
                     CType(row, IRow).Delete()
@@ -743,8 +747,8 @@ Namespace Control.TreeView
                 End If
                 ' Check if the dragged row is the target or one of its parents
 
-                If validData.Length = 2 Then
-                    ' Checked only when the payload has exactly two elements. It walks up from
+                If TypeOf validData(1) Is IObjectRow Then
+                    ' Checked whenever element 1 of the payload is a row. It walks up from
                     ' this node through ParentItem and refuses a drop onto the dragged row or onto
                     ' any node below it.
                     Dim child As IObjectRow = CType(validData(1), IObjectRow)
