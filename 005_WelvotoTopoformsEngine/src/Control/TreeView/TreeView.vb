@@ -30,8 +30,11 @@ Namespace Control.TreeView
       pTree = TreeView
       ' The ITreeView must be a Windows Forms TreeView, or this cast throws before Populate runs.
       CType(pTree, System.Windows.Forms.TreeView).BeginUpdate()
-      pTree.Populate(pNode, 0)
-      CType(pTree, System.Windows.Forms.TreeView).EndUpdate()
+      Try
+        pTree.Populate(pNode, 0)
+      Finally
+        CType(pTree, System.Windows.Forms.TreeView).EndUpdate()
+      End Try
       ' Removal comes last so the placeholder is detached only after its siblings exist.
       Remove()
     End Sub

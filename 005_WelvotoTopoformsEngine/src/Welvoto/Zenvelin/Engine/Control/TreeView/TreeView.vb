@@ -129,22 +129,25 @@ Namespace Control.TreeView
 		Call UnbindData(Nothing, 0)
 
 		Me.BeginUpdate()
+		Try
 
-		If pRows Is Nothing OrElse pRows.Length = 0 Then
-			Populate(Nothing)
-		Else
+			If pRows Is Nothing OrElse pRows.Length = 0 Then
+				Populate(Nothing)
+			Else
 
-			For Each pRow As Data.IRow In pRows
+				For Each pRow As Data.IRow In pRows
 
-				Dim pNode As ITreeNode = Me.AddNode(CType(Nothing, TreeNode), pRow)
+					Dim pNode As ITreeNode = Me.AddNode(CType(Nothing, TreeNode), pRow)
 
-				If pNode IsNot Nothing Then
-					Me.Populate(CType(pNode, TreeNode), -1)
-				End If
-			Next
-		End If
+					If pNode IsNot Nothing Then
+						Me.Populate(CType(pNode, TreeNode), -1)
+					End If
+				Next
+			End If
 
-		Me.EndUpdate()
+		Finally
+			Me.EndUpdate()
+		End Try
 
 		' The whole tree is sorted once all roots are in. BindNewData does not sort.
 		Me.Sort()
@@ -158,16 +161,19 @@ Namespace Control.TreeView
 	Public Function BindNewData(ByVal pRows() As Data.IRow) As Object Implements Binding.IDataReceiver.BindNewData
 		App.Trace("tfDLLxmlCONTROL-TreeView-BindNewData", App.logSeverity.Debug)
 		Me.BeginUpdate()
+		Try
 
-		For Each pRow As Data.IRow In pRows
-			Dim pNode As ITreeNode = Me.AddNode(CType(Nothing, TreeNode), pRow)
+			For Each pRow As Data.IRow In pRows
+				Dim pNode As ITreeNode = Me.AddNode(CType(Nothing, TreeNode), pRow)
 
-			If pNode IsNot Nothing Then
-				Me.Populate(CType(pNode, TreeNode), -1)
-			End If
-		Next
+				If pNode IsNot Nothing Then
+					Me.Populate(CType(pNode, TreeNode), -1)
+				End If
+			Next
 
-		Me.EndUpdate()
+		Finally
+			Me.EndUpdate()
+		End Try
 		Return Nothing
 	End Function
 
