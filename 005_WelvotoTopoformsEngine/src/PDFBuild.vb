@@ -222,10 +222,11 @@ Public Class PDFBuild
                 End Using
             End Using
             If template.mergePDF Then
-                ' The generated report is put first so merged files follow it; this changes
-                ' template.pdfNames in place, so a later call with the same template starts
-                ' from the longer list.
-                template.pdfNames.Insert(0, Path.Combine(reportSavePath, reportName))
+                ' The generated report is put first so merged files follow it; a copy of
+                ' template.pdfNames is used, so a later call with the same template starts
+                ' from the original list.
+                Dim pdfNames As New List(Of String)(template.pdfNames)
+                pdfNames.Insert(0, Path.Combine(reportSavePath, reportName))
                 For Each fieldName As String In template.pdfFieldNames
                     ' Each field name is an XPath evaluated from the document, so it must
                     ' start at the root element named after the table.
@@ -234,18 +235,18 @@ Public Class PDFBuild
                         ' Every child of each matched node adds its inner text as a file path
                         ' to merge.
                         For Each n As XmlNode In myList.Item(i)
-                            template.pdfNames.Add(n.InnerText)
+                            pdfNames.Add(n.InnerText)
                         Next
                     Next
                 Next
                 Try
                     If template.addTemplateToMergePDF Then
-                        pdfReport.MergePdfFiles(template.pdfNames, reportSavePath, reportName)
+                        pdfReport.MergePdfFiles(pdfNames, reportSavePath, reportName)
                     Else
                         Dim pdfReportMerge As New Welvoto.Pdf.Report.PdfReport(template.Format, template.MarginLeft, template.MarginRight, template.MarginTop, template.MarginBottom)
                         ' Without the flag, merging goes through a new PdfReport on which
                         ' SetTemplate was never called.
-                        pdfReportMerge.MergePdfFiles(template.pdfNames, reportSavePath, reportName)
+                        pdfReportMerge.MergePdfFiles(pdfNames, reportSavePath, reportName)
                     End If
                 Catch ex As IOException
                     ' The message is shown and not rethrown, so the report path is still
