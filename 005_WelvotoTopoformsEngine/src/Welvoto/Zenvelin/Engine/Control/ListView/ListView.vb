@@ -426,6 +426,7 @@ Public Class ListView
                         Const msg As String = "Attention, seul le premier élément sélectionné sera associé à son parent."
                         App.InfoMsgBox.Show(msg, "SetRelated", MessageBoxButtons.OK, MessageBoxIcon.Asterisk, MessageBoxDefaultButton.Button1)
                     End If
+                    Exit For
                 End If
             Next
         Else
