@@ -72,6 +72,8 @@ Namespace Control.TreeView
 		If m_treeNodeClasses IsNot Nothing Then m_treeNodeClasses.Destroy()
         If m_imageList IsNot Nothing Then m_imageList.Destroy()
         If m_overlayImageList IsNot Nothing Then m_overlayImageList.Destroy()
+        If m_contextMenu IsNot Nothing Then m_contextMenu.Destroy()
+        If Me.ContextMenu IsNot Nothing Then Me.ContextMenu.Dispose()
 	End Sub
 
 	Public ReadOnly Property Identifier() As String Implements Engine.IObject.Identifier
@@ -606,10 +608,10 @@ Namespace Control.TreeView
           If Not pNode Is Nothing Then
             pNode.OnContextMenu()
           Else
-            If Not m_contextMenu Is Nothing Then
+            If Not m_contextMenu Is Nothing AndAlso Me.Nodes.Count > 0 Then
 
-              ' Even on empty space the tree menu is bound to the first root node, so at least one
-              ' root node has to exist.
+              ' Even on empty space the tree menu is bound to the first root node, so it is shown
+              ' only when a root node exists.
               pNode = CType(Me.Nodes(0), TreeNode)
 
               CType(m_contextMenu, IDataReceiver).BindData(New IRow() {}, "")
@@ -844,10 +846,13 @@ Namespace Control.TreeView
       If effect = DragDropEffects.None Then Exit Sub
 
       ' Highlight the node with the desired colour.
-      Dim the_g As Graphics = Graphics.FromHwnd(Me.Handle)
-      ' The fill is painted straight onto the window at alpha 128 and is not part of painting, so
-      ' any repaint of that rectangle erases it. Invalidate is the only means of removing it.
-      the_g.FillRectangle(New SolidBrush(Color.FromArgb(128, m_dragDropColor)), m_highlightRect)
+      Using the_g As Graphics = Graphics.FromHwnd(Me.Handle)
+        ' The fill is painted straight onto the window at alpha 128 and is not part of painting, so
+        ' any repaint of that rectangle erases it. Invalidate is the only means of removing it.
+        Using the_brush As New SolidBrush(Color.FromArgb(128, m_dragDropColor))
+          the_g.FillRectangle(the_brush, m_highlightRect)
+        End Using
+      End Using
     End Sub
 
     Protected Sub UnhighlightNode(ByVal node As TreeNode)
@@ -922,12 +927,14 @@ Namespace Control.TreeView
         Me.StateImageList = m_overlayImageList.ImageList
 
         ' Each overlay image is also added to the main list under its own name, so that name can
-        ' serve as a node icon too. This requires m_imageList to be set, which needs an
+        ' serve as a node icon too. This happens only when m_imageList is set, which needs an
         ' image_list_node in the XML.
-        For index As Integer = 0 To m_overlayImageList.ImageList.Images.Count - 1
-          imageIndex = m_imageList.AddImage(m_overlayImageList.ImageName(index),
-            m_overlayImageList.ImageList.Images(index))
-        Next
+        If m_imageList IsNot Nothing Then
+          For index As Integer = 0 To m_overlayImageList.ImageList.Images.Count - 1
+            imageIndex = m_imageList.AddImage(m_overlayImageList.ImageName(index),
+              m_overlayImageList.ImageList.Images(index))
+          Next
+        End If
       End If
     End Sub
 
