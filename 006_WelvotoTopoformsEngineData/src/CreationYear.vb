@@ -73,12 +73,12 @@ Public Class CreationYear
 		
 		' Only a DBNull target is set. An existing year is never replaced.
 		If TypeOf row.Item(column.ColumnName) Is DBNull Then
+               Dim wasDirty As Boolean = row.Dirty
                row.Item(column.ColumnName) = DateTime.Today.Year
 
-               ' Reset after writing, so the generated year alone does not leave the row flagged
-               ' as changed. Any unsaved change made to the row before this call loses its flag
-               ' as well.
-               row.Dirty = False
+               ' Restore after writing, so the generated year alone does not leave the row flagged
+               ' as changed. Any unsaved change made to the row before this call keeps its flag.
+               row.Dirty = wasDirty
 		End If
 	End Sub
 End Class
