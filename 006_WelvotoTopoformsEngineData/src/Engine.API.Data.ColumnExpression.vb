@@ -95,7 +95,7 @@ Public Class ColumnExpression
         If TypeOf oValue Is DBNull Then
             lV = 1
         Else
-            If oValue = "0" Then
+            If Not TypeOf oValue Is Date AndAlso oValue = "0" Then
                 lV = 1
             Else
                 If String.Empty.Equals(Trim(CStr(oValue))) Then
@@ -110,6 +110,7 @@ Public Class ColumnExpression
         If CBool(lV) OrElse Me.Attribute("update_if_not_null", Nothing) Then
 
             column.IsChanging = True
+            Try
 
             ' The linked column is looked up once and cached for later rows. Its name comes from
             ' expression_column and defaults to "exp_" plus the column name, so "Qty" reads from
@@ -123,7 +124,9 @@ Public Class ColumnExpression
                 row.Item(column.ColumnName) = row.Item(Me.m_linkedColumn.ColumnName)
             End If
 
-            column.IsChanging = False
+            Finally
+                column.IsChanging = False
+            End Try
 
         End If
 
