@@ -87,7 +87,7 @@ Namespace Hierarchic
 
             ' Column name comes from selection_id_field_name; ObjectTable passes 0 for a direct
             ' link and the parent's SelectionID for inherited selections.
-            pHierarchySelectionRow.Item(CType(Me.Attribute("selection_id_field_name"), String)) = iSelectionId
+            If Not pHierarchySelectionRow Is Nothing Then pHierarchySelectionRow.Item(CType(Me.Attribute("selection_id_field_name"), String)) = iSelectionId
 
             Return pHierarchySelectionRow
         End Function
