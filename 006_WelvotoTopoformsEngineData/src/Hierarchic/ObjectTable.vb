@@ -66,6 +66,11 @@ Namespace Hierarchic
         ''' </summary>
         ''' <remarks></remarks>
         Public Overrides Sub Destroy()
+            Me.m_pRequestParentRows = Nothing
+            Me.m_pRequestChildRows = Nothing
+            Me.m_pRequestParentSelectionRows = Nothing
+            Me.m_pRequestChildSelectionRows = Nothing
+            Me.m_pGroupObjectRow = Nothing
             MyBase.Destroy()
         End Sub
 
