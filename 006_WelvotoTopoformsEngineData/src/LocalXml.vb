@@ -224,7 +224,7 @@ Public Class LocalXml
             ' If no format, just increment ID without padding.
         Else
             ' Check if after increment ID does not excess the format length.
-            If sLastID.Length > Val(Me.Attribute("partID_length")) Then Throw New Exception(Engine.modGlobal.ResMan.GetString("ERR_GETTING_XML_VALUE"))
+            If Format((Val(sLastID) + 1), "0").Length > Val(Me.Attribute("partID_length")) Then Throw New Exception(Engine.modGlobal.ResMan.GetString("ERR_GETTING_XML_VALUE"))
         End If
         GetParams = True
     End Function
