@@ -26,6 +26,10 @@ Public Class OleDbParameter
 		m_pParent     = Parent
 		m_pXmlElement = XMLElement
 
+		For Each pAttribute As System.Xml.XmlAttribute In XMLElement.Attributes
+			m_pAttributes(pAttribute.Name) = pAttribute.Value
+		Next
+
 		Dim pXML As New XML(XMLElement)
 
 		m_pParameter = New System.Data.OleDb.OleDbParameter
