@@ -113,11 +113,15 @@ Public Class Relation
                 pChildArray(i) = pChildRow
                 i += 1
             Next
+            Dim pFirstRow As IRow = Nothing
+            For Each pItem As IRow In pChildArray
+                If pFirstRow Is Nothing Then pFirstRow = pItem
+            Next
             ' An empty RowEnum gives a zero-length array, so an empty input returns Nothing.
-            If Not pChildArray Is Nothing AndAlso pChildArray.Length > 0 Then
+            If Not pFirstRow Is Nothing Then
                 ' The enumeration class used for the result is read from the first created
                 ' row's table, using its row_assembly_name and rowenum_class_name attributes.
-                Dim pChildRowEnum As RowEnum = CreateInstance(CStr(pChildArray(0).Table.Attribute("row_assembly_name", Nothing)), CStr(pChildArray(0).Table.Attribute("rowenum_class_name", Nothing)), Nothing)
+                Dim pChildRowEnum As RowEnum = CreateInstance(CStr(pFirstRow.Table.Attribute("row_assembly_name", Nothing)), CStr(pFirstRow.Table.Attribute("rowenum_class_name", Nothing)), Nothing)
                 pChildRowEnum.SetRows(pChildArray)
                 Return pChildRowEnum
             Else
@@ -200,9 +204,9 @@ Public Class Relation
         For j As Integer = 0 To ChildColumns.Length - 1
             pChildColumn = ChildColumns(j)
             pParentColumn = ParentColumns(j)
-            ' This copies in the reverse direction, from the child's key columns into the
-            ' parent's.
-            parentRow(pParentColumn.ColumnName) = childRow(pChildColumn.ColumnName)
+            ' This copies from the parent's key columns into the child's, linking the child
+            ' to the parent.
+            childRow(pChildColumn.ColumnName) = parentRow(pParentColumn.ColumnName)
         Next
 
     End Sub
