@@ -123,8 +123,10 @@ Public Class RowEnum
             ' "B" the result is DBNull, and an empty group also gives DBNull.
             If m_rows.Length = 0 Then Return DBNull.Value
             Dim value As Object = DBNull.Value
+            Dim found As Boolean = False
             If m_rows(0) IsNot Nothing Then
                 value = m_rows(0)(ColumnName)
+                found = True
             End If
             Dim rowTmp As IRow
             For i As Integer = 1 To m_rows.Length - 1
@@ -132,7 +134,10 @@ Public Class RowEnum
                 If rowTmp Is Nothing Then
                     Continue For
                 End If
-                If Not API.Data.IsEqual(value, rowTmp(ColumnName)) Then
+                If Not found Then
+                    value = rowTmp(ColumnName)
+                    found = True
+                ElseIf Not API.Data.IsEqual(value, rowTmp(ColumnName)) Then
                     Return DBNull.Value
                 End If
             Next
@@ -222,14 +227,17 @@ Public Class RowEnum
             ' false, and an empty group gives False.
             If (m_rows.Length = 0) Then Return False
             Dim row As IRow
-            Dim result As Boolean = m_rows(0).Status(statusName, [default])
+            Dim result As Boolean = m_rows(0) Is Nothing OrElse m_rows(0).Status(statusName, [default])
+            Dim found As Boolean = m_rows(0) IsNot Nothing
 
             For i As Integer = 1 To m_rows.Length - 1
                 If (result = False) Then Return False
                 row = m_rows(i)
+                If row Is Nothing Then Continue For
+                found = True
                 result = result And row.Status(statusName, [default])
             Next
-            Return result
+            Return result AndAlso found
         End Get
     End Property
 
@@ -242,7 +250,7 @@ Public Class RowEnum
             ' dirty. The field written by the setter is not read here.
             If m_rows.Length = 0 Then Return False
             For i As Integer = 0 To m_rows.Length - 1
-                If m_rows(i).Dirty Then
+                If m_rows(i) IsNot Nothing AndAlso m_rows(i).Dirty Then
                     Return True
                 End If
             Next
@@ -286,6 +294,7 @@ Public Class RowEnum
         ' Every row is updated whatever bUpdateOnDirty says. The return value is the size of
         ' the group, not a count reported by the rows.
         For Each row As IRow In m_rows
+            If row Is Nothing Then Continue For
             row.Update(False)
         Next
         Me.Dirty = False
@@ -294,6 +303,7 @@ Public Class RowEnum
 
     Public Sub Undo() Implements IRowEnum.Undo
         For Each row As IRow In m_rows
+            If row Is Nothing Then Continue For
             row.Undo()
         Next
         ' Undo and Refresh clear the group's dirty flag, but Reload does not.
@@ -302,6 +312,7 @@ Public Class RowEnum
 
     Public Sub Refresh() Implements IRowEnum.Refresh
         For Each row As IRow In m_rows
+            If row Is Nothing Then Continue For
             row.Refresh()
         Next
         Me.Dirty = False
