@@ -521,9 +521,13 @@ Public Class Table
             m_dataAdapter.SelectCommand.CommandText = UpdateQuery(m_dataAdapter.SelectCommand.CommandText, WhereClause)
             Me.Open()
         Catch ex As Engine.API.AppException
+            m_fillClauses.Remove(WhereClause)
             Trace.Assert(0 = 1, "BEFORE SELECT ERROR : " & ex.Message & vbCrLf & ex.StackTrace)
+            Throw
         Catch ex As Exception
+            m_fillClauses.Remove(WhereClause)
             Trace.Assert(0 = 1, "BEFORE SELECT ERROR : " & ex.Message & vbCrLf & ex.StackTrace)
+            Throw
         Finally
             m_dataAdapter.SelectCommand.CommandText = strQuery
         End Try
@@ -598,10 +602,10 @@ Public Class Table
                     If destColumn.DataType Is System.Type.GetType("System.String") OrElse _
                     destColumn.DataType Is System.Type.GetType("System.TimeSpan") OrElse _
                     destColumn.DataType Is System.Type.GetType("System.DateTime") Then
-                        whereClause += " = '" & sourceValue.replace("'", "''") & "' AND "
+                        whereClause += " = '" & Convert.ToString(sourceValue).Replace("'", "''") & "' AND "
 
                     Else
-                        whereClause += " = " & sourceValue & " AND "
+                        whereClause += " = " & Convert.ToString(sourceValue, System.Globalization.CultureInfo.InvariantCulture) & " AND "
                     End If
                 End If
             Next
