@@ -53,7 +53,9 @@ Public Class ValueFromRegistry : Implements IValueGenerator
         ElseIf Me.Attribute("registry_root") = "LocalMachine" Then
             regRoot = Registry.LocalMachine
         End If
-        If Me.Attribute("registry_path") = String.Empty Then
+        If regRoot Is Nothing Then
+            reg = Nothing
+        ElseIf Me.Attribute("registry_path") = String.Empty Then
             ' With no configured path, the engine's fixed application key is read.
             reg = regRoot.OpenSubKey("SOFTWARE\WELVOTO\TOPOFORMS\APPLICATION")
         Else
@@ -66,6 +68,7 @@ Public Class ValueFromRegistry : Implements IValueGenerator
             row(column.ColumnName) = ""
         Else
             row(column.ColumnName) = reg.GetValue(Me.Attribute("registry_key"), "")
+            reg.Close()
         End If
         App.Trace(CStr("Value from registry generated: " & row(column.ColumnName)), App.logSeverity.Inform)
     End Sub
