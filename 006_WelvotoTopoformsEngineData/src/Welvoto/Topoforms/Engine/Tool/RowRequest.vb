@@ -551,6 +551,7 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
             Catch e As System.Exception
                 ' Any failure in selecting or filtering gives an empty array rather than an
                 ' exception.
+                App.Trace(ResMan.GetString("ERR_TOOL_GET_TABLE_ERROR_"), App.logSeverity.Error, Nothing, m_pXmlElement, CStr(Me.Attribute("table_name")), e.Message)
                 Return New IRow(-1) {}
             End Try
 
@@ -601,7 +602,7 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
         Private Sub UpdateWhereClause(ByVal pRow As IRow)
             If pRow Is Nothing Then Exit Sub
             Dim sFieldName As String
-            Dim iStart, iEnd As Integer
+            Dim iStart, iEnd, iNext As Integer
             Dim sWhere As String = Me.m_pFilter.WhereClause
             iStart = InStr(sWhere, "[")
             iEnd = InStr(sWhere, "]")
@@ -617,11 +618,12 @@ Namespace Global.Welvoto.Topoforms.Engine.Tool
                 ' Single quotes are doubled so the value can sit inside a quoted SQL string
                 ' literal, e.g. O'Neil becomes O''Neil.
                 sValue = sValue.Replace("'", "''")
-                ' Every occurrence of the same placeholder is replaced at once. The loop runs
-                ' until no "[" or no "]" remains in the clause.
-                sWhere = sWhere.Replace("[" + sFieldName + "]", sValue)
-                iStart = InStr(sWhere, "[")
-                iEnd = InStr(sWhere, "]")
+                ' Only the current placeholder is replaced, and the search continues after the
+                ' inserted value. The loop runs until no "[" or no "]" remains after it.
+                sWhere = sWhere.Substring(0, iStart - 1) + sValue + sWhere.Substring(iEnd)
+                iNext = iStart + sValue.Length
+                iStart = InStr(iNext, sWhere, "[")
+                iEnd = InStr(iNext, sWhere, "]")
             Loop
             ' This overwrites the shared filter's clause. GetRows must restore the template
             ' afterwards, or the next call would find no placeholders left.
