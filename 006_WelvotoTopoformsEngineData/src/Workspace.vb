@@ -47,6 +47,10 @@ Public Class Workspace : Implements IWorkspace
     Public Sub Create(ByVal Parent As IObject, ByVal XMLElement As System.Xml.XmlElement) Implements IObject.Create
         m_pXmlElement = XMLElement : m_pParent = Parent
         If XMLElement Is Nothing Then Exit Sub
+        Dim pAttribute As XmlAttribute
+        For Each pAttribute In XMLElement.Attributes
+            m_pAttributes(pAttribute.Name) = pAttribute.Value
+        Next
         With New XML(m_pXmlElement)
             ' Connections are loaded first, so they already exist when the dataset is created with
             ' this workspace as its parent.
