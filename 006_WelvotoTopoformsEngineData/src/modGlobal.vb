@@ -27,10 +27,12 @@ Public Module modGlobal
 
 		Dim newExpression As String = expression
 		Dim pos1 As Integer, pos2 As Integer
-		pos1 = InStr(newExpression, "[")
-		pos2 = InStr(newExpression, "]")
+		Dim startPos As Integer = 1
+		pos1 = InStr(startPos, newExpression, "[")
+		pos2 = InStr(startPos, newExpression, "]")
 
 		Dim key As String
+		Dim value As String
 		While pos1 <> 0 AndAlso pos2 <> 0
 			' InStr is 1-based, so pos1 is the 0-based index just past "[". Example: "ID =
 			' [ID]" gives pos1 6 and pos2 9, and Substring(6, 2) is "ID".
@@ -39,12 +41,14 @@ Public Module modGlobal
 			If TypeOf pRow.Item(key) Is DBNull Then
 				Return String.Empty
 			Else
-				' Every occurrence of the same placeholder is replaced at once.
-				newExpression = newExpression.Replace("[" & key & "]", Replace(CStr(pRow.Item(key)), "'", "''"))
+				' Only this placeholder is replaced, and the search resumes after the inserted value.
+				value = Replace(CStr(pRow.Item(key)), "'", "''")
+				newExpression = newExpression.Substring(0, pos1 - 1) & value & newExpression.Substring(pos2)
+				startPos = pos1 + Len(value)
 			End If
 
-			pos1 = InStr(newExpression, "[")
-			pos2 = InStr(newExpression, "]")
+			pos1 = InStr(startPos, newExpression, "[")
+			pos2 = InStr(startPos, newExpression, "]")
 		End While
 
 		Return newExpression
