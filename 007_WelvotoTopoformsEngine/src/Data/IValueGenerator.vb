@@ -410,7 +410,7 @@ Namespace Data
                     Dim pTable As Global.ESRI.ArcGIS.Geodatabase.ITable = CType(row.Table, Welvoto.Topoforms.Engine.ESRI.Data.ITable).ESRITable
                     Dim pTableSort As ITableSort = New TableSortClass()
 
-                    ' The sort covers only the target column over the whole table, with no filter,
+                    ' The sort covers only the target column over the rows where it is not null,
                     ' so the first row holds the column's largest value.
                     With pTableSort
                         .Table = pTable
@@ -421,7 +421,9 @@ Namespace Data
 
                         ' Set the query filter and sort columns to optimize performance
                         ' The sort is performed on the list of query filter table columns
-                        .QueryFilter = Nothing
+                        Dim pSortFilter As IQueryFilter = New QueryFilterClass()
+                        pSortFilter.WhereClause = column.ColumnName & " IS NOT NULL"
+                        .QueryFilter = pSortFilter
 
                         ' Perform the sort
                         .Sort(Nothing)
