@@ -131,8 +131,13 @@ Public Class PixelValue
                         Dim y As Integer = pRasterLayerExtension2.ToPixelRow(pt.Y)
                         Dim d As Double
                         ' Band index 0 is the first band; map X and Y become pixel column and row.
-                        d = pRasterLayerExtension2.GetPixelValue(0, x, y)
-                        row(column.ColumnName) = d
+                        Dim v As Object = pRasterLayerExtension2.GetPixelValue(0, x, y)
+                        If v Is Nothing Then
+                            row(column.ColumnName) = DBNull.Value
+                        Else
+                            d = v
+                            row(column.ColumnName) = d
+                        End If
                     End If
                 End If
             End If
