@@ -146,7 +146,7 @@ Public Class Connection
             End Try
         End Get
         Set(ByVal Value As String)
-            m_pAttributes("database") = Value
+            m_pAttributes("connection_string") = Value
         End Set
     End Property
 #End Region
@@ -220,6 +220,8 @@ Public Class Connection
                             pPSet.SetProperty("PASSWORD", Attribute("password"))
                             m_pWorkspace = pWSF2.Open(pPSet, 0)
                         End Try
+                    Else
+                        m_pWorkspace = pWSF2.Open(pPSet, 0)
                     End If
                 Else
                     pPSet = New PropertySetClass
