@@ -62,6 +62,7 @@ Namespace ESRI.Data
             ' Fill clauses are cleared together with the rows, so the next fill does not reuse
             ' earlier clauses.
             m_fillClauses.Clear()
+            m_esriSubTypes = Nothing
         End Sub
 
         Public Overrides Function AddNewRow() As Welvoto.Topoforms.Engine.Data.IRow
@@ -92,8 +93,8 @@ Namespace ESRI.Data
 #Region " Local Methods "
 
         Protected Sub OpenTable()
-            ' Subtypes are loaded once. Destroy clears the reference, which lets a later open read
-            ' them again.
+            ' Subtypes are loaded once. Destroy or ClearRows clears the reference, which lets a
+            ' later open read them again.
             If m_esriSubTypes IsNot Nothing Then
                 Exit Sub
             End If
