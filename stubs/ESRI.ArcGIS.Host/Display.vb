@@ -33,12 +33,16 @@ Namespace ESRI.ArcGIS.Display
         Property RGB() As Integer
     End Interface
 
+    Public Interface IRgbColor
+        Inherits IColor
+    End Interface
+
     Public Interface ISymbol
         Property ROP2() As esriRasterOpCode
     End Interface
 
     Public Interface ILineSymbol
-        ReadOnly Property Color() As IColor
+        Property Color() As IColor
         Property Width() As Double
     End Interface
 
@@ -48,7 +52,7 @@ Namespace ESRI.ArcGIS.Display
     End Interface
 
     Public Interface ISimpleFillSymbol
-        ReadOnly Property Color() As IColor
+        Property Color() As IColor
         Property Style() As esriSimpleFillStyle
         Property Outline() As ILineSymbol
     End Interface
@@ -58,12 +62,12 @@ Namespace ESRI.ArcGIS.Display
     End Interface
 
     Public Interface ISimpleMarkerSymbol
-        ReadOnly Property Color() As IColor
+        Property Color() As IColor
         Property Style() As esriSimpleMarkerStyle
     End Interface
 
     Public Class RgbColor
-        Implements IColor
+        Implements IRgbColor
         Private m_rgb As Integer
         Public Property RGB() As Integer Implements IColor.RGB
             Get
@@ -78,7 +82,7 @@ Namespace ESRI.ArcGIS.Display
     Public MustInherit Class Symbol
         Implements ISymbol
         Private m_rop2 As esriRasterOpCode = esriRasterOpCode.esriROPCopyPen
-        Protected ReadOnly m_color As New RgbColor
+        Protected m_color As IColor = New RgbColor
         Public Property ROP2() As esriRasterOpCode Implements ISymbol.ROP2
             Get
                 Return m_rop2
@@ -94,10 +98,13 @@ Namespace ESRI.ArcGIS.Display
         Implements ISimpleLineSymbol
         Private m_width As Double = 1
         Private m_style As esriSimpleLineStyle
-        Public ReadOnly Property Color() As IColor Implements ILineSymbol.Color
+        Public Property Color() As IColor Implements ILineSymbol.Color
             Get
                 Return m_color
             End Get
+            Set(ByVal value As IColor)
+                m_color = value
+            End Set
         End Property
         Public Property Width() As Double Implements ILineSymbol.Width
             Get
@@ -122,10 +129,13 @@ Namespace ESRI.ArcGIS.Display
         Implements ISimpleFillSymbol
         Private m_style As esriSimpleFillStyle
         Private m_outline As ILineSymbol = New SimpleLineSymbol
-        Public ReadOnly Property Color() As IColor Implements ISimpleFillSymbol.Color
+        Public Property Color() As IColor Implements ISimpleFillSymbol.Color
             Get
                 Return m_color
             End Get
+            Set(ByVal value As IColor)
+                m_color = value
+            End Set
         End Property
         Public Property Style() As esriSimpleFillStyle Implements ISimpleFillSymbol.Style
             Get
@@ -160,10 +170,13 @@ Namespace ESRI.ArcGIS.Display
         Inherits Symbol
         Implements ISimpleMarkerSymbol
         Private m_style As esriSimpleMarkerStyle
-        Public ReadOnly Property Color() As IColor Implements ISimpleMarkerSymbol.Color
+        Public Property Color() As IColor Implements ISimpleMarkerSymbol.Color
             Get
                 Return m_color
             End Get
+            Set(ByVal value As IColor)
+                m_color = value
+            End Set
         End Property
         Public Property Style() As esriSimpleMarkerStyle Implements ISimpleMarkerSymbol.Style
             Get

@@ -44,6 +44,7 @@ Public Class Flashing
 		Dim disp As IScreenDisplay = av.ScreenDisplay
 
 		disp.StartDrawing(0, Global.ESRI.ArcGIS.Display.esriScreenCache.esriNoScreenCache)
+		Try
 
 		Dim shp As IGeometry
 		' Equal shapes are dropped first, since drawing one shape twice in a pass would cancel
@@ -69,7 +70,9 @@ Public Class Flashing
 
 		End Select
 
-		disp.FinishDrawing()
+		Finally
+			disp.FinishDrawing()
+		End Try
 	End Sub
 
 	Public Sub PanObjects(ByVal features() As IFeature) Implements IFlashing.PanObjects
@@ -242,7 +245,7 @@ Public Class Flashing
 
 		' CREATE A SIMPLE RED LINE SYMBOL
 		symL = New SimpleLineSymbol
-		symL.Color.RGB = RGB(255, 0, 0)
+		symL.Color = GetRedColor()
 		symL.Style = esriSimpleLineStyle.esriSLSSolid
 		symL.Width = 2
 		CType(symL, ISymbol).ROP2 = m_RasterOpCode
@@ -270,14 +273,14 @@ Public Class Flashing
 
 		' CREATE A SIMPLE RED POLYGON SYMBOL
 		symP = New SimpleFillSymbol
-		symP.Color.RGB = RGB(255, 0, 0)
+		symP.Color = GetRedColor()
 		symP.Style = esriSimpleFillStyle.esriSFSSolid
 
 		' CREATE RED OUTLINE
 		symF = New LineFillSymbol
 		' The outline width and colour come from a LineFillSymbol's line symbol.
 		symL = symF.LineSymbol
-		symL.Color.RGB = RGB(255, 0, 0)
+		symL.Color = GetRedColor()
 		symL.Width = 2
 		symP.Outline = symL
 		CType(symP, ISymbol).ROP2 = m_RasterOpCode
@@ -303,7 +306,7 @@ Public Class Flashing
 		' CREATE A SIMPLE RED DIAMOND SYMBOL
 		symM = New SimpleMarkerSymbol
 		symM.Style = esriSimpleMarkerStyle.esriSMSDiamond
-		symM.Color.RGB = RGB(255, 0, 0)
+		symM.Color = GetRedColor()
 		CType(symM, ISymbol).ROP2 = m_RasterOpCode
 
 		' SET SYMBOL, DRAW POINT, WAIT AND FLASH AGAIN
@@ -316,6 +319,12 @@ Public Class Flashing
 			Thread.Sleep(m_FlashInterval)
 		Next
 	End Sub
+
+	Private Function GetRedColor() As IColor
+		Dim clr As IRgbColor = New RgbColor
+		clr.RGB = RGB(255, 0, 0)
+		Return clr
+	End Function
 
 	''' <summary>
 	''' Keeps the first feature of each group of spatially equal shapes, in input order. Needs at
