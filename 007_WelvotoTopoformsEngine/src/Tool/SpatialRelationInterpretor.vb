@@ -430,6 +430,8 @@ Namespace Tool
 
             Catch ex As Exception
                 Throw ex
+            Finally
+                If Not pCursor Is Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(pCursor) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(pCursor)
             End Try
         End Function
     End Class
