@@ -191,10 +191,11 @@ Partial Public Class ESRIDocumentPDFButton
                         "\shell32.dll,OpenAs_RunDLL " & fileInfo.FullName)
                 End If
             Catch
-                ' If the fallback fails, or the Win32 error is any other code, Nothing is
-                ' returned. CreateDocument ignores the result.
+                ' If the fallback fails, Nothing is returned. CreateDocument ignores the result.
+                ' Any other Win32 error is rethrown.
                 Return Nothing
             End Try
+            Throw
         End Try
         Return Nothing
     End Function
@@ -205,6 +206,8 @@ Partial Public Class ESRIDocumentPDFButton
         Dim pActiveView As Global.ESRI.ArcGIS.Carto.IActiveView = pMxDoc.ActiveView
 
         ' Whatever happens, the view that was active before the export is made active again.
+        Dim deletedElements As New System.Collections.Generic.List(Of Global.ESRI.ArcGIS.Carto.IElement)
+        Dim addedCartouche As Global.ESRI.ArcGIS.Carto.IElement = Nothing
         Try
 
             If Not pMxDoc.ActiveView Is pMxDoc.PageLayout Then
@@ -219,12 +222,13 @@ Partial Public Class ESRIDocumentPDFButton
 
             ' Deleting an element invalidates the enumeration, so it restarts from the first
             ' element after each deletion. Map frames are skipped on every pass and are the only
-            ' elements left. This changes the live layout of the open document, and the Finally
-            ' block does not bring the deleted elements back.
+            ' elements left. This changes the live layout of the open document until the Finally
+            ' block adds the deleted elements back.
             pGraphicsContainer.Reset()
             pElement = pGraphicsContainer.Next()
             While Not pElement Is Nothing
                 If Not TypeOf pElement Is Global.ESRI.ArcGIS.Carto.IMapFrame Then
+                    deletedElements.Add(pElement)
                     pGraphicsContainer.DeleteElement(pElement)
                     pGraphicsContainer.Reset()
                 End If
@@ -235,6 +239,7 @@ Partial Public Class ESRIDocumentPDFButton
                 Dim cartoucheElement As Global.ESRI.ArcGIS.Carto.IElement = GetCartouche(cartoucheFileName)
                 ' The title block is added at z-order 0.
                 pGraphicsContainer.AddElement(cartoucheElement, 0)
+                addedCartouche = cartoucheElement
 
                 Dim pMapFrame As Global.ESRI.ArcGIS.Carto.IMapFrame = pGraphicsContainer.FindFrame(pMxDoc.Maps.Item(0))
 
@@ -283,6 +288,13 @@ Partial Public Class ESRIDocumentPDFButton
         Catch ex As Exception
             Throw ex
         Finally
+            Dim pLayoutContainer As Global.ESRI.ArcGIS.Carto.IGraphicsContainer = CType(pMxDoc.PageLayout, Global.ESRI.ArcGIS.Carto.IGraphicsContainer)
+            If Not addedCartouche Is Nothing Then
+                pLayoutContainer.DeleteElement(addedCartouche)
+            End If
+            For Each pDeleted As Global.ESRI.ArcGIS.Carto.IElement In deletedElements
+                pLayoutContainer.AddElement(pDeleted, 0)
+            Next
             ' Restore previous active view
             pMxDoc.ActiveView = pActiveView
         End Try
