@@ -487,11 +487,13 @@ Public Class FinderFormClass
                         sRelatedIDSList = sRelatedIDSList & rows(i)(sIDRelatedFieldName) & ","
                     End If
                 Next i
-                'on enleve l'intru.
-                sRelatedIDSList = sRelatedIDSList.Substring(0, sRelatedIDSList.Length - 1)
-                ' The clause starts with "OR " so it can be appended after the text condition.
-                ' FindConcat strips this prefix when it is used alone.
-                sRelatedIDSList = "OR " & sIDFieldName & " IN (" & sRelatedIDSList & ")"
+                If sRelatedIDSList <> String.Empty Then
+                    'on enleve l'intru.
+                    sRelatedIDSList = sRelatedIDSList.Substring(0, sRelatedIDSList.Length - 1)
+                    ' The clause starts with "OR " so it can be appended after the text condition.
+                    ' FindConcat strips this prefix when it is used alone.
+                    sRelatedIDSList = "OR " & sIDFieldName & " IN (" & sRelatedIDSList & ")"
+                End If
             End If
 
             Return sRelatedIDSList
@@ -950,7 +952,7 @@ Public Class FinderFormClass
             End If
 
             If CType(queryTable, IObject).Attribute("filter", Nothing) <> String.Empty Then
-                esriQueryFilter.WhereClause = esriQueryFilter.WhereClause & " AND " & CType(queryTable, IObject).Attribute("filter", Nothing)
+                esriQueryFilter.WhereClause = "(" & esriQueryFilter.WhereClause & ") AND (" & CType(queryTable, IObject).Attribute("filter", Nothing) & ")"
             End If
 
             Try
