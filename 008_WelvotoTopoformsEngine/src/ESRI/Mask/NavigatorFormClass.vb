@@ -239,9 +239,12 @@ Namespace ESRI.Mask
 
                 Dim parentNode As Engine.Control.TreeView.TreeNode
 
-                ' TopNode is taken as the layer node whose direct children are the feature rows.
-                ' With no node there is nothing to save.
-                parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).TopNode, Engine.Control.TreeView.TreeNode)
+                ' The root node at Nodes(0) is taken as the layer node whose direct children are the
+                ' feature rows. With no node there is nothing to save.
+                parentNode = Nothing
+                If CType(m_TreeView, System.Windows.Forms.TreeView).Nodes.Count > 0 Then
+                    parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).Nodes(0), Engine.Control.TreeView.TreeNode)
+                End If
 
                 If parentNode Is Nothing Then
                     Exit Sub
@@ -306,7 +309,8 @@ Namespace ESRI.Mask
                 ' Essaie de Undo sur tous les noeuds du premier niveau de l'arborescence
                 If m_pRowEnum.Dirty Then
 
-                    parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).TopNode, Engine.Control.TreeView.TreeNode)
+                    parentNode = Nothing
+                    If CType(m_TreeView, System.Windows.Forms.TreeView).Nodes.Count > 0 Then parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).Nodes(0), Engine.Control.TreeView.TreeNode)
                     If parentNode Is Nothing Then
                         Exit Sub
                     End If
@@ -349,7 +353,8 @@ Namespace ESRI.Mask
                 ' Essaie de Refresh sur tous les noeuds du premier niveau de l'arborescence
                 If m_pRowEnum.Dirty Then
 
-                    parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).TopNode, Engine.Control.TreeView.TreeNode)
+                    parentNode = Nothing
+                    If CType(m_TreeView, System.Windows.Forms.TreeView).Nodes.Count > 0 Then parentNode = CType(CType(m_TreeView, System.Windows.Forms.TreeView).Nodes(0), Engine.Control.TreeView.TreeNode)
                     If parentNode Is Nothing Then
                         Exit Sub
                     End If
