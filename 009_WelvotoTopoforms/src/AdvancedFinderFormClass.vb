@@ -561,6 +561,8 @@ Public Class AdvancedFinderFormClass
                             ' Month, day and year are not zero-padded, so a single-digit month or
                             ' day is written as one digit.
                             Dim pValue As String = dtDate.Month & "/" & dtDate.Day & "/" & dtDate.Year
+                            Dim oOperator As Object = "="
+                            If Not pControlOperator Is Nothing Then oOperator = pControlOperator.SelectedItem
 
                             Select Case pWorkSpace.Type
 
@@ -570,29 +572,25 @@ Public Class AdvancedFinderFormClass
                                     If pWorkSpace.PathName.EndsWith(".gdb") Then
                                         pSBEsri.Append(pFieldInfo.BindingPropertyParameter)
                                         pSBEsri.Append(" ")
-                                        pSBEsri.Append(pControlOperator.SelectedItem)
+                                        pSBEsri.Append(oOperator)
                                         pSBEsri.Append(" date '" & dtDate.Year & "-" & dtDate.Month & "-" & dtDate.Day & "'")
                                     Else
                                         pSBEsri.Append(pFieldInfo.BindingPropertyParameter)
-                                        pSBEsri.Append(pControlOperator.SelectedItem)
+                                        pSBEsri.Append(oOperator)
                                         pSBEsri.Append(" #" & pValue & "#")
                                     End If
 
-                                ' Select Case branches do not fall through, so a file system
-                                ' workspace gets no geodatabase-syntax date clause, while the
-                                ' generic clause below is still added. BuildQuery checks each
-                                ' builder on its own, so the two filters can then hold a different
-                                ' number of conditions.
-                                Case esriWorkspaceType.esriFileSystemWorkspace
-                                Case esriWorkspaceType.esriRemoteDatabaseWorkspace
+                                ' A file system workspace takes the same date 'Y-M-D' literal as a
+                                ' remote database.
+                                Case esriWorkspaceType.esriFileSystemWorkspace, esriWorkspaceType.esriRemoteDatabaseWorkspace
                                     pSBEsri.Append(pFieldInfo.BindingPropertyParameter)
-                                    pSBEsri.Append(pControlOperator.SelectedItem)
+                                    pSBEsri.Append(oOperator)
                                     pSBEsri.Append("date'" & dtDate.Year & "-" & dtDate.Month & "-" & dtDate.Day & "'")
 
                             End Select
 
                             pSB.Append(pFieldInfo.BindingPropertyParameter)
-                            pSB.Append(pControlOperator.SelectedItem)
+                            pSB.Append(oOperator)
                             pSB.Append(" #" & pValue & "#")
                         End If
                     End If
@@ -670,7 +668,11 @@ Public Class AdvancedFinderFormClass
 
                                     Dim pRow As Engine.Data.IRow
                                     For Each pRow In pRows
-                                        pSBClauseIn.Append(pRow(sWantedTableColumn))
+                                        If TypeOf pRow(sWantedTableColumn) Is String Then
+                                            pSBClauseIn.Append("'" & CStr(pRow(sWantedTableColumn)).Replace("'", "''") & "'")
+                                        Else
+                                            pSBClauseIn.Append(pRow(sWantedTableColumn))
+                                        End If
                                         pSBClauseIn.Append(",")
                                     Next
                                     ' The loop puts a comma after every key, and the enclosing
