@@ -56,7 +56,9 @@ Public Class AutoCompleteComboBox
 	' Méthode OnEnter
 	Protected Overrides Sub OnEnter(ByVal e As EventArgs)
 		' Enter and Escape must reach the suggestion list instead of the form's buttons; OnLeave
-		' restores them. The control must be on a form.
+		' restores them. The control must be on a form. With autocompletion the base keeps them.
+		MyBase.OnEnter(e)
+		If AutoCompleteMode <> System.Windows.Forms.AutoCompleteMode.None Then Return
 		m_pAcceptButton = Me.FindForm.AcceptButton
 		m_pCancelButton = Me.FindForm.CancelButton
 		Me.FindForm.AcceptButton = Nothing
@@ -67,6 +69,7 @@ Public Class AutoCompleteComboBox
 	Protected Overrides Sub OnLeave(ByVal e As System.EventArgs)
 		Me.FindForm.AcceptButton = CType(m_pAcceptButton, System.Windows.Forms.IButtonControl)
 		Me.FindForm.CancelButton = CType(m_pCancelButton, System.Windows.Forms.IButtonControl)
+		MyBase.OnLeave(e)
 	End Sub
 
 #Region "Comboitems"
@@ -282,6 +285,8 @@ Public Class AutoCompleteComboBox
         ElseIf _suggBindingList.Count > 0 Then
             _suggLb.Visible = True
             _suggLb.BringToFront()
+        Else
+            HideSuggBox()
         End If
     End Sub
 
