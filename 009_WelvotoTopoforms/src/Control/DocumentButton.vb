@@ -97,7 +97,7 @@ Partial Public Class DocumentButton
     Private Sub OpenDocument()
         Dim sDocPath As String = String.Empty
         Try
-            If Me.m_sDocumentNameColumn Is String.Empty Then
+            If String.IsNullOrEmpty(Me.m_sDocumentNameColumn) Then
                 Throw New AppException(ResMan.GetString("ERR_DOCCOLUMN_EMPTY"), MessageBoxIcon.Information)
             End If
             If Me.m_pRows(0).Table.Column(Me.m_sDocumentNameColumn) Is Nothing Then
@@ -169,10 +169,10 @@ Partial Public Class DocumentButton
 
     Private Sub SelectFolder()
         Try
-            If Me.m_sDocumentNameColumn Is String.Empty Then
+            If String.IsNullOrEmpty(Me.m_sDocumentNameColumn) Then
                 Throw New AppException(ResMan.GetString("ERR_DOCCOLUMN_EMPTY"), MessageBoxIcon.Information)
             End If
-            If Me.m_sDocumentNameColumn Is String.Empty Then
+            If String.IsNullOrEmpty(Me.m_sDocumentNameColumn) Then
                 Throw New AppException(ResMan.GetString("ERR_DOCCOLUMN_EMPTY"), MessageBoxIcon.Information)
             End If
 
