@@ -73,9 +73,10 @@ Public Class EditableColumnHeaders
     ''' <value><paramref name="default">Valeur par defaut</paramref></value>
     Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements IObject.Attribute
         Get
-            ' Hashtable returns Nothing for a missing key rather than throwing. The default is
-            ' returned only when the lookup itself fails, for example when Name is Nothing.
+            ' Hashtable returns Nothing for a missing key rather than throwing, so a Nothing
+            ' value yields the caller's default, as does a failed lookup.
             Try
+                If m_pAttributes.Item(Name) Is Nothing Then Return [default]
                 Return m_pAttributes.Item(Name)
             Catch ex As Exception
                 Return [default]
@@ -99,7 +100,8 @@ Public Class EditableColumnHeaders
         Dim pInstantiator As New API.XML(xmlElement)
         ' The class of each column is taken from the child's assembly_name and class_name tags.
         pColumnHeader = pInstantiator.CreateInstance("assembly_name", "class_name", Nothing)
-        If Not pColumnHeader Is Nothing Then pColumnHeader.Create(Me, xmlElement)
+        If pColumnHeader Is Nothing Then Exit Sub
+        pColumnHeader.Create(Me, xmlElement)
         CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(pColumnHeader, ColumnHeader))
     End Sub
 
