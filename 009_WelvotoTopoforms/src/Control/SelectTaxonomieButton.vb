@@ -113,7 +113,7 @@ Public Class SelectTaxonomieButton
     ''' </summary>
     Private Sub ShowSelectTaxonomie()
 
-        Dim frm As New frmSelectTaxonomie
+        Using frm As New frmSelectTaxonomie
 
         'Initialize the form with the selected row
         frm.FormLoad(m_pRows(0), Me.FindForm)
@@ -142,6 +142,8 @@ Public Class SelectTaxonomieButton
             End If
 
         End If
+
+        End Using
 
     End Sub
 
