@@ -166,10 +166,10 @@ Public Class CreerNomUG
                     If rows Is Nothing OrElse rows.Length = 0 Then
                         Throw New AppException("Erreur dans la définion des types d'UG pour le gestionnaire " & codeGest)
                     End If
-                    ' A name is produced only when the column is empty or does not already contain
-                    ' the type code. Running again on an already named row does not use up another
-                    ' counter value.
-                    If TypeOf row.Item(column.ColumnName) Is DBNull OrElse (Not TypeOf row.Item(column.ColumnName) Is DBNull And Not row.Item(column.ColumnName).contains(rows(0).Item(codeTypeType))) Then
+                    ' A name is produced only when the column is empty or does not already carry
+                    ' the type code just before its counter. Running again on an already named row
+                    ' does not use up another counter value.
+                    If TypeOf row.Item(column.ColumnName) Is DBNull OrElse (Not TypeOf row.Item(column.ColumnName) Is DBNull And Not CStr(row.Item(column.ColumnName)).Substring(0, Math.Max(0, CStr(row.Item(column.ColumnName)).LastIndexOf("_"))).EndsWith("_" & CStr(rows(0).Item(codeTypeType)))) Then
                         'Incrementer la valeu du compteur
                         Dim counter As Long = CLng(rows(0).Item(codeValue))
                         ' The counter is read first and stored back already advanced, so the value
