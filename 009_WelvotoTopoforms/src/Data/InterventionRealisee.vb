@@ -84,11 +84,13 @@ Public Class InterventionRealisee
             ' With no linked UG, the value is always 0.
             If Not aChildUg Is Nothing AndAlso aChildUg.Length > 0 Then
                 ' loop through childs rows to compute interventions realises...
+                Dim bRealisee As Boolean = False
+                row.Item(column.ColumnName) = 0
                 For Each childUgRow As Welvoto.Topoforms.Engine.Data.IRow In aChildUg
                     Dim aPlanning() As Welvoto.Topoforms.Engine.Data.IRow = childUgRow.GetChildRows("REL_UGINTERVENTION_PLANNING")
                     If aPlanning Is Nothing OrElse aPlanning.Length = 0 Then
-                        ' A UG without any planning entries writes 0 for this UG.
-                        row.Item(column.ColumnName) = 0
+                        ' A UG without any planning entries keeps 0 unless an earlier UG was completed.
+                        If Not bRealisee Then row.Item(column.ColumnName) = 0
                     Else
                         For Each planningRow As Welvoto.Topoforms.Engine.Data.IRow In aPlanning
                             ' Either a completion date or a performer counts as completed. The
@@ -96,6 +98,7 @@ Public Class InterventionRealisee
                             If Not TypeOf (planningRow.Item("DT_REALISE")) Is DBNull Or _
                                     Not TypeOf (planningRow.Item("ID_INTERVENANT_REALISE")) Is DBNull Then
                                 row.Item(column.ColumnName) = 1
+                                bRealisee = True
                                 ' One completed entry is enough for this UG, so the rest of its
                                 ' planning entries are not read.
                                 Exit For
