@@ -157,6 +157,10 @@ Namespace Data
                                 ' on a non-numeric entry.
                                 newGeometry = pTopoOp.Buffer(CDbl(buffer(iter)))
                                 pSpatialFilter.Geometry = newGeometry
+                                If Not pFCursor Is Nothing Then
+                                    If Runtime.InteropServices.Marshal.IsComObject(pFCursor) Then Runtime.InteropServices.Marshal.ReleaseComObject(pFCursor)
+                                    pFCursor = Nothing
+                                End If
                                 pFCursor = pFeatureClass.Search(pQueryFilter, False)
                                 pFeature2 = pFCursor.NextFeature()
 
