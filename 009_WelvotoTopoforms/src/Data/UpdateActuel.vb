@@ -66,7 +66,7 @@ Namespace Data
             If row Is Nothing Then Return
 
             ' Any row already at 2 is left alone, including its attachments.
-            If row.Item(column.ColumnName) = 2 Then Return
+            If Not TypeOf (row.Item(column.ColumnName)) Is DBNull AndAlso row.Item(column.ColumnName) = 2 Then Return
             ' The flag defaults to 1 before any check, so every early return below leaves 1.
             row.Item(column.ColumnName) = 1
 
