@@ -85,22 +85,23 @@ Namespace Data
                             'Recherche dans la table Etat
                             Dim tbl As Welvoto.Topoforms.Engine.Data.ITable = CType(row.Table.Workspace.Dataset("").Tables("ETAT"), Welvoto.Topoforms.Engine.Data.ITable)
                             Dim rowEtatRan As ESRI.ArcGIS.Geodatabase.IRow = SearchEtat(tbl, rowDiagRan)
-                            If Not rowEtatRan Is Nothing Then circ = rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))
+                            If Not rowEtatRan Is Nothing AndAlso Not IsDBNull(rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))) Then circ = rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))
                         End If
                     Else
                         If rowDiagRan Is Nothing Then
-                            circ = rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))
+                            If Not IsDBNull(rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))) Then circ = rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))
                         Else
                             ' The comparison is strict, so on equal observation dates the
-                            ' diagnosis (through ETAT) wins over the measurement.
-                            If rowCircRan.Value(rowCircRan.Table.FindField("DT_OBSERVATION")) > rowDiagRan.Value(rowDiagRan.Table.FindField("DT_OBSERVATION")) Then
-                                circ = rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))
+                            ' diagnosis (through ETAT) wins over the measurement. A diagnosis
+                            ' without a date counts as older.
+                            If IsDBNull(rowDiagRan.Value(rowDiagRan.Table.FindField("DT_OBSERVATION"))) OrElse rowCircRan.Value(rowCircRan.Table.FindField("DT_OBSERVATION")) > rowDiagRan.Value(rowDiagRan.Table.FindField("DT_OBSERVATION")) Then
+                                If Not IsDBNull(rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))) Then circ = rowCircRan.Value(rowCircRan.Table.FindField("CIRC_1M"))
                             Else
                                 Dim tbl As Welvoto.Topoforms.Engine.Data.ITable = CType(row.Table.Workspace.Dataset("").Tables("ETAT"), Welvoto.Topoforms.Engine.Data.ITable)
                                 Dim rowEtatRan As ESRI.ArcGIS.Geodatabase.IRow = SearchEtat(tbl, rowDiagRan)
                                 ' When the diagnosis is newer but has no ETAT row, nothing is
                                 ' written. There is no fallback to the older measurement.
-                                If Not rowEtatRan Is Nothing Then circ = rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))
+                                If Not rowEtatRan Is Nothing AndAlso Not IsDBNull(rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))) Then circ = rowEtatRan.Value(rowEtatRan.Table.FindField("CIRC_1M"))
                             End If
                         End If
                     End If
