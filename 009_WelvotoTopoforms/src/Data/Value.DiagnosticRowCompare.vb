@@ -23,6 +23,10 @@ Namespace Data
                 rowLHS = row1
                 rowRHS = row2
                 '************VALEUR DTOBSERVATION
+                'Une date nulle est classée avant toute date renseignée
+                If TypeOf rowLHS.Item("DT_OBSERVATION") Is DBNull OrElse TypeOf rowRHS.Item("DT_OBSERVATION") Is DBNull Then
+                    Return (TypeOf rowRHS.Item("DT_OBSERVATION") Is DBNull).CompareTo(TypeOf rowLHS.Item("DT_OBSERVATION") Is DBNull)
+                End If
                 'Si la date rowLHS = date rowRHS =>renvoie = 0
                 If rowRHS.Item("DT_OBSERVATION") = rowLHS.Item("DT_OBSERVATION") Then
                     Return 0
