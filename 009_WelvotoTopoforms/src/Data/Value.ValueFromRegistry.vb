@@ -118,8 +118,10 @@ Namespace Data
                 pRoot = Registry.LocalMachine
             End If
 
-            ' Without registry_path the application's own key is read.
-            If Attribute("registry_path") = String.Empty Then
+            ' Without registry_path the application's own key is read. An unknown root reads no key.
+            If pRoot Is Nothing Then
+                pKey = Nothing
+            ElseIf Attribute("registry_path") = String.Empty Then
                 ' OpenSubKey opens the key read-only and returns Nothing when it does not exist.
                 pKey = pRoot.OpenSubKey("SOFTWARE\WELVOTO\TOPOFORMS\APPLICATION")
             Else
@@ -133,6 +135,7 @@ Namespace Data
             Else
                 ' A missing value name also yields the empty-string default given to GetValue.
                 row.Item(column.ColumnName) = pKey.GetValue(Attribute("registry_key"), "")
+                pKey.Close()
             End If
             App.Trace("Value from registry generated: " & row.Item(column.ColumnName), App.logSeverity.Debug)
         End Sub
