@@ -218,8 +218,8 @@ Public Class Acteur
             m_completeNotify.SetComplete()
         End If
 
+        Dim Key As RegistryKey = Nothing
         Try
-            Dim Key As RegistryKey
             With Registry.CurrentUser
                 Key = .OpenSubKey("SOFTWARE\Welvoto\TopoForms\Application", True)
                 If Key Is Nothing Then
@@ -255,6 +255,8 @@ Public Class Acteur
             End With
         Catch ex As Exception
             Throw ex
+        Finally
+            If Key IsNot Nothing Then Key.Close()
         End Try
 
     End Sub
@@ -285,12 +287,12 @@ Public Class Acteur
         Dim pCursor As ICursor = Nothing
         Dim iFldId As Short, iFldNom As Short, iFldPrenom As Short, iFldEdition As Short
         Dim CurrentActeur As Integer = -1
+        Dim Key2 As RegistryKey = Nothing
 
 
         Try
 
             Dim key As Microsoft.Win32.RegistryKey = Registry.CurrentUser
-            Dim Key2 As RegistryKey
             Key2 = key.OpenSubKey("SOFTWARE\Welvoto\TopoForms\Application", True)
             If Key2 Is Nothing Then
                 Key2 = key.CreateSubKey("SOFTWARE\Welvoto\TopoForms\Application")
@@ -328,7 +330,7 @@ Public Class Acteur
                 Me.m_pListActeur.Add(CInt(pRow.Value(iFldId)), pRow.Value(iFldNom) & " - " & pRow.Value(iFldPrenom))
                 ' When the table has no EDITION field, every actor is listed. Otherwise only rows
                 ' with EDITION = 1 are shown, though hidden ones stay in m_pListActeur.
-                If CBool((iFldEdition = -1)) OrElse CBool(((Not (iFldEdition = -1)) And (pRow.Value(iFldEdition) = 1))) Then
+                If CBool((iFldEdition = -1)) OrElse CBool(((Not (iFldEdition = -1)) And (Not TypeOf pRow.Value(iFldEdition) Is System.DBNull AndAlso pRow.Value(iFldEdition) = 1))) Then
                     cmbList.Items.Add(pRow.Value(iFldNom) & " - " & pRow.Value(iFldPrenom))
                 End If
 
@@ -351,6 +353,7 @@ Public Class Acteur
         Catch ex As Exception
             Throw (ex)
         Finally
+            If Key2 IsNot Nothing Then Key2.Close()
             ' Runs on success and on error, so the cursor COM object is always released.
             If Not (pCursor Is Nothing) Then
                 If Marshal.IsComObject(pCursor) Then Marshal.ReleaseComObject(pCursor)
@@ -420,8 +423,8 @@ Public Class Acteur
 
         Dim value As String
 
+        Dim key As RegistryKey = Nothing
         Try
-            Dim key As RegistryKey
             With Registry.CurrentUser
                 ' This opens read-only. Registry paths ignore case, so this reads the same key the
                 ' other methods write.
@@ -437,6 +440,8 @@ Public Class Acteur
 
             Return String.Empty
 
+        Finally
+            If key IsNot Nothing Then key.Close()
         End Try
         Return value
 
