@@ -192,6 +192,7 @@ Public Class Gestionnaire
                     End If
                 End While
             End If
+            regKey.Close()
 
         Catch ex As Exception
             Throw ex
@@ -227,6 +228,7 @@ Public Class Gestionnaire
                 ' preselected.
                 lastId = regKey.GetValue("Gestionnaire", "-1")
             End If
+            regKey.Close()
 
             'enlever totalement la combo
             cmbList.Items.Clear()
@@ -248,7 +250,7 @@ Public Class Gestionnaire
                 ' A status of -1 means the table has no STATUT field, so every row is listed.
                 ' Otherwise only rows with STATUT = 1 are shown, although the hashtable holds all
                 ' managers.
-                If (status = -1) OrElse (Not status = -1 And row.Value(status) = 1) Then
+                If (status = -1) OrElse (Not status = -1 AndAlso Not IsDBNull(row.Value(status)) AndAlso row.Value(status) = 1) Then
                     cmbList.Items.Add(row.Value(name))
                 End If
                 'lire l'élément suivant
@@ -325,7 +327,9 @@ Public Class Gestionnaire
             If (regKey Is Nothing) Then
                 Return String.Empty
             Else
-                Return regKey.GetValue("Gestionnaire", "")
+                Dim value As Object = regKey.GetValue("Gestionnaire", "")
+                regKey.Close()
+                Return value
             End If
         Catch ex As Exception
             Return String.Empty
