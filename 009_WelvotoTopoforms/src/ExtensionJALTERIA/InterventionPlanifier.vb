@@ -179,9 +179,11 @@ Public NotInheritable Class InterventionPlanifier
             ' layers passes here and is rejected after the loop.
             If pIMxDocument.FocusMap.SelectionCount <= 0 Then Throw New Engine.API.AppException("Aucune UG n'est sélectionnée.")
             pUGList = New System.Collections.Generic.List(Of ESRI.ArcGIS.Geodatabase.IFeature)
+            Dim lstCles As New System.Collections.Generic.List(Of String)
+            Dim sCle As String
 
-            ' Every UG layer is scanned and nothing is deduplicated. A feature selected in two
-            ' layers is added twice and gets two link rows.
+            ' Every UG layer is scanned. A feature selected in two layers over the same
+            ' feature class is kept once.
             For i As Integer = 0 To lstFeatureLayerUG.Length - 1
                 pFSel = CType(lstFeatureLayerUG(i), ESRI.ArcGIS.Carto.IFeatureSelection)
                 If pFSel.SelectionSet.Count > 0 Then
@@ -195,12 +197,16 @@ Public NotInheritable Class InterventionPlanifier
                     While Not pFeat Is Nothing
                         ' Only units whose STATUT is 300 and whose manager code matches the
                         ' current manager are kept. The check below calls these active.
-                        If pFeat.Value(iFldStatut) = 300 And pFeat.Value(iFldCodeGest) = sCodeGestionnaire Then
+                        sCle = CType(pFeat.Class, ESRI.ArcGIS.Geodatabase.IDataset).Name & ":" & pFeat.OID
+                        If pFeat.Value(iFldStatut) = 300 And pFeat.Value(iFldCodeGest) = sCodeGestionnaire And Not lstCles.Contains(sCle) Then
                             pUGList.Add(pFeat)
-
+                            lstCles.Add(sCle)
                         End If
                         pFeat = pFCursor.NextFeature
                     End While
+                    If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
+                    pFCursor = Nothing
+                    pCursor = Nothing
                 End If
             Next
 
@@ -241,7 +247,7 @@ Public NotInheritable Class InterventionPlanifier
             AppEx.ShowMsg(modGlobalJALTERIA.ResMan.GetString("IDS_MSG_TITLE"))
         Finally
             ' Releasing the cursor frees the geodatabase cursor now instead of at garbage
-            ' collection. Only the cursor of the last searched layer is still referenced here.
+            ' collection. Only a cursor left open by an error is still referenced here.
             If pFCursor IsNot Nothing Then
                 If Marshal.IsComObject(pFCursor) Then Marshal.ReleaseComObject(pFCursor)
                 pFCursor = Nothing
@@ -310,7 +316,7 @@ Public NotInheritable Class InterventionPlanifier
                 pUGArbre = pUGArbreA.GetParentRow("REL_ARBRE_UGARBRE")
 
                 If pUGArbre IsNot Nothing Then
-                    If pUGArbre.Item("ACTUEL") = 0 Then
+                    If Not TypeOf pUGArbre.Item("ACTUEL") Is DBNull AndAlso pUGArbre.Item("ACTUEL") = 0 Then
                         Return True
                     End If
                 End If
@@ -368,9 +374,9 @@ Public NotInheritable Class InterventionPlanifier
         Try
 
 
-            ' Only the top-level call opens an edit operation. The stump-removal call passes
-            ' False, so its rows join the caller's operation and a single Stop or Abort keeps or
-            ' discards both interventions together.
+            ' Only a call with bStart True opens an edit operation. The stump-removal call runs
+            ' after the caller's operation is committed and opens its own, so cancelling it
+            ' discards only the stump-removal intervention.
             If bStart Then
                 pWorkspaceEdit.StartEditOperation()
 
@@ -515,19 +521,19 @@ Public NotInheritable Class InterventionPlanifier
                     bEditStart = False
                 Else
 
+                    ' This commits the intervention and its links as one undoable operation.
+                    pWorkspaceEdit.StopEditOperation()
+                    bEditStart = False
+
                     ' On appelle récursivement la création dans le cas d'un pré-commercial ou d'un dépressage
                     If (sCategorieIntervention = 318 And (oRow(0).Item("TY_INTERVENTION") = 354 Or oRow(0).Item("TY_INTERVENTION") = 356)) Then
 
                         ' Recursion happens for category 318 with type 354 or 356. It adds a
                         ' category "319" intervention named after the confirmed one, e.g. "Lot A"
-                        ' becomes "Lot A-Dessouchage". Its form still opens, but with bStart False
-                        ' a cancel there is not checked.
-                        CreerIntervention(False, pUGList, pFeatClassUG, pTblUG, pTblIntervention, pTblUGIntervention, oRow(0).Item("NOM") & "-Dessouchage", sCodeGestionnaire, sCodeActeur, "319")
+                        ' becomes "Lot A-Dessouchage". With bStart True it opens its own
+                        ' operation, so a cancel there aborts only that intervention.
+                        CreerIntervention(True, pUGList, pFeatClassUG, pTblUG, pTblIntervention, pTblUGIntervention, oRow(0).Item("NOM") & "-Dessouchage", sCodeGestionnaire, sCodeActeur, "319")
                     End If
-                    ' This commits the intervention, its links and any stump-removal intervention
-                    ' as one undoable operation.
-                    pWorkspaceEdit.StopEditOperation()
-                    bEditStart = False
                 End If
 
             End If
@@ -535,7 +541,7 @@ Public NotInheritable Class InterventionPlanifier
 
         Catch ex As Exception
             ' The abort runs only when this call opened the operation. An error in the nested call
-            ' propagates to the caller, whose abort covers both.
+            ' aborts its own operation and propagates to the caller.
             If bEditStart Then
                 pWorkspaceEdit.AbortEditOperation()
             End If
