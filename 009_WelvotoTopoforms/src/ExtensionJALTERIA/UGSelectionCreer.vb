@@ -322,6 +322,10 @@ Public NotInheritable Class UGSelectionCreer
             End If
 
             If lCount > 0 Then
+                ' Overlapping squares are merged into a single valid outline before the unit is stored.
+                Dim pTopo As ITopologicalOperator2 = DirectCast(pPolygon, ITopologicalOperator2)
+                pTopo.IsKnownSimple_2 = False
+                pTopo.Simplify()
                 pFUG = CreerUg(pFLUG.FeatureClass, iFldUG_CodeGest, iFldUG_Acteur, iFldUG_CodeTypeUG, iFldUG_Nom, iFldUG_IDArbre, iFldUG_NbPresent, iFldUG_NbCalcule, DirectCast(pPolygon, IGeometry), _
                                sCodeGestionnaire, sCodeActeur, sCodeTypeUG, lDebut, lIDArbre, lCount)
 

@@ -168,6 +168,17 @@ Namespace ESRI.ArcGIS.Geometry
             Return Result(ToNts().Union(Nts(other)), GeometryType)
         End Function
 
+        ''' <summary>Rewrites the geometry in its valid form (overlapping rings merged).</summary>
+        Public Sub Simplify() Implements ITopologicalOperator.Simplify
+            SetFromNts(ToNts())
+        End Sub
+
+        ''' <summary>Simplify always recomputes here, so the flag is not kept.</summary>
+        Public WriteOnly Property IsKnownSimple_2() As Boolean Implements ITopologicalOperator2.IsKnownSimple_2
+            Set(ByVal value As Boolean)
+            End Set
+        End Property
+
         ''' <summary>
         ''' Cuts a polygon by a polyline: the polygon's boundary and the cutter are noded and
         ''' polygonized; each piece inside the polygon goes left or right of the cutter by the side of

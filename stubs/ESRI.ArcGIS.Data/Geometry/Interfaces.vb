@@ -142,12 +142,14 @@ Namespace ESRI.ArcGIS.Geometry
         Function Buffer(ByVal distance As Double) As IGeometry
         Sub ConstructUnion(ByVal geometries As IEnumGeometry)
         Function Union(ByVal other As IGeometry) As IGeometry
+        Sub Simplify()
         ''' <summary>Splits the geometry by a polyline into the parts left and right of it.</summary>
         Sub Cut(ByVal cutter As IPolyline, ByRef leftGeom As IGeometry, ByRef rightGeom As IGeometry)
     End Interface
 
     Public Interface ITopologicalOperator2
         Inherits ITopologicalOperator
+        WriteOnly Property IsKnownSimple_2() As Boolean
     End Interface
 
     Public Interface ITopologicalOperator3
