@@ -153,7 +153,7 @@ Partial Class frmSelectTaxonomie
         'lblCultivar
         '
         Me.lblCultivar.AutoSize = True
-        Me.lblCultivar.Location = New System.Drawing.Point(6, 122)
+        Me.lblCultivar.Location = New System.Drawing.Point(3, 150)
         Me.lblCultivar.Name = "lblCultivar"
         Me.lblCultivar.Size = New System.Drawing.Size(52, 16)
         Me.lblCultivar.TabIndex = 8
@@ -180,7 +180,7 @@ Partial Class frmSelectTaxonomie
         'lblSousEspece
         '
         Me.lblSousEspece.AutoSize = True
-        Me.lblSousEspece.Location = New System.Drawing.Point(3, 150)
+        Me.lblSousEspece.Location = New System.Drawing.Point(3, 122)
         Me.lblSousEspece.Name = "lblSousEspece"
         Me.lblSousEspece.Size = New System.Drawing.Size(73, 16)
         Me.lblSousEspece.TabIndex = 6
