@@ -109,6 +109,7 @@ Public Class frmSelectTaxonomie
                 ' The family list also gets its blank entry but is not refilled here, so it shows
                 ' only that family until it is changed.
                 If Me.m_sFamille <> String.Empty Then
+                    Me.cmbFamille.Items.Clear()
                     Me.cmbFamille.Items.Add("")
                     Me.cmbFamille.Items.Add(Me.m_sFamille)
                     Me.cmbFamille.SelectedItem = Me.m_sFamille
@@ -781,6 +782,7 @@ Public Class frmSelectTaxonomie
                 End If
             End If
             '
+            If sWhere.StartsWith(" AND ") Then sWhere = sWhere.Substring(5)
             pDataRows = Me.SelectDistinct(modGlobalJALTERIA.TaxonomieDataTable, sWhere, "NOM_INFRA_SP")
             Me.PopulateCombo(Me.cmbSousEspece, pDataRows, "NOM_INFRA_SP", Me.m_sSousEspece)
 
@@ -805,6 +807,7 @@ Public Class frmSelectTaxonomie
                 End If
             End If
             '
+            If sWhere.StartsWith(" AND ") Then sWhere = sWhere.Substring(5)
             pDataRows = Me.SelectDistinct(modGlobalJALTERIA.TaxonomieDataTable, sWhere, "NOM_CULTIVAR")
             Me.PopulateCombo(Me.cmbCultivar, pDataRows, "NOM_CULTIVAR", Me.m_sCultivar)
 
@@ -1028,6 +1031,7 @@ Public Class frmSelectTaxonomie
                     End If
                 Loop While Password = String.Empty And bPasswordEmpty = False
                 '
+                frmPassword.Dispose()
                 frmPassword = Nothing
             Else
                 Dim sFileName As String = String.Empty
@@ -1036,12 +1040,14 @@ Public Class frmSelectTaxonomie
                     ' This builds name=value pairs, drops the trailing semicolon, drops the last
                     ' pair, and keeps the text after the first "=". For example, DATABASE=C:\a.mdb
                     ' and X=1 give "DATABASE=C:\a.mdb;X=1;", then "DATABASE=C:\a.mdb;X=1", then
-                    ' "DATABASE=C:\a.mdb", then "C:\a.mdb". With a single property, LastIndexOf
-                    ' returns -1 and Substring throws.
+                    ' "DATABASE=C:\a.mdb", then "C:\a.mdb". With a single property, there is no
+                    ' last pair to drop.
                     sFileName += Key(i).ToString + "=" + Value(i) + ";"
                 Next
                 sFileName = sFileName.Substring(0, sFileName.Length - 1)
-                sFileName = sFileName.Substring(0, sFileName.LastIndexOf(";"))
+                If sFileName.LastIndexOf(";") >= 0 Then
+                    sFileName = sFileName.Substring(0, sFileName.LastIndexOf(";"))
+                End If
                 sFileName = sFileName.Substring(sFileName.IndexOf("=") + 1)
                 pConnection = _
                     New OleDb.OleDbConnection( _
