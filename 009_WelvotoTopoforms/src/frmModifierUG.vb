@@ -158,6 +158,10 @@ Public Class frmModifierUG
 
             If listArbresPresents.Count > 0 Then
                 pQFSearch.WhereClause = pTblArbre.Column("ID_ARBRE").SourceColumnName & " in (" & String.Join(",", listArbresPresents.ToArray) & ")"
+                If pOrigFCursor IsNot Nothing Then
+                    If Marshal.IsComObject(pOrigFCursor) Then Marshal.ReleaseComObject(pOrigFCursor)
+                    pOrigFCursor = Nothing
+                End If
                 pOrigFCursor = pFCArbre.Search(pQFSearch, False)
 
                 If Not (pOrigFCursor Is Nothing) Then
@@ -178,6 +182,9 @@ Public Class frmModifierUG
             Dim appEx As New AppException(ex, "Une erreur s'est produite lors du chargement du formulaire.")
             appEx.ShowMsg(ResMan.GetString("IDS_MSG_TITLE"))
         Finally
+            If pOrigFCursor IsNot Nothing Then
+                If Marshal.IsComObject(pOrigFCursor) Then Marshal.ReleaseComObject(pOrigFCursor)
+            End If
             System.Windows.Forms.Cursor.Current = Cursors.Default
         End Try
     End Sub
