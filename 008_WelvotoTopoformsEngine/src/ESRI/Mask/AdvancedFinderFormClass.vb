@@ -191,9 +191,7 @@ Partial Public Class AdvancedFinderFormClass
                                     pSBEsri.Append(strOperator)
                                     pSBEsri.Append(" #" & dateFirst & "#")
                                 End If
-                            Case esriWorkspaceType.esriFileSystemWorkspace
-
-                            Case esriWorkspaceType.esriRemoteDatabaseWorkspace
+                            Case esriWorkspaceType.esriFileSystemWorkspace, esriWorkspaceType.esriRemoteDatabaseWorkspace
                                 pSBEsri.Append(pBindingField.BindingPropertyParameter)
                                 pSBEsri.Append(strOperator)
                                 pSBEsri.Append("date'" & d.Year & "-" & d.Month & "-" & d.Day & "'")
@@ -359,9 +357,7 @@ Partial Public Class AdvancedFinderFormClass
                                 pSBEsri.Append(strOperator)
                                 pSBEsri.Append(" #" & dateFirst & "#")
                             End If
-                        Case esriWorkspaceType.esriFileSystemWorkspace
-
-                        Case esriWorkspaceType.esriRemoteDatabaseWorkspace
+                        Case esriWorkspaceType.esriFileSystemWorkspace, esriWorkspaceType.esriRemoteDatabaseWorkspace
                             pSBEsri.Append(pBindingField.BindingPropertyParameter)
                             pSBEsri.Append(strOperator)
                             pSBEsri.Append("date'" & oDate.Year & "-" & oDate.Month & "-" & oDate.Day & "'")
@@ -418,7 +414,7 @@ Partial Public Class AdvancedFinderFormClass
                             For Each row As IRow In rowSet
                                 If oRelation.ChildColumns(0).DataType Is System.Type.GetType("System.String") OrElse oRelation.ChildColumns(0).DataType Is System.Type.GetType("System.TimeSpan") OrElse oRelation.ChildColumns(0).DataType Is System.Type.GetType("System.DateTime") Then
                                     sb.Append("'")
-                                    sb.Append(row(childKey))
+                                    sb.Append(Convert.ToString(row(childKey)).Replace("'", "''"))
                                     sb.Append("',")
                                 Else
                                     sb.Append(row(childKey))
@@ -433,6 +429,8 @@ Partial Public Class AdvancedFinderFormClass
 
                             bFound = True
                         Else
+                            pSB.Append(parentKey & " is null and " & parentKey & " is not null")
+                            pSBEsri.Append(parentKey & " is null and " & parentKey & " is not null")
                             bFound = False
                         End If
                     End If
