@@ -294,15 +294,16 @@ Public Property ExcelTemplateName() As String
             Throw ex
         Catch w32exc As System.ComponentModel.Win32Exception
             Try
-                ' Only native error 1155 falls back to the Windows "Open with" dialog. Any other
-                ' Win32 error, or a failure of the fallback itself, returns Nothing without a
-                ' message.
+                ' Only native error 1155 falls back to the Windows "Open with" dialog. A failure of
+                ' the fallback itself returns Nothing without a message; any other Win32 error is
+                ' rethrown.
                 If w32exc.NativeErrorCode = 1155 Then
                     Return System.Diagnostics.Process.Start(System.Environment.SystemDirectory & "\rundll32.exe", System.Environment.SystemDirectory & "\shell32.dll, OpenAs_RunDLL " & fileInfo.FullName)
                 End If
             Catch
                 Return Nothing
             End Try
+            Throw
         End Try
         Return Nothing
     End Function
