@@ -307,15 +307,14 @@ Public NotInheritable Class FicheArbre
         Catch ex As System.ComponentModel.Win32Exception
             Try
                 ' Win32 error 1155 means no program is associated with the file extension. The
-                ' shell "Open With" dialog is shown instead. Any other Win32 error makes the
-                ' function return Nothing.
+                ' shell "Open With" dialog is shown instead. Any other Win32 error is rethrown.
                 If ex.NativeErrorCode = 1155 Then
                     Return Process.Start(System.Environment.SystemDirectory & "\rundll32.exe", System.Environment.SystemDirectory & "\shell32.dll,OpenAs_RunDLL " & fileInfo.FullName)
                 End If
             Catch
                 Return Nothing
             End Try
-
+            Throw
         End Try
     End Function
 
