@@ -54,8 +54,9 @@ Public Class EditableColumnHeaders
     Public Overridable ReadOnly Property Attribute(ByVal Name As String, Optional ByVal [default] As Object = Nothing) As Object Implements Welvoto.Topoforms.Engine.IObject.Attribute
         Get
             Try
-                ' Hashtable returns Nothing for a missing key, so the default only comes back when
-                ' the lookup throws, as for a Nothing name.
+                ' A missing key gives the default, as does a lookup that throws, as for a Nothing
+                ' name.
+                If Not m_pAttributes.Contains(Name) Then Return [default]
                 Attribute = m_pAttributes(Name)
             Catch
                 Attribute = [default]
@@ -83,7 +84,8 @@ Public Class EditableColumnHeaders
         ' The header's class comes from the assembly_name and class_name tags. Create runs before
         ' Add, so the header already carries its text and width when added.
         pObject = xmlAPI.CreateInstance("assembly_name", "class_name", Nothing)
-        If Not pObject Is Nothing Then pObject.Create(Me, xmlElement)
+        If pObject Is Nothing Then Exit Sub
+        pObject.Create(Me, xmlElement)
         CType(m_pParent, System.Windows.Forms.ListView).Columns.Add(CType(pObject, System.Windows.Forms.ColumnHeader))
     End Sub
 End Class
