@@ -200,12 +200,13 @@ Public Class QueryTable
             ' Quotes are doubled so the value can sit inside a quoted SQL literal; the template
             ' has to supply the surrounding quotes.
             strValue = strValue.Replace("'", "''")
-            ' Every occurrence of the same placeholder is replaced at once, and the loop runs
-            ' until no "[" or "]" remains.
-            strWhere = strWhere.Replace("[" & strCol & "]", strValue)
+            ' Only this placeholder is replaced, and the search continues after the inserted
+            ' value. The loop runs until no "[" or "]" remains after it.
+            Dim iNext As Integer = iPos1 + strValue.Length
+            strWhere = strWhere.Substring(0, iPos1 - 1) & strValue & strWhere.Substring(iPos2)
 
-            iPos1 = InStr(strWhere, "[")
-            iPos2 = InStr(strWhere, "]")
+            iPos1 = InStr(iNext, strWhere, "[")
+            iPos2 = InStr(iNext, strWhere, "]")
         End While
 
         m_pFilter.WhereClause = strWhere
