@@ -207,11 +207,13 @@ Public Class QuerySubType
       ' InStr is 1-based, so pStart is the 0-based index just after "[". For "[AB]", Substring(1,
       ' 2) gives AB.
       pToken = pClause.Substring(pStart, pEnd - pStart - 1)
-      ' Every occurrence of the same token is replaced at once.
-      pClause = pClause.Replace("[" & pToken & "]", Replace(CStr(pRow.Item(pToken)), "'", "''"))
+      ' Only this token is replaced, and the search continues after the inserted value.
+      Dim pValue As String = Replace(CStr(pRow.Item(pToken)), "'", "''")
+      Dim pNext As Integer = pStart + Len(pValue)
+      pClause = pClause.Substring(0, pStart - 1) & pValue & pClause.Substring(pEnd)
 
-      pStart = InStr(pClause, "[")
-      pEnd = InStr(pClause, "]")
+      pStart = InStr(pNext, pClause, "[")
+      pEnd = InStr(pNext, pClause, "]")
     End While
 
     Me.m_pFilter.WhereClause = pClause
