@@ -504,11 +504,12 @@ Module modGlobalJALTERIA
                 sExpanded = CType(pRow.Item(sField), String)
             End If
 
-            ' do the expansion
-            sNewExpression = sNewExpression.Replace("[" & sField & "]", sExpanded)
+            ' do the expansion, then search on after the inserted value
+            Dim iNext As Integer = iIndexBegin + Len(sExpanded)
+            sNewExpression = sNewExpression.Substring(0, iIndexBegin - 1) & sExpanded & sNewExpression.Substring(iIndexEnd)
 
-            iIndexBegin = InStr(sNewExpression, "[")
-            iIndexEnd = InStr(sNewExpression, "]")
+            iIndexBegin = InStr(iNext, sNewExpression, "[")
+            iIndexEnd = InStr(iNext, sNewExpression, "]")
         Loop
 
         Return sNewExpression
@@ -541,11 +542,12 @@ Module modGlobalJALTERIA
                 sExpanded = CType(pFeature.Value(typeWanted), String)
             End If
 
-            ' do the expansion
-            sNewExpression = sNewExpression.Replace("[" & sField & "]", sExpanded)
+            ' do the expansion, then search on after the inserted value
+            Dim iNext As Integer = iIndexBegin + Len(sExpanded)
+            sNewExpression = sNewExpression.Substring(0, iIndexBegin - 1) & sExpanded & sNewExpression.Substring(iIndexEnd)
 
-            iIndexBegin = InStr(sNewExpression, "[")
-            iIndexEnd = InStr(sNewExpression, "]")
+            iIndexBegin = InStr(iNext, sNewExpression, "[")
+            iIndexEnd = InStr(iNext, sNewExpression, "]")
         Loop
 
         Return sNewExpression
