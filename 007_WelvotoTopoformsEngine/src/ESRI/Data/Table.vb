@@ -571,10 +571,10 @@ Namespace ESRI.Data
 
                     ElseIf c.DataType Is Type.GetType("System.String") Or c.DataType Is Type.GetType("System.TimeSpan") Or c.DataType Is Type.GetType("System.DateTime") Then
                         'If the datatype is timespan or datetime, then filter by string
-                        w = w & esriColumnName & " = '" & CStr(value).Replace("'", "''") & "' AND "
+                        w = w & esriColumnName & " = '" & Convert.ToString(value).Replace("'", "''") & "' AND "
 
                     Else
-                        w = w & esriColumnName & " = " & value & " AND "
+                        w = w & esriColumnName & " = " & Convert.ToString(value, Globalization.CultureInfo.InvariantCulture) & " AND "
                     End If
                 Next
 
@@ -632,10 +632,10 @@ Namespace ESRI.Data
 
                         ElseIf c.DataType Is Type.GetType("System.String") Or c.DataType Is Type.GetType("System.TimeSpan") Or c.DataType Is Type.GetType("System.DateTime") Then
                             'If the datatype is timespan or datetime, then filter by string
-                            w = w & esriColumnName & " = '" & CStr(value).Replace("'", "''") & "' AND "
+                            w = w & esriColumnName & " = '" & Convert.ToString(value).Replace("'", "''") & "' AND "
 
                         Else
-                            w = w & esriColumnName & " = " & value & " AND "
+                            w = w & esriColumnName & " = " & Convert.ToString(value, Globalization.CultureInfo.InvariantCulture) & " AND "
                         End If
                     Next
 
@@ -711,9 +711,9 @@ Namespace ESRI.Data
                             column += 1
                         ElseIf c.DataType Is Type.GetType("System.String") Or c.DataType Is Type.GetType("System.TimeSpan") Or c.DataType Is Type.GetType("System.DateTime") Then
                             'If the datatype is timespan or datetime, then filter by string
-                            w = w & esriWhereClause & esriColumnName & " = '" & CStr(esriValue).Replace("'", "''") & "' AND "
+                            w = w & esriWhereClause & esriColumnName & " = '" & Convert.ToString(esriValue).Replace("'", "''") & "' AND "
                         Else
-                            w = w & esriWhereClause & esriColumnName & " = " & esriValue & " AND "
+                            w = w & esriWhereClause & esriColumnName & " = " & Convert.ToString(esriValue, Globalization.CultureInfo.InvariantCulture) & " AND "
                         End If
                     Next
 
@@ -747,16 +747,17 @@ Namespace ESRI.Data
                 OpenTable()
                 If Attribute("filter") <> String.Empty Then WhereClause = WhereClause & " AND " & Attribute("filter")
                 If m_fillClauses.Contains(WhereClause) Then Exit Sub 'la requête a déjà été executée.
-                ' The clause is recorded before Fill runs, so a clause whose Fill failed is not
-                ' run again.
+                ' The clause is recorded before Fill runs; a Fill that fails takes it out again.
                 If Not Attribute("refresh_on_select", False) Then m_fillClauses.Add(WhereClause)
                 queryFilter = New QueryFilter
                 queryFilter.WhereClause = WhereClause
                 Fill(queryFilter)
                 If queryFilter IsNot Nothing AndAlso Marshal.IsComObject(queryFilter) Then Marshal.ReleaseComObject(queryFilter)
             Catch ae As Engine.API.AppException
+                m_fillClauses.Remove(WhereClause)
                 Diagnostics.Trace.Assert(False, ae.Message & vbCrLf & ae.StackTrace)
             Catch ex As Exception
+                m_fillClauses.Remove(WhereClause)
                 Diagnostics.Trace.Assert(False, ex.Message & vbCrLf & ex.StackTrace)
             Finally
                 If queryFilter IsNot Nothing AndAlso Marshal.IsComObject(queryFilter) Then Marshal.ReleaseComObject(queryFilter)
