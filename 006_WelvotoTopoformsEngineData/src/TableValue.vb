@@ -56,7 +56,7 @@ Public Class TableValue : Implements IValueGenerator
         Try
             ' Only DBNull, "0" or blank cells are filled, unless "update_if_not_null" forces an
             ' overwrite.
-            If TypeOf row(column.ColumnName) Is DBNull OrElse row(column.ColumnName) = "0" OrElse String.Empty.Equals(Trim(row(column.ColumnName))) OrElse Me.Attribute("update_if_not_null") Then
+            If TypeOf row(column.ColumnName) Is DBNull OrElse (Not TypeOf row(column.ColumnName) Is Date AndAlso row(column.ColumnName) = "0") OrElse String.Empty.Equals(Trim(row(column.ColumnName))) OrElse Me.Attribute("update_if_not_null") Then
                 Dim tableName As String = m_pAttributes("table_name")
                 If tableName = String.Empty Then Throw New AppException(ResMan.GetString("ERR_TABLEVALUE_NAME_").Replace("%0", column.ColumnName), m_pxmlElement)
                 Dim fieldName As String = m_pAttributes("column_name")
