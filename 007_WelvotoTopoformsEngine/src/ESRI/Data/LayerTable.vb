@@ -399,6 +399,7 @@ Namespace ESRI.Data
 			' Clear the domain table
 			Rows.Clear()
 			m_fillClauses.Clear()
+			m_esriDomain = Nothing
 		End Sub
 
 		Public Overloads Overrides Function [Select](Optional ByVal WhereClause As String = "", Optional ByVal SortOrder As String = "", Optional ByVal maxRow As Integer = -1) As Topoforms.Engine.Data.IRow()
