@@ -26,15 +26,17 @@ Public Class clsMapFlashing
         If m_pShapes.Count = 0 Then Return
         Dim pDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = CType(m_pApplication.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
         Dim pDisplay As IScreenDisplay = pDoc.ActiveView.ScreenDisplay
+        Dim pRed As IRgbColor = New RgbColor
+        pRed.RGB = RGB(255, 0, 0)
         Dim symL As ISimpleLineSymbol = New SimpleLineSymbol
-        symL.Color.RGB = RGB(255, 0, 0)
+        symL.Color = pRed
         symL.Width = 2
         Dim symF As ISimpleFillSymbol = New SimpleFillSymbol
-        symF.Color.RGB = RGB(255, 0, 0)
+        symF.Color = pRed
         symF.Outline = symL
         Dim symM As ISimpleMarkerSymbol = New SimpleMarkerSymbol
         symM.Style = esriSimpleMarkerStyle.esriSMSDiamond
-        symM.Color.RGB = RGB(255, 0, 0)
+        symM.Color = pRed
         For Each sym As ISymbol In New ISymbol() {symL, symF, symM}
             sym.ROP2 = esriRasterOpCode.esriROPNotXOrPen
         Next
