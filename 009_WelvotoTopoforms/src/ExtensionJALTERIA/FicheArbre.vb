@@ -804,6 +804,8 @@ Public NotInheritable Class FicheArbre
     Private Function GenererExport(ByVal activeView As IActiveView, ByVal ficheData As FicheArbreData)
         Dim pDoc As IMxDocument = CType(ArcMAP.Document, IMxDocument)
         Dim currentActiveView As IActiveView = pDoc.ActiveView
+        Dim deletedElements As New System.Collections.Generic.List(Of IElement)
+        Dim addedCartouche As IElement = Nothing
 
         Try
 
@@ -823,6 +825,7 @@ Public NotInheritable Class FicheArbre
             pElt = pGraphicsContainer.Next
             While Not pElt Is Nothing
                 If TypeOf (pElt) Is ESRI.ArcGIS.Carto.IMapFrame = False Then
+                    deletedElements.Add(pElt)
                     pGraphicsContainer.DeleteElement(pElt)
                     ' Deleting an element moves the enumerator, so it is reset and the scan
                     ' restarts from the top. Map frames are never deleted, so the loop ends once
@@ -838,6 +841,7 @@ Public NotInheritable Class FicheArbre
 
             'Ajout de l'élément
             pGraphicsContainer.AddElement(pCartouche, 0)
+            addedCartouche = pCartouche
 
 
             'Export de la carte
@@ -871,6 +875,12 @@ Public NotInheritable Class FicheArbre
         Catch ex As Exception
             Throw ex
         Finally
+            ' The title block is taken out and the deleted elements are put back.
+            Dim pLayoutContainer As ESRI.ArcGIS.Carto.IGraphicsContainer = pDoc.PageLayout
+            If Not addedCartouche Is Nothing Then pLayoutContainer.DeleteElement(addedCartouche)
+            For Each pDeleted As IElement In deletedElements
+                pLayoutContainer.AddElement(pDeleted, 0)
+            Next
             'Retablit la projection dans la vue activeView d'origine
             pDoc.ActiveView = currentActiveView
         End Try
