@@ -299,6 +299,7 @@ Namespace ExtensionJALTERIA
                         End If
                     Loop
                 End If
+                pRk.Close()
 
             Catch ex As Exception
                 Throw ex
@@ -376,6 +377,7 @@ Namespace ExtensionJALTERIA
                 ' Svg et clear pour ne pas provoquer
                 ' de problème de rechargement du CMBList
                 pRk.SetValue("Intervention", "-1", Microsoft.Win32.RegistryValueKind.String)
+                pRk.Close()
                 cmbList.Items.Clear()
                 m_pListIntervention.Clear()
 
@@ -548,7 +550,9 @@ Namespace ExtensionJALTERIA
                 Else
                     ' Returns the stored ID_PARAM, or "-1" after a reset, or empty if the value is
                     ' missing. The key is opened read-only, and registry paths ignore case.
-                    Return CType(pRk.GetValue("Intervention", ""), String)
+                    Dim sCode As String = CType(pRk.GetValue("Intervention", ""), String)
+                    pRk.Close()
+                    Return sCode
                 End If
             Catch
                 ' Any registry failure is reported as "no choice" instead of an error.
