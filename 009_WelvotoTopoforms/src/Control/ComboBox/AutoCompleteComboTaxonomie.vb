@@ -424,6 +424,7 @@ Namespace Control.ComboBox
                         End If
                     Loop Until sPassword <> String.Empty Or bAbort
 
+                    f.Dispose()
                     f = Nothing
                 Else
                     Dim sConx As String = String.Empty
@@ -434,7 +435,9 @@ Namespace Control.ComboBox
 
                     Dim sFileName As String
                     sFileName = sConx.Substring(0, sConx.Length - 1)
-                    sFileName = sFileName.Substring(0, sFileName.LastIndexOf(";"))
+                    If sFileName.LastIndexOf(";") >= 0 Then
+                        sFileName = sFileName.Substring(0, sFileName.LastIndexOf(";"))
+                    End If
                     ' The file path is taken as everything after the first "=".
                     sFileName = sFileName.Substring(sFileName.IndexOf("=") + 1)
                     Cnxn = New OleDbConnection("Provider=ESRI.GeoDB.OleDB.1;Data Source=" & sFileName & ";Extended Properties=workspacetype=esriDataSourcesGDB.AccessWorkspaceFactory.1;Geometry=WKB;")
