@@ -165,6 +165,7 @@ Module modGlobalJALTERIA
                         Cursor.Current = System.Windows.Forms.Cursors.WaitCursor
 
                     Loop While m_sSDEPassword = String.Empty And Not bCancel
+                    pfrmP.Dispose()
                     pfrmP = Nothing
 
                 End If
