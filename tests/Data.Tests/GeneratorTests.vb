@@ -74,4 +74,23 @@ Public Class LocalXmlTests
         Assert.Equal(123450000042L, row("NUM"))
         Assert.Contains(">42<", System.IO.File.ReadAllText(file))
     End Sub
+
+    <Fact>
+    Public Sub CounterAtItsLengthIsNotIssued()
+        Dim local As String = Path.Combine(Path.GetTempPath(), "data-tests-local-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(local, "th"))
+        Dim file As String = Path.Combine(local, "th", "Autogenerate.xml")
+        System.IO.File.WriteAllText(file, "<AutoGenerate type=""LocalXml""><Service>123</Service><User>45</User>" &
+                                    "<Generator Table=""CHILD"" Column=""NUM"">9999999</Generator></AutoGenerate>")
+        Using k = Registry.LocalMachine.CreateSubKey("Software\Welvoto\TopoForms\Version " & App.GetTopoFormsVersion() & "\Local")
+            k.SetValue("Path", local)
+        End Using
+        App.ThematicName = "th"
+        Dim ds = Config.Open(Config.Xml(childCols:=GenCol("NUM", "Int64", "LocalXml"))).Dataset()
+        Config.Add(ds("PARENT"), "ID", 1, "NAME", "Bern")
+        Dim row = Config.Add(ds("CHILD"), "CID", 10, "PID", 1)
+        Assert.Throws(Of API.AppException)(Sub() row.Update())
+        Assert.Equal(DBNull.Value, row("NUM"))
+        Assert.Contains(">9999999<", System.IO.File.ReadAllText(file))
+    End Sub
 End Class

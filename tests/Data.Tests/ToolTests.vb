@@ -59,6 +59,24 @@ Public Class ToolTests
     End Sub
 
     <Fact>
+    Public Sub QueryTableKeepsABracketInASubstitutedValue()
+        Dim ds = Filled()
+        Dim named = Config.Add(ds("PARENT"), "ID", 4, "NAME", "P[ID]")
+        Dim q = Tool(Of IRowRequest)(ds("PARENT"), "<q " & Asm & "QueryTable"" table_name=""PARENT"" query_node=""f""><f " & Asm & "QueryFilter"" where_clause=""NAME = '[NAME]'""/></q>")
+        Assert.Same(named, q.GetRow(named))                  ' not re-read as NAME = 'P4'
+    End Sub
+
+    <Fact>
+    Public Sub RelationInterpretorLinksAChildToANewParent()
+        Dim ds = Filled()
+        Dim child = ds("CHILD").Select("CID = 13")(0)
+        Dim parent3 = ds("PARENT").Select("ID = 3")(0)
+        Tool(Of IRowRequest)(ds("CHILD"), "<r " & Asm & "RelationInterpretor"" relation_name=""PC"" direction=""parent""/>").UpdateRelation(child, parent3)
+        Assert.Equal(3, child("PID"))
+        Assert.Equal(3, parent3("ID"))
+    End Sub
+
+    <Fact>
     Public Sub LookupTableMapsBothWays()
         Dim l = Tool(Of ILookupTable)(Config.Open().Dataset()("PARENT"), "<l " & Asm & "LookupTable""><e source=""1"" replace=""Oui""/><e source=""0"" replace=""Non""/>" &
                                       "<e replace=""?"" ignore_on_replace=""true""/><e source=""@null@"" replace=""-""/></l>")
@@ -89,5 +107,13 @@ Public Class ToolTests
         rows.Update()
         Assert.False(rows.Dirty)
         Assert.Equal("P1", rows.GetParentRows("PC")(0)("NAME"))
+    End Sub
+
+    <Fact>
+    Public Sub RowEnumSkipsARowWithoutChild()
+        Dim ds = Filled()
+        Dim children As IRow = New RowEnum(ds("PARENT").Select("ID > 1", "ID DESC")).GetChildRow("PC")   ' parent 3 has none
+        Assert.Equal("A", children("CODE"))
+        Assert.True(children.Dirty)                          ' the child is not saved yet
     End Sub
 End Class
