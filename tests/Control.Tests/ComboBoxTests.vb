@@ -58,4 +58,18 @@ Public Class ComboBoxTests
         binder.UnbindData(Nothing, Welvoto.Topoforms.Engine.Binding.transactionAction.None)   ' as Undo and Annuler do
         Assert.Equal({2, DataRowState.Unchanged}, {child("PID"), CType(child, DataRow).RowState})
     End Sub
+
+    <Fact>
+    Public Sub SaveAfterTheChosenRowLeftTheListSelectsNoOtherItem()
+        Dim host = NewHost()
+        Dim combo As New C.ComboBox.ComboBox With {.Name = "cboGone"}
+        Dim child = Rows(host, "CHILD", "CID = '10'")(0)
+        Dim binder = BindControl(host, combo, ComboXml("", "NAME IN ('Bern', 'Aarau')"), "PID", "SelectedCode", "SelectedIndexChanged")
+        binder.BindData({child})
+        combo.SelectedIndex = 1                          ' Aarau
+        Rows(host, "PARENT", "ID = 2")(0)("NAME") = "Zug"   ' no longer listed, by code or by text
+        Dim cancel As Boolean
+        binder.UpdateRow(cancel)
+        Assert.Equal(2, child("PID"))                    ' not Bern, the last item left
+    End Sub
 End Class

@@ -33,4 +33,14 @@ Public Class TextBoxTests
         Raise(box, "OnValidating", e)
         Assert.True(e.Cancel)
     End Sub
+
+    <Fact>
+    Public Sub RegExTextBoxWritesTheTypedTextToTheRow()
+        Dim host = NewHost()
+        Dim box As New C.RegExTextBox With {.Name = "txtCode", .RegularExpression = "[A-Z]{2}\d"}
+        Dim row = Rows(host, "PARENT", "ID = 2")(0)
+        BindControl(host, box, "<control/>", "NAME").BindData({row})
+        box.Text = "AB1"
+        Assert.Equal("AB1", row("NAME"))
+    End Sub
 End Class

@@ -99,4 +99,16 @@ Public Class TreeViewTests
         Assert.Equal(DragDropEffects.Copy, Node("top/b").OnDragDrop(drag(Node("top/a"), DragDropEffects.Copy)))
         Assert.Equal(objects + 2, Rows(m_host, "OBJECT").Length)   ' a and the leaf linked under it
     End Sub
+
+    <Fact>
+    Public Sub ANodeCannotBeDroppedOntoItselfOrItsSubtree()
+        Node("top").Expand()
+        Node("top/a").Expand()
+        Dim a = Node("top/a")
+        Dim drag = Function(keys As Integer) New DragEventArgs(New DataObject(a.DragDropPrefix & "G-FOLDER", New Object() {a.ParentItem.Data, a.Data, a}), keys, 0, 0, DragDropEffects.All, DragDropEffects.None)
+        Assert.Equal(DragDropEffects.None, a.OnDragOver(drag(0)))                   ' move
+        Assert.Equal(DragDropEffects.None, a.OnDragOver(drag(8)))                   ' copy (Ctrl)
+        Assert.Equal(DragDropEffects.None, Node("top/a/leaf").OnDragOver(drag(32))) ' link (Alt)
+        Assert.Equal(DragDropEffects.Move, Node("top/b").OnDragOver(drag(0)))
+    End Sub
 End Class

@@ -88,6 +88,37 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
+    Public Sub AutogenerateLeavesAGeneratorWithoutTableAndWritesTheOthers()
+        Dim root As String = NewSource()
+        File.WriteAllText(root & "src/Arbres/Autogenerate.xml", "<AutoGenerate type=""LocalXml""><Service></Service><User></User><Generator Table="""" Column=""ID_X"">7</Generator>" &
+            "<Generator Table=""ARBRE"" Column=""ID_ARBRE"">1</Generator><Generator Table=""SOIN"" Column=""ID_SOIN"">1</Generator></AutoGenerate>")
+        Dim inst As clsInstaller = NewInstaller(root, Mode.Autogenerate, Action.Install)
+        Dim boxes As New List(Of String), pending As Boolean
+        inst.RunCopyFiles()
+        WithForms(Sub(f)
+                      If TypeOf f IsNot frmAutoGenerateLocalXml Then
+                          boxes.Add(f.Text)
+                          f.Close()
+                      ElseIf Not pending Then
+                          pending = True
+                          f.Controls("txtPart1").Text = "12"
+                          f.Controls("txtPart2").Text = "34"
+                          CType(f.Controls("lvwIDs"), ListView).Items(0).Text = "500"
+                          ' Next, or Annuler once saving failed with a box
+                          Dim btn As Button = CType(f.Controls.Find(If(boxes.Count = 0, "btnNext", "btnCancel"), True)(0), Button)
+                          f.BeginInvoke(New MethodInvoker(Sub()
+                                                              btn.PerformClick()
+                                                              pending = False
+                                                          End Sub))
+                      End If
+                  End Sub, Sub() Record.Exception(Function() inst.RunAutogenerate()))
+        Assert.Empty(boxes)
+        Dim doc As New Xml.XmlDocument
+        doc.Load(root & "dst/Arbres/Autogenerate.xml")
+        Assert.Equal({"7", "500", "1"}, doc.SelectNodes("/AutoGenerate/Generator").Cast(Of Xml.XmlNode)().Select(Function(n) n.InnerText).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub AideOpensTheThematicsAutogeneratePdfWithXdgOpen()
         Dim root As String = NewSource()
         File.WriteAllText(root & "src/Arbres/Autogenerate.pdf", "%PDF-1.4")

@@ -46,12 +46,14 @@ Public Class FinderTests
         f.UnbindData(Nothing, 0)
     End Sub
 
-    Private Function Advanced() As AdvancedFinderFormClass
+    Private Function Advanced(Optional ByVal secondGroup As Boolean = False) As AdvancedFinderFormClass
         Dim op As String = "<control filled_for_string=""false"" linked_control=""txtPop""/>"
         Dim group As String = Element("txtName", "TextBox", "<Left value=""110""/>") & Element("txtPop", "TextBox", "<Top value=""130""/>") & Element("cboPop", "ComboBoxOperator", "<Top value=""130""/><Left value=""110""/>") &
-            Element("pnlChild", "Panel", "<Top value=""160""/><Height value=""30""/>", Element("txtChild", "TextBox"))
+            Element("pnlChild", "Panel", "<Top value=""160""/><Height value=""30""/>", Element("txtChild", "TextBox")) &
+            If(secondGroup, Element("pnlChild2", "Panel", "<Top value=""190""/><Height value=""30""/>", Element("txtChild2", "TextBox")), "")
         Dim related As String = "<r assembly_name=""WelvotoTopoformsEngineBinding"" class_name=""Welvoto.Topoforms.Engine.Binding.Class.RequestRow"" request_row_node=""rq""><rq assembly_name=""WelvotoTopoformsEngineData"" class_name=""Welvoto.Topoforms.Engine.Tool.RelationInterpretor"" relation_name=""PC"" direction=""child""/></r>"
         Dim pnl As String = "<pnlChild name=""pnlChild"" identifier=""adv.pnlChild"" default=""#/root/d/binder"" binding_classes_node=""c""><c default=""#/root/d/list"">" & related & "</c></pnlChild>"
+        If secondGroup Then pnl &= FieldBinder("txtChild2", "CODE", "adv") & pnl.Replace("pnlChild", "pnlChild2")
         Collection(Load("<forms " & Mask & "class_name=""Welvoto.Topoforms.Engine.Mask.FormClasses"" identifier=""forms"" forms_node=""f""><f>" &
             Form("adv", "AdvancedFinderFormClass", Names, group & ResultControls(),
                  FieldBinder("txtName", "NAME", "adv") & FieldBinder("txtPop", "POP", "adv") & ControlBinder("cboPop", op) & FieldBinder("txtChild", "CODE", "adv") & pnl & ResultList(), binderCollection:="receivers") & "</f></forms>"))
@@ -80,6 +82,16 @@ Public Class FinderTests
         CType(Find(f, "btnClear"), Button).PerformClick()
         Assert.Equal("", Find(f, "txtName").Text & Find(f, "txtPop").Text & Find(f, "txtChild").Text)
         Assert.Equal("Aarau", run())
+        f.UnbindData(Nothing, 0)
+    End Sub
+
+    <Fact>
+    Public Sub ARelatedCriterionThatMatchesNothingFindsNothingBesideAGroupThatMatches()
+        Dim f = Advanced(secondGroup:=True)
+        Find(f, "txtChild").Text = "nowhere"
+        Find(f, "txtChild2").Text = "matte"
+        CType(Find(f, "btnFind"), Button).PerformClick()
+        Assert.Equal("", Listed(Find(f, "lvwFound")))
         f.UnbindData(Nothing, 0)
     End Sub
 End Class
