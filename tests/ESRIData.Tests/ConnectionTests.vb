@@ -74,6 +74,14 @@ Public Class ConnectionTests
     End Sub
 
     <Fact>
+    Public Sub ServerConnectionWithoutAPasswordOpens()
+        Dim cnx = Open("<gdb name=""gdb"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.Connection"" " & Server &
+            "server=""srv"" database=""FILE"" user=""editor""/>")
+        Assert.True(cnx.IsOpen)
+        Assert.Equal("srv", ServerFactory.Received.GetProperty("SERVER"))
+    End Sub
+
+    <Fact>
     Public Sub AMissingWorkspaceFileFailsWithTheConnectionName()
         Dim cnx As New EEsri.Connection()
         Dim doc As New XmlDocument()

@@ -107,6 +107,24 @@ Public Class TableTests
     End Sub
 
     <Fact>
+    Public Sub DomainAndSubtypeTablesListTheirCodesAgainAfterClearRows()
+        Dim file = Gdb.NewFile()
+        Dim extra = "<ZONES name=""ZONES"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.DomainTable"" " & Gdb.EsriRow & "connection_name=""gdb"" domain_name=""ZONES"" columns_node=""columns"">" &
+            "<columns><CODE type=""System.String"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/><ORD type=""System.Int32"" default=""#/root/d/col""/></columns></ZONES>" &
+            "<KINDS name=""KINDS"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.SubTypeTable"" " & Gdb.EsriRow & "connection_name=""gdb"" table_name=""PARCEL"" columns_node=""columns"">" &
+            "<columns><CODE type=""System.Int32"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/></columns></KINDS>"
+        Dim ds = Gdb.Open(Gdb.Xml(file, extra:=extra)).Dataset()
+        Dim app = Gdb.Map(file, "PARCELS")
+        CType(ds("PARCEL"), EEsri.LayerTable).SetLayerTable(CType(CType(app.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap.Layer(0), ITable))
+        For Each name As String In {"ZONES", "KINDS"}
+            ds(name).Select()
+            ds(name).ClearRows()                                 ' as an undo, redo or refresh does
+        Next
+        Assert.Equal({"<Null>", "Residential", "Commercial"}, ds("ZONES").Select("", "ORD").Select(Function(z) CStr(z("NAME"))).ToArray())
+        Assert.Equal({"Urban", "Rural"}, ds("KINDS").Select().Select(Function(k) CStr(k("NAME"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub UndoRevertsTheRowAndItsChildrenAndCopyGivesAShapeCopy()
         Dim file = Gdb.NewFile()
         Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()

@@ -106,6 +106,18 @@ Public Class NavigatorTests
     End Sub
 
     <Fact>
+    Public Sub SaveAllStoresTheEditedRowsWhenTheTreeIsScrolled()
+        Dim nav = Open()
+        Click(nav, "Alpha Nord")
+        Find(nav, "txtName").Text = "Alpha"
+        CType(Find(nav, "tvRows"), TreeView).TopNode = Node(nav, "Beta Sud")   ' the layer node is scrolled out of view
+        Dim cancel As Boolean
+        CType(nav, IDataReceiver).UpdateRow(cancel)
+        Assert.Equal("Alpha,Beta Sud,Gamma Nord", Stored())
+        nav.Close()
+    End Sub
+
+    <Fact>
     Public Sub UndoAndRefreshAllBringBackTheStoredRows()
         Dim nav = Open()                                       ' rows are edited in an edit session
         CType(CType(Layer(0).FeatureClass, ESRI.ArcGIS.Geodatabase.IDataset).Workspace, ESRI.ArcGIS.Geodatabase.IWorkspaceEdit).StartEditing(True)

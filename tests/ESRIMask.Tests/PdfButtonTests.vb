@@ -89,4 +89,25 @@ Public Class PdfButtonTests
         Assert.Empty(Directory.GetFiles(Path.Combine(root, "pdf")))
         parcel.Close()
     End Sub
+
+    <Fact>
+    Public Sub PdfButtonLeavesTheElementsOfThePageLayoutInPlace()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "esrimask-pdf-" & Guid.NewGuid().ToString("N"))
+        Dim parcel = Open(root)
+        Dim layout = CType(CType(Map.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).PageLayout, ESRI.ArcGIS.Carto.IGraphicsContainer)
+        layout.Reset()
+        Dim frame = layout.Next()
+        Dim legend As New ESRI.ArcGIS.Carto.GroupElement()
+        layout.AddElement(legend, 0)
+        CType(Find(parcel, "btnPdf"), Button).PerformClick()
+        Dim kept As New List(Of ESRI.ArcGIS.Carto.IElement)
+        layout.Reset()
+        Dim e = layout.Next()
+        While e IsNot Nothing
+            kept.Add(e)
+            e = layout.Next()
+        End While
+        Assert.Equal({frame, legend}, kept)                     ' the user's element is back in the layout
+        parcel.Close()
+    End Sub
 End Class
