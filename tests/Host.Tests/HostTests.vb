@@ -41,11 +41,14 @@ Public Class HostTests
         Registry.LocalMachine.DeleteSubKeyTree(LicenceKey, False)
     End Sub
 
-    Private Shared Function StartHost() As MapHost
+    ''' <summary><paramref name="edit"/>, when given, rewrites the copied workspace file's text before the start.</summary>
+    Private Shared Function StartHost(Optional ByVal edit As Func(Of String, String) = Nothing) As MapHost
         Dim root As String = Path.Combine(Path.GetTempPath(), "host-tests-" & Guid.NewGuid().ToString("N"))
         My.Computer.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ThematicsJALTERIA"), Path.Combine(root, "ThematicsJALTERIA"))
+        Dim data As String = Path.Combine(root, "ThematicsJALTERIA", "Demo", "Data", "JALTERIA.xml")
+        If edit IsNot Nothing Then File.WriteAllText(data, edit(File.ReadAllText(data)))
         Registry.CurrentUser.DeleteSubKeyTree(UserKey, False)
-        Dim host As MapHost = MapHost.Start({Path.Combine(root, "ThematicsJALTERIA", "Demo", "Data", "JALTERIA.xml"), root, "Demo"})
+        Dim host As MapHost = MapHost.Start({data, root, "Demo"})
         host.Show()
         Application.DoEvents()
         Return host
@@ -93,6 +96,19 @@ Public Class HostTests
                 Assert.Equal("2", CStr(key.GetValue("Acteur")))
                 Assert.Equal("VILLE", CStr(key.GetValue("Gestionnaire")))
             End Using
+            Assert.Empty(m_shown)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+
+    ''' <summary>An actor without EDITION and a manager without STATUT are left out; the others are still listed.</summary>
+    <Fact>
+    Public Sub ActeurAndGestionnaireWithoutEditionOrStatutAreLeftOut()
+        Dim host As MapHost = StartHost(Function(xml) xml.Replace("<EDITION>0</EDITION>", "").Replace("<STATUT>0</STATUT>", ""))
+        Try
+            Assert.Equal({"Dupont - Marie", "Favre - Luc"}, Combo(host, 0, 0).Items.Cast(Of String)())
+            Assert.Equal({"Canton", "Ville"}, Combo(host, 0, 1).Items.Cast(Of String)())
             Assert.Empty(m_shown)
         Finally
             host.Close()

@@ -73,4 +73,27 @@ Public Class GeneratorTests
         intervention.Update()
         Assert.Equal(expected, intervention("REALISEE"))
     End Sub
+
+    ''' <summary>InterventionRealisee over two UGs: a done planning row of the first is enough
+    ''' even if the second has none, and a 1 already there goes back to 0 when no row is done.</summary>
+    <Theory>
+    <InlineData(0, True, False, 1)>
+    <InlineData(1, False, True, 0)>
+    Public Sub InterventionRealiseeOverSeveralUgs(ByVal before As Integer, ByVal done As Boolean, ByVal secondPlanned As Boolean, ByVal expected As Integer)
+        Dim ds = Config.Open(
+            Config.Table("INTERVENTION", Config.Col("ID_INTERVENTION", "Int32", True) & Config.GenCol("REALISEE", "Int32", "InterventionRealisee", "")) &
+            Config.Table("UG_INTERVENTION", Config.Col("ID_UG_INTERVENTION", "Int32", True) & Config.Col("ID_INTERVENTION", "Int32")) &
+            Config.Table("PLANNING_INTERVENTION", Config.Col("ID", "Int32", True) & Config.Col("ID_UG_INTERVENTION", "Int32") &
+                Config.Col("DT_REALISE", "DateTime") & Config.Col("ID_INTERVENANT_REALISE", "Int32")),
+            Config.Relation("REL_INTERVENTION_UG", "INTERVENTION", "ID_INTERVENTION", "UG_INTERVENTION", "ID_INTERVENTION") &
+            Config.Relation("REL_UGINTERVENTION_PLANNING", "UG_INTERVENTION", "ID_UG_INTERVENTION", "PLANNING_INTERVENTION", "ID_UG_INTERVENTION"))
+        Dim intervention = Config.Add(ds("INTERVENTION"), "ID_INTERVENTION", 1, "REALISEE", before)
+        Config.Add(ds("UG_INTERVENTION"), "ID_UG_INTERVENTION", 1, "ID_INTERVENTION", 1)
+        Config.Add(ds("UG_INTERVENTION"), "ID_UG_INTERVENTION", 2, "ID_INTERVENTION", 1)
+        Dim planning = Config.Add(ds("PLANNING_INTERVENTION"), "ID", 1, "ID_UG_INTERVENTION", 1)
+        If done Then planning("DT_REALISE") = #3/1/2024#
+        If secondPlanned Then Config.Add(ds("PLANNING_INTERVENTION"), "ID", 2, "ID_UG_INTERVENTION", 2)
+        intervention.Update()
+        Assert.Equal(expected, intervention("REALISEE"))
+    End Sub
 End Class

@@ -72,6 +72,25 @@ Public Class ToolbarIntTests
         End Try
     End Sub
 
+    ''' <summary>Cancel on the stump removal (319) offered after a felling (318) drops only the
+    ''' stump removal: the felling and its link stay.</summary>
+    <Fact>
+    Public Sub CancelOnTheStumpRemovalKeepsTheFelling()
+        Dim h As MapHost = StartHost()
+        Try
+            Prepare(h, "Abattage")
+            SelectFeatures(h, "UG", "ID_UG = 1")
+            Answering("Intervention", Sub(f)
+                                          If Find(f, "txtCATEGORIE").Text = "318" Then PlanAndOK(f) Else CType(Find(f, "btnCancel"), Button).PerformClick()
+                                      End Sub, Sub() Click(h, Toolbar, 1))
+            Assert.Equal({"318"}, Rows(h, "INTERVENTION").Select(Function(r) CStr(r.Value(r.Fields.FindField("CATEGORIE")))))
+            Assert.Single(Rows(h, "UG_INTERVENTION"))
+        Finally
+            h.Editor.StopEditing(False)
+            h.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub PlanifierWithoutAnActiveUgOfTheManagerIsRefused()
         Dim h As MapHost = StartHost()

@@ -55,6 +55,17 @@ Public Class GeneratorTests
         Assert.Equal(22, arbre("STATUT"))
     End Sub
 
+    ''' <summary>A diagnostic without DT_OBSERVATION beside a dated one: the status is still computed.</summary>
+    <Fact>
+    Public Sub StatutWithAnUndatedDiagnostic()
+        Dim ds = Arbres()
+        Dim arbre = Config.Add(ds("ARBRE"), "ID_ARBRE", 1)
+        Config.Add(ds("DIAGNOSTIC"), "ID_DIAGNOSTIC", 1, "ID_ARBRE", 1, "DT_OBSERVATION", #6/1/2020#, "STADE_DEVELOP", 1, "ETAT_PHYSIOLOGIQUE", 1, "FORME", 1)
+        Config.Add(ds("DIAGNOSTIC"), "ID_DIAGNOSTIC", 2, "ID_ARBRE", 1, "STADE_DEVELOP", 1, "ETAT_PHYSIOLOGIQUE", 1, "FORME", 1)
+        arbre.Update()
+        Assert.Equal(20, arbre("STATUT"))
+    End Sub
+
     ''' <summary>UpdateEsperanceVie clears the life expectancy of a state whose diagnostic says
     ''' felled or dead, and keeps it otherwise.</summary>
     <Fact>
