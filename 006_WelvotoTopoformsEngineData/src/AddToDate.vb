@@ -103,7 +103,7 @@ Public Class AddToDate
            End If
 
            Try
-               ' #4578 Permet de prendre uniquement lors des nleffes
+               ' Permet de prendre uniquement lors des nleffes
                Dim bSetValue As Integer
                ' A target holding anything but blanks counts as filled. DBNull or whitespace lets
                ' it be generated.

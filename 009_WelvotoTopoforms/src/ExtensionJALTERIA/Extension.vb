@@ -1715,7 +1715,6 @@ Namespace ExtensionJALTERIA
         Try
             Cursor.Current = Cursors.WaitCursor
 
-            ' *** bug 2332
             ' appel de cette methode sur un add xy
             ' utilisation de la stack pour detecter code add xy
 

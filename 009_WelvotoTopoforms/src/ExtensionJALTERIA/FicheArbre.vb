@@ -190,7 +190,7 @@ Public NotInheritable Class FicheArbre
 
                 ' The area of the current selection is invalidated before the selection is
                 ' cleared, and the new selection is redrawn after it is set.
-                pDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, Nothing, Nothing) 'CQ5923
+                pDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, Nothing, Nothing)
                 pDoc.FocusMap.ClearSelection()
                 pSelLayer.Clear()
 
@@ -388,7 +388,6 @@ Public NotInheritable Class FicheArbre
                 .routeCantonale = GetValue(rowUg, pEngTableUGST.Column("ROUTE_CANTONALE").SourceColumnName, "Non définie")
                 .noRequeteAb = GetValue(rowUg, pEngTableUGST.Column("NO_REQUETE_ABATTAGE").SourceColumnName, "Non définie")
 
-                'CQ 5677
                 Dim strIdTyDommage As String = GetValue(rowUg, pEngTableUGST.Column("TY_DOMMAGE").SourceColumnName, "")
                 If (strIdTyDommage <> String.Empty) Then
                     ' The parameter id is put unquoted into the filter expression, so TY_DOMMAGE
@@ -418,8 +417,7 @@ Public NotInheritable Class FicheArbre
 
                         ' The first document always fills photoRef. Any later row with REFERENCE 1
                         ' overwrites it, so the last rank-1 document wins.
-                        If iRef = 1 Or .photoRef = String.Empty Then 'CQ5688
-                            'CQ6088
+                        If iRef = 1 Or .photoRef = String.Empty Then
                             If Not (App.DocumentPath = String.Empty) Then
                                 .photoRef = App.DocumentPath + "\" + CType(GetValue(iRowDocument, pEngDocument.Column("CHEMIN").SourceColumnName, "Non définie"), String)
                             Else
@@ -553,7 +551,7 @@ Public NotInheritable Class FicheArbre
             End If
 
 
-            'cq6963 gerer la date dans le rapport originel
+            ' gerer la date dans le rapport originel
             Dim strDtDeniere As String = "", strDtMax As String = "", dtDerniereObs As DateTime = Nothing
             Dim ArrChildrowsObsEtat() As Engine.Data.IRow = rowArbre.GetChildRows("REL_ARBRE_DIAGNOSTIC")
             If Not ArrChildrowsObsEtat Is Nothing AndAlso ArrChildrowsObsEtat.Length > 0 Then
@@ -582,7 +580,7 @@ Public NotInheritable Class FicheArbre
 
                 If strDtMax <> String.Empty Then
                     .hauteurTotale = strDtMax
-                    .dthauteurTotale = dtDerniereObs.ToShortDateString  'cq6963 gerer la date dans le rapport originel
+                    .dthauteurTotale = dtDerniereObs.ToShortDateString
                 Else
                     .hauteurTotale = "Non définie"
                 End If
@@ -813,7 +811,6 @@ Public NotInheritable Class FicheArbre
             ' switching, and the Finally block switches back to the original view, even when the
             ' export throws.
             If Not (pDoc.ActiveView Is pDoc.PageLayout) Then
-                'CQ6703
                 pDoc.ActiveView.ScreenDisplay.DisplayTransformation.Rotation = 0
                 pDoc.ActiveView = pDoc.PageLayout
             End If
