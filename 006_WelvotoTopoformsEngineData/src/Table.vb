@@ -296,19 +296,19 @@ Public Class Table
             AfterFill()
 
         Catch ex As Engine.API.AppException
-            Dim oColumn As Row
+            Dim oRow As Row
             Dim tabErrors As DataRow() = MyBase.GetErrors
             App.TraceRow(tabErrors)
-            For Each oColumn In tabErrors
-                oColumn.Remove()
+            For Each oRow In tabErrors
+                oRow.Remove()
             Next
             Throw ex
         Catch ex As Exception
-            Dim oColumn As Row
+            Dim oRow As Row
             Dim tabErrors As DataRow() = MyBase.GetErrors
             App.TraceRow(tabErrors)
-            For Each oColumn In tabErrors
-                oColumn.Remove()
+            For Each oRow In tabErrors
+                oRow.Remove()
             Next
             Throw ex
         Finally

@@ -375,7 +375,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
             ' Snapshot of whether data had changed when the click began. It decides whether
             ' confirmations are asked, whether validation runs and which transaction code
             ' UnbindData receives, even after later steps change the state.
-            Dim bTransactionIsInterated As Boolean = App.CurrentDataChangedState
+            Dim bDataChanged As Boolean = App.CurrentDataChangedState
 
             Dim bInteracted As Boolean = False
 
@@ -428,7 +428,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -442,7 +442,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     ' Rows are refreshed before the sender is unbound.
                     m_pDataSender.RefreshRow()
-                    If bTransactionIsInterated Then
+                    If bDataChanged Then
                         ' The transaction code depends only on the snapshot taken at the start: 3
                         ' if data had changed then, 2 otherwise.
                         m_pDataSender.UnbindData(Nothing, 3)
@@ -540,7 +540,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -549,7 +549,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                         End If
                     End If
 
-                    If bTransactionIsInterated Then
+                    If bDataChanged Then
                         m_pDataSender.UnbindData(Nothing, 3)
                     Else
                         m_pDataSender.UnbindData(Nothing, 2)
@@ -580,7 +580,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -589,7 +589,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                         End If
                     End If
                     ' update   
-                    If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
+                    If bDataChanged Or App.AlwaysValidateOnUpdate Then
 
                         ' bSilent is passed ByRef, but here any message that is not Nothing aborts
                         ' by throwing, whatever GetInfoRow leaves in bSilent.
@@ -623,7 +623,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                 Case BehaviourType.OkAndAdd
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -641,7 +641,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     Else
 
-                        If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
+                        If bDataChanged Or App.AlwaysValidateOnUpdate Then
 
                             Dim bSilent As Boolean = True
 
@@ -676,7 +676,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                 Case BehaviourType.UpdateAndBind
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -692,7 +692,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     Else
 
-                        If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
+                        If bDataChanged Or App.AlwaysValidateOnUpdate Then
 
                             Dim bSilent As Boolean = True
 
@@ -766,7 +766,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     ' Recovery acts only if data had changed when the click started. Otherwise it
                     ' does nothing, asks nothing and shows no InfoMessage.
-                    If bTransactionIsInterated = True Then
+                    If bDataChanged = True Then
 
                         If Me.FindForm.OwnedForms.Length > 0 Then
 
@@ -923,7 +923,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -933,7 +933,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     End If
 
 
-                    If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
+                    If bDataChanged Or App.AlwaysValidateOnUpdate Then
 
                         App.CurrentFormStatus = App.enumFormStatus.IsValidating
 
@@ -965,7 +965,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                     End If
 
-                    If m_ConfirmMessage.Length > 0 And bTransactionIsInterated Then
+                    If m_ConfirmMessage.Length > 0 And bDataChanged Then
                         bInteracted = True
                         If App.InfoMsgBox.Show(m_ConfirmMessage, "Confirmation", MessageBoxButtons.OKCancel, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Cancel Then
                             Cursor.Current = Cursors.Default
@@ -974,7 +974,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                         End If
                     End If
 
-                    If bTransactionIsInterated Or App.AlwaysValidateOnUpdate Then
+                    If bDataChanged Or App.AlwaysValidateOnUpdate Then
 
 
                         App.CurrentFormStatus = App.enumFormStatus.IsValidating

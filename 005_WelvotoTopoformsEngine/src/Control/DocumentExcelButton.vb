@@ -158,16 +158,16 @@ Public Property ExcelTemplateName() As String
                 App.InfoMsgBox.Show(ResMan.GetString("INF_SAVEEXCEL").Replace("%0", ExcelSavePath), ResMan.GetString("INF_EXCEL_TITLE"), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Asterisk, System.Windows.Forms.MessageBoxDefaultButton.Button1)
             End If
             ' Define save file
-            Dim pEIFO As New PDFBuild
+            Dim pPdfBuild As New PDFBuild
             Dim sFileName As String = String.Empty
             ' The table-name fallback applies only with no ExcelFileName and more than one row. A
             ' single row always goes through UpdateWhereClause with ExcelFileName, even when it is
             ' empty.
             If ExcelFileName = String.Empty And (pRows.Length > 1) Then
-                sFileName = pEIFO.GetReportId(pRows(0).Table.Name) & ".xlsx"
+                sFileName = pPdfBuild.GetReportId(pRows(0).Table.Name) & ".xlsx"
             Else
                 Dim sFileNameRows As String = UpdateWhereClause(pRows(0), ExcelFileName)
-                sFileName = pEIFO.GetReportId(sFileNameRows) & ".xlsx"
+                sFileName = pPdfBuild.GetReportId(sFileNameRows) & ".xlsx"
             End If
 
             ' Define template file

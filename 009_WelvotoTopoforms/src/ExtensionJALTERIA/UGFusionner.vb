@@ -210,14 +210,14 @@ Public NotInheritable Class UGFusionner
 
                     ' Creating the new unit and updating the originals share one edit operation,
                     ' so any failure undoes all of them together.
-                    Dim oFeatLayerPoint2 As IFeature = iciFLUG.CreateFeature
+                    Dim pNewUGFeature As IFeature = iciFLUG.CreateFeature
 
-                    oFeatLayerPoint2.Shape = polyUg
-                    oFeatLayerPoint2.Value(iFieldIndex_ValueGestionnaire) = sCodeGestionnaire
-                    oFeatLayerPoint2.Value(iFieldIndex_ValueActeur) = sCodeActeur
-                    oFeatLayerPoint2.Value(iFieldIndex_CODE_TY_UG) = sCodeTypeUg
+                    pNewUGFeature.Shape = polyUg
+                    pNewUGFeature.Value(iFieldIndex_ValueGestionnaire) = sCodeGestionnaire
+                    pNewUGFeature.Value(iFieldIndex_ValueActeur) = sCodeActeur
+                    pNewUGFeature.Value(iFieldIndex_CODE_TY_UG) = sCodeTypeUg
 
-                    oFeatLayerPoint2.Store()
+                    pNewUGFeature.Store()
 
                     For Each ciUG In List
                         ' The originals are not deleted. They receive status 301.

@@ -336,12 +336,12 @@ Namespace Control.TreeView
                 If pParentNode Is Nothing Then
                     Continue For
                 Else
-                    Dim notdoit As TreeNode = New Welvoto.Topoforms.Engine.Control.TreeView.WaitingNode
-                    If notdoit Is Nothing Then
+                    Dim pWaitingNode As TreeNode = New Welvoto.Topoforms.Engine.Control.TreeView.WaitingNode
+                    If pWaitingNode Is Nothing Then
                         Exit For
                     Else
-                        notdoit.Create(Nothing, m_pXmlElement)
-                        Call AddNode(pParentNode, notdoit, -1)
+                        pWaitingNode.Create(Nothing, m_pXmlElement)
+                        Call AddNode(pParentNode, pWaitingNode, -1)
                     End If
                     Exit For
                 End If
