@@ -86,7 +86,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
     Public Sub Destroy() Implements IObject.Destroy
 
         ' Clears the bound rows.
-        UnbindData(Nothing, 0)
+        UnbindData(Nothing, transactionAction.None)
 
     End Sub
 
@@ -443,11 +443,11 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     ' Rows are refreshed before the sender is unbound.
                     m_pDataSender.RefreshRow()
                     If bDataChanged Then
-                        ' The transaction code depends only on the snapshot taken at the start: 3
-                        ' if data had changed then, 2 otherwise.
-                        m_pDataSender.UnbindData(Nothing, 3)
+                        ' The transaction code depends only on the snapshot taken at the start:
+                        ' Rollback if data had changed then, Commit otherwise.
+                        m_pDataSender.UnbindData(Nothing, transactionAction.Rollback)
                     Else
-                        m_pDataSender.UnbindData(Nothing, 2)
+                        m_pDataSender.UnbindData(Nothing, transactionAction.Commit)
                     End If
 
                 Case BehaviourType.Delete
@@ -489,7 +489,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                                 pParentRow.Delete()
 
-                                m_pDataSender.UnbindData(m_pRows, 0)
+                                m_pDataSender.UnbindData(m_pRows, transactionAction.None)
                                 m_pDataSender.BindData(m_pRows)
 
                             ElseIf LCase(m_pRowCreate.Attribute("direction")) = "child" Then
@@ -506,7 +506,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                                 pChildRow.Delete()
 
-                                m_pDataSender.UnbindData(m_pRows, 0)
+                                m_pDataSender.UnbindData(m_pRows, transactionAction.None)
                                 m_pDataSender.BindData(m_pRows)
 
                             End If
@@ -550,9 +550,9 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     End If
 
                     If bDataChanged Then
-                        m_pDataSender.UnbindData(Nothing, 3)
+                        m_pDataSender.UnbindData(Nothing, transactionAction.Rollback)
                     Else
-                        m_pDataSender.UnbindData(Nothing, 2)
+                        m_pDataSender.UnbindData(Nothing, transactionAction.Commit)
                     End If
 
                 Case BehaviourType.None
@@ -566,7 +566,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     ' None tolerates a missing data sender; it then does nothing but raise Click.
                     If m_pDataSender Is Nothing = False Then
 
-                        m_pDataSender.UnbindData(m_pRows, 0)
+                        m_pDataSender.UnbindData(m_pRows, transactionAction.None)
 
                         m_pDataSender.BindData(m_pRows, 0)
 
@@ -619,7 +619,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     ' not unbound afterwards.
                     m_pDataSender.UpdateRow(DeleteSilent)
 
-                    If DeleteSilent = False Then m_pDataSender.UnbindData(Nothing, 2)
+                    If DeleteSilent = False Then m_pDataSender.UnbindData(Nothing, transactionAction.Commit)
 
                 Case BehaviourType.OkAndAdd
 
@@ -758,7 +758,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                     ' Binds and then unbinds with code 3 whatever the change state was.
                     m_pDataSender.BindData(m_pRows, "")
 
-                    m_pDataSender.UnbindData(Nothing, 3)
+                    m_pDataSender.UnbindData(Nothing, transactionAction.Rollback)
 
                 Case BehaviourType.Recovery
 
@@ -879,7 +879,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
 
                             m_pRows(0).SetParent(Nothing, m_pRowCreate.Attribute("relation_name"))
 
-                            m_pDataSender.UnbindData(m_pRows, 0)
+                            m_pDataSender.UnbindData(m_pRows, transactionAction.None)
                             m_pDataSender.BindData(m_pRows)
 
                         Else
@@ -907,7 +907,7 @@ Public Class Button : Inherits System.Windows.Forms.Button : Implements IButton
                             ' calls no Update.
                             pRow.Update(False)
 
-                            m_pDataSender.UnbindData(m_pRows, 0)
+                            m_pDataSender.UnbindData(m_pRows, transactionAction.None)
                             m_pDataSender.BindData(m_pRows)
 
                         End If

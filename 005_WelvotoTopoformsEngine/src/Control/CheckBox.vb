@@ -70,7 +70,7 @@ Namespace Control
     End Sub
 
     Public Sub Destroy() Implements Data.IDataObject.Destroy
-      Call UnbindData(Nothing, 0)
+      Call UnbindData(Nothing, Binding.transactionAction.None)
     End Sub
 
     Public ReadOnly Property Identifier() As String Implements Data.IDataObject.Identifier

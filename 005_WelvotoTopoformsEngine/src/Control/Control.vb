@@ -490,7 +490,7 @@ Namespace Control
         ''' <remarks>Once and time the file is opened in the application</remarks>
         Sub Destroy() Implements IObject.Destroy
             ' The arguments are ignored by UnbindData; this call only clears the bound rows.
-            UnbindData(Nothing, 0)
+            UnbindData(Nothing, Binding.transactionAction.None)
         End Sub
 
         ''' <summary>

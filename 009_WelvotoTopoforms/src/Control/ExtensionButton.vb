@@ -49,8 +49,8 @@ Partial Public Class FavoriteButton
     Public Function IsBehaviour(ByVal behaviourToTest As FavoriteButton.BehaviourType) As Boolean
         ' Any value And 0 equals 0, so without this case testing None would be true for every
         ' behaviour.
-        If behaviourToTest = 0 Then
-            Return Me.Behaviour = 0
+        If behaviourToTest = BehaviourType.None Then
+            Return Me.Behaviour = BehaviourType.None
         End If
         ' Bitwise test. With Behaviour = 3 (Add Or Clear), IsBehaviour(Add) is True, and OnClick
         ' then runs only AddFavorite because of the ElseIf.

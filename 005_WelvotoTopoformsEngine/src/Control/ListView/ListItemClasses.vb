@@ -295,7 +295,7 @@ Namespace Control.ListView
 
             ' Releases binding types from an earlier bind and resets the click sender before a new
             ' item is built.
-            UnbindData(Nothing, 0)
+            UnbindData(Nothing, transactionAction.None)
             Dim pItem As IControlItem = CType(GetBindingObject(), IControlItem)
             If pItem Is Nothing Then Return Nothing
             Dim subItems() As ListViewItem.ListViewSubItem

@@ -120,7 +120,7 @@ Public Class ListView
         Me.ListViewItemSorter = m_listViewComparer
 
         ' Clears the items and passes a null row set to the item classes before refilling.
-        UnbindData(Nothing, 0)
+        UnbindData(Nothing, Binding.transactionAction.None)
         BeginUpdate()
         Try
 

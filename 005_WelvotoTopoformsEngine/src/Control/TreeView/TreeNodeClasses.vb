@@ -441,7 +441,7 @@ Namespace Control.TreeView
 
       If m_pBinderClasses Is Nothing Then Return Nothing
       ' Any previous binding is dropped first, and each call builds a new node instance.
-      UnbindData(Nothing, 0)
+      UnbindData(Nothing, Binding.transactionAction.None)
 
       Dim pBinderClass As Welvoto.Topoforms.Engine.Binding.Class.IClass
       Dim pBinderType As Binding.Type.IObject

@@ -128,7 +128,7 @@ Namespace Control.TreeView
 		' Every bind starts from an empty tree. Nothing or an empty array loads the filler
 		' manager's root rows; otherwise each given row becomes a root with at most a placeholder
 		' below it.
-		Call UnbindData(Nothing, 0)
+		Call UnbindData(Nothing, transactionAction.None)
 
 		Me.BeginUpdate()
 		Try
