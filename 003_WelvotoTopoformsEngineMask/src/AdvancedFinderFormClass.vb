@@ -81,7 +81,6 @@ Public Class AdvancedFinderFormClass
 #Region " Overrides IFormActivatable Implementation "
 
     Public Overloads Overrides Sub Show(ByVal pRows() As Engine.Data.IRow)
-        Const GWL_HWNDPARENT As Int32 = (-8)
         Try
             If Not Me.Attribute("title", Nothing) Is Nothing Then MyBase.Text = CStr(Me.Attribute("title", Nothing))
             ' Crée les controles au premier affichage

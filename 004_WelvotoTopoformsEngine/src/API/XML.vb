@@ -436,10 +436,10 @@ Namespace API
 								' to be produced.
 								Select Case sType
 									Case "integer"
-										Tag = IIf(defaultValue Is Nothing, CInt(0), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, 0, defaultValue)
 										Exit Try
 									Case "string"
-										Tag = IIf(defaultValue Is Nothing, CStr(String.Empty), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, String.Empty, defaultValue)
 										Exit Try
 									Case "double"
 										Tag = IIf(defaultValue Is Nothing, CDbl(0), defaultValue)
@@ -448,16 +448,16 @@ Namespace API
 										Tag = IIf(defaultValue Is Nothing, CDbl(0), defaultValue)
 										Exit Try
 									Case "date"
-										Tag = IIf(defaultValue Is Nothing, CDate(#1/1/2000#), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, #1/1/2000#, defaultValue)
 										Exit Try
 									Case "boolean"
-										Tag = IIf(defaultValue Is Nothing, CBool(False), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, False, defaultValue)
 										Exit Try
 									Case "long"
-										Tag = IIf(defaultValue Is Nothing, CInt(0), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, 0, defaultValue)
 										Exit Try
 									Case "empty"
-										Tag = IIf(defaultValue Is Nothing, CStr(String.Empty), defaultValue)
+										Tag = IIf(defaultValue Is Nothing, String.Empty, defaultValue)
 										Exit Try
 								End Select
 							Catch ex As InvalidCastException
