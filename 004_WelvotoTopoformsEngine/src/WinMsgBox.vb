@@ -12,7 +12,7 @@ Public Class WinMsgBox
     Implements IInfoMsgBox
 
     ''' <summary>
-    ''' Declare without Unicode or Auto marshals strings as ANSI and binds to MessageBoxA.
+    ''' Declare Unicode marshals strings as UTF-16 and binds to MessageBoxW.
     ''' </summary>
     Declare Unicode Function MessageBox Lib "user32.DLL" (ByVal hWnd As IntPtr, ByVal lpText As String, ByVal lpCaption As String, ByVal uType As Integer) As Integer
 

@@ -149,7 +149,7 @@ Public Class LocalXml
                         sFormat &= "0"
                     Next
                     ' With a last value of "41", this gives "0000042". A number wider than the
-                    ' mask is not truncated.
+                    ' mask never gets here, since GetParams refuses it.
                     sLastNum = Format((Val(sLastNum) + 1), sFormat)
                     Try
                         ' Val drops the padding, so the file stores 42 and the padding is

@@ -89,7 +89,7 @@ namespace Welvoto.Pdf.Report
             Document document = new Document(pageSize, leftMargin, rightMargin, topMargin, bottomMargin);
 
             // The GUID name keeps concurrent calls in the same directory from clashing. The file
-            // is deleted once the final PDF is written.
+            // is deleted at the end, even when writing the final PDF fails.
             string tmpFilePath = Path.Combine(workingDirectory, Guid.NewGuid().ToString());
 
             using (MemoryStream htmlMemoryStream = new MemoryStream())

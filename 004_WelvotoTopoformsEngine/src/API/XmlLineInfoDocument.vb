@@ -47,7 +47,7 @@ Public Class XmlLineInfoDocument
     End Sub
 
     ''' <summary>
-    ''' When no reader has been loaded, lineInfo is Nothing and the element keeps 0/0.
+    ''' Outside Load, lineInfo is Nothing and the element keeps 0/0.
     ''' </summary>
     Public Overrides Function CreateElement(ByVal prefix As String, ByVal localName As String, ByVal namespaceURI As String) As XmlElement
 

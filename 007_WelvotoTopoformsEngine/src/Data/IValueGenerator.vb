@@ -441,8 +441,8 @@ Namespace Data
                         ' starts at whatever value the column already holds.
                         column.LastNumberGenerated += 1
                     Else
-                        ' The descending sort puts the largest value first. If that first value is
-                        ' null, the column's counter is used instead of the data.
+                        ' The descending sort over the non-null values puts the largest stored value
+                        ' first, so the stored maximum is used.
                         Dim objectColumnLastNumber As Object = OneRow.Value(pTable.FindField(column.ColumnName))
                         If IsDBNull(objectColumnLastNumber) Then
                             column.LastNumberGenerated += 1

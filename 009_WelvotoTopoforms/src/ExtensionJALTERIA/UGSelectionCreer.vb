@@ -308,7 +308,7 @@ Public NotInheritable Class UGSelectionCreer
                 pFtrCol.Add(pFArbre)
 
                 pRing = CreerPart(pFArbre, dBuffer)
-                ' Each tree adds its own ring. Overlapping squares are not merged here.
+                ' Each tree adds its own ring. Overlapping squares are merged once all rings are in.
                 pPolygon.AddGeometry(pRing)
                 pFArbre = pFCArbre.NextFeature
                 lCount = lCount + 1

@@ -415,8 +415,8 @@ Public Class ListView
             'La relation existe dans dmd
             For i As Integer = 0 To pRows.Count - 1
                 ' The relation's direction decides which side becomes the parent. Either the list
-                ' rows take the related row as parent, or the related row takes each list row as
-                ' parent in turn.
+                ' rows take the related row as parent, or the related row takes the first list row
+                ' as parent and the loop stops.
                 Dim pRow As Row = CType(pRows.Item(i).Data, Row)
                 If pRelation.ParentTable.TableName = relatedRow.Table.Name Then
                     pRow.SetParent(relatedRow, pRelation.Name)

@@ -57,8 +57,8 @@ Namespace Control.TreeView
           False, False, True))
 		CreateTreeNodeClasses(m_pXmlCtrl.LoadReferenceTag("tree_node_classes_node",
           True, False, True))
-        ' The main image list has to exist before the overlay list is created, because
-        ' CreateOverlayImageList copies every overlay image into m_imageList.
+        ' The main image list is created before the overlay list, because
+        ' CreateOverlayImageList copies every overlay image into m_imageList when it is set.
         CreateImageList(m_pXmlCtrl.LoadReferenceTag("image_list_node",
           False, False, True))
         CreateOverlayImageList(m_pXmlCtrl.LoadReferenceTag("overlay_image_list_node",

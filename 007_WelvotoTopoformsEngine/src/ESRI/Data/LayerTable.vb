@@ -552,7 +552,7 @@ Namespace ESRI.Data
 				If connection Is Nothing Then Exit Sub
 				Dim lData As ICodedValueDomain
 				' The cast accepts only coded-value domains; any other domain kind fails here. The
-				' table is filled once, right after the domain is first opened.
+				' table is filled each time the domain is opened, again after ClearRows.
 				lData = CType(connection.OpenDomain(CStr(Attribute("domain_name", String.Empty))), ICodedValueDomain)
 				If Not lData Is m_esriDomain Then
 					m_esriDomain = lData

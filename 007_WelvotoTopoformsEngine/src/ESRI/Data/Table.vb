@@ -737,8 +737,9 @@ Namespace ESRI.Data
 
         ''' <summary>
         ''' Runs a fill for a where clause once. The table's "filter" attribute is ANDed on, and the
-        ''' resulting clause is kept in m_fillClauses unless "refresh_on_select" is set. Repeating
-        ''' the clause then does nothing until ClearRows or SetSourceName empties the list. Example:
+        ''' resulting clause is kept in m_fillClauses unless "refresh_on_select" is set or the fill
+        ''' fails. Repeating a kept clause then does nothing until ClearRows or SetSourceName
+        ''' empties the list. Example:
         ''' "ID = 3" with filter "STATUS='A'" becomes "ID = 3 AND STATUS='A'".
         ''' </summary>
         Protected Overrides Sub BeforeSelect(ByVal WhereClause As String)
