@@ -112,6 +112,20 @@ Public Class GeneratorTests
     End Sub
 
     <Fact>
+    Public Sub ParentCodeCountsWithinItsOwnParent()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("WNO", "Int32", "CreateParentCode", "table_name=""PARCEL"" column_name=""CODE"""))).Dataset()
+        Gdb.Map(file, "PARCELS")
+        ds("ROAD").Select("OBJECTID = 1")
+        Dim inB = NewWell(ds, 25, 5)
+        inB.Update()
+        Assert.Equal(120101, inB("WNO"))                             ' parcel B's code 1201
+        Dim inA = NewWell(ds, 5, 5)
+        inA.Update()
+        Assert.Equal(1202, inA("WNO"))                               ' parcel A's code 12, after its child 1201
+    End Sub
+
+    <Fact>
     Public Sub ConnectedJunctionJoinsTheEndJunctionsOfAnEdge()
         Dim file = Gdb.NewFile()
         Dim ds = Gdb.Open(Gdb.Xml(file, extraRoadCols:=Gdb.GenCol("ENDS", "String", "ConnectedJunction", "fromfield_name=""NODEID"" fromlast_part=""/"" tofield_name=""NODEID"" tolast_part=""/"" separator=""-"""))).Dataset()

@@ -234,8 +234,9 @@ Namespace Data
                             ' LastNumberGenerated carries the highest number handed out for this
                             ' column across calls, so two calls that see the same table maximum
                             ' still get distinct numbers: with 1208 already handed out, the next
-                            ' call gets 1209 instead of 1208 again.
-                            If column.LastNumberGenerated >= Value Then
+                            ' call gets 1209 instead of 1208 again. It counts on only while it lies
+                            ' under the same parent code; a number of another parent is replaced.
+                            If column.LastNumberGenerated >= Value AndAlso column.LastNumberGenerated \ 100 = Value \ 100 Then
                                 column.LastNumberGenerated += 1
                             Else
                                 column.LastNumberGenerated = Value
