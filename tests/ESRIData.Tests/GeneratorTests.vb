@@ -112,6 +112,23 @@ Public Class GeneratorTests
     End Sub
 
     <Fact>
+    Public Sub AngleInsideASegmentUsesThatSegment()
+        Dim file = Gdb.NewFile()
+        Dim data As New DataSet()
+        data.ReadXml(file, XmlReadMode.ReadSchema)
+        data.Tables("ROADS").Rows(0)("SHAPE") = "LINESTRING (0 -1, 10 -1, 10 199)"
+        data.WriteXml(file, XmlWriteMode.WriteSchema)
+        Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("ANGLE", "Double", "RelatedSegmentAngle", "relation=""WR"""))).Dataset()
+        ds("ROAD").Select("OBJECTID = 1")
+        Dim far = NewWell(ds, 11, 100)
+        far.Update()
+        Assert.Equal(90.0, far("ANGLE"))                             ' the northward segment, 99 from its vertices
+        Dim nearCorner = NewWell(ds, 9, 1)
+        nearCorner.Update()
+        Assert.Equal(90.0, nearCorner("ANGLE"))                      ' nearest to the corner vertex, but on the northward segment
+    End Sub
+
+    <Fact>
     Public Sub ParentCodeCountsWithinItsOwnParent()
         Dim file = Gdb.NewFile()
         Dim ds = Gdb.Open(Gdb.Xml(file, extraWellCols:=Gdb.GenCol("WNO", "Int32", "CreateParentCode", "table_name=""PARCEL"" column_name=""CODE"""))).Dataset()

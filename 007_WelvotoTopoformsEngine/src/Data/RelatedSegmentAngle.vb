@@ -128,11 +128,11 @@ Public Class RelatedSegmentAngle
                         Dim dist As Double
                         Dim partIndex, SegmentIndex As Integer
                         Dim bRightside As Boolean
-                        ' The search radius of 50 is in the polyline's map units and only vertices
-                        ' are tested.
+                        ' The search radius of 50 is in the polyline's map units. The boundary is
+                        ' tested, so SegmentIndex is the segment that holds the nearest point.
                         Dim bHitTest As Boolean = pHitTest.HitTest(pClosestPoint, _
                             50.0, _
-                            esriGeometryHitPartType.esriGeometryPartVertex, _
+                            esriGeometryHitPartType.esriGeometryPartBoundary, _
                             pHitPoint, dist, partIndex, SegmentIndex, bRightside)
 
                         ' When nothing is hit within the radius, 0 is still written.
@@ -140,7 +140,7 @@ Public Class RelatedSegmentAngle
                         If bHitTest Then
                             ' Create the segment
                             Dim pSegmentCollection As ISegmentCollection = pPolyline
-                            Dim pSegment As ILine = pSegmentCollection.Segment(Math.Max(SegmentIndex - 1, 0))
+                            Dim pSegment As ILine = pSegmentCollection.Segment(SegmentIndex)
                             ' Azimuth is from N clockwise, must change the base to math
                             dblAngle = (pSegment.Angle * 180) / Math.PI
                             ' ILine.Angle is in radians from -π to π; for example, -π/2 gives -90,
