@@ -92,6 +92,7 @@ Public Class QuerySubType
   ''' Never throws. A null row, a missing domain or table, or any error gives an empty array.
   ''' </summary>
   Public Function GetRows(ByVal pRow As Welvoto.Topoforms.Engine.Data.IRow) As Welvoto.Topoforms.Engine.Data.IRow() Implements Welvoto.Topoforms.Engine.Tool.IRowRequest.GetRows
+		Dim pClause As String = Nothing
 		Try
 			Dim rows() As Welvoto.Topoforms.Engine.Data.IRow
 
@@ -102,7 +103,6 @@ Public Class QuerySubType
 			Dim subtype As Integer
 			Dim pDomain As Global.ESRI.ArcGIS.Geodatabase.IDomain 'ESRI Implementation
 			Dim pField As String
-			Dim pClause As String
 			Dim pESRITable As Global.ESRI.ArcGIS.Geodatabase.ITable
 			Dim pESRISubTypes As Global.ESRI.ArcGIS.Geodatabase.ISubtypes
 			Dim pTable As Welvoto.Topoforms.Engine.ESRI.Data.ITable
@@ -128,8 +128,8 @@ Public Class QuerySubType
 
 			pClause = String.Empty
 
-			' Keeps the clause with its [field] placeholders so it can be put back after the
-			' select. Otherwise the next call would find no placeholders left.
+			' Keeps the clause with its [field] placeholders so Finally can put it back, whatever
+			' the outcome. Otherwise the next call would find no placeholders left.
 			If (Not (Me.m_pFilter Is Nothing)) Then
 				pClause = m_pFilter.WhereClause
 				Me.UpdateWhereClause(pRow)
@@ -151,7 +151,6 @@ Public Class QuerySubType
 							rows = CType(pArcDomainTable.Select(String.Empty, String.Empty, -1), Welvoto.Topoforms.Engine.Data.IRow())
 						Else
 							rows = CType(pArcDomainTable.Select(Me.m_pFilter.WhereClause, Me.m_pFilter.SortOrder, -1), Welvoto.Topoforms.Engine.Data.IRow())
-							Me.m_pFilter.WhereClause = pClause
 						End If
 					End If
 				End If
@@ -162,6 +161,8 @@ Public Class QuerySubType
 			Return New Welvoto.Topoforms.Engine.Data.IRow() {}
 		Catch ex As System.Exception
 			Return New Welvoto.Topoforms.Engine.Data.IRow() {}
+		Finally
+			If (Not (Me.m_pFilter Is Nothing) AndAlso Not (pClause Is Nothing)) Then Me.m_pFilter.WhereClause = pClause
 		End Try
 	End Function
 
