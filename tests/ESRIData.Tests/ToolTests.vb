@@ -75,6 +75,17 @@ Public Class ToolTests
     End Sub
 
     <Fact>
+    Public Sub RowEnumSelectsFeaturesInLayoutView()
+        Dim file = Gdb.NewFile()
+        Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()
+        Dim app = Gdb.Map(file, "PARCELS")
+        Dim doc = CType(app.Document, IMxDocument)
+        doc.ActiveView = CType(doc.PageLayout, IActiveView)
+        Call New EEsri.RowEnum({ds("PARCEL").Select("NAME = 'C'").Single()}).AddToSelection()
+        Assert.Equal(1, CType(Layer(app, 0), IFeatureSelection).SelectionSet.Count)
+    End Sub
+
+    <Fact>
     Public Sub LocateZoomsToTheFeatureAndAddToSelectionSelectsIt()
         Dim file = Gdb.NewFile()
         Dim ds = Gdb.Open(Gdb.Xml(file)).Dataset()

@@ -96,7 +96,7 @@ Namespace ESRI.Data
 					With pActiveView
 						' The old selection is cleared first so only these rows end up selected;
 						' the first refresh erases its drawing.
-						Dim pMap As IMap = CType(pActiveView, IMap)
+						Dim pMap As IMap = pMxDoc.FocusMap
 
 						' reset selection 
 						pMap.ClearSelection()
