@@ -70,6 +70,14 @@ Public Class ESRIButtonTests
     End Sub
 
     <Fact>
+    Public Sub IsBehaviourMatchesOnlyTheButtonsBehaviour()
+        Dim button As New Global.Welvoto.Topoforms.Engine.Control.ESRIButton() With {.Behaviour = Global.Welvoto.Topoforms.Engine.Control.ESRIButton.BehaviourType.SelectGraphic}
+        Assert.True(button.IsBehaviour(Global.Welvoto.Topoforms.Engine.Control.ESRIButton.BehaviourType.SelectGraphic))
+        Assert.False(button.IsBehaviour(Global.Welvoto.Topoforms.Engine.Control.ESRIButton.BehaviourType.Locate))
+        Assert.False(button.IsBehaviour(Global.Welvoto.Topoforms.Engine.Control.ESRIButton.BehaviourType.DeleteGraphic))
+    End Sub
+
+    <Fact>
     Public Sub DeleteGraphicDeletesTheRecord()
         Dim parcel = Open()
         User.Answer = DialogResult.Yes

@@ -257,13 +257,14 @@ Namespace Control
         End Sub
 
         ''' <summary>
-        ''' None is tested by equality, because any value And 0 equals 0 and would always match.
+        ''' Every behaviour is tested by equality: the values are consecutive, not bit flags, so a
+        ''' mask would match others (5 And 1 = 1), and any value And 0 equals 0.
         ''' </summary>
         Public Function IsBehaviour(ByVal behaviourToTest As BehaviourType) As Boolean
             If behaviourToTest = BehaviourType.None Then
                 Return Behaviour = BehaviourType.None
             Else
-                Return (Behaviour And behaviourToTest) = behaviourToTest
+                Return Behaviour = behaviourToTest
             End If
         End Function
 
