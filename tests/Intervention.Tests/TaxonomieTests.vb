@@ -109,4 +109,23 @@ Public Class TaxonomieTests
             h.Close()
         End Try
     End Sub
+
+    ''' <summary>Without a filler manager node the combo still takes the bound row: it shows
+    ''' the tree's taxon name and keeps the row.</summary>
+    <Fact>
+    Public Sub AutoCompleteWithoutFillerManagerBindsTheRow()
+        Dim h As MapHost = StartHost()
+        Try
+            FillCache(h)
+            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            arbre("ID_TAXON") = 2
+            Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
+            combo.BindData(New Engine.Data.IRow() {arbre})
+            Assert.Equal("Platanus x hispanica", combo.Text)
+            Assert.Same(arbre, combo.GetBindedRows().Single())
+        Finally
+            h.Close()
+        End Try
+    End Sub
 End Class

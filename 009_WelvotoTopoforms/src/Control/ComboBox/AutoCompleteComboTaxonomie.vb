@@ -206,8 +206,8 @@ Namespace Control.ComboBox
 #Region "IBindableObject Implementation"
         Public Function BindData(ByVal pRows() As Welvoto.Topoforms.Engine.Data.IRow, Optional ByVal Behaviour As String = "") As Object Implements Welvoto.Topoforms.Engine.Binding.IReceiver.BindData
 
+            Me.m_pRows = pRows
             If Not m_pFillerManager Is Nothing Then
-                Me.m_pRows = pRows
                 ' The suggestion list is built only once; later binds reuse it.
                 If Me.m_pAutoCompleteList.Count = 0 Then
                     Fill()
@@ -305,8 +305,8 @@ Namespace Control.ComboBox
 
 #Region "Filler"
         Protected Sub CreateFillerManager(ByVal pXMLElement As XmlElement)
-            ' Without a filler_manager_node no manager is created, and BindData neither stores
-            ' rows nor fills the list.
+            ' Without a filler_manager_node no manager is created, and BindData stores the rows
+            ' but does not fill the list.
             If pXMLElement Is Nothing Then
                 Exit Sub
             End If
