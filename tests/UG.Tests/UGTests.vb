@@ -192,6 +192,25 @@ Public Class UGTests
         End Using
     End Sub
 
+    ''' <summary>A cut left for the UG template and the sketch tool: the UG drawn then is created
+    ''' and the UG chosen for the cut stays active.</summary>
+    <Fact>
+    Public Sub UGDecouperLeftForAnotherTaskCutsNothing()
+        Using s As New Session
+            s.SelectFeatures("UG", 1)
+            s.Click("UGDecouper")
+            s.Host.Editor.CurrentTemplate = s.Host.Editor.Template(s.Host.Editor.TemplateCount - 1)
+            s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
+            For Each p In {(104.0, 90.0), (106.0, 90.0), (106.0, 110.0)}
+                s.ClickMap(p.Item1, p.Item2)
+            Next
+            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            Assert.Empty(s.Shown)
+            Assert.Equal(300, Session.Value(s.Rows("UG", "ID_UG = 1").Single(), "STATUT"))
+            Assert.Single(s.Rows("UG", "ID_UG <> 1"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub UGDecouperWantsOneUG()
         Using s As New Session

@@ -54,7 +54,7 @@ Namespace ExtensionJALTERIA
         Private m_pPreviousCommand As ICommandItem = Nothing
         ''' <summary>
         ''' Assigning the editor here subscribes OnSketchFinished, and setting it to Nothing
-        ''' unsubscribes. While it is set, every finished sketch runs the cut.
+        ''' unsubscribes. While it is set, every sketch finished without an edit task runs the cut.
         ''' </summary>
         Private WithEvents m_EditorEvents As IEditEvents_Event
         Private m_pEditSketch As IEditSketch
@@ -241,6 +241,15 @@ Namespace ExtensionJALTERIA
         Private Sub m_EditorEvents_OnSketchFinished() Handles m_EditorEvents.OnSketchFinished
             Dim pFeatCursor As ICursor = Nothing
             Dim pCursorUG As IFeatureCursor = Nothing
+
+            ' OnClick left the editor without a task. A sketch finished under a task belongs to
+            ' the task the user switched to: the abandoned cut is dropped and the unit left as it
+            ' is.
+            If Not CType(m_pEditSketch, IEditor).CurrentTask Is Nothing Then
+                modGlobalJALTERIA.UgCreerType = enmUgCreerType.Autre
+                m_EditorEvents = Nothing
+                Exit Sub
+            End If
 
             Try
                 Dim tUg As Welvoto.Topoforms.Engine.ESRI.Data.ITable = CType(modGlobalJALTERIA.Extension.Workspace.Dataset("").Tables("UG"), Welvoto.Topoforms.Engine.ESRI.Data.ITable)
