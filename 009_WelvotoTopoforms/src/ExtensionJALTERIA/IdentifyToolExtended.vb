@@ -506,10 +506,10 @@ Namespace ExtensionJALTERIA
                     End If
                 End If
             Catch ex As Exception
-                ' On any error, the previous selection set is put back and the selection redrawn.
-                ' The error itself is swallowed.
+                ' On any error, the previous selection set is put back (once the table selection
+                ' has been read) and the selection redrawn. The error itself is swallowed.
                 pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, pFeatureLayer, Nothing)
-                pTableSelection.SelectionSet = pSelSet
+                If Not pTableSelection Is Nothing Then pTableSelection.SelectionSet = pSelSet
                 pMxDoc.ActiveView.PartialRefresh(esriViewDrawPhase.esriViewGeoSelection, pFeatureLayer, Nothing)
                 UpdateSelectionContentsView(pMxDoc)
                 System.Windows.Forms.Application.DoEvents()
