@@ -341,7 +341,10 @@ Public Class OleDbCommand
 				m_pCommand.Connection.Open()
 			End If
 
-			ExecuteReader = m_pCommand.ExecuteReader()
+			' A connection opened here stays open for the reader and is closed when the caller
+			' closes the reader; it is closed here only when the execution fails.
+			ExecuteReader = m_pCommand.ExecuteReader(If(Reopen, CommandBehavior.CloseConnection, CommandBehavior.Default))
+			Reopen = False
 		Finally
 			If Reopen = True AndAlso _
 				m_pCommand.Connection.State = ConnectionState.Open Then
@@ -359,7 +362,9 @@ Public Class OleDbCommand
 				m_pCommand.Connection.Open()
 			End If
 
-			ExecuteReader = m_pCommand.ExecuteReader(behavior)
+			' As above, the reader closes a connection opened here.
+			ExecuteReader = m_pCommand.ExecuteReader(If(Reopen, behavior Or CommandBehavior.CloseConnection, behavior))
+			Reopen = False
 		Finally
 			If Reopen = True AndAlso _
 				m_pCommand.Connection.State = ConnectionState.Open Then
