@@ -710,70 +710,79 @@ Public Class Row
                             ' "parent(REL).COL" the named one, and "child(REL).COL" acts only
                             ' when exactly one child row exists; a bare name is a column of
                             ' this row. Example: "parent(R1).TOTAL,LABEL" regenerates TOTAL on
-                            ' the R1 parent row and LABEL here. IsChanging marks the source
-                            ' column while this runs.
-                            Dim strExpression As String
-                            strExpression = CType(MyBase.Table.Columns(ColumnName), IColumn).ExpressionColumn
-                            If strExpression <> String.Empty Then
-                                Dim arrColName() As String = strExpression.Split(","c)
-                                For i As Integer = 0 To arrColName.Length - 1
-                                    Dim strParentColumnName As String
-                                    If arrColName(i).StartsWith("parent") Then
-                                        strParentColumnName = arrColName(i).Substring(arrColName(i).IndexOf(".") + 1)
-                                        Dim j, l As Integer
-                                        Dim strParentRelationName As String
-                                        Dim prel As IRelation
-                                        If arrColName(i).Contains("(") Then
-                                            j = arrColName(i).IndexOf("(") + 1
-                                            l = arrColName(i).IndexOf(")") - j
-                                            strParentRelationName = arrColName(i).Substring(j, l)
-                                            prel = MyBase.Table.ParentRelations(strParentRelationName)
-                                        Else
-                                            prel = MyBase.Table.ParentRelations(0)
-                                        End If
-                                        If Not prel Is Nothing Then
-                                            Dim parentRow As IRow = Me.GetParentRow(prel.Name)
-                                            Dim prcol As IColumn = parentRow.Table.Item(strParentColumnName)
-                                            If Not prcol Is Nothing Then prcol.GenerateValueOnUpdate(parentRow)
-                                            parentRow.ValueUpdated()
-                                        End If
-                                    ElseIf arrColName(i).StartsWith("child") Then
-                                        Dim strRelationName As String = arrColName(i).Substring(arrColName(i).IndexOf("(") + 1, arrColName(i).IndexOf(")") - arrColName(i).IndexOf("(") - 1)
-                                        Dim chl As IRelation = MyBase.Table.ChildRelations(strRelationName)
-                                        If Not chl Is Nothing Then
-                                            Dim rows() As IRow = Me.GetChildRows(chl.Name)
-                                            If Not rows Is Nothing AndAlso rows.Length = 1 Then
-                                                Dim chcol As IColumn = rows(0).Table.Item(arrColName(i).Substring(arrColName(i).IndexOf(".") + 1))
-                                                If Not chcol Is Nothing Then chcol.GenerateValueOnUpdate(rows(0))
-                                                rows(0).ValueUpdated()
+                            ' the R1 parent row and LABEL here. A row without parent row (null
+                            ' foreign key) skips its parent targets. IsChanging marks the
+                            ' source column while this runs.
+                            Try
+                                Dim strExpression As String
+                                strExpression = CType(MyBase.Table.Columns(ColumnName), IColumn).ExpressionColumn
+                                If strExpression <> String.Empty Then
+                                    Dim arrColName() As String = strExpression.Split(","c)
+                                    For i As Integer = 0 To arrColName.Length - 1
+                                        Dim strParentColumnName As String
+                                        If arrColName(i).StartsWith("parent") Then
+                                            strParentColumnName = arrColName(i).Substring(arrColName(i).IndexOf(".") + 1)
+                                            Dim j, l As Integer
+                                            Dim strParentRelationName As String
+                                            Dim prel As IRelation
+                                            If arrColName(i).Contains("(") Then
+                                                j = arrColName(i).IndexOf("(") + 1
+                                                l = arrColName(i).IndexOf(")") - j
+                                                strParentRelationName = arrColName(i).Substring(j, l)
+                                                prel = MyBase.Table.ParentRelations(strParentRelationName)
+                                            Else
+                                                prel = MyBase.Table.ParentRelations(0)
                                             End If
+                                            If Not prel Is Nothing Then
+                                                Dim parentRow As IRow = Me.GetParentRow(prel.Name)
+                                                If Not parentRow Is Nothing Then
+                                                    Dim prcol As IColumn = parentRow.Table.Item(strParentColumnName)
+                                                    If Not prcol Is Nothing Then prcol.GenerateValueOnUpdate(parentRow)
+                                                    parentRow.ValueUpdated()
+                                                End If
+                                            End If
+                                        ElseIf arrColName(i).StartsWith("child") Then
+                                            Dim strRelationName As String = arrColName(i).Substring(arrColName(i).IndexOf("(") + 1, arrColName(i).IndexOf(")") - arrColName(i).IndexOf("(") - 1)
+                                            Dim chl As IRelation = MyBase.Table.ChildRelations(strRelationName)
+                                            If Not chl Is Nothing Then
+                                                Dim rows() As IRow = Me.GetChildRows(chl.Name)
+                                                If Not rows Is Nothing AndAlso rows.Length = 1 Then
+                                                    Dim chcol As IColumn = rows(0).Table.Item(arrColName(i).Substring(arrColName(i).IndexOf(".") + 1))
+                                                    If Not chcol Is Nothing Then chcol.GenerateValueOnUpdate(rows(0))
+                                                    rows(0).ValueUpdated()
+                                                End If
+                                            End If
+                                        Else ' column value
+                                            Dim srcCol As IColumn = MyBase.Table.Columns(arrColName(i))
+                                            If Not srcCol Is Nothing Then srcCol.GenerateValueOnUpdate(Me)
                                         End If
-                                    Else ' column value
-                                        Dim srcCol As IColumn = MyBase.Table.Columns(arrColName(i))
-                                        If Not srcCol Is Nothing Then srcCol.GenerateValueOnUpdate(Me)
-                                    End If
-                                Next
-                                ' One OnRowUpdate is raised for this row after all targets;
-                                ' targets on other rows raise their own through ValueUpdated.
-                                Me.OnRowUpdate_TF()
-                            End If
-                            CType(MyBase.Table.Columns(ColumnName), IColumn).IsChanging = False
+                                    Next
+                                    ' One OnRowUpdate is raised for this row after all targets;
+                                    ' targets on other rows raise their own through ValueUpdated.
+                                    Me.OnRowUpdate_TF()
+                                End If
+                            Finally
+                                CType(MyBase.Table.Columns(ColumnName), IColumn).IsChanging = False
 
-                            ' Added rows have no Original version to compare with, so they are
-                            ' marked dirty outright. Other rows are compared against the
-                            ' baseline in SetDirty.
-                            If Me.RowState = DataRowState.Added Then
-                                Me.Dirty = True
-                            Else
-                                Me.SetDirty()
-                            End If
+                                ' Added rows have no Original version to compare with, so they are
+                                ' marked dirty outright. Other rows are compared against the
+                                ' baseline in SetDirty.
+                                If Me.RowState = DataRowState.Added Then
+                                    Me.Dirty = True
+                                Else
+                                    Me.SetDirty()
+                                End If
+                            End Try
                         Catch AppEx As API.AppException
-                            ' An error in the assignment or the regeneration is not passed to
-                            ' the caller. EndEdit closes any edit still open, and the setter
-                            ' returns normally.
+                            ' An error in the assignment or the regeneration is passed on to
+                            ' the caller after EndEdit closes any edit still open. A value
+                            ' already stored stays, and the Finally above has cleared IsChanging
+                            ' and updated Dirty for it.
                             Me.EndEdit()
+                            Throw
                         Catch ex As Exception
                             Me.EndEdit()
+                            Throw
                         End Try
                     End If
                 Finally

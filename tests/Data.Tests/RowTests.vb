@@ -83,4 +83,27 @@ Public Class RowTests
         parent.Delete()
         Assert.Equal(DataRowState.Unchanged, CType(parent, DataRow).RowState)
     End Sub
+
+    <Fact>
+    Public Sub AssignmentSkipsAMissingParentAndReportsErrors()
+        ' NOTE regenerates the parent's NAME; CODE2 regenerates DUE, whose generator lacks its date column
+        Dim cols As String = "<NOTE type=""System.String"" expression_column=""parent.NAME"" default=""#/root/d/col""/>" &
+            "<CODE2 type=""System.String"" expression_column=""DUE"" default=""#/root/d/col""/>" &
+            Config.GenCol("DUE", "DateTime", "AddToDate", "on_update_only=""true"" number_of_days=""1""")
+        Dim ds = Config.Open(Config.Xml(childCols:=cols)).Dataset()
+        Dim orphan = Config.Add(ds("CHILD"), "CID", 12)       ' PID null: no parent row
+        orphan.Dirty = False
+        orphan("NOTE") = "x"
+        Assert.True(orphan.Dirty)
+        Assert.False(ds("CHILD").Column("NOTE").IsChanging)
+
+        ' a value the column cannot take, or a failed regeneration, reaches the caller
+        Assert.ThrowsAny(Of Exception)(Sub() orphan("CID") = "abc")
+        Assert.Equal(12, orphan("CID"))
+        orphan.Dirty = False
+        Assert.ThrowsAny(Of Exception)(Sub() orphan("CODE2") = "y")
+        Assert.Equal("y", orphan("CODE2"))
+        Assert.True(orphan.Dirty)
+        Assert.False(ds("CHILD").Column("CODE2").IsChanging)
+    End Sub
 End Class
