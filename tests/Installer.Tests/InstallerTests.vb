@@ -167,4 +167,17 @@ Public Class InstallerTests
         inst.Install(New Collections.Hashtable)
         Assert.Equal("a", File.ReadAllText(root & "dst/Arbres/sub/a.txt"))
     End Sub
+
+    <Fact>
+    Public Sub XmlBrowserReadsSetsAndRemovesNestedElements()
+        Dim xmlFile As String = NewSource() & "src/Arbres/Autogenerate.xml"
+        Dim browser As New XmlManagement.clsXmlBrowser(xmlFile)
+        Assert.Equal("1", browser.GetXmlDocProperty("Generator"))        ' below the root, found by tag name
+        Assert.True(browser.SetXmlDocAttribute("Generator", "Column", "ID_TRONC"))
+        Assert.True(browser.RemoveXmlDocProperty("Service"))
+        Dim doc As New Xml.XmlDocument
+        doc.Load(xmlFile)
+        Assert.Null(doc.SelectSingleNode("/AutoGenerate/Service"))
+        Assert.Equal("ID_TRONC", doc.SelectSingleNode("/AutoGenerate/Generator[1]/@Column").Value)
+    End Sub
 End Class

@@ -373,7 +373,7 @@ Public Class clsXmlBrowser
                 foValore = m_pXmlDocument.SelectSingleNode(sElement).ChildNodes(0).Value
             Catch ex As Exception
                 'Tentativo nel caso fosse un nodo interno
-                foValore = m_pXmlDocument.GetElementsByTagName(sElement).Item(0).Value
+                foValore = m_pXmlDocument.GetElementsByTagName(sElement).Item(0).ChildNodes(0).Value
             End Try
 
             If foValore Is Nothing Then Return pDefaultValue
@@ -576,6 +576,7 @@ Public Class clsXmlBrowser
             ' The file is rewritten after every single change, so three Set calls mean three
             ' saves.
             Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
+            Return True
 
         Catch ex As clsError
             If m_bErrorEnabled Then Throw ex
@@ -599,10 +600,8 @@ Public Class clsXmlBrowser
             ' order is used. With no match this holds Nothing and the next line fails into the
             ' catch.
             Dim forElement As XmlElement = m_pXmlDocument.GetElementsByTagName(sElement).Item(0)
-            ' RemoveChild on the document accepts only a direct child of the document, so only a
-            ' match that is the root element is removed. A deeper match throws and is logged as
-            ' "Cannot remove property".
-            m_pXmlDocument.RemoveChild(forElement)
+            ' The match is removed from its own parent, wherever it lies in the document.
+            forElement.ParentNode.RemoveChild(forElement)
             Me.m_pXmlDocument.Save(New Uri(Me.m_pXmlDocument.BaseURI).LocalPath)
             Return True
         Catch ex As Exception
