@@ -49,6 +49,50 @@ Public Class EditableListViewTests
         host.Close()
     End Sub
 
+    ''' <summary>The CHILD rows of PARENT 1 with text editors on CODE and FLAG and a date editor on DAY.</summary>
+    Private Function TextAndDateList(ByVal host As HostForm) As C.ListView.EditableListView
+        Dim list As New C.ListView.EditableListView With {.Name = "lstEdit", .View = View.Details, .Width = 400, .Height = 200}
+        Dim h = "class_name=""Welvoto.Topoforms.Engine.Control.ListView.EditableColumnHeader"" "
+        Dim xml = ListViewTests.ListXml("EditableColumnHeaders", "EditableColumnHeader", "display_combo=""TEXT"" field_name=""CODE""", {"FLAG", "DAY"})
+        xml = xml.Replace("<c2 " & Ctl & h & "text=""Flag"" width=""60""/>",
+            "<c2 " & Ctl & h & "text=""Flag"" width=""60"" display_combo=""TEXT"" field_name=""FLAG""/>" &
+            "<c3 " & Ctl & h & "text=""Day"" width=""100"" display_combo=""Date"" field_name=""DAY""/>")
+        BindControl(host, list, xml).BindData(Rows(host, "PARENT", "ID = 1"))
+        Return list
+    End Function
+
+    <Fact>
+    Public Sub LeavingATextOrDateEditorGivesTheFormItsOwnAcceptAndCancelButtons()
+        For Each column As Integer In {0, 2}                ' text, date; each on a form where no editor was opened before
+            Dim host = NewHost()
+            Dim list = TextAndDateList(host)
+            Dim ok As New System.Windows.Forms.Button, cancel As New System.Windows.Forms.Button
+            host.Controls.AddRange({ok, cancel})
+            host.AcceptButton = ok
+            host.CancelButton = cancel
+            host.Show()
+            Raise(Edit(list, 0, column), "OnLostFocus", EventArgs.Empty)
+            Assert.Same(ok, host.AcceptButton)
+            Assert.Same(cancel, host.CancelButton)
+            host.Close()
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyTextCellOpensEmptyAfterAnotherRowWasEditedInItsColumn()
+        Dim host = NewHost()
+        Dim list = TextAndDateList(host)
+        host.Show()
+        Dim text = Edit(list, 0, 1)
+        text.Text = "X"
+        Raise(text, "OnLostFocus", EventArgs.Empty)
+        text = Edit(list, 1, 1)                             ' FLAG of the other row is empty
+        Assert.Equal("", text.Text)
+        Raise(text, "OnLostFocus", EventArgs.Empty)
+        Assert.NotEqual(Of Object)("X", Rows(host, "CHILD", "CID = '11'")(0)("FLAG"))
+        host.Close()
+    End Sub
+
     <Fact>
     Public Sub HeaderClicksSortDownThenUp()
         Dim host = NewHost()

@@ -572,6 +572,12 @@ Namespace Control.ListView
                     pDateTimePicker.Visible = True
                     pDateTimePicker.BringToFront()
                     pDateTimePicker.Focus()
+
+                    ' The form's buttons are kept for ExitDatePicker, which puts them back.
+                    If Me.FindForm IsNot Nothing Then
+                        m_pAcceptButton = Me.FindForm.AcceptButton
+                        m_pCancelButton = Me.FindForm.CancelButton
+                    End If
                 ElseIf sDate.ToUpper = "TEXT" Then
                     Dim pTextbox As TextBox = Nothing
                     Dim pControl As System.Windows.Forms.Control
@@ -599,12 +605,20 @@ Namespace Control.ListView
                         pTextbox.Text = m_pListViewItem.SubItems(m_iSubItemSelected).Text
                     ElseIf pEditableColumn.Attribute("default_value", "") <> String.Empty Then
                         pTextbox.Text = pRow(pEditableColumn.Attribute("default_value", ""))
+                    Else
+                        pTextbox.Text = String.Empty
                     End If
 
                     pTextbox.Location = CellLocation(iStartPos, m_pListViewItem.Bounds.Y)
                     pTextbox.Visible = True
                     pTextbox.BringToFront()
                     pTextbox.Focus()
+
+                    ' The form's buttons are kept for ExitTextBox, which puts them back.
+                    If Me.FindForm IsNot Nothing Then
+                        m_pAcceptButton = Me.FindForm.AcceptButton
+                        m_pCancelButton = Me.FindForm.CancelButton
+                    End If
                 ElseIf sDate.ToUpper <> "NONE" Then
                     Dim sTableName As String = pEditableColumn.Attribute("table_name")
                     Dim sWhereClause As String = pEditableColumn.Attribute("where_clause")
