@@ -37,4 +37,24 @@ Public Class ChildGeneratorButtonTests
         Assert.Equal("A", Codes(p1))
         Assert.StartsWith("Supprimer ?", user.Shown.Last())
     End Sub
+
+    ''' <summary>Configured with the first level alone (no second level, numbering column or delete
+    ''' question): the children are generated or deleted, and the info message follows.</summary>
+    <Fact>
+    Public Sub GeneratesWithTheFirstLevelAloneAndShowsTheInfoMessage()
+        Dim host = NewHost()
+        Dim user As New Answers
+        App.InfoMsgBox = user
+        Dim p2 = Rows(host, "PARENT", "ID = 2")(0)
+        Dim btn As New C.ChildGeneratorButton With {.Name = "btnGen", .Level1_RelationName = "PC", .Level1_ParentColumnName = "ID",
+            .Level1_ChildColumnName = "PID", .CodeColumnName = "FLAG", .CodeSeparator = "-", .InfoMessage = "Fait"}
+        BindControl(host, btn, "<control/>").BindData({p2})
+        p2("FLAG") = "2"
+        btn.Click()
+        Assert.Equal(2, p2.GetChildRows("PC").Length)
+        p2("FLAG") = "1"                                 ' fewer, and no question configured
+        btn.Click()
+        Assert.Equal(1, p2.GetChildRows("PC").Length)
+        Assert.Equal({"Fait", "Fait"}, user.Shown)
+    End Sub
 End Class

@@ -16,15 +16,15 @@ Public Class ChildGeneratorButton
     Dim m_nLevel1_CodeIndex As Integer
     Dim m_sLevel1_ParentColumnName As String
     Dim m_sLevel1_ChildColumnName As String
-    Dim m_sLevel1_ChildIncrementColumnName As String
-    Dim m_sLevel1_DeleteMessage As String
+    Dim m_sLevel1_ChildIncrementColumnName As String = String.Empty
+    Dim m_sLevel1_DeleteMessage As String = String.Empty
 
-    Dim m_sLevel2_RelationName As String
+    Dim m_sLevel2_RelationName As String = String.Empty
     Dim m_nLevel2_CodeIndex As Integer
     Dim m_sLevel2_ParentColumnName As String
     Dim m_sLevel2_ChildColumnName As String
-    Dim m_sLevel2_ChildIncrementColumnName As String
-    Dim m_sLevel2_DeleteMessage As String
+    Dim m_sLevel2_ChildIncrementColumnName As String = String.Empty
+    Dim m_sLevel2_DeleteMessage As String = String.Empty
     Dim m_sCodeSeparator As String
     Dim m_sCodeColumnName As String
 
