@@ -95,6 +95,26 @@ Public Class PdfDocumentTests
         Assert.Empty(Directory.GetFiles(Path.Combine(Root, "pdf"), "*.png"))
     End Sub
 
+    ''' <summary>The map's extent is sent to the map service with decimal points in any culture: in French
+    ''' (decimal comma) the map of an extent with decimals is the same as in the invariant culture.</summary>
+    <Fact>
+    Public Sub TheMapIsTheSameInACultureWithADecimalComma()
+        Dim host = NewHost(New Answers)
+        Dim template As New Welvoto.Topoforms.Engine.PDFTemplate With {.mainService = Service.BaseUrl & "/rest/services/Topoforms/MapServer", .backgroundService = Service.BaseUrl & "/rest/services/Fond/MapServer",
+            .tokenService = Service.BaseUrl & "/tokens/generateToken", .mainUser = "carto", .mainPassword = "carto", .imageSize = 300, .imageFactor = 1.1, .showLayers = "0,1"}
+        template.criterias.Add(New PDFTemplateCriteria With {.clause = "NAME = '[NAME]'", .layerId = "0"})
+        Dim map = Function(culture As String) As Byte()
+                      Dim before = Threading.Thread.CurrentThread.CurrentCulture
+                      Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+                      Try
+                          Return New C.GetImage().ProcessRequest(Rows(host, "ID = 1")(0), template).ToArray()
+                      Finally
+                          Threading.Thread.CurrentThread.CurrentCulture = before
+                      End Try
+                  End Function
+        Assert.Equal(map(""), map("fr-FR"))
+    End Sub
+
     <Fact>
     Public Sub ReportsARefusedTokenAndBuildsNothing()
         Dim user As New Answers

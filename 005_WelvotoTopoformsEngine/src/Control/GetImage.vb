@@ -195,7 +195,7 @@ Public Class GetImage
             ' The same size is used for width and height, so the picture is square like the
             ' extent. transparent=true lets the background show through wherever the layer image
             ' is empty.
-            Dim data2 As String = String.Format("bbox={0},{1},{2},{3}&size={4},{4}&format=png&transparent=true&f=image&layers=show:{5}", extension.fromX, extension.fromY, extension.toX, extension.toY, size.ToString, template.showLayers)
+            Dim data2 As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "bbox={0},{1},{2},{3}&size={4},{4}&format=png&transparent=true&f=image&layers=show:{5}", extension.fromX, extension.fromY, extension.toX, extension.toY, size.ToString, template.showLayers)
 
             If token <> String.Empty Then
                 data2 &= "&token=" + token
@@ -219,7 +219,7 @@ Public Class GetImage
             'Récupérer le BG
             message = String.Format("{0}/export?", template.backgroundService)
             ' No token is sent to the background service.
-            data2 = String.Format("bbox={0},{1},{2},{3}&size={4},{4}&format=png&f=image", extension.fromX, extension.fromY, extension.toX, extension.toY, size.ToString)
+            data2 = String.Format(System.Globalization.CultureInfo.InvariantCulture, "bbox={0},{1},{2},{3}&size={4},{4}&format=png&f=image", extension.fromX, extension.fromY, extension.toX, extension.toY, size.ToString)
 
             'Créer la requete
             Dim Request3 As System.Net.HttpWebRequest = DirectCast(System.Net.HttpWebRequest.Create(message), System.Net.HttpWebRequest)
