@@ -244,6 +244,25 @@ Public Class FormControlTests
         End Using
     End Sub
 
+    ''' <summary>Leaving the editable list's date editor, with no combo opened before on the form, gives the
+    ''' form its own accept and cancel buttons back, so Enter and Escape still press them.</summary>
+    <Fact>
+    Public Sub EditableListViewDateEditorGivesTheFormItsButtonsBack()
+        Using s As New Session
+            Dim tree As Form = OpenTree(s, 100, 100)
+            Dim ok = tree.AcceptButton, cancel = tree.CancelButton
+            Assert.NotNull(ok)
+            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim ug = dataset.Table("UG").Select("ID_UG = 1", "", -1)
+            ug(0)("CREE") = 1
+            Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Désactivation"" width=""150"" display_combo=""Date"" field_name=""DT_DESACTIVATION""/>", "DT_DESACTIVATION", ug)
+            Dim picker = CType(DoubleClick(list), DateTimePicker)
+            list.GetType().GetMethod("ExitDatePicker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {picker, EventArgs.Empty})
+            Assert.Same(ok, tree.AcceptButton)
+            Assert.Same(cancel, tree.CancelButton)
+        End Using
+    End Sub
+
     ''' <summary>The environment form's management mode (AutoCompleteComboBox on PARAMETRE): typed letters
     ''' show the matching modes below the box, Enter takes the one shown and the choice is saved.</summary>
     <Fact>

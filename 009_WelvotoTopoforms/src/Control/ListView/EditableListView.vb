@@ -489,6 +489,12 @@ Namespace Control.ListView
               dtp.BringToFront()
               dtp.Focus()
 
+              ' The form's buttons are kept for ExitDatePicker, which puts them back.
+              If Not Me.FindForm() Is Nothing Then
+                m_pAcceptButton = Me.FindForm.AcceptButton
+                m_pCancelButton = Me.FindForm.CancelButton
+              End If
+
             End If
             ' A Date column returns here even when no picker was shown, so it never falls through
             ' to the combo.
