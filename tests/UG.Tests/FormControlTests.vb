@@ -205,9 +205,9 @@ Public Class FormControlTests
         Return list
     End Function
 
-    ''' <summary>A double-click on the first cell of the list's first item; the editor it shows, if any.</summary>
-    Private Shared Function DoubleClick(ByVal list As ListView) As System.Windows.Forms.Control
-        Dim cell = list.Items(0).Bounds
+    ''' <summary>A double-click on the first cell of the list's item (the first unless told); the editor it shows, if any.</summary>
+    Private Shared Function DoubleClick(ByVal list As ListView, Optional ByVal item As Integer = 0) As System.Windows.Forms.Control
+        Dim cell = list.Items(item).Bounds
         Dim e As New MouseEventArgs(MouseButtons.Left, 2, cell.X + 2, cell.Y + 2, 0)
         For Each m As String In {"OnMouseDown", "OnMouseUp"}
             list.GetType().GetMethod(m, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {e})
@@ -260,6 +260,30 @@ Public Class FormControlTests
             list.GetType().GetMethod("ExitDatePicker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {picker, EventArgs.Empty})
             Assert.Same(ok, tree.AcceptButton)
             Assert.Same(cancel, tree.CancelButton)
+        End Using
+    End Sub
+
+    ''' <summary>An empty combo cell opens with no choice, not with the one made on the row edited before in
+    ''' its column (the combo is shared by the column's rows).</summary>
+    <Fact>
+    Public Sub EditableListViewComboOfAnEmptyCellOpensWithoutTheLastChoice()
+        Using s As New Session
+            Dim tree As Form = OpenTree(s, 100, 100)
+            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim trees = dataset.Table("ARBRE").Select("ID_ARBRE IN (1, 2)", "ID_ARBRE", -1)
+            For Each t In trees
+                t("CREE") = 1
+            Next
+            Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Type"" width=""150"" display_combo=""List"" field_name=""CAUSE_DISPARITION"" table_name=""TYPE_UG"" where_clause=""CODE_GESTIONNAIRE = '%CODE_GESTIONNAIRE%'"" description_field_name=""CODE_TY_UG"" code_field_name=""CODE_TY_UG"" sort_order=""CODE_TY_UG""/>", "CAUSE_DISPARITION", trees)
+            Dim combo = CType(DoubleClick(list), ComboBox)
+            combo.SelectedItem = "ARBRE"
+            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            Assert.Equal("ARBRE", list.Items(0).Text)
+            combo = CType(DoubleClick(list, 1), ComboBox)      ' the other tree's cell is empty
+            Dim shown As Integer = combo.SelectedIndex
+            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            Assert.Equal(-1, shown)
+            Assert.Equal(DBNull.Value, trees(1)("CAUSE_DISPARITION"))
         End Using
     End Sub
 

@@ -585,6 +585,9 @@ Namespace Control.ListView
                 End If
               End If
 
+              ' The choice made on the row edited before is cleared, so an empty cell opens empty.
+              cbo.SelectedIndex = -1
+
               ' Preselects the entry whose code equals the row field named by "default_value".
               ' Existing cell text, applied below, takes precedence.
               If pHeaderCallBack.Attribute("default_value", "") <> String.Empty Then
