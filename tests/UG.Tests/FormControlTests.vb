@@ -215,6 +215,11 @@ Public Class FormControlTests
         Return list.Parent.Controls.Cast(Of System.Windows.Forms.Control)().FirstOrDefault(Function(c) c IsNot list AndAlso c.Visible AndAlso c.Name.StartsWith(list.Name))
     End Function
 
+    ''' <summary>Leaves the list's editor through the list's handler exitMethod (ExitCombobox, ExitDatePicker), as its focus loss does.</summary>
+    Private Shared Sub LeaveEditor(ByVal list As ListView, ByVal exitMethod As String, ByVal editor As System.Windows.Forms.Control)
+        list.GetType().GetMethod(exitMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {editor, EventArgs.Empty})
+    End Sub
+
 
     ''' <summary>The JALTERIA rules of the editable list: a UG's type is offered for edit only while the UG
     ''' is new (CREE = 1), among the chosen manager's types (%CODE_GESTIONNAIRE% in the filter); an
@@ -257,7 +262,7 @@ Public Class FormControlTests
             ug(0)("CREE") = 1
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Désactivation"" width=""150"" display_combo=""Date"" field_name=""DT_DESACTIVATION""/>", "DT_DESACTIVATION", ug)
             Dim picker = CType(DoubleClick(list), DateTimePicker)
-            list.GetType().GetMethod("ExitDatePicker", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {picker, EventArgs.Empty})
+            LeaveEditor(list, "ExitDatePicker", picker)
             Assert.Same(ok, tree.AcceptButton)
             Assert.Same(cancel, tree.CancelButton)
         End Using
@@ -277,11 +282,11 @@ Public Class FormControlTests
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Type"" width=""150"" display_combo=""List"" field_name=""CAUSE_DISPARITION"" table_name=""TYPE_UG"" where_clause=""CODE_GESTIONNAIRE = '%CODE_GESTIONNAIRE%'"" description_field_name=""CODE_TY_UG"" code_field_name=""CODE_TY_UG"" sort_order=""CODE_TY_UG""/>", "CAUSE_DISPARITION", trees)
             Dim combo = CType(DoubleClick(list), ComboBox)
             combo.SelectedItem = "ARBRE"
-            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            LeaveEditor(list, "ExitCombobox", combo)
             Assert.Equal("ARBRE", list.Items(0).Text)
             combo = CType(DoubleClick(list, 1), ComboBox)      ' the other tree's cell is empty
             Dim shown As Integer = combo.SelectedIndex
-            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            LeaveEditor(list, "ExitCombobox", combo)
             Assert.Equal(-1, shown)
             Assert.Equal(DBNull.Value, trees(1)("CAUSE_DISPARITION"))
         End Using
@@ -322,7 +327,7 @@ Public Class FormControlTests
             Assert.True(list.Parent.Controls.GetChildIndex(combo) < list.Parent.Controls.GetChildIndex(list))
             Assert.Equal(list.Items(0).Text, combo.SelectedItem)           ' the cell's constraint preselected
             combo.SelectedIndex = 0                                     ' Réseau souterrain in the place of Ligne aérienne
-            list.GetType().GetMethod("ExitCombobox", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {combo, EventArgs.Empty})
+            LeaveEditor(list, "ExitCombobox", combo)
             Assert.Equal({"Réseau souterrain", "Réseau souterrain"}, labels())
             Click(env, "btnOK")
             Assert.Equal({370, 370}, SavedConstraints(s))
