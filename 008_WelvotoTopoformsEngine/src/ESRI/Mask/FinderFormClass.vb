@@ -1009,7 +1009,7 @@ Public Class FinderFormClass
             'Permet de faire des recherches partielles
             'Si un séparateur est défini ("|" ou "/" ou "&")
             If txtToFind.IndexOf(" " & Attribute("separator", Nothing) & " ") > 0 Then
-                txtToFind = txtToFind.Replace(CStr(Attribute("separator", Nothing)), "*")
+                txtToFind = txtToFind.Replace(CStr(Attribute("separator", Nothing)), m_sSearchAddString)
             End If
 
             pFeatureLayer = CType(featureSelection, Global.ESRI.ArcGIS.Carto.IFeatureLayer)
@@ -1022,13 +1022,14 @@ Public Class FinderFormClass
 
                 For i = 0 To pFields.FieldCount - 1
                     If pFields.Field(i).Type <> Global.ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeGeometry And pFields.Field(i).Type <> Global.ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeBlob And pFields.Field(i).Type <> Global.ESRI.ArcGIS.Geodatabase.esriFieldType.esriFieldTypeOID Then
-                        ' Fields are chained with " & ", and the pattern uses "*" as its wildcard.
-                        queryField = queryField & pFields.Field(i).Name & " & "
+                        ' Fields are chained with the workspace's concat operator, and the pattern
+                        ' uses its wildcard.
+                        queryField = queryField & pFields.Field(i).Name & " " & m_sConcatString & " "
                     End If
                 Next i
-                ' This removes the last " & " (three characters).
-                queryField = queryField.Substring(0, queryField.Length - 3)
-                pQueryFilter.WhereClause = queryField & " LIKE '*" & txtToFind & "*'"
+                ' This removes the last concat operator and its two spaces.
+                queryField = queryField.Substring(0, queryField.Length - m_sConcatString.Length - 2)
+                pQueryFilter.WhereClause = queryField & " LIKE '" & m_sSearchAddString & txtToFind & m_sSearchAddString & "'"
 
                 Call featureSelection.SelectionSet.Search(pQueryFilter, False, esriCursor)
 
