@@ -63,7 +63,7 @@ namespace Welvoto.Pdf.Report
         private void Process(string phScript, string outputFilePath)
         {
             //Fichier contenant le phscript
-            String name = System.DateTime.Now.Ticks.ToString();
+            String name = Guid.NewGuid().ToString();
             String file = Path.Combine(WorkingDir, name + ".js");
             File.WriteAllText(file, phScript);
             // Backslashes are turned into forward slashes so PhantomJS receives a portable path.
