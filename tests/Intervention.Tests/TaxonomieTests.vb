@@ -110,6 +110,35 @@ Public Class TaxonomieTests
         End Try
     End Sub
 
+    ''' <summary>Enter after the text is shortened below two characters, which hides the
+    ''' suggestions, keeps the typed text and the tree's taxon.</summary>
+    <Fact>
+    Public Sub AutoCompleteEnterWithSuggestionsHiddenKeepsTheText()
+        Dim h As MapHost = StartHost()
+        Try
+            FillCache(h)
+            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            arbre("ID_TAXON") = 2
+            Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
+            Dim f As New Form
+            f.Controls.Add(combo)
+            f.Show()
+            Dim type As Type = GetType(Control.ComboBox.AutoCompleteComboTaxonomie)
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            type.GetField("m_pRows", flags).SetValue(combo, New Engine.Data.IRow() {arbre})
+            type.GetMethod("Fill", flags).Invoke(combo, Nothing)
+            combo.Text = "Ti"
+            combo.Text = "T"
+            type.GetMethod("OnKeyDown", flags).Invoke(combo, {New KeyEventArgs(Keys.Enter)})
+            Assert.Equal("T", combo.Text)
+            Assert.Equal(2, arbre("ID_TAXON"))
+            f.Close()
+        Finally
+            h.Close()
+        End Try
+    End Sub
+
     ''' <summary>Without a filler manager node the combo still takes the bound row: it shows
     ''' the tree's taxon name and keeps the row.</summary>
     <Fact>

@@ -617,7 +617,8 @@ Namespace Control.ComboBox
         End Sub
 
         Private Sub SelectItem()
-            If m_pListBox.Items.Count > 0 And Me.SelectedIndex > -1 Then
+            ' A hidden panel's list holds stale suggestions, so nothing is taken from it.
+            If m_pPanel.Visible AndAlso m_pListBox.Items.Count > 0 And Me.SelectedIndex > -1 Then
                 Me.Text = m_pListBox.SelectedItem.ToString
                 SetIDTaxon()
                 ' Hiding comes last because setting Text above goes through OnTextChanged and
