@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Drawing
 Imports ArcMapHost
 Imports Welvoto.Topoforms
 
@@ -136,6 +137,27 @@ Public Class TaxonomieTests
             f.Close()
         Finally
             h.Close()
+        End Try
+    End Sub
+
+    ''' <summary>In a group box the suggestions open just below the text box.</summary>
+    <Fact>
+    Public Sub AutoCompleteSuggestionsOpenBelowTheTextBoxInAGroupBox()
+        Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie With {.Location = New Point(20, 30)}
+        Dim group As New GroupBox With {.Location = New Point(100, 120), .Size = New Size(200, 100)}
+        group.Controls.Add(combo)
+        Dim f As New Form With {.ClientSize = New Size(400, 400)}
+        f.Controls.Add(group)
+        f.Show()
+        Try
+            GetType(Control.ComboBox.AutoCompleteComboTaxonomie).GetField("m_pAutoCompleteList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(combo, {"Tilia cordata"}.ToList())
+            combo.Text = "Ti"
+            Dim box As Rectangle = group.RectangleToScreen(combo.Bounds)
+            Dim panel As Rectangle = f.RectangleToScreen(f.Controls("SuggestionPanel").Bounds)
+            Assert.Equal(New Point(box.Left + 10, box.Bottom + 10), panel.Location)
+            Assert.Equal(f.RectangleToScreen(f.ClientRectangle).Bottom + 10, panel.Bottom)
+        Finally
+            f.Close()
         End Try
     End Sub
 

@@ -690,9 +690,11 @@ Namespace Control.ComboBox
         Private Sub UpdateListBoxItems()
             If Me.ParentForm Is Nothing Then Exit Sub
             m_pPanel.Width = Me.Width
+            ' The text box's place in the form, also when it sits in a group box or tab page.
+            Dim pLocation As Point = Me.ParentForm.PointToClient(Me.Parent.PointToScreen(Me.Location))
             ' The panel runs from below the text box down to the bottom of the form.
-            m_pPanel.Height = Me.ParentForm.ClientSize.Height - Me.Height - Me.Location.Y
-            m_pPanel.Location = Me.Location + New Size(10, Me.Height + 10)
+            m_pPanel.Height = Me.ParentForm.ClientSize.Height - Me.Height - pLocation.Y
+            m_pPanel.Location = pLocation + New Size(10, Me.Height + 10)
 
             ' The panel is a child of the form, not of the text box, so it can draw outside the
             ' control; HideSuggestionListBox removes it again.
