@@ -251,6 +251,7 @@ Public Class Dataset
   End Sub
 
   Public Sub ForceEnableConstraint() Implements IDataset.ForceEnableConstraint
+    Dim bRemoved As Boolean = False
     Try
       Dim pTable As Table
       Dim pRow As Row
@@ -268,6 +269,7 @@ Public Class Dataset
             If pRow.HasErrors Then
               App.Trace("--ForceEnableConstraint on table -> " & pTable.TableName & " : " & pRow.RowError, App.logSeverity.Error)
               pRow.Remove()
+              bRemoved = True
               pRow.AcceptChanges()
             Else
               i = i + 1
@@ -276,11 +278,14 @@ Public Class Dataset
           Loop
         End If
       Next
-      ' Enabling can still throw here, and any exception restarts the whole pass.
+      ' Enabling can still throw here. An exception restarts the whole pass when this pass
+      ' removed a row, and is rethrown otherwise.
       EnableConstraint = True
     Catch ex As AppException
+      If Not bRemoved Then Throw
       ForceEnableConstraint()
     Catch ex As System.Exception
+      If Not bRemoved Then Throw
       ForceEnableConstraint()
     End Try
   End Sub

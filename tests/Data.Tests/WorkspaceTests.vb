@@ -21,4 +21,14 @@ Public Class WorkspaceTests
         Assert.Null(ds.Relation("BAD"))
         Assert.NotNull(ds.Relation("PC"))
     End Sub
+
+    <Fact>
+    Public Sub ForcedEnablingRethrowsAFailureThatRemovesNoRow()
+        Dim ds = Config.Open().Dataset()
+        ds.EnableConstraint = False
+        Config.Add(ds("CHILD"), "CID", 10, "PID", 99)          ' no parent 99
+        Assert.ThrowsAny(Of Exception)(Sub() ds.EnableConstraint = True)
+        AddHandler CType(ds("CHILD"), DataTable).RowDeleting, Sub(s, e) Throw New InvalidOperationException("locked")
+        Assert.Throws(Of InvalidOperationException)(Sub() ds.ForceEnableConstraint())
+    End Sub
 End Class
