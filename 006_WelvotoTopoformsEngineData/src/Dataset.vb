@@ -227,9 +227,11 @@ Public Class Dataset
     Catch ex As AppException
       '   Trace the fatal errror
       System.Diagnostics.Trace.Assert(False)
+      Throw
     Catch ex As System.Exception
       '   Trace the fatal errror
       System.Diagnostics.Trace.Assert(False)
+      Throw
     Finally
       '   Activate all tables optimization
       m_bFilling = True

@@ -1,3 +1,11 @@
+''' <summary>A table that cannot be opened, as when its source is unreachable.</summary>
+Public Class OfflineTable
+    Inherits Table
+    Public Overrides Sub Open()
+        Throw New InvalidOperationException("offline")
+    End Sub
+End Class
+
 Public Class WorkspaceTests
     <Fact>
     Public Sub OpenBuildsDatasetTablesColumnsAndRelations()
@@ -20,6 +28,12 @@ Public Class WorkspaceTests
         Dim ds = Config.Open(Config.Xml(extraRelations:=bad)).Dataset()
         Assert.Null(ds.Relation("BAD"))
         Assert.NotNull(ds.Relation("PC"))
+    End Sub
+
+    <Fact>
+    Public Sub RefreshPassesOnATableThatFailsToOpen()
+        Dim ds = Config.Open(Config.Xml().Replace("<CHILD name=""CHILD""", "<CHILD name=""CHILD"" assembly_name=""Data.Tests"" class_name=""Data.Tests.OfflineTable""")).Dataset()
+        Assert.Throws(Of InvalidOperationException)(Sub() ds.Refresh())
     End Sub
 
     <Fact>
