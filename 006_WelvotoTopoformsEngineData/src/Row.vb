@@ -537,10 +537,10 @@ Public Class Row
     Public Overridable Function IsValid(ByVal columnName As String, ByVal Value As Object, ByRef msgError As String) As Boolean Implements IRow.IsValid
         Try
             ' A value that cannot convert to the type of the current cell throws and so fails.
-            ' When the cell is DBNull, no conversion is tried.
+            ' When the cell or the value is null, no conversion is tried.
             Dim valueTypeCode As TypeCode = Convert.GetTypeCode(Me.Item(columnName))
             Dim newValue As Object
-            If Not valueTypeCode = TypeCode.DBNull Then newValue = Convert.ChangeType(Value, valueTypeCode)
+            If Not valueTypeCode = TypeCode.DBNull AndAlso Not TypeOf Value Is DBNull AndAlso Value IsNot Nothing Then newValue = Convert.ChangeType(Value, valueTypeCode)
 
             ' Vérifier si la colonne champs obligatoire si en mode insert et édit ou le paramètre AlwaysValidateOnUpdate est à True
             If CType(MyBase.Table.Columns(columnName), IColumn).IsMandatory And (Me.Dirty Or App.AlwaysValidateOnUpdate) Then

@@ -49,6 +49,12 @@ Public Class RowTests
     End Sub
 
     <Fact>
+    Public Sub ValidatesClearingAnOptionalNumber()
+        Dim msg As String = ""
+        Assert.True(Filled()("CHILD").Select("CID = 10")(0).IsValid("PID", DBNull.Value, msg))   ' PID holds 1
+    End Sub
+
+    <Fact>
     Public Sub UpdateSavesDeleteCascadesUndoReverts()
         Dim ds = Filled()
         Dim parent = ds("PARENT").Select("ID = 1")(0)
