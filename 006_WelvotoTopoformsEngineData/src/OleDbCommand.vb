@@ -329,6 +329,7 @@ Public Class OleDbCommand
 				m_pCommand.Connection.State = ConnectionState.Open Then
 				m_pCommand.Connection.Close()
 			End If
+			If m_bAutoRemoveAfterExecute Then RemoveWhereClause()
 		End Try
 	End Function
 
@@ -350,6 +351,7 @@ Public Class OleDbCommand
 				m_pCommand.Connection.State = ConnectionState.Open Then
 				m_pCommand.Connection.Close()
 			End If
+			If m_bAutoRemoveAfterExecute Then RemoveWhereClause()
 		End Try
 	End Function
 
@@ -370,6 +372,7 @@ Public Class OleDbCommand
 				m_pCommand.Connection.State = ConnectionState.Open Then
 				m_pCommand.Connection.Close()
 			End If
+			If m_bAutoRemoveAfterExecute Then RemoveWhereClause()
 		End Try
 	End Function
 
@@ -388,6 +391,7 @@ Public Class OleDbCommand
 				m_pCommand.Connection.State = ConnectionState.Open Then
 				m_pCommand.Connection.Close()
 			End If
+			If m_bAutoRemoveAfterExecute Then RemoveWhereClause()
 		End Try
 	End Function
 
