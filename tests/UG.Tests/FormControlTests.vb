@@ -292,6 +292,21 @@ Public Class FormControlTests
         End Using
     End Sub
 
+    ''' <summary>A combo column with no where_clause lists every row of its table.</summary>
+    <Fact>
+    Public Sub EditableListViewComboWithoutAFilterListsTheWholeTable()
+        Using s As New Session
+            Dim tree As Form = OpenTree(s, 100, 100)
+            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim trees = dataset.Table("ARBRE").Select("ID_ARBRE = 1", "", -1)
+            trees(0)("CREE") = 1
+            Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Gestionnaire"" width=""150"" display_combo=""List"" field_name=""CODE_GESTIONNAIRE"" table_name=""GESTIONNAIRE"" description_field_name=""NOM"" code_field_name=""CODE_GESTIONNAIRE"" sort_order=""NOM""/>", "CODE_GESTIONNAIRE", trees)
+            Dim combo = CType(DoubleClick(list), ComboBox)
+            Assert.Empty(s.Shown)
+            Assert.Equal({"Ancien gestionnaire privé", "Canton", "Ville"}, combo.Items.Cast(Of Object)().Select(Function(i) CStr(i)))
+        End Using
+    End Sub
+
     ''' <summary>The environment form's management mode (AutoCompleteComboBox on PARAMETRE): typed letters
     ''' show the matching modes below the box, Enter takes the one shown and the choice is saved.</summary>
     <Fact>

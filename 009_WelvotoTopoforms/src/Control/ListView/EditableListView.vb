@@ -507,7 +507,7 @@ Namespace Control.ListView
             'Création de la combobox
             If currentRow.Table.Column("CREE") Is Nothing OrElse currentRow.Status("columnValue|CREE|1") Then
               Dim info As String = CStr(pHeaderCallBack.Attribute("table_name"))
-              Dim sWhere As String = CStr(pHeaderCallBack.Attribute("where_clause"))
+              Dim sWhere As String = CStr(pHeaderCallBack.Attribute("where_clause", ""))
               Dim sSort As String = CStr(pHeaderCallBack.Attribute("sort_order", "ORDRE"))
               Dim sDescription As String = CStr(pHeaderCallBack.Attribute("description_field_name", "LIBELLE"))
               Dim sCode As String = CStr(pHeaderCallBack.Attribute("code_field_name", "ID_PARAM"))
