@@ -307,6 +307,21 @@ Public Class FormControlTests
         End Using
     End Sub
 
+    ''' <summary>A combo column whose default_value names a field still empty, as on a new constraint,
+    ''' opens with no choice.</summary>
+    <Fact>
+    Public Sub EditableListViewComboWithADefaultOpensOnANewRow()
+        Using s As New Session
+            Dim tree As Form = OpenTree(s, 100, 100)
+            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim constraint = dataset.Table("CONTRAINTE").AddNewRow()
+            Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Contrainte"" width=""150"" display_combo=""List"" field_name=""TY_CONTRAINTE"" table_name=""PARAMETRE"" where_clause=""COLONNE = 'CONTRAINTE_TY_CONTRAINTE'"" description_field_name=""LIBELLE"" code_field_name=""ID_PARAM"" sort_order=""ORDRE"" default_value=""TY_CONTRAINTE""/>", "TY_CONTRAINTE", {constraint})
+            Dim combo = CType(DoubleClick(list), ComboBox)
+            Assert.Empty(s.Shown)
+            Assert.Equal(-1, combo.SelectedIndex)
+        End Using
+    End Sub
+
     ''' <summary>The environment form's management mode (AutoCompleteComboBox on PARAMETRE): typed letters
     ''' show the matching modes below the box, Enter takes the one shown and the choice is saved.</summary>
     <Fact>

@@ -588,9 +588,9 @@ Namespace Control.ListView
               ' The choice made on the row edited before is cleared, so an empty cell opens empty.
               cbo.SelectedIndex = -1
 
-              ' Preselects the entry whose code equals the row field named by "default_value".
-              ' Existing cell text, applied below, takes precedence.
-              If pHeaderCallBack.Attribute("default_value", "") <> String.Empty Then
+              ' Preselects the entry whose code equals the row field named by "default_value",
+              ' unless that field is empty. Existing cell text, applied below, takes precedence.
+              If pHeaderCallBack.Attribute("default_value", "") <> String.Empty AndAlso Not TypeOf currentRow.Item(CStr(pHeaderCallBack.Attribute("default_value"))) Is DBNull Then
                 For Each entry As DictionaryEntry In m_pListCombo(m_iSubItemSelected)
                   If entry.Value = currentRow.Item(CStr(pHeaderCallBack.Attribute("default_value"))) Then
                     cbo.SelectedItem = entry.Key
