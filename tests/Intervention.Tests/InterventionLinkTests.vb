@@ -9,7 +9,7 @@ Public Class InterventionLinkTests
     Private Const Toolbar As Integer = 3
 
     ''' <summary>A UG feature (ID_UG, manager) beside the shipped one, stored outside the edit session.</summary>
-    Private Shared Sub AddUG(ByVal h As MapHost, ByVal id As Integer, ByVal manager As String)
+    Friend Shared Sub AddUG(ByVal h As MapHost, ByVal id As Integer, ByVal manager As String)
         Dim envelope As New EnvelopeClass
         envelope.PutCoords(100 + 30 * id, 98, 120 + 30 * id, 102)
         Dim shape As New PolygonClass

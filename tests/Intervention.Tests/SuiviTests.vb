@@ -138,6 +138,33 @@ Public Class SuiviTests
         End Try
     End Sub
 
+    ''' <summary>A felling planned on UGs 1 and 2, both then removed from it (Retirer with both
+    ''' selected): its follow-up has nothing planned, so ValiderSuivi leaves it planned (420).</summary>
+    <Fact>
+    Public Sub ValiderSuiviOfAnInterventionWithoutUgLeavesItPlanned()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-CH")
+        Dim h As MapHost = StartHost()
+        Try
+            InterventionLinkTests.AddUG(h, 2, "VILLE")
+            Prepare(h, "Abattage")
+            SelectFeatures(h, "UG", "ID_UG <= 2")
+            Answering("Intervention", AddressOf PlanAndOK, Sub() Click(h, Toolbar, 1))
+            Dim messages = Modify(h, Sub(f)
+                                         For Each i As ListViewItem In CType(Find(f, "lsvUG"), ListView).Items
+                                             i.Selected = True
+                                         Next
+                                         Press(f, "btnDetachUG")
+                                         Press(OpenSuivi(f, ""), "btnValiderSuivi")
+                                         Press(f, "btnOK")
+                                     End Sub)
+            Assert.Empty(messages)
+            Dim felling = Rows(h, "INTERVENTION", "CATEGORIE = 318").Single()
+            Assert.Equal(420, CInt(felling.Value(felling.Fields.FindField("STATUT"))))
+        Finally
+            Finish(h)
+        End Try
+    End Sub
+
     ''' <summary>A one-off intervention (no FREQUENCE), validated, then reopened through Modifier
     ''' and made weekly: Valider replaces its single planning row by the weekly series.</summary>
     <Fact>

@@ -1355,7 +1355,7 @@ Public Class InventaireButton
                 Next
             End If
             'Si intervention à 100 % réalisé, compter lignes intervention vs réalisé
-            If cpt_ab = cpt Then
+            If cpt > 0 AndAlso cpt_ab = cpt Then
                 rowInt.Item(sFldStatutUgInterv) = 422
                 ' 318: UGs carrying an ID_ARBRE get STATUT 301 and the current date and time as
                 ' DT_DESACTIVATION. The trees of every linked UG get SOUCHE = 1.
