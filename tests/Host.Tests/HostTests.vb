@@ -1,6 +1,7 @@
 Imports Microsoft.Win32
 Imports ArcMapHost
 Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
 Imports Welvoto.Topoforms.ExtensionJALTERIA
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -41,14 +42,15 @@ Public Class HostTests
         Registry.LocalMachine.DeleteSubKeyTree(LicenceKey, False)
     End Sub
 
-    ''' <summary><paramref name="edit"/>, when given, rewrites the copied workspace file's text before the start.</summary>
-    Private Shared Function StartHost(Optional ByVal edit As Func(Of String, String) = Nothing) As MapHost
+    ''' <summary><paramref name="edit"/>, when given, rewrites the copied workspace file's text before the start;
+    ''' an empty <paramref name="thematic"/> starts the extension with no thematic chosen.</summary>
+    Private Shared Function StartHost(Optional ByVal edit As Func(Of String, String) = Nothing, Optional ByVal thematic As String = "Demo") As MapHost
         Dim root As String = Path.Combine(Path.GetTempPath(), "host-tests-" & Guid.NewGuid().ToString("N"))
         My.Computer.FileSystem.CopyDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ThematicsJALTERIA"), Path.Combine(root, "ThematicsJALTERIA"))
         Dim data As String = Path.Combine(root, "ThematicsJALTERIA", "Demo", "Data", "JALTERIA.xml")
         If edit IsNot Nothing Then File.WriteAllText(data, edit(File.ReadAllText(data)))
         Registry.CurrentUser.DeleteSubKeyTree(UserKey, False)
-        Dim host As MapHost = MapHost.Start({data, root, "Demo"})
+        Dim host As MapHost = MapHost.Start({data, root, thematic})
         host.Show()
         Application.DoEvents()
         Return host
@@ -75,6 +77,29 @@ Public Class HostTests
             host.Editor.StartEditing(host.Workspace)
             Assert.Equal({"ARBRE", "INTERVENTION", "UG"}, Listed(ext.EditionNode))
             host.Editor.StopEditing(False)
+            Assert.Empty(m_shown)
+        Finally
+            host.Close()
+        End Try
+    End Sub
+
+    ''' <summary>With no thematic chosen the extension is enabled without forms: an edit undone and the
+    ''' session stopped rebuild the selector's two empty nodes.</summary>
+    <Fact>
+    Public Sub UndoAndStopEditingWithoutThematicRebuildTheSelector()
+        Dim host As MapHost = StartHost(thematic:="")
+        Try
+            Dim ext As Extension = CType(host.Extension, Extension)
+            host.Editor.StartEditing(host.Workspace)
+            Dim before As Object = ext.EditionNode
+            Dim arbre As IFeature = CType(host.Workspace, IFeatureWorkspace).OpenFeatureClass("ARBRE").GetFeature(1)
+            host.Editor.StartOperation()
+            arbre.Value(arbre.Fields.FindField("CREE")) = 1
+            arbre.Store()
+            host.Editor.StopOperation("Cree")
+            CType(host.Workspace, IWorkspaceEdit).UndoEditOperation()
+            host.Editor.StopEditing(False)
+            Assert.NotSame(before, ext.EditionNode)
             Assert.Empty(m_shown)
         Finally
             host.Close()

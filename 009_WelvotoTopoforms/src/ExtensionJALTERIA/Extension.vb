@@ -1639,12 +1639,14 @@ Namespace ExtensionJALTERIA
 
         Dim pTable As Engine.Data.ITable
         ' Only tables flagged refresh_on_select drop their cached rows at stop editing. Undo and
-        ' redo below clear every table.
-        For Each pTable In CType(m_pWorkspace.Dataset(""), Engine.Data.IDataset).Tables
-            If CType(pTable, Engine.IObject).Attribute("refresh_on_select", Nothing) = True Then
-                pTable.ClearRows()
-            End If
-        Next pTable
+        ' redo below clear every table. With no thematic loaded there is no workspace.
+        If Not m_pWorkspace Is Nothing Then
+            For Each pTable In CType(m_pWorkspace.Dataset(""), Engine.Data.IDataset).Tables
+                If CType(pTable, Engine.IObject).Attribute("refresh_on_select", Nothing) = True Then
+                    pTable.ClearRows()
+                End If
+            Next pTable
+        End If
 
         UpdateSelector()
         If Not Forms Is Nothing AndAlso TypeOf Forms Is Engine.Binding.IDataReceiver Then CType(Forms, Engine.Binding.IDataReceiver).RefreshRow()
@@ -1654,6 +1656,8 @@ Namespace ExtensionJALTERIA
         'Pour conditionner lancement dans extension JALTERIA
         If m_pExtState <> esriExtensionState.esriESEnabled Then Exit Sub
         '//////////////////////////////////////////////////////
+        ' With no thematic loaded there is no workspace and no cached table.
+        If m_pWorkspace Is Nothing Then Exit Sub
 
         Dim pTable As Engine.Data.ITable
         Try
@@ -1671,6 +1675,8 @@ Namespace ExtensionJALTERIA
         'Pour conditionner lancement dans extension JALTERIA
         If m_pExtState <> esriExtensionState.esriESEnabled Then Exit Sub
         '//////////////////////////////////////////////////////
+        ' With no thematic loaded there is no workspace and no cached table.
+        If m_pWorkspace Is Nothing Then Exit Sub
 
         Dim pTable As Engine.Data.ITable
         Try
@@ -1837,6 +1843,8 @@ Namespace ExtensionJALTERIA
         'Pour conditionner lancement dans extension JALTERIA
         If m_pExtState <> esriExtensionState.esriESEnabled Then Exit Sub
         '//////////////////////////////////////////////////////
+        ' With no thematic loaded there is no workspace and no table to check.
+        If m_pWorkspace Is Nothing Then Exit Sub
 
         Try
             ' BeforeStopOperation runs the geometry pass while the operation is still open,
