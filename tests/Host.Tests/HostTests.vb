@@ -107,6 +107,23 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub DeletingAFeatureWithoutThematicDeletesIt()
+        Dim host As MapHost = StartHost(thematic:="")
+        Try
+            host.Editor.StartEditing(host.Workspace)
+            Dim arbres As IFeatureClass = CType(host.Workspace, IFeatureWorkspace).OpenFeatureClass("ARBRE")
+            host.Editor.StartOperation()
+            arbres.GetFeature(5).Delete()
+            host.Editor.StopOperation("Delete")
+            Assert.Equal(4, arbres.FeatureCount(Nothing))
+            Assert.Empty(m_shown)
+        Finally
+            host.Editor.StopEditing(False)
+            host.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ActeurAndGestionnaireCombosListTheirTablesAndStoreTheChoice()
         Dim host As MapHost = StartHost()
         Try

@@ -1795,6 +1795,8 @@ Namespace ExtensionJALTERIA
 
         If obj Is Nothing Then Exit Sub
         If Not TypeOf (obj) Is IRow Then Exit Sub
+        ' As for creates, the table is looked up through the selected form's dataset.
+        If SelectedForm Is Nothing Then Exit Sub
 
 
         Try
