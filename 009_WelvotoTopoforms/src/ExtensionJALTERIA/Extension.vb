@@ -2105,7 +2105,7 @@ Namespace ExtensionJALTERIA
     End Sub
 
     ' Windows API
-    Public Declare Function SetFocus Lib "user32" (ByVal Hwnd As Long) As Long
+    Public Declare Function SetFocus Lib "user32" (ByVal Hwnd As IntPtr) As IntPtr
 
 
     Private m_lastTicksGenerated As Long
