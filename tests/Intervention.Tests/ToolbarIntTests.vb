@@ -29,6 +29,21 @@ Public Class ToolbarIntTests
         End Try
     End Sub
 
+    ''' <summary>While no extension is known (ArcMap not yet given to it), the category combo is disabled.</summary>
+    <Fact>
+    Public Sub CategoriesAreDisabledWithoutTheExtension()
+        Dim arcMap = GetType(Welvoto.Topoforms.ExtensionJALTERIA.Intervention).Assembly.GetType("Welvoto.Topoforms.modGlobalJALTERIA").GetProperty("ArcMAP")
+        Dim known As Object = arcMap.GetValue(Nothing, Nothing)
+        arcMap.SetValue(Nothing, Nothing, Nothing)
+        Try
+            Using categories As New Welvoto.Topoforms.ExtensionJALTERIA.Intervention
+                Assert.False(CType(categories, ESRI.ArcGIS.SystemUI.ICommand).Enabled)
+            End Using
+        Finally
+            arcMap.SetValue(Nothing, known, Nothing)
+        End Try
+    End Sub
+
     ''' <summary>Felling (318) of type 354 on the active UG: the intervention with the name typed in
     ''' its form, its link, and the stump removal (319) made with it.</summary>
     <Fact>

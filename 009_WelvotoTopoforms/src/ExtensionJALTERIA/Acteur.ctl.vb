@@ -108,7 +108,7 @@ Public Class Acteur
     Public ReadOnly Property Enabled1() As Boolean Implements ICommand.Enabled
 
         Get
-            If modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
+            If modGlobalJALTERIA.Extension Is Nothing OrElse modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
                 Enabled1 = False
             Else
                 Enabled1 = True

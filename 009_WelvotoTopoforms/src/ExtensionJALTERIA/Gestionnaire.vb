@@ -78,7 +78,7 @@ Public Class Gestionnaire
     Public ReadOnly Property Enabled1() As Boolean Implements ICommand.Enabled
         Get
             ' The control is available only while the extension is enabled.
-            If modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then
+            If modGlobalJALTERIA.Extension Is Nothing OrElse modGlobalJALTERIA.Extension.State <> esriExtensionState.esriESEnabled Then
                 Return False
             Else
                 Return True

@@ -131,7 +131,7 @@ Namespace ExtensionJALTERIA
         Public ReadOnly Property Enabled1() As Boolean Implements ICommand.Enabled
             Get
                 ' The drop-down is usable only while the extension is enabled.
-                If modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
+                If modGlobalJALTERIA.Extension Is Nothing OrElse modGlobalJALTERIA.Extension.State <> ESRI.ArcGIS.esriSystem.esriExtensionState.esriESEnabled Then
                     Return False
                 Else
                     Return True
