@@ -16,6 +16,17 @@ Public Class ToolTests
         Return CType(CType(app.Document, IMxDocument).FocusMap.Layer(index), IFeatureLayer)
     End Function
 
+    ''' <summary>The parcels on the map, with the domain table ZONES_R.</summary>
+    Private Shared Function ZonedParcels() As Welvoto.Topoforms.Engine.Data.IDataset
+        Dim file = Gdb.NewFile()
+        Dim extra = "<ZONES_R name=""ZONES_R"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.DomainTable"" " & Gdb.EsriRow & "connection_name=""gdb"" domain_name=""ZONES_R"" add_null_value=""false"" columns_node=""columns"">" &
+            "<columns><CODE type=""System.String"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/><ORD type=""System.Int32"" default=""#/root/d/col""/></columns></ZONES_R>"
+        Dim ds = Gdb.Open(Gdb.Xml(file, extra:=extra, parcelFilter:="KIND > 0")).Dataset()
+        Dim app = Gdb.Map(file, "PARCELS")
+        CType(ds("PARCEL"), EEsri.LayerTable).SetLayerTable(CType(Layer(app, 0), ITable))
+        Return ds
+    End Function
+
     <Fact>
     Public Sub SelectionInterpretorReturnsTheRowsOfTheMapSelection()
         Dim file = Gdb.NewFile()
@@ -31,12 +42,7 @@ Public Class ToolTests
 
     <Fact>
     Public Sub QuerySubTypeListsTheDomainOfTheRowsSubtype()
-        Dim file = Gdb.NewFile()
-        Dim extra = "<ZONES_R name=""ZONES_R"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.DomainTable"" " & Gdb.EsriRow & "connection_name=""gdb"" domain_name=""ZONES_R"" add_null_value=""false"" columns_node=""columns"">" &
-            "<columns><CODE type=""System.String"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/><ORD type=""System.Int32"" default=""#/root/d/col""/></columns></ZONES_R>"
-        Dim ds = Gdb.Open(Gdb.Xml(file, extra:=extra, parcelFilter:="KIND > 0")).Dataset()
-        Dim app = Gdb.Map(file, "PARCELS")
-        CType(ds("PARCEL"), EEsri.LayerTable).SetLayerTable(CType(Layer(app, 0), ITable))
+        Dim ds = ZonedParcels()
         Dim b = ds("PARCEL").Select("NAME = 'B'").Single()
         Dim request As ETool.IRowRequest = New ETool.QuerySubType()
         request.Create(ds("PARCEL"), Element("<r subtype_field_name=""KIND"" field_name=""ZONE""/>"))
@@ -45,12 +51,7 @@ Public Class ToolTests
 
     <Fact>
     Public Sub QuerySubTypeFilterKeepsItsPlaceholdersAfterARowWithoutDomainTable()
-        Dim file = Gdb.NewFile()
-        Dim extra = "<ZONES_R name=""ZONES_R"" " & Gdb.EsriAsm & "class_name=""Welvoto.Topoforms.Engine.ESRI.Data.DomainTable"" " & Gdb.EsriRow & "connection_name=""gdb"" domain_name=""ZONES_R"" add_null_value=""false"" columns_node=""columns"">" &
-            "<columns><CODE type=""System.String"" default=""#/root/d/col""/><NAME type=""System.String"" default=""#/root/d/col""/><ORD type=""System.Int32"" default=""#/root/d/col""/></columns></ZONES_R>"
-        Dim ds = Gdb.Open(Gdb.Xml(file, extra:=extra, parcelFilter:="KIND > 0")).Dataset()
-        Dim app = Gdb.Map(file, "PARCELS")
-        CType(ds("PARCEL"), EEsri.LayerTable).SetLayerTable(CType(Layer(app, 0), ITable))
+        Dim ds = ZonedParcels()
         Dim request As ETool.IRowRequest = New ETool.QuerySubType()
         request.Create(ds("PARCEL"), Element("<r subtype_field_name=""KIND"" field_name=""ZONE"" query_node=""f""><f " & Gdb.Dat & "class_name=""Welvoto.Topoforms.Engine.Tool.QueryFilter"" where_clause=""CODE &lt;&gt; '[ZONE]'""/></r>"))
         Assert.Empty(request.GetRows(ds("PARCEL").Select("NAME = 'A'").Single()))     ' subtype 1's domain ZONES has no table

@@ -30,14 +30,19 @@ Public Class TaxonomieTests
         SetGlobal("TaxonomieDataTable", t)
     End Sub
 
+    ''' <summary>Fills the cache and returns the tree <paramref name="id"/> of the workspace.</summary>
+    Private Shared Function CachedTree(ByVal h As MapHost, ByVal id As Integer) As Engine.Data.IRow
+        FillCache(h)
+        Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
+        Return arbres.Select("ID_ARBRE=" & id, "", -1)(0)
+    End Function
+
     Private Shared Function Items(ByVal f As Form, ByVal name As String) As String()
         Return CType(Find(f, name), ComboBox).Items.Cast(Of Object)().Select(Function(o) CStr(o)).ToArray()
     End Function
 
     Private Shared Function Open(ByVal h As MapHost) As frmSelectTaxonomie
-        FillCache(h)
-        Dim arbres As Welvoto.Topoforms.Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
-        Dim arbre = arbres.Select("ID_ARBRE=1", "", -1)(0)
+        Dim arbre = CachedTree(h, 1)
         arbre("ID_TAXON") = DBNull.Value
         Dim f As New frmSelectTaxonomie
         f.FormLoad(arbre, Nothing)
@@ -93,9 +98,7 @@ Public Class TaxonomieTests
     Public Sub AutoCompleteNameGivesTheTaxon(ByVal name As String, ByVal expected As Object)
         Dim h As MapHost = StartHost()
         Try
-            FillCache(h)
-            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
-            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            Dim arbre = CachedTree(h, 4)
             Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
             Dim f As New Form
             f.Controls.Add(combo)
@@ -117,9 +120,7 @@ Public Class TaxonomieTests
     Public Sub AutoCompleteEnterWithSuggestionsHiddenKeepsTheText()
         Dim h As MapHost = StartHost()
         Try
-            FillCache(h)
-            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
-            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            Dim arbre = CachedTree(h, 4)
             arbre("ID_TAXON") = 2
             Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
             Dim f As New Form
@@ -167,9 +168,7 @@ Public Class TaxonomieTests
     Public Sub AutoCompleteWithoutFillerManagerBindsTheRow()
         Dim h As MapHost = StartHost()
         Try
-            FillCache(h)
-            Dim arbres As Engine.Data.ITable = CType(h.Extension, ExtensionJALTERIA.Extension).Workspace.Dataset("").Tables("ARBRE")
-            Dim arbre = arbres.Select("ID_ARBRE=4", "", -1)(0)
+            Dim arbre = CachedTree(h, 4)
             arbre("ID_TAXON") = 2
             Dim combo As New Control.ComboBox.AutoCompleteComboTaxonomie
             combo.BindData(New Engine.Data.IRow() {arbre})

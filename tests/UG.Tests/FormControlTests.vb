@@ -215,6 +215,11 @@ Public Class FormControlTests
         Return list.Parent.Controls.Cast(Of System.Windows.Forms.Control)().FirstOrDefault(Function(c) c IsNot list AndAlso c.Visible AndAlso c.Name.StartsWith(list.Name))
     End Function
 
+    ''' <summary>The dataset of the row bound to the tree form.</summary>
+    Private Shared Function TreeDataset(ByVal tree As Form) As Welvoto.Topoforms.Engine.Data.IDataset
+        Return CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+    End Function
+
     ''' <summary>Leaves the list's editor through the list's handler exitMethod (ExitCombobox, ExitDatePicker), as its focus loss does.</summary>
     Private Shared Sub LeaveEditor(ByVal list As ListView, ByVal exitMethod As String, ByVal editor As System.Windows.Forms.Control)
         list.GetType().GetMethod(exitMethod, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(list, {editor, EventArgs.Empty})
@@ -228,7 +233,7 @@ Public Class FormControlTests
     Public Sub EditableListViewKeepsJalteriaRules()
         Using s As New Session
             Dim tree As Form = OpenTree(s, 100, 100)
-            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim dataset = TreeDataset(tree)
             Dim ug = dataset.Table("UG").Select("ID_UG = 1", "", -1)
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Type"" width=""150"" display_combo=""List"" field_name=""CODE_TY_UG"" table_name=""TYPE_UG"" where_clause=""CODE_GESTIONNAIRE = '%CODE_GESTIONNAIRE%'"" description_field_name=""CODE_TY_UG"" code_field_name=""CODE_TY_UG"" sort_order=""CODE_TY_UG""/>", "CODE_TY_UG", ug)
             Assert.Null(DoubleClick(list))
@@ -257,7 +262,7 @@ Public Class FormControlTests
             Dim tree As Form = OpenTree(s, 100, 100)
             Dim ok = tree.AcceptButton, cancel = tree.CancelButton
             Assert.NotNull(ok)
-            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim dataset = TreeDataset(tree)
             Dim ug = dataset.Table("UG").Select("ID_UG = 1", "", -1)
             ug(0)("CREE") = 1
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Désactivation"" width=""150"" display_combo=""Date"" field_name=""DT_DESACTIVATION""/>", "DT_DESACTIVATION", ug)
@@ -274,7 +279,7 @@ Public Class FormControlTests
     Public Sub EditableListViewComboOfAnEmptyCellOpensWithoutTheLastChoice()
         Using s As New Session
             Dim tree As Form = OpenTree(s, 100, 100)
-            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim dataset = TreeDataset(tree)
             Dim trees = dataset.Table("ARBRE").Select("ID_ARBRE IN (1, 2)", "ID_ARBRE", -1)
             For Each t In trees
                 t("CREE") = 1
@@ -297,7 +302,7 @@ Public Class FormControlTests
     Public Sub EditableListViewComboWithoutAFilterListsTheWholeTable()
         Using s As New Session
             Dim tree As Form = OpenTree(s, 100, 100)
-            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim dataset = TreeDataset(tree)
             Dim trees = dataset.Table("ARBRE").Select("ID_ARBRE = 1", "", -1)
             trees(0)("CREE") = 1
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Gestionnaire"" width=""150"" display_combo=""List"" field_name=""CODE_GESTIONNAIRE"" table_name=""GESTIONNAIRE"" description_field_name=""NOM"" code_field_name=""CODE_GESTIONNAIRE"" sort_order=""NOM""/>", "CODE_GESTIONNAIRE", trees)
@@ -313,7 +318,7 @@ Public Class FormControlTests
     Public Sub EditableListViewComboWithADefaultOpensOnANewRow()
         Using s As New Session
             Dim tree As Form = OpenTree(s, 100, 100)
-            Dim dataset = CType(tree, Welvoto.Topoforms.Engine.Mask.FormClass).GetBindedRows()(0).Table.Workspace.Dataset("")
+            Dim dataset = TreeDataset(tree)
             Dim constraint = dataset.Table("CONTRAINTE").AddNewRow()
             Dim list = EditableList(tree, "<c1 assembly_name=""WelvotoTopoforms"" class_name=""Welvoto.Topoforms.Control.ListView.EditableColumnHeader"" text=""Contrainte"" width=""150"" display_combo=""List"" field_name=""TY_CONTRAINTE"" table_name=""PARAMETRE"" where_clause=""COLONNE = 'CONTRAINTE_TY_CONTRAINTE'"" description_field_name=""LIBELLE"" code_field_name=""ID_PARAM"" sort_order=""ORDRE"" default_value=""TY_CONTRAINTE""/>", "TY_CONTRAINTE", {constraint})
             Dim combo = CType(DoubleClick(list), ComboBox)

@@ -17,6 +17,16 @@ Public Class UGTests
         Return s.Rows("UG_ARBRE", "ID_UG = " & CStr(ug) & where).Select(Function(r) CInt(Session.Value(r, "ID_ARBRE"))).OrderBy(Function(i) i).ToArray()
     End Function
 
+    ''' <summary>Draws a UG through <paramref name="points"/> with the UG template and the sketch tool.</summary>
+    Private Shared Sub DrawUG(ByVal s As Session, ParamArray ByVal points() As (Double, Double))
+        s.Host.Editor.CurrentTemplate = s.Host.Editor.Template(s.Host.Editor.TemplateCount - 1)
+        s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
+        For Each p In points
+            s.ClickMap(p.Item1, p.Item2)
+        Next
+        CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+    End Sub
+
     <Fact>
     Public Sub UGArbreCreerMakesASquareUGPerSelectedTree()
         Using s As New Session
@@ -71,12 +81,7 @@ Public Class UGTests
     <Fact>
     Public Sub ADrawnUGTakesTheChosenManagerAndActor()
         Using s As New Session
-            s.Host.Editor.CurrentTemplate = s.Host.Editor.Template(s.Host.Editor.TemplateCount - 1)
-            s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
-            For Each p In {(140.0, 140.0), (150.0, 140.0), (150.0, 150.0)}
-                s.ClickMap(p.Item1, p.Item2)
-            Next
-            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            DrawUG(s, (140.0, 140.0), (150.0, 140.0), (150.0, 150.0))
             Dim ug As IRow = s.Rows("UG", "ID_UG <> 1").Single()
             Assert.Equal({"VILLE", "1"}, {"CODE_GESTIONNAIRE", "ID_ACTEUR"}.Select(Function(f) Session.Value(ug, f).ToString()))
         End Using
@@ -199,12 +204,7 @@ Public Class UGTests
         Using s As New Session
             s.SelectFeatures("UG", 1)
             s.Click("UGDecouper")
-            s.Host.Editor.CurrentTemplate = s.Host.Editor.Template(s.Host.Editor.TemplateCount - 1)
-            s.Host.MxApp.CurrentTool = s.Host.MxApp.Document.CommandBars.Find(New ESRI.ArcGIS.esriSystem.UIDClass With {.Value = "esriEditor.SketchTool"})
-            For Each p In {(104.0, 90.0), (106.0, 90.0), (106.0, 110.0)}
-                s.ClickMap(p.Item1, p.Item2)
-            Next
-            CType(s.Host.MxApp.CurrentTool.Command, ITool).OnDblClick()
+            DrawUG(s, (104.0, 90.0), (106.0, 90.0), (106.0, 110.0))
             Assert.Empty(s.Shown)
             Assert.Equal(300, Session.Value(s.Rows("UG", "ID_UG = 1").Single(), "STATUT"))
             Assert.Single(s.Rows("UG", "ID_UG <> 1"))
