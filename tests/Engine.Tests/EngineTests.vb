@@ -3,6 +3,10 @@ Imports System.Security.Cryptography
 Imports Microsoft.Win32
 Imports Welvoto.Topoforms.Engine.API
 
+' One class at a time: RegistryTests sets an environment variable, which must not change while
+' another test's native code reads the environment.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class XmlCreationTests
     Private Shared Function LoadDoc(ByVal xml As String, Optional ByVal name As String = "cfg.xml") As XmlLineInfoDocument
         Dim dir As String = Path.Combine(Path.GetTempPath(), "engine-tests-" & Guid.NewGuid().ToString("N"))
